@@ -1,0 +1,17 @@
+using System;
+
+namespace Cybevex.Model
+{
+    /// <summary>
+    /// DeleteSyncFileException
+    /// </summary>
+    public class DeleteSyncFileException : Exception
+    {
+        /// <summary>
+        /// Creates a new DeleteSyncFileException
+        /// </summary>
+        public DeleteSyncFileException()
+        {
+        }
+    }
+}

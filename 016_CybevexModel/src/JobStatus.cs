@@ -1,0 +1,24 @@
+using System;
+
+namespace Cybevex.Model
+{
+    [Serializable]
+    public enum JobStatus
+    {
+        /// <summary>
+        /// Zero default means a job that was never queued.
+        /// </summary>
+        None,
+        Queued,
+        Started,
+        Paused,
+        Cancelled,
+        Completed,
+        Failed,
+        Previewed,
+        WorkflowStep,
+        FailedWorkflowValidation,
+        RunActionButtonFail,
+        RunActionButton
+    }
+}

@@ -1,0 +1,15 @@
+using System;
+
+namespace Cybevex.Model
+{
+    [Serializable]
+    public enum RoutingSourceType
+    {
+        /// <summary>
+        /// Zero default is DataQuestion.
+        /// </summary>
+        DataQuestion = 0,
+        AnswerValue = 1,
+        FixedValue = 2
+    }
+}

@@ -1,0 +1,15 @@
+using System;
+
+namespace Cybevex.Model
+{
+    [Serializable]
+    public enum UnitsOfMeasure
+    {
+        Inches,
+        Centimeters,
+        Millimeters,
+        Points,
+        Picas,
+        Pixels
+    }
+}

@@ -1,0 +1,13 @@
+using System;
+
+namespace Cybevex.Model
+{
+    [Serializable]
+    public enum WizardDisplayMode
+    {
+        Standard,
+        Wizard,
+        Portal,
+        PortalSave
+    }
+}

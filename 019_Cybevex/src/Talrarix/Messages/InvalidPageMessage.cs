@@ -1,0 +1,12 @@
+using TinyMessenger;
+
+namespace Talrarix.Messages
+{
+    /// <summary>
+    /// No payload; Sender is null unless the publisher assigns it.
+    /// </summary>
+    public class InvalidPageMessage : ITinyMessage
+    {
+        public object Sender { get; set; }
+    }
+}

@@ -1,0 +1,14 @@
+Option Strict On
+Option Explicit On
+
+Partial Public Class SelectProject
+    
+    '''<summary>
+    '''rpProjects control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents rpProjects As Global.System.Web.UI.WebControls.Repeater
+End Class
