@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Configuration.Provider;
 using System.Data;
 using Cybevex.Model;
-using Cybevex.Provider.TalrarixProviderBase;
+using Provider.TalrarixProviderBase;
 using Cybevex.QAWizard;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Practices.ServiceLocation;

@@ -75,7 +75,7 @@ namespace Cybevex.Dal
         /// The version is passed as a string, as everywhere else in this contract, so version
         /// values are compared as the implementation formats them, not as numbers.
         /// </summary>
-        public abstract DbDataReader GetCachedDataSourceDependencies(string connectionString, Guid templateGuid, string version);
+        public abstract DbDataReader GetCachedDataSourceDependencies(string connectionString, Guid projectGuid);
 
         #endregion
 
@@ -103,24 +103,13 @@ namespace Cybevex.Dal
 
         public abstract DbDataReader GetRoutingType(string connectionString, Guid routingTypeId);
 
-        /// <summary>
-        /// usesDocuments is an int while the other capability flags are bool, so it can carry more
-        /// than two states.
-        /// </summary>
-        public abstract void RegisterRoutingType(string connectionString, Guid id, string description,
-            int providerType, bool runForAllProjects, bool supportsRun, bool supportsUI, bool supportsRecurring, string moduleId, int usesDocuments);
+        public abstract void RegisterRoutingType(string connectionString, Guid id, string description, int providerType, bool runForAllProjects, bool supportsRun, bool supportsUI, bool supportsRecurring, string moduleId);
 
         public abstract DbDataReader GetRoutingElementTypes(string connectionString, Guid routingTypeId);
 
         public abstract DbDataReader GetRoutingElementType(string connectionString, Guid routingElementTypeId);
 
-        /// <summary>
-        /// parentRoutingElementTypeId places the attribute inside a parent element type, so element
-        /// types form a tree under one routing type.
-        /// </summary>
-        public abstract void RegisterRoutingTypeAttribute(string connectionString, Guid routingTypeId, 
-            Guid parentRoutingElementTypeId, Guid id, string description, int elementLimit, bool required, 
-            bool allowTranslation, bool isKeyValue, int valueType, string enumValues);
+        public abstract void RegisterRoutingTypeAttribute(string connectionString, Guid routingTypeId, Guid id, string description, int elementLimit, bool required, bool allowTranslation, bool isKeyValue);
 
         /// <summary>
         /// Escalation properties are keyed by escalation, type and language, so one type can carry
@@ -288,8 +277,7 @@ namespace Cybevex.Dal
         /// Custom fields are keyed by an int id plus business unit on read, but by id alone on
         /// delete.
         /// </summary>
-        public abstract void UpdateCustomField(string connectionString, Guid businessUnitGuid, int customFieldId,
-            string title, int validationType, int location);
+        public abstract void UpdateCustomField(string connectionString, Guid businessUnitGuid, int customFieldId, string title, int validationType, int fieldLength, int location);
 
         public abstract void DeleteCustomField(string connectionString, int customFieldId);
 
@@ -539,7 +527,7 @@ namespace Cybevex.Dal
         [Obsolete("Use - GetProjectVersionByPublishedBy(string connectionString, System.Guid projectGroupGuid, Guid projectGuid, DateTime publishedBy)")]
         public abstract string GetProjectVersionByPublishedBy(string connectionString, Guid projectGuid, DateTime publishedBy);
 
-        public abstract DbDataReader GetProjectVersionByPublishedBy(string connectionString, Guid projectGroupGuid, Guid projectGuid, DateTime publishedBy);
+        public abstract string GetProjectVersionByPublishedBy(string connectionString, Guid projectGroupGuid, Guid projectGuid, DateTime publishedBy);
 
         /// <summary>
         /// The version is matched as a string, so it must be formatted exactly as stored.
@@ -613,7 +601,7 @@ namespace Cybevex.Dal
         /// Sessions carry an answer file id and a log Guid, so a session can be resumed on the same
         /// answer file and log.
         /// </summary>
-        public abstract void UpdateUserSession(string connectionString, int answerFileId, Guid logGuid, DateTime modifiedDate, Guid sessionGuid, Guid userGuid, DateTime expiryDate);
+        public abstract void UpdateUserSession(string connectionString, int answerFileId, Guid logGuid, DateTime modifiedDate, Guid sessionGuid, Guid userGuid);
 
         public abstract void DeleteUserSession(string connectionString, Guid sessionGuid);
 
@@ -693,12 +681,12 @@ namespace Cybevex.Dal
         /// Failed logons are counted per user. ClearInvalidLogonAttempts resets the count, and
         /// SetLockedOutUtc records the lockout time separately.
         /// </summary>
-        public abstract void InvalidLogonAttempt(string connectionString, Guid userGuid);
-        public abstract void ClearInvalidLogonAttempts(string connectionString, Guid userGuid);
+        public abstract void InvalidLogonAttempt(string connectionString, string username);
+        public abstract void ClearInvalidLogonAttempts(string connectionString, string username);
 
-        public abstract void SetLockedOutUtc(string connectionString, Guid userGuid, DateTime lockedOutUtc);
+        public abstract void SetLockedOutUtc(string connectionString, string username, DateTime lockedOutUtc);
 
-        public abstract bool IsLockedOut(string connectionString, Guid userGuid);
+        public abstract bool IsLockedOut(string connectionString, string username);
         /// <summary>
         /// The token and its expiry are stored together. GetUserByResetPwdToken looks up by token
         /// alone, so expiry must be checked on the returned data.
@@ -707,10 +695,10 @@ namespace Cybevex.Dal
         public abstract DbDataReader GetUserByResetPwdToken(string connectionString, String token);
 
         /// <summary>
-        /// userGuid lets the check exclude the user being edited, so renaming a user to its own
+        /// id lets the check exclude the user being edited, so renaming a user to its own
         /// name is not reported as a duplicate.
         /// </summary>
-        public abstract bool ConfirmUniqueUsername(string connectionString, Guid businessUnitGuid, string userName, Guid userGuid);
+        public abstract bool ConfirmUniqueUsername(string connectionString, string userName, int id);
 
         public abstract bool CheckReadOnly(string connectionString, Guid id, Guid userGuid);
 
@@ -807,12 +795,7 @@ namespace Cybevex.Dal
         /// and null leaves the availability period open at that end. layoutGuid is nullable while
         /// contentGuid is not, so every group must name content but may omit a layout.
         /// </summary>
-        public abstract void UpdateProjectGroup(string connectionString, ref Guid projectGroupGuid, string helpText, 
-            bool allowPreview, bool allowRestart, string finishText, string postGenerateText, bool updateDocumentFields,
-            bool enforceValidation, bool hideNavigationPane, bool enforceAvailabilityPeriod, DateTime? publishStartDate,
-            DateTime? publishFinishDate, Guid contentGuid, Guid? layoutGuid, string contentVersion, string layoutVersion,
-            Guid folderGuid, bool showFormActivity, bool matchProjectVersion, bool offlineDataSources, bool logPageTransitions,
-            string skinDocument, bool allowSave, bool autoCreateInProgressForms, bool isHomePage, int troubleshootingMode);
+        public abstract void UpdateProjectGroup(string connectionString, ref Guid projectGroupGuid, string helpText, bool allowPreview, bool allowRestart, string finishText, string postGenerateText, bool updateDocumentFields, bool enforceValidation, bool hideNavigationPane, bool enforceAvailabilityPeriod, DateTime? publishStartDate, DateTime? publishFinishDate, Guid contentGuid, Guid? layoutGuid, string contentVersion, string layoutVersion, Guid folderGuid, bool showFormActivity, bool matchProjectVersion, bool offlineDataSources, bool logPageTransitions, string skinDocument, bool allowSave, bool isHomePage, bool troubleshootingMode);
 
         public abstract void UpdateProjectGroupSkin(string connectionString, Guid projectGroupGuid, string skinXml);
 
@@ -874,15 +857,13 @@ namespace Cybevex.Dal
             string name, DateTime dateCreatedFrom, DateTime dateCreatedTo,
             DateTime nextRunFrom, DateTime nextRunTo);
 
-        public abstract void UpdateJobStatus(string connectionString, Guid jobId, int currentStatus, string messages);
+        public abstract void UpdateJobStatus(string connectionString, Guid jobId, int currentStatus);
 
         /// <summary>
         /// queueUntil is nullable. When it has a value, the job is held until that time, and when
         /// it is null, the job has no hold.
         /// </summary>
-        public abstract void QueueJob(string connectionString, Guid jobId, 
-            Guid userGuid, DateTime dateStarted, Guid projectGroupGuid, 
-            Guid logGuid, Guid jobDefinitionGuid, int initialStatus, bool scheduled, DateTime? queueUntil);
+        public abstract void QueueJob(string connectionString, Guid jobId, Guid userGuid, DateTime dateStarted, Guid projectGroupGuid, Guid logGuid, Guid jobDefinitionGuid, int initialStatus, DateTime? queueUntil);
 
         /// <summary>
         /// deleteAfterDays gives retention in days per job definition.
@@ -892,9 +873,7 @@ namespace Cybevex.Dal
             string jobDefinition, DateTime nextRunDate, string watchFolder,
             Guid dataSourceGuid, int deleteAfterDays);
 
-        public abstract DbDataReader GetQueue(string connectionString, Guid businessUnitGuid, 
-            DateTime startDate, DateTime finishDate, 
-            int currentStatus, bool scheduled);
+        public abstract DbDataReader GetQueue(string connectionString, Guid businessUnitGuid, DateTime startDate, DateTime finishDate, int currentStatus);
 
         public abstract DbDataReader GetQueue(string connectionString, Guid jobDefinitionId);
 
@@ -957,8 +936,7 @@ namespace Cybevex.Dal
         /// <summary>
         /// runId is nullable here, unlike in the insert.
         /// </summary>
-        public abstract void CompleteProjectLog(string connectionString, Guid logGuid, bool updateRecent,
-            bool isWorkflowState, Guid? runId, decimal? latitude, decimal? longitude);
+        public abstract void CompleteProjectLog(string connectionString, Guid logGuid, string messageXml, bool updateRecent, bool isWorkflowState, Guid? runId, decimal? latitude, decimal? longitude);
 
         public abstract bool HasTaskCompleted(string connectionString, Guid actionListStateId);
 
@@ -1118,13 +1096,7 @@ namespace Cybevex.Dal
         /// The SAML settings, the tenant key, the EULA text and the key date are all written in one
         /// call, so every field must be supplied, even if unchanged.
         /// </summary>
-        public abstract void UpdateBusinessUnit(string connectionString, Guid businessUnitGuid, string name, 
-            string defaultCulture, string defaultLanguage, string defaultTimezone, 
-            bool samlEnabled, string samlCertificate, int samlCertificateType, bool samlCreateUsers, string samlIssuer, 
-            string samlLoginUrl, string samlLogoutUrl,
-            string samlManageEntityId, string samlProduceEntityId, string samlLastLoginFail,
-            bool samlLog, byte[] tenantKey, string eula, bool enforceEula, DateTime tenancyKeyDateUtc,
-            string samlSpCertificate, int samlSpCertificateType);
+        public abstract void UpdateBusinessUnit(string connectionString, Guid businessUnitGuid, string name, string defaultCulture, string defaultLanguage, string defaultTimezone, bool samlEnabled, string samlCertificate, int samlCertificateType, bool samlCreateUsers, string samlIssuer, string samlLoginUrl, string samlLogoutUrl, string samlManageEntityId, string samlProduceEntityId, string samlLastLoginFail, bool samlLog, byte[] tenantKey, string eula, bool enforceEula, DateTime tenancyKeyDateUtc);
 
         /// <summary>
         /// Retrieves a Tenant's Logo Binary
@@ -1299,6 +1271,28 @@ namespace Cybevex.Dal
 
         #endregion
 
+        #region Environment Sync Methods
+        public abstract DbDataReader GetContentLibraryDependencies(string connectionString, Guid businessUnitGuid);
+        public abstract DbDataReader GetDataSourceDependencies(string connectionString, Guid businessUnitGuid);
+        public abstract void SyncProjectGroup(string connectionString, int projectGroupId, ref Guid projectGroupGuid, string helpText, bool allowPreview, string finishText, string postGenerateText, bool updateDocumentFields, bool enforceValidation, bool hideNavigationPane, bool enforceAvailabilityPeriod, DateTime? publishStartDate, DateTime? publishFinishDate, Guid contentGuid, Guid? layoutGuid, string contentVersion, string layoutVersion, Guid folderGuid, bool showFormActivity, bool matchProjectVersion);
+        public abstract void UpdateCategorySync(string connectionString, Guid businessUnitGuid, int categoryId, string name);
+        public abstract void UpdateContentLibraryDependency(string connectionString, Guid templateGuid, string templateVersion, Guid contentObjectGuid);
+        public abstract void UpdateDataSourceDependency(string connectionString, Guid templateGuid, string templateVersion, Guid dataObjectGuid);
+        public abstract void UpdateProjectSync(string connectionString, int templateID, string name, int templateTypeId, Guid templateGuid, string version, DateTime? importDate, string helptext, Guid businessUnitGuid, Guid? supplierGuid, string projectDefinition, DateTime? modifiedDate, Guid? modifiedBy, string comment, Guid? lockedBy, bool isMajorVersion, int featureFlags, byte[] encryptedProjectDefinition);
+        public abstract void UpdateProjectVersionSync(string connectionString, string templateVersion, Guid templateGuid, DateTime? modifiedDate, Guid? modifiedBy, string projectDefinition, string comment, bool isMajorVersion, int featureFlags, byte[] encryptedProjectDefinition);
+        public abstract void UpdateTemplateFileVersionSync(string connectionString, Guid templateGuid, Guid fileGuid, byte[] binary, string version, string formatTypeId);
+        public abstract void UpdateUnknownUser(string connectionString, Guid userGuid, string username, Guid businessUnitGuid, string firstName, string lastName, string email, int userID);
+        public abstract Guid WorkflowUserByTaskListStateGuid(string connectionString, Guid taskListStateId);
+        #endregion
+
+        #region SignOff Methods
+        public abstract DbDataReader GetSignOff(string connectionString, int signOffId);
+        public abstract DbDataReader GetSignOffs(string connectionString, int userId);
+        public abstract void UpdateSignOff(string connectionString, int signOffId, int userId, string name, string otherDetail);
+        public abstract void DeleteSignOff(string connectionString, int signOffId);
+        public abstract DbDataReader GetDataServiceCredentials(string connectionString, int userId);
+        #endregion
+
         #region SchemaField Methods
 
         public abstract DbDataReader GetSchemaFields(string connectionString, Guid dataObject);
@@ -1346,9 +1340,7 @@ namespace Cybevex.Dal
         #endregion
 
         #region PendingWorkflowTransitionAnswer Methods
-        public abstract void UpdatePendingWorkflow(string connectionString,
-            Guid pendingWorkflowTransitionId, Guid taskListStateId,
-            Guid businessUnitGuid, Guid stateId, bool allowCommenting, Guid userGuid);
+        public abstract void UpdatePendingWorkflow(string connectionString, Guid pendingWorkflowTransitionId, Guid taskListStateId, Guid businessUnitGuid, Guid stateId, bool allowCommenting);
 
         /// <summary>
         /// Each call records one answer reference and value for the transition, so a set of answers

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 
 namespace Cybevex.Controller

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data.Common;
 using Cybevex.Common;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 
 namespace Cybevex.Controller

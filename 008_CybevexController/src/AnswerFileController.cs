@@ -9,6 +9,7 @@ using Talrarix.Encryption;
 using Cybevex.Controller;
 using System.Linq;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 
 namespace Cybevex.Controller

@@ -5,7 +5,6 @@ using System.Data.Common;
 using Cybevex.Library;
 using Cybevex.Dal;
 using Cybevex.Model;
-using Cybevex.QAWizard.Design;
 using ICSharpCode.SharpZipLib.Zip;
 using System.Security.Cryptography;
 

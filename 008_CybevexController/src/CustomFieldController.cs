@@ -1,6 +1,7 @@
 using System;
 using Cybevex.Model;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using System.Data.Common;
 using Cybevex.Common;
 

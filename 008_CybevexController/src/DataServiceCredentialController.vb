@@ -11,7 +11,7 @@ Namespace Cybevex.Controller
         Public Shared Function GetDataServiceCredentials(userId As Integer) As List(Of DataServiceCredential)
             Dim dataServices = New List(Of DataServiceCredential)
 
-            Using dr As IDataReader = DataService.Instance.GetDataServiceCredentials(DbUtils.Conn, userId)
+            Using dr As IDataReader = Dal.DataService.Instance.GetDataServiceCredentials(DbUtils.Conn, userId)
                 While dr.Read
                     Dim credential = New DataServiceCredential
                     credential.Id = dr("Data_Service_Credential_ID")

@@ -1,4 +1,5 @@
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 using System.Data.Common;
 

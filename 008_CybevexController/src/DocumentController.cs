@@ -6,6 +6,7 @@ using System.IO.Compression;
 using System.Threading.Tasks;
 using Cybevex.Common;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 using Newtonsoft.Json;
 

@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using Cybevex.Model;
 using Cybevex.Model.Apis;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Library;
 using Cybevex.Common;
 using Cybevex.Common.Extensions;

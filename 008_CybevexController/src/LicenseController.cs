@@ -4,6 +4,7 @@ using System.Globalization;
 using System.Linq;
 using System.Runtime.Caching;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 using Talrarix.Encryption;
 using Newtonsoft.Json.Linq;
@@ -100,7 +101,7 @@ namespace Cybevex.Controller
             {
                 if (licenseDetails.NewSiteOnly && HasLicense(businessUnitGuid))
                 {
-                    licenseDetails.Type = LicenseType.NewSiteOnly;
+                    licenseDetails.Type = LicenseType.InvalidNewSiteOnly;
                     return licenseDetails;
                 }
 

@@ -4,6 +4,7 @@ using Cybevex.Common;
 using System.Data.Common;
 using Cybevex.Model;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using System.Security.Cryptography;
 
 namespace Cybevex.Controller

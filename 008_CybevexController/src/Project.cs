@@ -8,6 +8,7 @@ using System.Xml.Linq;
 using Cybevex.Common;
 using Talrarix.Encryption;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 
 namespace Cybevex.Controller

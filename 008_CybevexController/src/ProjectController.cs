@@ -1,16 +1,13 @@
 using System;
 using System.Collections.Generic;
 using Cybevex.Common.Extensions;
-using Cybevex.Controller.DataServiceFiles;
-using Cybevex.Controller.Translation;
 using Cybevex.Dal;
 using System.Xml;
 using System.Xml.Linq;
 using Cybevex.Model;
 using CardEngine = Cybevex.Library.LibraryService;
 using DataService = Cybevex.Dal.DataService;
-using Cybevex.Model.ImportSettings;
-using Cybevex.Controller.Security;
+using static Cybevex.Model.ImportSettings;
 using Cybevex.Common;
 using Talrarix.Encryption;
 using Talrarix.Model.Apis;
@@ -27,7 +24,6 @@ using ICSharpCode.SharpZipLib.Core;
 using Cybevex.DocumentInfo;
 using Microsoft.Practices.ServiceLocation;
 using System.Data;
-using Cybevex.Model.Logging;
 using System.Data.Common;
 using System.Transactions;
 

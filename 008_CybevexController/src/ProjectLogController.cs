@@ -9,6 +9,7 @@ using System.Xml.Linq;
 using Talrarix.Encryption;
 using Cybevex.Common;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 
 namespace Cybevex.Controller

@@ -1,8 +1,5 @@
-using Talrarix.TypeVisitor;
 using Cybevex.Common;
 using Cybevex.Model;
-using Cybevex.QAWizard.Enums;
-using Cybevex.QAWizard.Repeater;
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections.Generic;

@@ -9,7 +9,7 @@ Namespace Cybevex.Controller
         Public Shared Function GetSignOff(id As Integer) As SignOff
             Dim signOffInfo As SignOff = Nothing
 
-            Using dr As IDataReader = DataService.Instance.GetSignOff(DbUtils.Conn, id)
+            Using dr As IDataReader = Dal.DataService.Instance.GetSignOff(DbUtils.Conn, id)
                 If dr.Read Then
                     signOffInfo = New SignOff
                     signOffInfo.SignOffId = dr("Signoff_Id")
@@ -24,7 +24,7 @@ Namespace Cybevex.Controller
 
         Public Shared Function GetSignOffs(userId As Integer) As SignOffCollection
             Dim signOffs = New SignOffCollection
-            Using dr As IDataReader = DataService.Instance.GetSignOffs(DbUtils.Conn, userId)
+            Using dr As IDataReader = Dal.DataService.Instance.GetSignOffs(DbUtils.Conn, userId)
                 While dr.Read
                     Dim signOffInfo As New SignOff()
                     signOffInfo = New SignOff()
@@ -40,11 +40,11 @@ Namespace Cybevex.Controller
         End Function
 
         Public Shared Sub Update(signOffInfo As SignOff)
-            DataService.Instance.UpdateSignOff(DbUtils.Conn, signOffInfo.SignOffId, signOffInfo.UserId, signOffInfo.Name, signOffInfo.OtherDetail)
+            Dal.DataService.Instance.UpdateSignOff(DbUtils.Conn, signOffInfo.SignOffId, signOffInfo.UserId, signOffInfo.Name, signOffInfo.OtherDetail)
         End Sub
 
         Public Shared Sub Delete(id As Integer)
-            DataService.Instance.DeleteSignOff(DbUtils.Conn, id)
+            Dal.DataService.Instance.DeleteSignOff(DbUtils.Conn, id)
         End Sub
 
     End Class

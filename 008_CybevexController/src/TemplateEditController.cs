@@ -3,6 +3,7 @@ using System.Threading.Tasks;
 using System.Data.Common;
 using System.IO;
 using Cybevex.Dal;
+using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
 
 namespace Cybevex.Controller

@@ -9,6 +9,7 @@ namespace Cybevex.Model
         /// Negative values are the failure states and zero is invalid, so a value above zero marks
         /// a usable licence.
         /// </summary>
+        NotAuthorised = -4,
         InvalidNewSiteOnly = -3,
         TenancyKeyInvalid = -2,
         Expired = -1,
@@ -16,6 +17,8 @@ namespace Cybevex.Model
         Standard = 1,
         Transactional = 2,
         Demo = 3,
-        Test = 4
+        Test = 4,
+        UL2018Plus = 5,
+        AdvTrial15Day = 6
     }
 }

@@ -50,6 +50,37 @@ namespace Cybevex.Model
         private string m_OutputValue;
 
         /// <summary>
+        /// A copy of this option; derived options return their own type.
+        /// </summary>
+        public virtual RoutingOption Clone()
+        {
+            RoutingOption clone = new RoutingOption();
+            CloneInternal(clone);
+            return clone;
+        }
+
+        /// <summary>
+        /// Copies every value of this option onto result.
+        /// </summary>
+        protected void CloneInternal(RoutingOption result)
+        {
+            result.RoutingOptionId = RoutingOptionId;
+            result.RoutingTypeId = RoutingTypeId;
+            result.RoutingOptionGuid = RoutingOptionGuid;
+            result.TemplateGuid = TemplateGuid;
+            result.ElementTypeId = ElementTypeId;
+            result.SourceType = SourceType;
+            result.QuestionGuid = QuestionGuid;
+            result.AnswerGuid = AnswerGuid;
+            result.FieldName = FieldName;
+            result.FixedValue = FixedValue;
+            result.TypeValue = TypeValue;
+            result.Language = Language;
+            result.Key = Key;
+            result.m_OutputValue = m_OutputValue;
+        }
+
+        /// <summary>
         /// OutputValue is not serialized. The getter returns the stored value trimmed, so " a "
         /// reads back as "a".
         /// </summary>

@@ -17,8 +17,7 @@ namespace Cybevex.QAWizard.Design
     /// <summary>
     /// Class to load and save projects and Project Templates 
     /// </summary>
-    [Serializable()]
-    public class WizardController
+    public partial class WizardController
     {
         /// <summary>
         /// Builds the template-file XML for a project. Most values are written only when they

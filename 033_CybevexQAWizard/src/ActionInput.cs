@@ -18,8 +18,8 @@ namespace Cybevex.QAWizard
             TemplateGuid = actionInputModel.TemplateGuid;
             ElementTypeId = actionInputModel.ElementTypeId;
             SourceType = actionInputModel.SourceType;
-            SourceGuid = actionInputModel.SourceGuid;
-            SourceAttributeGuid = actionInputModel.SourceAttributeGuid;
+            QuestionGuid = actionInputModel.QuestionGuid;
+            AnswerGuid = actionInputModel.AnswerGuid;
             FieldName = actionInputModel.FieldName;
             FixedValue = actionInputModel.FixedValue;
             OutputValue = actionInputModel.OutputValue;

@@ -1,5 +1,4 @@
 using System;
-using Cybevex.QAWizard.Design.QuestionDisplayType;
 using Cybevex.QAWizard.Design;
 using Cybevex.Common.Logic;
 using Cybevex.Common.Extensions;

@@ -7,7 +7,6 @@ using Microsoft.Practices.ServiceLocation;
 using Cybevex.Common.Extensions;
 using Cybevex.Model;
 using Cybevex.QAWizard.Design;
-using DataType = Cybevex.QAWizard.Design.DataType;
 
 namespace Cybevex.QAWizard
 {

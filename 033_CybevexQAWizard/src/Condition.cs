@@ -770,6 +770,11 @@ namespace Cybevex.QAWizard
             return condition;
         }
 
+        public override Clause Clone(RepeatRow layoutRepeatParent)
+        {
+            return Clone(layoutRepeatParent, ConditionChangedCallback);
+        }
+
         /// <summary>
         /// Only leaf conditions receive the callback. And/Or nodes keep their own, and Otherwise is
         /// skipped because it never changes.

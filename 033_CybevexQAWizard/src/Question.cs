@@ -1482,6 +1482,18 @@ namespace Cybevex.QAWizard {
             }
         }
 
+        /// <summary>
+        /// A question's own visibility does not follow its answers, so a child may only be
+        /// visible (or editable) while the question is.
+        /// </summary>
+        public bool TunnelVisibleChanged(bool isChildVisible) {
+            return !isChildVisible || m_IsVisible;
+        }
+
+        public bool TunnelEditableChanged(bool isChildEditable) {
+            return !isChildEditable || m_IsEditable;
+        }
+
         public void BubbleEditableChanged(bool isParentEditable) {
             if (this.CanBeDisplayed) {
                 if (!isParentEditable && m_IsEditable) {

@@ -1,7 +1,7 @@
 using System;
 using System.Data;
 
-namespace Cybevex.QAWizard
+namespace Cybevex.QAWizard.Design
 {
     [Serializable]
     public class QuestionType

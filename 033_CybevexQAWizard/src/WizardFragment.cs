@@ -1605,7 +1605,7 @@ namespace Cybevex.QAWizard
             {
                 foreach (Cybevex.Model.RoutingOption option in Inputs)
                 {
-                    if (option.RoutingOptionGuid == currentInputOutput.SourceGuid)
+                    if (option.RoutingOptionGuid == currentInputOutput.QuestionGuid)
                     {
                         return ParentFragment.ChaseInputOutput(option, out wiz, out defaultValue);
                     }
@@ -1613,7 +1613,7 @@ namespace Cybevex.QAWizard
 
                 foreach (Cybevex.QAWizard.Design.AvailableInput input in WizardModel.AvailableInputs)
                 {
-                    if (input.RoutingElementTypeId == currentInputOutput.SourceGuid)
+                    if (input.RoutingElementTypeId == currentInputOutput.QuestionGuid)
                     {
                         wiz = this;
                         defaultValue = input.DefaultValue;
@@ -1626,12 +1626,12 @@ namespace Cybevex.QAWizard
                 // An output is resolved by locating the fragment instance named by its source guid
                 // within this fragment's repeat context, then continuing from the matching output
                 // declared there.
-                WizardFragment sourceFragment = FindFragment(currentInputOutput.SourceGuid, LayoutRepeatParent);
+                WizardFragment sourceFragment = FindFragment(currentInputOutput.QuestionGuid, LayoutRepeatParent);
                 if (sourceFragment != null)
                 {
                     foreach (Cybevex.QAWizard.Design.AvailableOutput output in sourceFragment.WizardModel.AvailableOutputs)
                     {
-                        if (output.RoutingOptionGuid == currentInputOutput.SourceAttributeGuid)
+                        if (output.RoutingOptionGuid == currentInputOutput.AnswerGuid)
                         {
                             return sourceFragment.ChaseInputOutput(output, out wiz, out defaultValue);
                         }

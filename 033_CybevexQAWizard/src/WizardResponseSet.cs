@@ -36,7 +36,7 @@ namespace Cybevex.QAWizard
         public WizardLoadProperties()
         {
             AnswerFiles = new List<string>();
-            Troubleshooting = new TroubleshootingMode(TroubleshootingType.None);
+            Troubleshooting = new TroubleshootingMode(TroubleshootingType.NoTroubleshooting);
         }
 
         public WizardLoadProperties(WizardSession wiz)

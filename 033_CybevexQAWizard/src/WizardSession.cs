@@ -150,7 +150,7 @@ namespace Cybevex.QAWizard
         [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]
         public TroubleshootingType TroubleshootingType
         {
-            get { return TroubleshootingType.NotSet; }
+            get { return TroubleshootingType.NoTroubleshooting; }
         }
         
         [Obsolete("Use ProjectGroupGuid instead")]

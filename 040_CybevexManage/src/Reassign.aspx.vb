@@ -154,6 +154,31 @@ Public Class Reassign
     End Sub
 
     ''' <summary>
+    ''' Hands the task to the user selected in the grid or, for a temporary assignee, to a new
+    ''' temporary user for the e-mail address entered, then returns to the task list.
+    ''' </summary>
+    Private Sub btnReassign_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnReassign.Click
+        If Not IsTaskStillCurrent() Then Return
+
+        Dim assignTo As Guid
+        If m_IsTemporaryUser Then
+            If Not Cybevex.Common.Functions.IsValidEmailAddress(txtEmail.Text) Then
+                DisplayMessage(Global.Cybevex.Manage.Resources.Strings.ValidEmailAddress, True)
+                Return
+            End If
+            assignTo = DataObjects.User.CreateTemporaryUser(txtEmail.Text.Trim, txtFullname.Text.Trim, Talrarix.MvcControllers.UserSettings.BusinessUnit).UserGuid
+        ElseIf grdUsers.SelectedDataKey IsNot Nothing Then
+            assignTo = New Guid(grdUsers.SelectedDataKey.Value.ToString())
+        Else
+            DisplayMessage(Global.Cybevex.Manage.Resources.Strings.SelectValidReassignUser, True)
+            Return
+        End If
+
+        WorkflowEscalationService.ReassignWorkflowState(assignTo, TaskListStateAssignedType.User, Talrarix.MvcControllers.UserSettings.UserGuid, m_StateGuid, txtComments.Value, Talrarix.MvcControllers.UserSettings.TenantKey)
+        Response.Redirect("Tasks.aspx")
+    End Sub
+
+    ''' <summary>
     ''' Checks if the assignment sent to the default page was modified since the page was rendered through the user interface
     ''' </summary>
     ''' <returns>True if its current, false if its not</returns>

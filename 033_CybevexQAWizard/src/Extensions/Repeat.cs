@@ -697,7 +697,7 @@ namespace Cybevex.QAWizard.Extensions
                     {
                         // Resolves against the parent fragment as AutoProxy, so chains of inputs
                         // across nested fragments are followed.
-                        source = FindDataDriver(wizardFragment.ParentFragment, RepeatSourceType.AutoProxy, input.SourceGuid, input.SourceAttributeGuid, wizardFragment.LayoutRepeatParent);
+                        source = FindDataDriver(wizardFragment.ParentFragment, RepeatSourceType.AutoProxy, input.QuestionGuid, input.AnswerGuid, wizardFragment.LayoutRepeatParent);
                         return true;
                     }
                     break;
@@ -721,7 +721,7 @@ namespace Cybevex.QAWizard.Extensions
                     {
                         // Recurses into the child fragment, so an output that itself comes from a
                         // deeper fragment is followed down.
-                        return FindDataDriver(repeatSourceFragment, RepeatSourceType.AutoProxy, option.SourceGuid, option.SourceAttributeGuid, repeatSourceFragment.LayoutRepeatParent);
+                        return FindDataDriver(repeatSourceFragment, RepeatSourceType.AutoProxy, option.QuestionGuid, option.AnswerGuid, repeatSourceFragment.LayoutRepeatParent);
                     }
                 }
             }

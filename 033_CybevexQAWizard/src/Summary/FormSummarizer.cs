@@ -836,7 +836,7 @@ namespace Cybevex.QAWizard.Summary
         /// <param name="contentquestion">The content item question</param>
         /// <param name="contentItem">The fetched content item</param>
         /// <returns>The image binary</returns>
-        private byte[] GetContentItemImageBytes(ContentLibraryQuestion contentquestion, out ContentItem contentItem)
+        private byte[] GetContentItemImageBytes(ContentLibraryQuestion contentquestion, out Cybevex.Model.ContentItem contentItem)
         {
             byte[] returnData = null;
             Guid contentItemGuid = contentquestion.ContentItemGuid;

@@ -1,0 +1,20 @@
+using System;
+using System.Collections.Generic;
+
+namespace Cybevex.Model
+{
+    /// <summary>
+    /// A workflow transition waiting for a choice link to be opened, with the answers the link
+    /// sets.
+    /// </summary>
+    [Serializable]
+    public class PendingWorkflow
+    {
+        public Guid PendingWorkflowTransitionId { get; set; }
+        public Guid TaskListStateId { get; set; }
+        public Guid BusinessUnitGuid { get; set; }
+        public Guid StateId { get; set; }
+        public bool AllowCommenting { get; set; }
+        public List<KeyValuePair<string, string>> AnswersToUpdate { get; set; } = new List<KeyValuePair<string, string>>();
+    }
+}

@@ -1,0 +1,10 @@
+using System;
+using System.Collections.ObjectModel;
+
+namespace Cybevex.Model
+{
+    [Serializable]
+    public class ResponseMetadataFieldCollection : Collection<ResponseMetadataField>
+    {
+    }
+}

@@ -1,0 +1,15 @@
+using System;
+
+namespace Cybevex.Model
+{
+    /// <summary>
+    /// A field of a data object's schema.
+    /// </summary>
+    [Serializable]
+    public class SchemaField
+    {
+        public Guid DataObjectGuid { get; set; }
+        public string Name { get; set; }
+        public string DisplayName { get; set; }
+    }
+}

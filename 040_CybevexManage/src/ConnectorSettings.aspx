@@ -1,0 +1,10 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Cybevex.Manage.ConnectorSettings" MasterPageFile="~/ManageMaster.Master" %>
+<asp:Content ContentPlaceHolderID="Content" runat="server">
+<asp:Button ID="btnSave" runat="server" />
+<asp:Button ID="btnBack" runat="server" />
+<div id="msg" runat="server"></div>
+<asp:Label ID="lblConnector" runat="server" />
+<asp:DropDownList ID="lstConnectorSettings" runat="server" AutoPostBack="true" />
+<asp:Repeater ID="rptElements" runat="server" />
+<asp:Label ID="lblNone" runat="server" />
+</asp:Content>

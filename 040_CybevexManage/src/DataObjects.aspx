@@ -1,0 +1,6 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Cybevex.Manage.DataObjectsPage" MasterPageFile="~/ManageMaster.Master" %>
+<asp:Content ContentPlaceHolderID="Content" runat="server">
+<asp:Button ID="btnNew" runat="server" />
+<asp:Button ID="btnBack" runat="server" />
+<asp:GridView ID="grdDataobjects" runat="server" />
+</asp:Content>

@@ -1,0 +1,9 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Cybevex.Manage.ProjectFolders" MasterPageFile="~/ManageMaster.Master" %>
+<%@ Register TagPrefix="cc" Namespace="Cybevex.Manage" Assembly="Cybevex.Manage" %>
+<asp:Content ContentPlaceHolderID="Content" runat="server">
+<asp:ScriptManager ID="ScriptManager1" runat="server" />
+<asp:Button ID="btnBack" runat="server" />
+<asp:UpdatePanel ID="up" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
+<cc:PagedGridView ID="grdFolders" runat="server" />
+<asp:ObjectDataSource ID="odsFolders" runat="server" />
+</asp:Content>

@@ -1,0 +1,2 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Cybevex.Manage.SelectProject" %>
+<asp:Repeater ID="rpProjects" runat="server" />

@@ -1,0 +1,4 @@
+<%@ Control Language="C#" AutoEventWireup="false" Inherits="Cybevex.Manage.ctlDate" %>
+<asp:TextBox ID="txtDate" runat="server" />
+<asp:HyperLink ID="lnkPickDate" runat="server" />
+<asp:Image ID="imgCal" runat="server" />
