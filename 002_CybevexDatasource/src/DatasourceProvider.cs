@@ -116,18 +116,18 @@ namespace Cybevex.Datasource
         {
             List<ComparisonType> result = new List<ComparisonType>();
 
-            result.Add(ComparisonType.EqualTo);
+            result.Add(ComparisonType.Equals);
             result.Add(ComparisonType.GreaterThan);
-            result.Add(ComparisonType.GreaterThanOrEqual);
-            result.Add(ComparisonType.IsIn);
-            result.Add(ComparisonType.IsNotIn);
+            result.Add(ComparisonType.GreaterThanOrEquals);
+            result.Add(ComparisonType.ContainedIn);
+            result.Add(ComparisonType.NotContainedIn);
             result.Add(ComparisonType.LessThan);
-            result.Add(ComparisonType.LessThanOrEqual);
-            result.Add(ComparisonType.ModoloIs);
-            result.Add(ComparisonType.ModoloIsNot);
+            result.Add(ComparisonType.LessThanOrEquals);
+            result.Add(ComparisonType.BeginsWith);
+            result.Add(ComparisonType.EndsWith);
             result.Add(ComparisonType.NotEqualTo);
-            result.Add(ComparisonType.Query);
-            result.Add(ComparisonType.QueryNot);
+            result.Add(ComparisonType.Contains);
+            result.Add(ComparisonType.NotContain);
 
             return result;
         }

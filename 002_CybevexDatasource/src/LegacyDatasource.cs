@@ -73,24 +73,24 @@ namespace Cybevex.Datasource
         {
             // Filter fields are asked for with no criteria. Kerberos mode is passed to the
             // provider as its Windows-authentication flag, as in the other calls.
-            return Task.FromResult(m_Provider.GetAvailableKeyFields(connectionString, query.DataObjectQuery, query.ObjectType, null, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Kerberos));
+            return Task.FromResult(m_Provider.GetAvailableKeyFields(connectionString, query.DataObjectQuery, query.ObjectType, null, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Windows));
         }
 
         public override Task<DataTable> GetDataAsync(string connectionString, Query query, DataFilter criteria, Authentication auth, DatasourceProperties properties)
         {
             // Each async method runs the provider call on the calling thread and returns an
             // already completed task, so any exception is thrown here and not put into the task.
-            return Task.FromResult(m_Provider.GetData(connectionString, query.DataObjectQuery, query.ObjectType, criteria, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Kerberos));
+            return Task.FromResult(m_Provider.GetData(connectionString, query.DataObjectQuery, query.ObjectType, criteria, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Windows));
         }
 
         public override Task<IDataReader> GetDataReaderAsync(string connectionString, Query query, DataFilter criteria, Authentication auth, DatasourceProperties properties)
         {
-            return Task.FromResult(m_Provider.GetDataReader(connectionString, query.DataObjectQuery, query.ObjectType, criteria, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Kerberos));
+            return Task.FromResult(m_Provider.GetDataReader(connectionString, query.DataObjectQuery, query.ObjectType, criteria, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Windows));
         }
 
         public override Task<DataTable> GetSchemaAsync(string connectionString, Query query, DataFilter criteria, Authentication auth, DatasourceProperties properties)
         {
-            return Task.FromResult(m_Provider.GetSchema(connectionString, query.DataObjectQuery, query.ObjectType, criteria, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Kerberos));
+            return Task.FromResult(m_Provider.GetSchema(connectionString, query.DataObjectQuery, query.ObjectType, criteria, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Windows));
         }
 
         public override ExtensionIdentity ExtensionIdentity
@@ -110,7 +110,7 @@ namespace Cybevex.Datasource
 
         public override Task<string[]> ObjectListAsync(string connectionString, string prefixText, Guid objectType, Authentication auth, DatasourceProperties properties)
         {
-            return Task.FromResult(m_Provider.ObjectList(connectionString, objectType, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Kerberos, prefixText));
+            return Task.FromResult(m_Provider.ObjectList(connectionString, objectType, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Windows, prefixText));
         }
 
         public override ObjectType[] ObjectTypes()
@@ -130,7 +130,7 @@ namespace Cybevex.Datasource
 
         public override Task<bool> TestConnectionAsync(string connectionString, Authentication auth, DatasourceProperties properties)
         {
-            return Task.FromResult(m_Provider.TestConnection(connectionString, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Kerberos));
+            return Task.FromResult(m_Provider.TestConnection(connectionString, auth.Username, auth.Password, auth.Mode == AuthenticationMode.Windows));
         }
 
         public override bool HasChildTableFields()

@@ -12,5 +12,10 @@ namespace Cybevex.Model
         public Guid DocumentGuid { get; set; }
         public ActionDocumentType Type { get; set; }
         public OutputType Format { get; set; }
+
+        public ActionDocument Clone()
+        {
+            return (ActionDocument)MemberwiseClone();
+        }
     }
 }

@@ -23,5 +23,7 @@ namespace Cybevex.Model
         TileButton,
         DatePicker,
         DateFields,
+        TextBox,
+        TextArea,
     }
 }

@@ -10,6 +10,9 @@ namespace Cybevex.Model
         /// </summary>
         DataQuestion = 0,
         AnswerValue = 1,
-        FixedValue = 2
+        FixedValue = 2,
+        Input = 3,
+        Output = 4,
+        Repeater = 5
     }
 }

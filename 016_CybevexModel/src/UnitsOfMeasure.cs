@@ -10,6 +10,7 @@ namespace Cybevex.Model
         Millimeters,
         Points,
         Picas,
-        Pixels
+        Pixels,
+        Automatic = -1
     }
 }

@@ -39,6 +39,7 @@ namespace Cybevex.Model
         /// <summary>
         /// Validation for phone numbers
         /// </summary>
-        PhoneNumber = 7
+        PhoneNumber = 7,
+        Time = 8
     }
 }

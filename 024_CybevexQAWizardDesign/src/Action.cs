@@ -133,7 +133,7 @@ namespace Cybevex.QAWizard.Design
         /// <summary>
         /// The criteria for running the action.
         /// </summary>
-        public RunActionWhen RunActionWhen { get; set; } = RunActionWhen.FullSessionOnly;
+        public RunActionWhen RunActionWhen { get; set; } = RunActionWhen.Always;
 
         /// <summary>
         /// The conditions for performing a given action.

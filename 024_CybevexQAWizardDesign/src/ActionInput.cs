@@ -7,6 +7,11 @@ namespace Cybevex.QAWizard.Design
     public class ActionInput : RoutingOption
     {
         /// <summary>
+        /// Inputs nested under this one, as the action declares them.
+        /// </summary>
+        public RoutingOptionCollection ChildInputs { get; set; }
+
+        /// <summary>
         /// Returns an ActionInput rather than a base RoutingOption, so cloned actions keep the
         /// input type.
         /// </summary>

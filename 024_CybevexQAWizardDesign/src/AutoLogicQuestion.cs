@@ -28,7 +28,7 @@ namespace Cybevex.QAWizard.Design
         public override bool IsValidParent(Question parent)
         {
             if (parent.QuestionTypeID == QuestionType.QuestionTypeEnum.Datasource
-                && parent.SelectionType == SelectionType.Automatic)
+                && parent.SelectionType == SelectionType.None)
                 return true;
             return false;
         }

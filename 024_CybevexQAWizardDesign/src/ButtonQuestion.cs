@@ -41,7 +41,7 @@ namespace Cybevex.QAWizard.Design
         public ButtonQuestion(Guid questionGuid)
             : base(questionGuid)
         {
-            DisplayType = QuestionDisplayType.Button;
+            DisplayType = QuestionDisplayType.TileButton;
         }
 
         /// <summary>

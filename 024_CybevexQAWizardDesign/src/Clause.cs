@@ -42,7 +42,7 @@ namespace Cybevex.QAWizard.Design
             {
                 case ClauseType.Comparison:
                     return ComparisonContainsItem(item);
-                case ClauseType.None:
+                case ClauseType.Basic:
                     return false;
                 default:
                     // A group contains the item if any sub-clause, at any depth, does.

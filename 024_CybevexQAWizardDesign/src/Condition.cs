@@ -9,7 +9,7 @@ namespace Cybevex.QAWizard.Design
     [Serializable]
     public class Condition : Clause
     {
-        public Condition() { Type = ClauseType.None; ParentType = ConditionParentType.Reference; }
+        public Condition() { Type = ClauseType.Basic; ParentType = ConditionParentType.Reference; }
         public Condition(ClauseType clauseType) { Type = clauseType; ParentType = ConditionParentType.Reference; }
         public Condition(ClauseType clauseType, Guid parentItemGuid, Guid parentAttributeGuid, ClauseComparisonType comparisonType, string compareTo, ConditionParentType parentType)
         {
@@ -39,7 +39,7 @@ namespace Cybevex.QAWizard.Design
             Condition clause = (Condition)newClause;
             switch (Type)
             {
-                case ClauseType.None:
+                case ClauseType.Basic:
                     Type = clause.Type;
                     CompareTo = clause.CompareTo;
                     ComparisonType = clause.ComparisonType;
@@ -53,7 +53,7 @@ namespace Cybevex.QAWizard.Design
                     Condition firstCondition = new Condition(ClauseType.Comparison, ParentItemGuid, ParentAttributeGuid, ComparisonType, CompareTo, ParentType);
                     SubClauses.Add(firstCondition);
                     SubClauses.Add(clause);
-                    Type = ClauseType.Group;
+                    Type = ClauseType.AllOf;
                     break;
                 default:
                     SubClauses.Add(clause);
@@ -113,7 +113,7 @@ namespace Cybevex.QAWizard.Design
         {
             switch (Type)
             {
-                case ClauseType.None:
+                case ClauseType.Basic:
                     return false;
                 case ClauseType.Comparison:
                     return ParentType == ConditionParentType.State;

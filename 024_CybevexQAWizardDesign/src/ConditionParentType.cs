@@ -20,6 +20,7 @@ namespace Cybevex.QAWizard.Design
 		State = 1,
 		Action = 2,
         Input = 3,
-        FragmentOutput = 4
+        FragmentOutput = 4,
+        ProjectProperty = 5
 	}
 }

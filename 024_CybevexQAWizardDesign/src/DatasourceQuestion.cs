@@ -86,6 +86,13 @@ namespace Cybevex.QAWizard.Design
         public bool AllowUserUpload { get; set; }
 
         public bool IsDocumentRepeatSource { get; set; }
+        /// <summary>
+        /// What drives the repeat (None when it repeats on its own), and the item and attribute
+        /// of that driver.
+        /// </summary>
+        public RepeatSourceType RepeatSourceType { get; set; }
+        public Guid RepeatSourceGuid { get; set; }
+        public Guid RepeatSourceAttributeGuid { get; set; }
 
         public Guid DataSourceGuid { get; set; }
         public Guid DataObjectGuid { get; set; }
@@ -237,7 +244,7 @@ namespace Cybevex.QAWizard.Design
         private void Init()
         {
             HasCustomDisplayFields = false;
-            DisplayType = QuestionDisplayType.Button;
+            DisplayType = QuestionDisplayType.Popup;
             DisplayFields = new List<Model.DisplayField>();
             SortFields = new List<SortField>();
             RepeatPlaceholders = new List<PlaceholderReference>();
@@ -314,7 +321,7 @@ namespace Cybevex.QAWizard.Design
                         // uses multiple selection with button or filter display, or if it uses
                         // search display, or if it is hidden.
                         if (parent.SelectionType == SelectionType.Multiple
-                            && (parent.DisplayType == QuestionDisplayType.Button || parent.DisplayType == Model.QuestionDisplayType.Filter)
+                            && (parent.DisplayType == QuestionDisplayType.Popup || parent.DisplayType == Model.QuestionDisplayType.Search)
                             || parent.DisplayType == QuestionDisplayType.Search || !parent.Visibility)
                             return true;
                         else
@@ -389,7 +396,7 @@ namespace Cybevex.QAWizard.Design
         {
             get
             {
-                if (Visibility && DisplayType == QuestionDisplayType.Filter)
+                if (Visibility && DisplayType == QuestionDisplayType.Search)
                 {
                     return (HasUserEnteredFilterTypeRecursive(this.Filters));
                 }

@@ -22,6 +22,14 @@ namespace Cybevex.QAWizard.Design
         public Guid DocumentGuid { get; set; }
         public TemplateFormatType FormatType { get; set; }
 
+        /// <summary>
+        /// What drives the document's repeat (None for a plain document), and the item and
+        /// attribute of that driver.
+        /// </summary>
+        public RepeatSourceType RepeatSourceType { get; set; }
+        public Guid RepeatSourceGuid { get; set; }
+        public Guid RepeatSourceAttributeGuid { get; set; }
+
         public PlaceholderColour Colour { get; set; }
 
         public Condition Conditions { get; set; }
@@ -46,6 +54,6 @@ namespace Cybevex.QAWizard.Design
             }
         }
 
-        public bool HasBinary => FormatType != TemplateFormatType.Prompt;
+        public bool HasBinary => FormatType != TemplateFormatType.None;
     }
 }

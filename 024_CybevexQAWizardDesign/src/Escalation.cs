@@ -52,7 +52,7 @@ namespace Cybevex.QAWizard.Design
             Conditions = new Condition();
             Type = new RoutingType();
             Type.RoutingTypeId = new Guid("9B92350D-1673-473E-BAEF-219780CBB4BC");
-            InitialisationType = EscalationInitialisationType.Normal;
+            InitialisationType = EscalationInitialisationType.Days;
         }
     }
 }

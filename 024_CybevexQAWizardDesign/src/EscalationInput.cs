@@ -10,7 +10,7 @@ namespace Cybevex.QAWizard.Design
             : base()
         {
             // Inputs of this kind always take their value from a response and receive a new guid.
-            SourceType = RoutingSourceType.Response;
+            SourceType = RoutingSourceType.AnswerValue;
             RoutingOptionGuid = Guid.NewGuid();
         }
     }

@@ -25,7 +25,7 @@ namespace Cybevex.QAWizard.Design
 
         public Filter()
         {
-            Type = ClauseType.Filter;
+            Type = ClauseType.Comparison;
             ID = Guid.NewGuid();
             ParentType = FilterParentType.Reference;
         }
@@ -55,21 +55,21 @@ namespace Cybevex.QAWizard.Design
 
             switch (Type)
             {
-                case Cybevex.Model.ClauseType.ParentClause:
+                case Cybevex.Model.ClauseType.AllOf:
                     SubClauses.Add(newFilter);
                     break;
-                case Cybevex.Model.ClauseType.Filter:
+                case Cybevex.Model.ClauseType.Comparison:
                     // A leaf filter becomes a parent. Its current condition is first copied into a
                     // new child, so the result holds the old condition and then the new one.
                     SubClauses = new List<Clause> { Clone(), newFilter };
                     // The type is switched only after Clone() has run, so the copy keeps the
                     // Filter type and takes no sub clauses.
-                    Type = Cybevex.Model.ClauseType.ParentClause;
+                    Type = Cybevex.Model.ClauseType.AllOf;
                     return newFilter;
                 // An empty clause takes over the new filter's content instead of nesting it. It
                 // returns itself, and the sub clause list is shared with the new filter rather
                 // than copied.
-                case Cybevex.Model.ClauseType.NotSet:
+                case Cybevex.Model.ClauseType.Basic:
                     Type = newFilter.Type;
                     FieldName = newFilter.FieldName;
                     ParentItemGuid = newFilter.ParentItemGuid;
@@ -157,7 +157,7 @@ namespace Cybevex.QAWizard.Design
         {
             bool returnValue = false;
 
-            if (Type == ClauseType.Filter)
+            if (Type == ClauseType.Comparison)
             {
                 if (item is Question)
                 {

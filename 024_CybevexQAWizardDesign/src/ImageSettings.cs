@@ -12,7 +12,7 @@ namespace Cybevex.QAWizard.Design
     {
         public ImageSettings()
         {
-            UnitOfMeasure = UnitsOfMeasure.Pixel;
+            UnitOfMeasure = UnitsOfMeasure.Pixels;
         }
 
         /// <summary>
@@ -42,8 +42,8 @@ namespace Cybevex.QAWizard.Design
         public Size ResizedDimensions(float width, float height)
         {
             Size size = MeasureConversionHelper.ScaleDimensions(
-                MeasureConversionHelper.Convert((double)width, UnitsOfMeasure.Pixel, UnitsOfMeasure.Points),
-                MeasureConversionHelper.Convert((double)height, UnitsOfMeasure.Pixel, UnitsOfMeasure.Points),
+                MeasureConversionHelper.Convert((double)width, UnitsOfMeasure.Pixels, UnitsOfMeasure.Points),
+                MeasureConversionHelper.Convert((double)height, UnitsOfMeasure.Pixels, UnitsOfMeasure.Points),
                 0,
                 0,
                 MeasureConversionHelper.Convert(MaxWidth, UnitOfMeasure, UnitsOfMeasure.Points),
@@ -51,8 +51,8 @@ namespace Cybevex.QAWizard.Design
                 StretchToFit
                 );
             // Converts the result back so the caller gets pixels, the unit it passed in.
-            size.Width = MeasureConversionHelper.Convert(size.Width, UnitsOfMeasure.Points, UnitsOfMeasure.Pixel);
-            size.Height = MeasureConversionHelper.Convert(size.Height, UnitsOfMeasure.Points, UnitsOfMeasure.Pixel);
+            size.Width = MeasureConversionHelper.Convert(size.Width, UnitsOfMeasure.Points, UnitsOfMeasure.Pixels);
+            size.Height = MeasureConversionHelper.Convert(size.Height, UnitsOfMeasure.Points, UnitsOfMeasure.Pixels);
             return size;
         }
     }

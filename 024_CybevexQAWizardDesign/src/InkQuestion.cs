@@ -15,7 +15,7 @@ namespace Cybevex.QAWizard.Design
 
         private void Init()
         {
-            this.BackgroundSource = Cybevex.Model.BackgroundSource.Uploaded;
+            this.BackgroundSource = Cybevex.Model.BackgroundSource.StaticImage;
             // The unchecked cast stores ARGB 0xFF000000 as a negative int, which is opaque black.
             this.InkColour = unchecked((int)0xFF000000);
         }

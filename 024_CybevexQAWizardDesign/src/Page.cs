@@ -127,6 +127,13 @@ namespace Cybevex.QAWizard.Design
 
 
 		public bool IsRepeated { get; set; }
+		/// <summary>
+		/// What drives the repeat (None when it repeats on its own), and the item and attribute
+		/// of that driver.
+		/// </summary>
+		public RepeatSourceType RepeatSourceType { get; set; }
+		public Guid RepeatSourceGuid { get; set; }
+		public Guid RepeatSourceAttributeGuid { get; set; }
 
 		public List<PlaceholderReference> RepeatPlaceholders { get; set; }
 

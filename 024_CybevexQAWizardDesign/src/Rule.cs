@@ -25,7 +25,7 @@ namespace Cybevex.QAWizard.Design
         public Rule()
             : base()
         {
-            Type = Cybevex.Model.ClauseType.RightParenthesesType;
+            Type = Cybevex.Model.ClauseType.Basic;
             Formula = "";
         }
 
@@ -89,7 +89,7 @@ namespace Cybevex.QAWizard.Design
                 default:
                     this.SubClauses.Add(rule);
                     break;
-                case Model.ClauseType.RightParenthesesType:
+                case Model.ClauseType.Basic:
                     this.Type = rule.Type;
                     this.CompareTo = rule.CompareTo;
                     this.ComparisonType = rule.ComparisonType;
@@ -101,14 +101,14 @@ namespace Cybevex.QAWizard.Design
                     this.Formula = rule.Formula;
                     this.EveryOrOneOf = rule.EveryOrOneOf;
                     return this;
-                case Model.ClauseType.RuleType:
+                case Model.ClauseType.Comparison:
                     // The list is emptied before cloning so the copy of the old rule carries no
                     // sub clauses.
                     this.SubClauses = new List<Clause>();
                     Rule modelRule = (Rule)this.Clone();
                     this.SubClauses.Add(modelRule);
                     this.SubClauses.Add(rule);
-                    this.Type = Model.ClauseType.JoinerType;
+                    this.Type = Model.ClauseType.AllOf;
 
                     return rule;
             }
@@ -122,7 +122,7 @@ namespace Cybevex.QAWizard.Design
         /// </summary>
         public override bool ComparisonContainsItem(object item)
         {
-            if (this.Type == Model.ClauseType.RuleType)
+            if (this.Type == Model.ClauseType.Comparison)
             {
                 if (item is Question)
                 {

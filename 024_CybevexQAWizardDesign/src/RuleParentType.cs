@@ -21,6 +21,8 @@ namespace Cybevex.QAWizard.Design
 		Formula = 1,
 		Aggregate = 2,
         Input = 3,
-        FragmentOutput = 4
+        FragmentOutput = 4,
+        ProjectProperty = 5,
+        None = -1
 	}
 }

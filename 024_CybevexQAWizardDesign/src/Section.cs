@@ -55,6 +55,13 @@ namespace Cybevex.QAWizard.Design
         /// <returns>Boolean</returns>
         public Boolean IsRepeated { get; set; }
         /// <summary>
+        /// What drives the repeat (None when it repeats on its own), and the item and attribute
+        /// of that driver.
+        /// </summary>
+        public RepeatSourceType RepeatSourceType { get; set; }
+        public Guid RepeatSourceGuid { get; set; }
+        public Guid RepeatSourceAttributeGuid { get; set; }
+        /// <summary>
         /// Display import options
         /// </summary>
         /// <value></value>

@@ -42,18 +42,18 @@ namespace Cybevex.QAWizard.Design
         /// </summary>
         public bool IsEnabled()
         {
-            if (this.AccessCodeGeneration == AccessCodeGeneration.Disabled)
+            if (this.AccessCodeGeneration == AccessCodeGeneration.None)
             {
                 return false;
             }
-            if (this.AccessCodeGeneration == AccessCodeGeneration.Custom)
+            if (this.AccessCodeGeneration == AccessCodeGeneration.QuestionReference)
             {
                 // The answer guid is not checked; the question guid alone decides.
                 if (this.AccessCodeGenerationQuestion != Guid.Empty) {
                     return true;
                 }
             }
-            else if (this.AccessCodeGeneration == AccessCodeGeneration.Guid)
+            else if (this.AccessCodeGeneration == AccessCodeGeneration.Auto)
             {
                 return true;
             }

@@ -60,7 +60,7 @@ namespace Cybevex.QAWizard.Design
         {
             // A new rule starts as a bare CLAUSE, which the first Add fills in place instead of
             // nesting.
-            Type = ClauseType.CLAUSE;
+            Type = ClauseType.Comparison;
             Expression = "";
         }
 
@@ -113,7 +113,7 @@ namespace Cybevex.QAWizard.Design
 
             switch (Type)
             {
-                case ClauseType.CLAUSE:
+                case ClauseType.Comparison:
                     //We have found a match
                     this.Type = newClause.Type;
                     this.RuleType = validationClause.RuleType;
@@ -126,7 +126,7 @@ namespace Cybevex.QAWizard.Design
                     this.AnswerGuid = validationClause.AnswerGuid;
                     this.Message = validationClause.Message;
                     return this;
-                case ClauseType.OR:
+                case ClauseType.AnyOf:
                     //We need to move our current object and change the type to AND
                     SubClauses = new List<Clause>();
                     // The clone is made after SubClauses is reset, so the moved copy carries this
@@ -136,9 +136,9 @@ namespace Cybevex.QAWizard.Design
                     SubClauses.Add(validationClause);
                     // An OR node becomes an AND over its former self and the new rule, and the new
                     // rule is returned as the current node.
-                    this.Type = ClauseType.AND;
+                    this.Type = ClauseType.AllOf;
                     return validationClause;
-                case ClauseType.AND:
+                case ClauseType.AllOf:
                 default:
                     //If we don't need to change the type, add model
                     SubClauses.Add(validationClause);

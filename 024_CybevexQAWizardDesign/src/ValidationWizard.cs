@@ -226,7 +226,7 @@ namespace Cybevex.QAWizard.Design
         /// </summary>
         private void ValidateEscalationQuestionReference(Escalation escalation, Wizard projWizard, List<Guid> foundQuestions)
         {
-            if (escalation.InitialisationType == EscalationInitialisationType.QuestionDate)
+            if (escalation.InitialisationType == EscalationInitialisationType.QuestionReference)
             {
                 bool foundQuestion = false;
                 foreach (Guid found in foundQuestions)
@@ -323,14 +323,14 @@ namespace Cybevex.QAWizard.Design
             switch (filter.Type)
             {
                 // Unknown clause types are treated as sub-clauses and recursed into.
-                case ClauseType.SubClause:
+                case ClauseType.AllOf:
                 default:
                     foreach (Filter subClause in filter.SubClauses)
                     {
                         ValidateFilter(subClause, dataFields, containingQuestion);
                     }
                     return;
-                case ClauseType.Standard:
+                case ClauseType.Comparison:
                     if (!DoesKeyFieldExist(dataFields, containingQuestion.DataObjectGuid, filter.FieldName))
                     {
                         RaiseValidationError(containingQuestion, ValidationErrorType.InvalidDataFilter, 0);
@@ -354,7 +354,7 @@ namespace Cybevex.QAWizard.Design
                             RaiseValidationError(containingQuestion, ValidationErrorType.InvalidDataFilter, 0);
                         }
                     }
-                    else if (filter.ParentType == FilterParentType.Question && filter.ParentItemGuid != Guid.Empty)
+                    else if (filter.ParentType == FilterParentType.Reference && filter.ParentItemGuid != Guid.Empty)
                     {
                         Question question = m_Wizard.FindQuestion(filter.ParentItemGuid);
                         if (question == null || !containingQuestion.IsValidParent(question))
@@ -384,7 +384,7 @@ namespace Cybevex.QAWizard.Design
                         }
                     }
                     return;
-                case ClauseType.Empty:
+                case ClauseType.Basic:
                     return;
             }
         }
@@ -402,21 +402,21 @@ namespace Cybevex.QAWizard.Design
         private void ValidateCondition(Condition condition, Wizard projWizard, List<Guid> foundQuestions, bool allQuestionsFound, object containingObject, List<Action> foundActions, Dictionary<Guid, List<AvailableOutput>> fragmentOutputs)
         {
             // Null and empty conditions have nothing to check.
-            if (condition == null || condition.Type == ClauseType.Empty)
+            if (condition == null || condition.Type == ClauseType.Basic)
             {
                 return;
             }
 
             switch (condition.Type)
             {
-                case ClauseType.SubClause:
+                case ClauseType.AllOf:
                 default:
                     foreach (Condition subClause in condition.SubClauses)
                     {
                         ValidateCondition(subClause, projWizard, foundQuestions, allQuestionsFound, containingObject, foundActions, fragmentOutputs);
                     }
                     return;
-                case ClauseType.Standard:
+                case ClauseType.Comparison:
                     // Workflow state conditions store the state id as text in CompareTo and are
                     // compared by string.
                     if (condition.ParentType == ConditionParentType.State)
@@ -654,7 +654,7 @@ namespace Cybevex.QAWizard.Design
                 parentQuestion.QuestionTypeID == QuestionType.QuestionTypeEnum.Geolocation ||
                 parentQuestion.QuestionTypeID == QuestionType.QuestionTypeEnum.Numeric ||
                 (parentQuestion.QuestionTypeID == QuestionType.QuestionTypeEnum.Datasource && (
-                    parentQuestion.DisplayType == QuestionDisplayType.SingleSelectList || parentQuestion.DisplayType == QuestionDisplayType.MultiSelectList)))
+                    parentQuestion.DisplayType == QuestionDisplayType.List || parentQuestion.DisplayType == QuestionDisplayType.MultiSelect)))
             {
                 return true;
             }
@@ -670,14 +670,14 @@ namespace Cybevex.QAWizard.Design
     
             switch (r.Type)
             {
-                case ClauseType.SubClause:
+                case ClauseType.AllOf:
                 default:
                     foreach (Rule subClause in r.SubClauses)
                     {
                         ValidateRule(subClause, projWizard, foundQuestions, containingAnswer, dataFields, fragmentOutputs);
                     }
                     return;
-                case ClauseType.Standard:
+                case ClauseType.Comparison:
                     switch (r.ParentType)
                     {
                         case RuleParentType.Reference:
@@ -782,7 +782,7 @@ namespace Cybevex.QAWizard.Design
                             break;
                     }
                     break;
-                case ClauseType.Empty:
+                case ClauseType.Basic:
                     return;
             }
         }
@@ -1137,7 +1137,7 @@ namespace Cybevex.QAWizard.Design
         {
             if (a.HasCustomDocuments)
             {
-                foreach (ActionDocument doc in a.CustomDocuments)
+                foreach (Cybevex.Model.ActionDocument doc in a.CustomDocuments)
                 {
                     switch (doc.Type)
                     {
@@ -1200,7 +1200,7 @@ namespace Cybevex.QAWizard.Design
                     usedInputs.Add(input.ElementTypeId);
                     // Only logic-sourced inputs hold formulas. The action flag lets the formula
                     // refer to actions, and the input is passed as the sub-item.
-                    if (input.SourceType == RoutingSourceType.Logic)
+                    if (input.SourceType == RoutingSourceType.FixedValue)
                     {
                         ValidateFormulaField(input.FixedValue, projWizard, a, dataFields, ValidationErrorType.BadFormulaAction, ValidationErrorType.BadFormulaAction, Guid.Empty, fragmentOutputs, true, input);
                     }
@@ -1258,7 +1258,7 @@ namespace Cybevex.QAWizard.Design
                     else
                     {
                         //Check display field exists
-                        if (quest.DisplayType == QuestionDisplayType.SingleSelectList || quest.DisplayType == QuestionDisplayType.MultiSelectList)
+                        if (quest.DisplayType == QuestionDisplayType.List || quest.DisplayType == QuestionDisplayType.MultiSelect)
                         {
                             // Hidden list questions need no display field.
                             if (quest.Visibility && string.IsNullOrEmpty(ds.DisplayField))
@@ -1292,7 +1292,7 @@ namespace Cybevex.QAWizard.Design
                         }
 
                         // Only questions that select all rows drive repeat placeholders.
-                        if (quest.SelectionType == SelectionType.All)
+                        if (quest.SelectionType == SelectionType.None)
                         {
                             PlaceholdersInDocuments(quest, ds.RepeatPlaceholders, availablePlaceholders, contentItemPlaceholders);
                             RepeatPlaceholdersBeenUsed(quest, ds.RepeatPlaceholders, usedRepeatPlaceholders);
@@ -1333,7 +1333,7 @@ namespace Cybevex.QAWizard.Design
                 foreach (RoutingOption input in custom.Inputs)
                 {
                     usedInputs.Add(input.ElementTypeId);
-                    if (input.SourceType == RoutingSourceType.Logic)
+                    if (input.SourceType == RoutingSourceType.FixedValue)
                     {
                         ValidateFormulaField(input.FixedValue, projWizard, custom, dataFields, ValidationErrorType.BadFormulaCustomInput, ValidationErrorType.BadFormulaCustomInput, custom.QuestionGuid, fragmentOutputs, false, input);
                     }
@@ -1626,14 +1626,14 @@ namespace Cybevex.QAWizard.Design
         {
             switch (r.Type)
             {
-                case ClauseType.SubClause:
+                case ClauseType.AllOf:
                 default:
                     foreach (ValidationRule subClause in r.SubClauses)
                     {
                         ValidateValidationRule(subClause, projWizard, foundQuestions, containingQuestion, dataFields, fragmentOutputs);
                     }
                     return;
-                case ClauseType.Standard:
+                case ClauseType.Comparison:
                     if (!foundQuestions.Contains(r.QuestionGuid))
                     {
                         RaiseValidationError(containingQuestion, ValidationErrorType.InvalidParentQuestionOrderRule, 1);
@@ -1660,7 +1660,7 @@ namespace Cybevex.QAWizard.Design
 
                     ValidateFormulaField(r.Expression, projWizard, containingQuestion, dataFields, ValidationErrorType.BadFormula, ValidationErrorType.BadFormula, containingQuestion.QuestionGuid, fragmentOutputs);
                     break;
-                case ClauseType.Empty:
+                case ClauseType.Basic:
                     return;
             }
         }
@@ -1682,7 +1682,7 @@ namespace Cybevex.QAWizard.Design
 
             foreach (RoutingOption input in fragment.Inputs)
             {
-                if (input.SourceType == RoutingSourceType.Logic)
+                if (input.SourceType == RoutingSourceType.FixedValue)
                 {
                     ValidateFormulaField(input.FixedValue, projWizard, fragment, dataFields, ValidationErrorType.BadFormulaFragmentInput, ValidationErrorType.BadFormulaFragmentInput, stopQuestionGuid, fragmentOutputs);
                 }

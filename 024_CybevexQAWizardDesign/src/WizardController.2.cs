@@ -172,7 +172,7 @@ namespace Cybevex.QAWizard.Design
                             // found by lookup, so it works whether TypeId sits before or after
                             // Name. Without TypeId the type is Data. The "TypeId" case does not
                             // handle lists, so this is the only place it reaches a reference.
-                            var type = PlaceholderType.Data;
+                            var type = PlaceholderType.Bookmark;
                             if (xmlNode.Attribute("TypeId") != null)
                             {
                                 type = (PlaceholderType)Functions.FastStringToInt(xmlNode.Attribute("TypeId").Value);
@@ -308,9 +308,9 @@ namespace Cybevex.QAWizard.Design
 
                             // A ButtonQuestion never keeps Default as its display type; Default is
                             // promoted to Double.
-                            if (projectObject is ButtonQuestion && ((Question)projectObject).DisplayType == QuestionDisplayType.Default)
+                            if (projectObject is ButtonQuestion && ((Question)projectObject).DisplayType == QuestionDisplayType.MultiChoice)
 
-                                ((Question)projectObject).DisplayType = QuestionDisplayType.Double;
+                                ((Question)projectObject).DisplayType = QuestionDisplayType.TileButton;
                         }
                         else
                         if (projectObject is TabGroup)
@@ -628,7 +628,7 @@ namespace Cybevex.QAWizard.Design
                         // name. The existing list is replaced, not extended.
                         if (projectObject is DatasourceQuestion && !string.IsNullOrEmpty(attribute.Value))
                         {
-                            ((DatasourceQuestion)projectObject).RepeatPlaceholders = new List<PlaceholderReference>(attribute.Value.Split(new[] { ',' }).Select(bm => new PlaceholderReference { Name = bm, Type = PlaceholderType.Data }));
+                            ((DatasourceQuestion)projectObject).RepeatPlaceholders = new List<PlaceholderReference>(attribute.Value.Split(new[] { ',' }).Select(bm => new PlaceholderReference { Name = bm, Type = PlaceholderType.Bookmark }));
                         }
                         break;
 
@@ -1108,7 +1108,7 @@ namespace Cybevex.QAWizard.Design
                         {
                             // The type comes from CloseGapType on the same node, found by lookup
                             // regardless of attribute order. Without it the type is Data.
-                            var typeId = PlaceholderType.Data;
+                            var typeId = PlaceholderType.Bookmark;
                             if (xmlNode.Attribute("CloseGapType") != null)
                             {
                                 typeId = (PlaceholderType)Functions.FastStringToInt(xmlNode.Attribute("CloseGapType").Value);
@@ -1432,9 +1432,9 @@ namespace Cybevex.QAWizard.Design
                                 placeholder.DocumentGuid = new System.Guid(attribute.Value);
                         }
                         else
-                        if (projectObject is ActionDocument)
+                        if (projectObject is Cybevex.Model.ActionDocument)
                         {
-                            ((ActionDocument)projectObject).DocumentGuid = new System.Guid(attribute.Value);
+                            ((Cybevex.Model.ActionDocument)projectObject).DocumentGuid = new System.Guid(attribute.Value);
                         }
                         else
                         if (projectObject is FragmentDocument)
@@ -1662,13 +1662,13 @@ namespace Cybevex.QAWizard.Design
                     case "RepeatBookmark":
                         if (projectObject is Section && !string.IsNullOrEmpty(attribute.Value))
                         {
-                            ((Section)projectObject).RepeatPlaceholders = new List<PlaceholderReference>(attribute.Value.Split(new[] { ',' }).Select(bm => new PlaceholderReference { Name = bm, Type = PlaceholderType.Data }));
+                            ((Section)projectObject).RepeatPlaceholders = new List<PlaceholderReference>(attribute.Value.Split(new[] { ',' }).Select(bm => new PlaceholderReference { Name = bm, Type = PlaceholderType.Bookmark }));
 
                         }
                         else
                         if (projectObject is Page && !string.IsNullOrEmpty(attribute.Value))
                         {
-                            ((Page)projectObject).RepeatPlaceholders = new List<PlaceholderReference>(attribute.Value.Split(new[] { ',' }).Select(bm => new PlaceholderReference { Name = bm, Type = PlaceholderType.Data }));
+                            ((Page)projectObject).RepeatPlaceholders = new List<PlaceholderReference>(attribute.Value.Split(new[] { ',' }).Select(bm => new PlaceholderReference { Name = bm, Type = PlaceholderType.Bookmark }));
                         }
                         break;
 
@@ -2120,7 +2120,7 @@ namespace Cybevex.QAWizard.Design
                     case "ExpireDateQR":
                         if (projectObject is Escalation)
                         {
-                            ((Escalation)projectObject).InitialisationType = Cybevex.Model.EscalationInitialisationType.DateInAnswer;
+                            ((Escalation)projectObject).InitialisationType = Cybevex.Model.EscalationInitialisationType.QuestionReference;
                             ((Escalation)projectObject).ExpiryDateQuestionReference = new Guid(attribute.Value);
                         }
                         break;
@@ -2154,7 +2154,7 @@ namespace Cybevex.QAWizard.Design
                     case "DueDateQR":
                         if (projectObject is WorkflowState)
                         {
-                            ((WorkflowState)projectObject).DueType = Cybevex.Model.WorkflowStateDueType.DateInAnswer;
+                            ((WorkflowState)projectObject).DueType = Cybevex.Model.WorkflowStateDueType.QuestionReference;
                             ((WorkflowState)projectObject).DueDateQuestionReference = new Guid(attribute.Value);
                         }
                         break;
@@ -2170,7 +2170,7 @@ namespace Cybevex.QAWizard.Design
                     case "DueAfter":
                         if (projectObject is WorkflowState)
                         {
-                            ((WorkflowState)projectObject).DueType = Cybevex.Model.WorkflowStateDueType.OffsetFromStart;
+                            ((WorkflowState)projectObject).DueType = Cybevex.Model.WorkflowStateDueType.Days;
                             ((WorkflowState)projectObject).DueAfter = Convert.ToInt32(attribute.Value);
                         }
                         break;

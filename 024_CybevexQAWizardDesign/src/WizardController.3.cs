@@ -113,7 +113,7 @@ namespace Cybevex.QAWizard.Design
                                 // ContentBookmarkType is read from the parent node, as a sibling
                                 // of ContentBookmark, not from the bookmark element itself. When
                                 // it is absent the type stays StyleBookmark.
-                                PlaceholderType placeholderType = PlaceholderType.StyleBookmark;
+                                PlaceholderType placeholderType = PlaceholderType.Bookmark;
                                 if (xmlNode.Element("ContentBookmarkType") != null)
                                 {
                                     placeholderType = (PlaceholderType)Functions.FastStringToInt(xmlNode.Element("ContentBookmarkType").Value);
@@ -415,7 +415,7 @@ namespace Cybevex.QAWizard.Design
                             // validation rule, keyed by the Guid in their ID attribute.
                             if (projectObject is Validations)
                             {
-                                newObject = new ValidationRule(ClauseType.Rule);
+                                newObject = new ValidationRule(ClauseType.Comparison);
                                 ((ValidationRule)newObject).Id = new Guid(element.Attribute("ID").Value);
                                 ((Validations)projectObject).Add((ValidationRule)newObject);
                             }
@@ -451,13 +451,13 @@ namespace Cybevex.QAWizard.Design
                                 switch (element.Name.LocalName)
                                 {
                                     case "And":
-                                        ((Rule)newObject).Type = ClauseType.And;
+                                        ((Rule)newObject).Type = ClauseType.AllOf;
                                         break;
                                     case "Or":
-                                        ((Rule)newObject).Type = ClauseType.Or;
+                                        ((Rule)newObject).Type = ClauseType.AnyOf;
                                         break;
                                     default:
-                                        ((Rule)newObject).Type = ClauseType.Rule;
+                                        ((Rule)newObject).Type = ClauseType.Comparison;
                                         break;
                                 }
 
@@ -476,13 +476,13 @@ namespace Cybevex.QAWizard.Design
                                 switch (element.Name.LocalName)
                                 {
                                     case "And":
-                                        ((Filter)newObject).Type = ClauseType.And;
+                                        ((Filter)newObject).Type = ClauseType.AllOf;
                                         break;
                                     case "Or":
-                                        ((Filter)newObject).Type = ClauseType.Or;
+                                        ((Filter)newObject).Type = ClauseType.AnyOf;
                                         break;
                                     default:
-                                        ((Filter)newObject).Type = ClauseType.Rule;
+                                        ((Filter)newObject).Type = ClauseType.Comparison;
                                         break;
                                 }
 
@@ -503,13 +503,13 @@ namespace Cybevex.QAWizard.Design
                                 switch (element.Name.LocalName)
                                 {
                                     case "And":
-                                        ((ValidationRule)newObject).Type = ClauseType.And;
+                                        ((ValidationRule)newObject).Type = ClauseType.AllOf;
                                         break;
                                     case "Or":
-                                        ((ValidationRule)newObject).Type = ClauseType.Or;
+                                        ((ValidationRule)newObject).Type = ClauseType.AnyOf;
                                         break;
                                     default:
-                                        ((ValidationRule)newObject).Type = ClauseType.Rule;
+                                        ((ValidationRule)newObject).Type = ClauseType.Comparison;
                                         break;
                                 }
 
@@ -528,13 +528,13 @@ namespace Cybevex.QAWizard.Design
                                 switch (element.Name.LocalName)
                                 {
                                     case "And":
-                                        ((Condition)newObject).Type = ClauseType.And;
+                                        ((Condition)newObject).Type = ClauseType.AllOf;
                                         break;
                                     case "Or":
-                                        ((Condition)newObject).Type = ClauseType.Or;
+                                        ((Condition)newObject).Type = ClauseType.AnyOf;
                                         break;
                                     default:
-                                        ((Condition)newObject).Type = ClauseType.Rule;
+                                        ((Condition)newObject).Type = ClauseType.Comparison;
                                         break;
                                 }
 

@@ -57,8 +57,8 @@ namespace Cybevex.QAWizard.Design
                 // A page goes only when it is not a fragment page, has no questions left, no
                 // fragment references it, and the project is neither AccessPlus nor WebForm.
                 if (!(thisPage is FragmentPage) && thisPage.Questions.Count == 0 && 
-                    m_Wizard.TypeId != Model.ProjectType.AccessPlus && 
-                    m_Wizard.TypeId != Model.ProjectType.WebForm && 
+                    m_Wizard.TypeId != Model.ProjectType.Dashboard && 
+                    m_Wizard.TypeId != Model.ProjectType.Layout && 
                     !m_Wizard.GetChildrenOfType<FragmentReference>(thisPage).Any())
                 {
                     m_Wizard.Pages.RemoveAt(page);

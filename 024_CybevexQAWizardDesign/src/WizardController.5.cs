@@ -67,7 +67,7 @@ namespace Cybevex.QAWizard.Design
                 else
                 {
                     templateInfo.Add(new XElement("ContentBookmark", source.ContentPlaceholder.Name));
-                    if (source.ContentPlaceholder.Type != PlaceholderType.Normal)
+                    if (source.ContentPlaceholder.Type != PlaceholderType.Bookmark)
                     {
                         templateInfo.Add(new XElement("ContentBookmarkType", (int)source.ContentPlaceholder.Type));
                     }
@@ -170,7 +170,7 @@ namespace Cybevex.QAWizard.Design
                         // mandatory conditions and SaveToAnswerFile are all left out, whatever
                         // their values in the model.
                         bool isHiddenAutoLogic = false;
-                        isHiddenAutoLogic = q is ContentLibraryQuestion && ((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Image && q.DisplayType == QuestionDisplayType.Hidden;
+                        isHiddenAutoLogic = q is ContentLibraryQuestion && ((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Image && q.DisplayType == QuestionDisplayType.ExistingContentItem;
 
                         question = new XElement("Question");
                         question.Add(new XAttribute("ID", q.ID.ToString()));
@@ -191,7 +191,7 @@ namespace Cybevex.QAWizard.Design
                         question.Add(new XAttribute("DisplayType", ((int)q.DisplayType).ToString()));
 
                         // MultipleSelection is the default selection type and is left out.
-                        if (q.SelectionType != SelectionType.MultipleSelection)
+                        if (q.SelectionType != SelectionType.Single)
                         {
                             question.Add(new XAttribute("SelectionType", ((int)q.SelectionType).ToString()));
                         }
@@ -397,7 +397,7 @@ namespace Cybevex.QAWizard.Design
                             // A question-level default reference is not written for dropdown
                             // displays. Those store their defaults on each answer instead, further
                             // down.
-                            if (((GroupLogicQuestion)q).DefaultQuestionReference != Guid.Empty && q.DisplayType != QuestionDisplayType.DropdownList && q.DisplayType != QuestionDisplayType.DropdownWithTags)
+                            if (((GroupLogicQuestion)q).DefaultQuestionReference != Guid.Empty && q.DisplayType != QuestionDisplayType.Dropdown && q.DisplayType != QuestionDisplayType.MultiSelectDropdown)
                             {
                                 question.Add(new XAttribute("DefaultQuestionReference", ((GroupLogicQuestion)q).DefaultQuestionReference.ToString()));
                             }
@@ -443,7 +443,7 @@ namespace Cybevex.QAWizard.Design
 
                             // A hidden content-library question always writes its fixed content
                             // item Guid, even when it is Guid.Empty.
-                            if (q.DisplayType == QuestionDisplayType.Hidden)
+                            if (q.DisplayType == QuestionDisplayType.ExistingContentItem)
                             {
                                 question.Add(new XAttribute("ContentItemGuid", ((ContentLibraryQuestion)q).ExistingContentItemGuid.ToString()));
                             }
@@ -463,14 +463,14 @@ namespace Cybevex.QAWizard.Design
                                 question.Add(new XAttribute("AllowEdit", "True"));
                             }
 
-                            if (((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Document && ((ContentLibraryQuestion)q).KeepSourceFormatting)
+                            if (((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.DocumentFragment && ((ContentLibraryQuestion)q).KeepSourceFormatting)
                             {
                                 question.Add(new XAttribute("KeepSourceFormatting", "True"));
                             }
 
                             // An attachment file name applies only to File and String content.
                             // Valid extensions apply to those two and to Image.
-                            if (((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.File || ((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.String)
+                            if (((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Attachment || ((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Audio)
                             {
                                 if (!string.IsNullOrEmpty(((ContentLibraryQuestion)q).AttachmentFileName))
                                 {
@@ -478,7 +478,7 @@ namespace Cybevex.QAWizard.Design
                                 }
                             }
 
-                            if (((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.File || ((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.String || ((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Image)
+                            if (((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Attachment || ((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Audio || ((ContentLibraryQuestion)q).ContentTypeRestriction == ContentType.Image)
                             {
                                 if (!string.IsNullOrEmpty(((ContentLibraryQuestion)q).ValidExtensions))
                                 {
@@ -558,7 +558,7 @@ namespace Cybevex.QAWizard.Design
 
                         if (q is ButtonQuestion)
                         {
-                            if (((ButtonQuestion)q).ButtonType != ButtonType.Button)
+                            if (((ButtonQuestion)q).ButtonType != ButtonType.Toggle)
                             {
                                 question.Add(new XAttribute("ButtonType", ((int)((ButtonQuestion)q).ButtonType).ToString()));
                             }
@@ -600,7 +600,7 @@ namespace Cybevex.QAWizard.Design
                                 question.Add(new XAttribute("FocusRingColour", ((ButtonQuestion)q).FocusRingColour));
                             }
 
-                            if (((ButtonQuestion)q).Size != ButtonSize.Normal)
+                            if (((ButtonQuestion)q).Size != ButtonSize.Medium)
                             {
                                 question.Add(new XAttribute("ButtonSize", ((int)((ButtonQuestion)q).Size).ToString()));
                             }
@@ -735,7 +735,7 @@ namespace Cybevex.QAWizard.Design
                             // Upload is the default background source. Its image settings are
                             // written only for Upload, and BGSource and the QR references only for
                             // the other sources.
-                            if (((InkQuestion)q).BackgroundSource == BackgroundSource.Upload)
+                            if (((InkQuestion)q).BackgroundSource == BackgroundSource.StaticImage)
                             {
                                 if (!string.IsNullOrEmpty(((InkQuestion)q).BackgroundImage))
                                 {
@@ -818,7 +818,7 @@ namespace Cybevex.QAWizard.Design
                                     question.Add(new XAttribute("BackStretchToFit", "True"));
                                 }
 
-                                if (((InkQuestion)q).ImageSettings.UnitOfMeasure != UnitsOfMeasure.Pixel)
+                                if (((InkQuestion)q).ImageSettings.UnitOfMeasure != UnitsOfMeasure.Pixels)
                                 {
                                     question.Add(new XAttribute("BackUnitOfMeasure", (int)((InkQuestion)q).ImageSettings.UnitOfMeasure));
                                 }
@@ -1182,7 +1182,7 @@ namespace Cybevex.QAWizard.Design
                                 answer.Add(new XAttribute("AlternativeText", a.ImageSettings.AlternativeText));
                             }
 
-                            if (a.ImageSettings.UnitOfMeasure != UnitsOfMeasure.Pixel)
+                            if (a.ImageSettings.UnitOfMeasure != UnitsOfMeasure.Pixels)
                             {
                                 answer.Add(new XAttribute("ImageUnitOfMeasure", (int)a.ImageSettings.UnitOfMeasure));
                             }
@@ -1195,7 +1195,7 @@ namespace Cybevex.QAWizard.Design
                             {
                                 // SaveCheckedValue is the default mode. The label is written only
                                 // when saving by label.
-                                if (a.SaveToAnswerFileBy != Answer.SaveAnswerByEnum.SaveCheckedValue)
+                                if (a.SaveToAnswerFileBy != Answer.SaveAnswerByEnum.SaveById)
                                 {
                                     answer.Add(new XAttribute("SaveToAnswerFileBy", (int)a.SaveToAnswerFileBy));
                                 }
@@ -1225,7 +1225,7 @@ namespace Cybevex.QAWizard.Design
 
                                 // Per-answer defaults apply only to dropdown displays, the reverse
                                 // of the question-level reference above.
-                                if (q.DisplayType == QuestionDisplayType.DropdownList || q.DisplayType == Model.QuestionDisplayType.DropdownWithTags)
+                                if (q.DisplayType == QuestionDisplayType.Dropdown || q.DisplayType == Model.QuestionDisplayType.MultiSelectDropdown)
                                 {
                                     if (((GroupLogicAnswer)a).IsDefaultSelected)
                                     {
@@ -1296,10 +1296,10 @@ namespace Cybevex.QAWizard.Design
                                         itemNode.Add(new XAttribute("StretchToFit", item.ImageSettings.StretchToFit.ToString()));
                                         itemNode.Add(new XAttribute("AlternativeText", item.ImageSettings.AlternativeText ?? string.Empty));
                                         break;
-                                    case ContentType.File:
+                                    case ContentType.Attachment:
                                         itemNode.Add(new XAttribute("AttachmentName", item.AttachmentName));
                                         break;
-                                    case ContentType.Document:
+                                    case ContentType.DocumentFragment:
                                         if (item.KeepSourceFormatting)
                                         {
                                             itemNode.Add(new XAttribute("KeepSourceFormatting", "True"));
@@ -1325,7 +1325,7 @@ namespace Cybevex.QAWizard.Design
 
                             // An auto-logic rule set whose root type is And is never written, even
                             // when it has clauses.
-                            if (a is AutoLogicAnswer && ((AutoLogicAnswer)a).Rules.Type != ClauseType.And)
+                            if (a is AutoLogicAnswer && ((AutoLogicAnswer)a).Rules.Type != ClauseType.AllOf)
                             {
                                 var clauses = new List<Clause>();
 
@@ -1542,7 +1542,7 @@ namespace Cybevex.QAWizard.Design
                     templateInfo.Add(new XElement("InvalidProjectText", source.InvalidProjectText));
                 }
 
-                if (source.GenerateButtonLocation != GenerateButtonLocation.Visible)
+                if (source.GenerateButtonLocation != GenerateButtonLocation.BottomMiddle_Default)
                 {
                     templateInfo.Add(new XElement("GenerateButtonLocation", source.GenerateButtonLocation.ToString()));
                 }
@@ -1568,7 +1568,7 @@ namespace Cybevex.QAWizard.Design
 
                 // Available inputs and outputs are written only for ReusableContent and
                 // DocumentFragment projects, and only when the list is non-empty.
-                if (source.TypeId == ProjectType.ReusableContent || source.TypeId == ProjectType.DocumentFragment)
+                if (source.TypeId == ProjectType.FragmentPage || source.TypeId == ProjectType.FragmentPortion)
                 {
                     if (source.AvailableInputs.Count > 0)
                     {

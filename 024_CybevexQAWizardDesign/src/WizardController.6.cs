@@ -27,7 +27,7 @@ namespace Cybevex.QAWizard.Design
         {
             // A null tree and a root of type Expression both produce no element at all. So a node
             // with nothing to test carries no empty "Conditions" child.
-            if (conds.IsNotNull() && conds.Type != ClauseType.Expression)
+            if (conds.IsNotNull() && conds.Type != ClauseType.Basic)
             {
                 List<Clause> conditions = new List<Clause>();
                 conditions.Add(conds);
@@ -61,8 +61,8 @@ namespace Cybevex.QAWizard.Design
             {
                 switch (clause.Type)
                 {
-                    case ClauseType.And:
-                    case ClauseType.Or:
+                    case ClauseType.AllOf:
+                    case ClauseType.AnyOf:
                         // The recursion runs bottom-up, so an empty group is detected only after
                         // its own children are purged. An And whose only child is an empty Or
                         // therefore also disappears.
@@ -73,7 +73,7 @@ namespace Cybevex.QAWizard.Design
                             result.Add(clause);
                         }
                         break;
-                    case ClauseType.Condition:
+                    case ClauseType.Comparison:
                         result.Add(clause);
                         break;
                 }
@@ -95,7 +95,7 @@ namespace Cybevex.QAWizard.Design
 
                 switch (cond.Type)
                 {
-                    case ClauseType.And:
+                    case ClauseType.AllOf:
                         // This Count guard repeats the purge rule, so a caller that skips purging
                         // still never emits an empty "And" element.
                         if (cond.SubClauses.Count > 0)
@@ -104,14 +104,14 @@ namespace Cybevex.QAWizard.Design
                             CreateConditions(xmlConditions, cond.SubClauses);
                         }
                         break;
-                    case ClauseType.Or:
+                    case ClauseType.AnyOf:
                         if (cond.SubClauses.Count > 0)
                         {
                             xmlConditions = new XElement("Or");
                             CreateConditions(xmlConditions, cond.SubClauses);
                         }
                         break;
-                    case ClauseType.Condition:
+                    case ClauseType.Comparison:
                         xmlConditions = new XElement("Cond");
 
                         // QID and AID are omitted when their Guid is empty rather than written as
@@ -162,21 +162,21 @@ namespace Cybevex.QAWizard.Design
 
                 switch (rule.Type)
                 {
-                    case ClauseType.And:
+                    case ClauseType.AllOf:
                         if (rule.SubClauses.Count > 0)
                         {
                             xmlConditions = new XElement("And");
                             CreateValidationRules(xmlConditions, rule.SubClauses);
                         }
                         break;
-                    case ClauseType.Or:
+                    case ClauseType.AnyOf:
                         if (rule.SubClauses.Count > 0)
                         {
                             xmlConditions = new XElement("Or");
                             CreateValidationRules(xmlConditions, rule.SubClauses);
                         }
                         break;
-                    case ClauseType.Condition:
+                    case ClauseType.Comparison:
                         xmlConditions = new XElement("vqRule");
                         xmlConditions.Add(new XAttribute("RuleType", (int)rule.RuleType));
                         xmlConditions.Add(new XAttribute("ComparisonType", (int)rule.ComparisonType));
@@ -215,21 +215,21 @@ namespace Cybevex.QAWizard.Design
 
                 switch (cond.Type)
                 {
-                    case ClauseType.And:
+                    case ClauseType.AllOf:
                         if (cond.SubClauses.Count > 0)
                         {
                             xmlConditions = new XElement("And");
                             CreateRules(xmlConditions, cond.SubClauses);
                         }
                         break;
-                    case ClauseType.Or:
+                    case ClauseType.AnyOf:
                         if (cond.SubClauses.Count > 0)
                         {
                             xmlConditions = new XElement("Or");
                             CreateRules(xmlConditions, cond.SubClauses);
                         }
                         break;
-                    case ClauseType.Condition:
+                    case ClauseType.Comparison:
                         xmlConditions = new XElement("alRule");
                         
                         if (cond.ParentItemGuid != Guid.Empty)
@@ -280,21 +280,21 @@ namespace Cybevex.QAWizard.Design
 
                 switch (filter.Type)
                 {
-                    case ClauseType.And:
+                    case ClauseType.AllOf:
                         if (filter.SubClauses.Count > 0)
                         {
                             xmlConditions = new XElement("And");
                             CreateFilters(xmlConditions, filter.SubClauses);
                         }
                         break;
-                    case ClauseType.Or:
+                    case ClauseType.AnyOf:
                         if (filter.SubClauses.Count > 0)
                         {
                             xmlConditions = new XElement("Or");
                             CreateFilters(xmlConditions, filter.SubClauses);
                         }
                         break;
-                    case ClauseType.Condition:
+                    case ClauseType.Comparison:
                         xmlConditions = new XElement("Filter");
                         if (!string.IsNullOrEmpty(filter.FieldName))
                         {
@@ -304,7 +304,7 @@ namespace Cybevex.QAWizard.Design
 
                         // Local is the value a missing ParentType stands for. Every other parent
                         // type is written by name.
-                        if (filter.ParentType != FilterParentType.Local)
+                        if (filter.ParentType != FilterParentType.Reference)
                         {
                             xmlConditions.Add(new XAttribute("ParentType", filter.ParentType));
                         }
@@ -370,17 +370,17 @@ namespace Cybevex.QAWizard.Design
                 // to assume that default when the attribute is missing. The defaults are
                 // NotAllowed for RunActionWhen, Awlays for ShowActionWhen, Page for
                 // SubmissionStage and PDF for Format.
-                if (action.RunActionWhen != RunActionWhen.NotAllowed)
+                if (action.RunActionWhen != RunActionWhen.Always)
                 {
                     xmlAction.Add(new XAttribute("RunActionWhen", (int)action.RunActionWhen));
                 }
 
-                if (action.ShowActionWhen != RunActionWhen.Awlays)
+                if (action.ShowActionWhen != RunActionWhen.Always)
                 {
                     xmlAction.Add(new XAttribute("ShowActionWhen", (int)action.ShowActionWhen));
                 }
 
-                if (action.SubmissionStage != SubmissionStage.Page)
+                if (action.SubmissionStage != SubmissionStage.Finish)
                 {
                     xmlAction.Add(new XAttribute("SubmissionStage", (int)action.SubmissionStage));
                 }
@@ -452,13 +452,13 @@ namespace Cybevex.QAWizard.Design
                 if (action.HasCustomDocuments)
                 {
                     xmlAction.Add(new XAttribute("HasCustomDocuments", "1"));
-                    foreach (ActionDocument document in action.CustomDocuments)
+                    foreach (Cybevex.Model.ActionDocument document in action.CustomDocuments)
                     {
                         XElement xmlDocument = new XElement("Document");
                         xmlDocument.Add(new XAttribute("DocumentGuid", document.DocumentGuid));
                         xmlDocument.Add(new XAttribute("Type", document.Type));
 
-                        if (document.Format != OutputType.PDF)
+                        if (document.Format != OutputType.Pdf)
                         {
                             xmlDocument.Add(new XAttribute("Format", ((int)document.Format).ToString()));
                         }
@@ -643,7 +643,7 @@ namespace Cybevex.QAWizard.Design
                 xmlNode = new XElement("TabGroup");
 
                 xmlNode.Add(new XAttribute("Guid", group.TabGroupGuid));
-                if (group.DisplayType != TabGroupDisplayType.Default)
+                if (group.DisplayType != TabGroupDisplayType.Classic)
                 {
                     xmlNode.Add(new XAttribute("DisplayType", ((int)group.DisplayType).ToString()));
                 }

@@ -22,7 +22,7 @@ namespace Cybevex.QAWizard.Design
                 phElement.Add(new XAttribute("Name", placeholder.Name));
                 // Normal type is never written, so a missing TypeId stands for Normal. Other types
                 // are stored as their integer enum value.
-                if (placeholder.Type != PlaceholderType.Normal)
+                if (placeholder.Type != PlaceholderType.Bookmark)
                 {
                     phElement.Add(new XAttribute("TypeId", (int)placeholder.Type));
                 }
@@ -136,7 +136,7 @@ namespace Cybevex.QAWizard.Design
                 if (placeholder.HasCloseGap)
                 {
                     placeholderElement.Add(new XAttribute("CloseGapBookmark", placeholder.CloseGapPlaceholder.Name));
-                    if (placeholder.CloseGapPlaceholder.Type != PlaceholderType.Normal)
+                    if (placeholder.CloseGapPlaceholder.Type != PlaceholderType.Bookmark)
                     {
                         placeholderElement.Add(new XAttribute("CloseGapType", (int)placeholder.CloseGapPlaceholder.Type));
                     }
@@ -173,7 +173,7 @@ namespace Cybevex.QAWizard.Design
                     placeholderElement.Add(new XAttribute("ContentImageSizeScale", placeholder.ContentImageScale.ToString(NumberFormatInfo.InvariantInfo)));
                 }
 
-                if (placeholder.PlaceholderType != PlaceholderType.Normal)
+                if (placeholder.PlaceholderType != PlaceholderType.Bookmark)
                 {
                     placeholderElement.Add(new XAttribute("TypeId", (int)placeholder.PlaceholderType));
                 }
@@ -211,7 +211,7 @@ namespace Cybevex.QAWizard.Design
             if (placeholder.HasCloseGap)
             {
                 placeholderElement.Add(new XAttribute("CloseGapBookmark", placeholder.CloseGapPlaceholder.Name));
-                if (placeholder.CloseGapPlaceholder.Type != PlaceholderType.Normal)
+                if (placeholder.CloseGapPlaceholder.Type != PlaceholderType.Bookmark)
                 {
                     placeholderElement.Add(new XAttribute("CloseGapType", (int)placeholder.CloseGapPlaceholder.Type));
                 }
@@ -228,7 +228,7 @@ namespace Cybevex.QAWizard.Design
                 placeholderElement.Add(new XAttribute("DocumentGuid", placeholder.DocumentGuid.ToString()));
             }
 
-            if (placeholder.PlaceholderType != PlaceholderType.Normal)
+            if (placeholder.PlaceholderType != PlaceholderType.Bookmark)
             {
                 placeholderElement.Add(new XAttribute("TypeId", (int)placeholder.PlaceholderType));
             }
@@ -272,7 +272,7 @@ namespace Cybevex.QAWizard.Design
 
             // Fixed due dates store an offset. Question-based due dates store references instead.
             // Any other DueType writes no due information.
-            if (state.DueType == WorkflowStateDueType.Fixed)
+            if (state.DueType == WorkflowStateDueType.Days)
             {
                 stateElement.Add(new XAttribute("DueAfter", state.DueAfter.ToString()));
                 if (state.WorkingDays)
@@ -280,7 +280,7 @@ namespace Cybevex.QAWizard.Design
                     stateElement.Add(new XAttribute("WorkingDays", "1"));
                 }
             }
-            else if (state.DueType == WorkflowStateDueType.Question)
+            else if (state.DueType == WorkflowStateDueType.QuestionReference)
             {
 				// Both references are optional and are checked separately, so either one can
 				// appear without the other.
@@ -306,7 +306,7 @@ namespace Cybevex.QAWizard.Design
 
                     // For question-initialised escalations, ExpireDateQR is written even when its
                     // guid is empty. Only the answer reference is optional.
-                    if (escalation.InitialisationType == EscalationInitialisationType.Question)
+                    if (escalation.InitialisationType == EscalationInitialisationType.QuestionReference)
                     {
                         escalationElement.Add(new XAttribute("ExpireDateQR", escalation.ExpiryDateQuestionReference.ToString()));
                         if (escalation.ExpiryDateAnswerReference != Guid.Empty)

@@ -89,7 +89,7 @@ namespace Cybevex.QAWizard.Design
             EscalationList = new List<Escalation>();
             DueDateQuestionReference = Guid.Empty;
             DueDateAnswerReference = Guid.Empty;
-            DueType = WorkflowStateDueType.Relative;
+            DueType = WorkflowStateDueType.None;
             ParallelSectionGuid = Guid.Empty;
         }
 

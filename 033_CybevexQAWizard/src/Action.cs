@@ -309,7 +309,7 @@ namespace Cybevex.QAWizard
             {
                 foreach(var document in wiz.Documents)
                 {
-                    if(document.DocumentTemplateModel.RepeatSourceType != RepeatSourceType.Standard
+                    if(document.DocumentTemplateModel.RepeatSourceType != RepeatSourceType.None
                         && document.DocumentTemplateModel.RepeatSourceGuid == ActionModel.RepeaterGuid)
                     {
                         return true;

@@ -79,7 +79,7 @@ namespace Cybevex.QAWizard
         [Obsolete]
         public Cybevex.Model.ProjectType ProjectTypeId
         {
-            get { return Cybevex.Model.ProjectType.Interview; }
+            get { return Cybevex.Model.ProjectType.Content; }
             set { }
         }
         #endregion
@@ -136,7 +136,7 @@ namespace Cybevex.QAWizard
         {
             // Info messages go into the same list as failures and differ only by their message
             // level.
-            ActionFailedMessageGroup.Add(new ActionFailedMessage(this.Action.ActionModel.Name, message, MessageLevel.Information, name));
+            ActionFailedMessageGroup.Add(new ActionFailedMessage(this.Action.ActionModel.Name, message, MessageLevel.Info, name));
         }
 
         #region Document Methods

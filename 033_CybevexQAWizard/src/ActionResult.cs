@@ -41,7 +41,7 @@ namespace Cybevex.QAWizard
         /// </summary>
         public ActionResult()
         {
-            Result = ActionResultType.Failure;
+            Result = ActionResultType.Fail;
             Outputs = new List<ActionOutput>();
             Documents = new List<ActionDocument>();
             AllowRetry = true;

@@ -148,7 +148,7 @@ namespace Cybevex.QAWizard
 				// The first definition whose data is found wins.
 				default:
 					var customFieldDefinitions = ServiceLocator.Current.GetInstance<IDataService>()
-					                                           .GetCustomFields(CustomFieldLocation.Address,
+					                                           .GetCustomFields(CustomFieldLocation.AddressBook,
 					                                                     Question.WizardFragment.WizardSession.BusinessUnitGuid);
 					
 					foreach (var customFieldDefinition in customFieldDefinitions)

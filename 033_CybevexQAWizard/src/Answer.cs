@@ -56,6 +56,14 @@ namespace Cybevex.QAWizard
 
 		public Design.Answer AnswerModel { get; set; }
 
+		/// <summary>
+		/// The design model of a custom question's answer; null for other answers.
+		/// </summary>
+		public Design.CustomAnswer CustomAnswerModel
+		{
+			get { return AnswerModel as Design.CustomAnswer; }
+		}
+
 		public Answer()
 		{
 		}
@@ -661,7 +669,7 @@ namespace Cybevex.QAWizard
 				(format & AnswerFileFormat.Full) == AnswerFileFormat.Full ||
 				(format & AnswerFileFormat.Offline) == AnswerFileFormat.Offline)
 			{
-				if ((AnswerModel.SaveToAnswerFileBy == Design.Answer.SaveAnswerByEnum.Name) ||
+				if ((AnswerModel.SaveToAnswerFileBy == Design.Answer.SaveAnswerByEnum.SaveById) ||
 					(format & AnswerFileFormat.MinimalNoLabels) == AnswerFileFormat.MinimalNoLabels ||
 					(AnswerModel.SaveToAnswerFile && (format & AnswerFileFormat.VisibleOnly) == AnswerFileFormat.VisibleOnly) ||
 					(OfflineSave(format) && AnswerModel.SaveToAnswerFileBy == Design.Answer.SaveAnswerByEnum.None))
@@ -677,7 +685,7 @@ namespace Cybevex.QAWizard
 						return answerElement;
 					}
 				}
-				else if (AnswerModel.SaveToAnswerFileBy == Design.Answer.SaveAnswerByEnum.Label)
+				else if (AnswerModel.SaveToAnswerFileBy == Design.Answer.SaveAnswerByEnum.SaveByLabel)
 				{
 					//used for f18 form only
 					var labelElement = labelsNode.Elements("Label")
@@ -728,11 +736,11 @@ namespace Cybevex.QAWizard
 			var questionType = Question.QuestionModel.QuestionTypeID;
 				
 			if ((format & AnswerFileFormat.Offline) == AnswerFileFormat.Offline &&
-				(questionType == QuestionType.QuestionTypeEnum.Attachment ||
+				(questionType == QuestionType.QuestionTypeEnum.ContentLibrary ||
 				 questionType == QuestionType.QuestionTypeEnum.Button ||
-				 questionType == QuestionType.QuestionTypeEnum.Canvas ||
-				 questionType == QuestionType.QuestionTypeEnum.Camera ||
-				 questionType == QuestionType.QuestionTypeEnum.Signature ||
+				 questionType == QuestionType.QuestionTypeEnum.Ink ||
+				 questionType == QuestionType.QuestionTypeEnum.Custom ||
+				 questionType == QuestionType.QuestionTypeEnum.Geolocation ||
 				 questionType == QuestionType.QuestionTypeEnum.Barcode))
 			{
 				return true;

@@ -360,8 +360,8 @@ namespace Cybevex.QAWizard
                     Question firstCandidateQuestion = null;
                     // In session mode the layout is this fragment and the main design is the
                     // session. Otherwise, the layout is a separate fragment, if any.
-                    var mainDesignFragment = wizardFragment.WizardModel.TypeId == ProjectType.wizard_session_mode ? wizardFragment.WizardSession : wizardFragment;
-                    var layoutDesignFragment = wizardFragment.WizardModel.TypeId == ProjectType.wizard_session_mode ? wizardFragment : wizardFragment.LayoutFragment;
+                    var mainDesignFragment = wizardFragment.WizardModel.TypeId == ProjectType.Layout ? wizardFragment.WizardSession : wizardFragment;
+                    var layoutDesignFragment = wizardFragment.WizardModel.TypeId == ProjectType.Layout ? wizardFragment : wizardFragment.LayoutFragment;
 
                     // There are two passes, so both the layout pages and the main pages are
                     // searched. LayoutQuestionsFirst decides which is searched first. Without a
@@ -486,13 +486,13 @@ namespace Cybevex.QAWizard
                 // identical.
                 switch (refQuestion.QuestionModel.QuestionTypeID)
                 {
-                    case QuestionType.QuestionTypeEnum.YesNo:
-                    case QuestionType.QuestionTypeEnum.CheckBox:
-                    case QuestionType.QuestionTypeEnum.DropDownList:
-                    case QuestionType.QuestionTypeEnum.RadioButtonList:
-                    case QuestionType.QuestionTypeEnum.MultipleChoiceMatrix:
-                    case QuestionType.QuestionTypeEnum.Slider:
-                    case QuestionType.QuestionTypeEnum.ButtonGroup:
+                    case QuestionType.QuestionTypeEnum.Variable:
+                    case QuestionType.QuestionTypeEnum.Custom:
+                    case QuestionType.QuestionTypeEnum.Numeric:
+                    case QuestionType.QuestionTypeEnum.AutoLogic:
+                    case QuestionType.QuestionTypeEnum.Barcode:
+                    case QuestionType.QuestionTypeEnum.RichText:
+                    case QuestionType.QuestionTypeEnum.UserPrompt:
                         if (wizardFragment.ReferenceCallStack.Contains(refQuestion))
                         {
                             ErrorDescription = CircularReferenceError(wizardFragment, expression);
@@ -602,10 +602,10 @@ namespace Cybevex.QAWizard
                 {
                     switch (refQuestion.QuestionModel.QuestionTypeID)
                     {
-                        case QuestionType.QuestionTypeEnum.YesNo:
-                        case QuestionType.QuestionTypeEnum.CheckBox:
-                        case QuestionType.QuestionTypeEnum.Textbox:
-                        case QuestionType.QuestionTypeEnum.TextArea:
+                        case QuestionType.QuestionTypeEnum.Variable:
+                        case QuestionType.QuestionTypeEnum.Custom:
+                        case QuestionType.QuestionTypeEnum.AddressPrompt:
+                        case QuestionType.QuestionTypeEnum.Geolocation:
                             refAnswer = FindAnswerByRef(answerRef, refQuestion);
 
                             if (refAnswer == null)
@@ -699,12 +699,12 @@ namespace Cybevex.QAWizard
                             }
 
                             break;
-                        case QuestionType.QuestionTypeEnum.DatasourceList:
+                        case QuestionType.QuestionTypeEnum.Datasource:
                             // Per-row data sources return all selected rows joined. This is
                             // skipped while the question is the active repeat source, is in its
                             // default repeat, or is resolving its own per-row formula, which would
                             // otherwise recurse.
-                            if (refQuestion.QuestionModel.SelectionType == SelectionType.per_row 
+                            if (refQuestion.QuestionModel.SelectionType == SelectionType.Multiple 
                                 && wizardFragment.WizardSession.RepeatSource != refQuestion 
                                 && !((DatasourceQuestion)refQuestion).IsRepeatDefault(referenceState)
                                 && !((DatasourceQuestion)refQuestion).IsResolvingPerRowFormula)
@@ -922,7 +922,7 @@ namespace Cybevex.QAWizard
                                 value = thisExpression;
                                 break;
                             }
-                        case QuestionType.QuestionTypeEnum.Upload:
+                        case QuestionType.QuestionTypeEnum.ContentLibrary:
                             // Upload references support filename, filesize, hex and base64.
                             // Text-restricted uploads return their text value for other
                             // references.
@@ -1036,7 +1036,7 @@ namespace Cybevex.QAWizard
 
                                                 // For text-only uploads the text value is used
                                                 // whatever the format suffix.
-                                                if (((Design.ContentLibraryQuestion)refQuestion.QuestionModel).ContentTypeRestriction == ContentType.Text)
+                                                if (((Design.ContentLibraryQuestion)refQuestion.QuestionModel).ContentTypeRestriction == ContentType.UnformattedText)
                                                 {
                                                     stringResult.Append(thisQuestion.Value);
                                                     stringResult.Append("|");
@@ -1098,17 +1098,17 @@ namespace Cybevex.QAWizard
                                         break;
                                     }
                                 }
-                                if (((Design.ContentLibraryQuestion)refQuestion.QuestionModel).ContentTypeRestriction == ContentType.Text)
+                                if (((Design.ContentLibraryQuestion)refQuestion.QuestionModel).ContentTypeRestriction == ContentType.UnformattedText)
                                 {
                                     value = refQuestion.Value;
                                     break;
                                 }
                             }
                             break;
-                        case QuestionType.QuestionTypeEnum.ButtonGroup:
-                        case QuestionType.QuestionTypeEnum.DropDownList:
-                        case QuestionType.QuestionTypeEnum.MultipleChoiceMatrix:
-                        case QuestionType.QuestionTypeEnum.Slider:
+                        case QuestionType.QuestionTypeEnum.UserPrompt:
+                        case QuestionType.QuestionTypeEnum.Numeric:
+                        case QuestionType.QuestionTypeEnum.Barcode:
+                        case QuestionType.QuestionTypeEnum.RichText:
                             if (WizardFragment.IsRepeatedObject(refQuestion.LayoutRepeatParent))
                             {
                                 if (referenceState == null || (referenceState.RepeatRows.HasChildRepeatState(refQuestion.LayoutRepeatParent.RepeatRows)) | aggregation)
@@ -1146,7 +1146,7 @@ namespace Cybevex.QAWizard
 
                             value = refQuestion.Answers[0].OutputValue(formatExpression);
                             break;
-                        case QuestionType.QuestionTypeEnum.CheckBoxList:
+                        case QuestionType.QuestionTypeEnum.SimpleLogic:
                             refAnswer = FindAnswerByRef(answerRef, refQuestion);
 
                             if (refAnswer == null)
@@ -1176,7 +1176,7 @@ namespace Cybevex.QAWizard
                             }
 
                             break;
-                        case QuestionType.QuestionTypeEnum.SignaturePad:
+                        case QuestionType.QuestionTypeEnum.Ink:
                             bool exportInkHex = answerRef.EqualsIgnoreCase("hex");
                             bool exportInkBase64 = answerRef.EqualsIgnoreCase("base64");
 
@@ -1315,13 +1315,13 @@ namespace Cybevex.QAWizard
 
                 switch (refQuestion.QuestionModel.QuestionTypeID)
                 {
-                    case QuestionType.QuestionTypeEnum.YesNo:
-                    case QuestionType.QuestionTypeEnum.CheckBox:
-                    case QuestionType.QuestionTypeEnum.DropDownList:
-                    case QuestionType.QuestionTypeEnum.RadioButtonList:
-                    case QuestionType.QuestionTypeEnum.MultipleChoiceMatrix:
-                    case QuestionType.QuestionTypeEnum.Slider:
-                    case QuestionType.QuestionTypeEnum.ButtonGroup:
+                    case QuestionType.QuestionTypeEnum.Variable:
+                    case QuestionType.QuestionTypeEnum.Custom:
+                    case QuestionType.QuestionTypeEnum.Numeric:
+                    case QuestionType.QuestionTypeEnum.AutoLogic:
+                    case QuestionType.QuestionTypeEnum.Barcode:
+                    case QuestionType.QuestionTypeEnum.RichText:
+                    case QuestionType.QuestionTypeEnum.UserPrompt:
                         wizardFragment.ReferenceCallStack.Pop();
                         break;
                 }
@@ -2474,9 +2474,9 @@ namespace Cybevex.QAWizard
                                     }
 
                                     // Check the question type
-                                    if (choiceQ.QuestionModel.QuestionTypeID != QuestionType.QuestionTypeEnum.Button &&
-                                        (choiceQ.QuestionModel.QuestionTypeID != QuestionType.QuestionTypeEnum.ActionButton ||
-                                         ((Design.ButtonQuestion)choiceQ.QuestionModel).ButtonType != ButtonType.Choice))
+                                    if (choiceQ.QuestionModel.QuestionTypeID != QuestionType.QuestionTypeEnum.GroupLogic &&
+                                        (choiceQ.QuestionModel.QuestionTypeID != QuestionType.QuestionTypeEnum.Button ||
+                                         ((Design.ButtonQuestion)choiceQ.QuestionModel).ButtonType != ButtonType.Toggle))
                                     {
                                         if (wiz.Troubleshooting.HasTroubleshooting)
                                         {
@@ -2491,7 +2491,7 @@ namespace Cybevex.QAWizard
                                     // Determine display text
                                     if (String.IsNullOrEmpty(displayText))
                                     {
-                                        if (choiceQ.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Button)
+                                        if (choiceQ.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.GroupLogic)
                                         {
                                             // Read text from button answer
                                             if (choiceSplit.Length < 2)
@@ -2646,7 +2646,7 @@ namespace Cybevex.QAWizard
                                 }
                             }
                         }
-                        else if (myQuestion is DatasourceQuestion && myQuestion.QuestionModel.SelectionType == SelectionType.per_row && currentRepeater != myQuestion)
+                        else if (myQuestion is DatasourceQuestion && myQuestion.QuestionModel.SelectionType == SelectionType.Multiple && currentRepeater != myQuestion)
                         {
                             // Gets answer for a selected repeat element, following through the layout chain if near
                             // But exclude questions from routing options with repeat targets, as each row outputs its own value
@@ -2760,7 +2760,7 @@ namespace Cybevex.QAWizard
                     if (a.Result != null)
                         return a.Result.Result.ToString();
                     else
-                        return ActionResultType.ActionAlreadyProcessed.ToString();
+                        return ActionResultType.NotRun.ToString();
                 }
 
                 if (a.Result != null)
@@ -2769,7 +2769,7 @@ namespace Cybevex.QAWizard
                     {
                         // Under this compatibility level, outputs of an inactive action read as
                         // empty.
-                        if (wiz.IsCompatible(CompatibilityLevel.Version44) && !a.IsActive)
+                        if (wiz.IsCompatible(CompatibilityLevel.Version2001) && !a.IsActive)
                         {
                             return string.Empty;
                         }

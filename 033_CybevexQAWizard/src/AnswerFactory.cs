@@ -11,7 +11,7 @@ namespace Cybevex.QAWizard
         {
             switch(model.Question.QuestionTypeID)
             {
-                case Design.QuestionType.QuestionTypeEnum.Address:
+                case Design.QuestionType.QuestionTypeEnum.AddressPrompt:
                     return new AddressAnswer(model, parentQuestion);
 
                 case Design.QuestionType.QuestionTypeEnum.AutoLogic:

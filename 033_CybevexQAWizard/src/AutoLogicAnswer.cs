@@ -68,7 +68,7 @@ namespace Cybevex.QAWizard
 
                 // Under 11.5 compatibility an inactive answer always reads as unselected, before
                 // any rule is evaluated.
-                if (this.Question.WizardFragment.IsCompatible(CompatibilityLevel.Version11_5) && !IsActive) 
+                if (this.Question.WizardFragment.IsCompatible(CompatibilityLevel.Version2001) && !IsActive) 
                 {
                     return false;
                 }

@@ -50,7 +50,7 @@ namespace Cybevex.QAWizard
 
 		protected virtual object ColumnValueInternal(int? selectedIndex, string columnName, bool onlySelectedValues)
 		{
-			var compatLevel20141 = Question.WizardFragment.IsCompatible(CompatibilityLevel.Level20141);
+			var compatLevel20141 = Question.WizardFragment.IsCompatible(CompatibilityLevel.Version2014);
 			var isValueSelected = !Question.IsActive;
 
 			// Row numbers are one-based: selected index 2 returns 3, and index -1 (nothing
@@ -271,14 +271,14 @@ namespace Cybevex.QAWizard
 			{
 				// A single-row selection counts as 1 row when something is selected and 0
 				// otherwise, whatever the data holds. Errors count as 0.
-				if (onlySelectedValues && Question.QuestionModel.SelectionType == SelectionType.SingleRow && Question.SelectedIndex == -1)
+				if (onlySelectedValues && Question.QuestionModel.SelectionType == SelectionType.Single && Question.SelectedIndex == -1)
 				{
 					return 0;
 				}
 
 				var result = GetData(onlySelectedValues);
 
-				if (onlySelectedValues && Question.QuestionModel.SelectionType == SelectionType.SingleRow)
+				if (onlySelectedValues && Question.QuestionModel.SelectionType == SelectionType.Single)
 				{
 					return result.Count > 0 ? 1 : 0;
 				}

@@ -21,7 +21,7 @@ namespace Cybevex.QAWizard
         public System.Action ConditionChangedCallback { get; set; }
 
         // Initalise from Design clauses
-        public Condition(QAWizard.Design.Condition conditionModel, RepeatRow layoutRepeatParent, System.Action conditionChangedCallback)
+        public Condition(QAWizard.Design.Condition conditionModel, RepeatRow layoutRepeatParent = null, System.Action conditionChangedCallback = null)
         {
             m_ConditionModel = conditionModel;
             m_LayoutRepeatParent = layoutRepeatParent;
@@ -59,17 +59,17 @@ namespace Cybevex.QAWizard
         {
             switch (m_ConditionModel.Type)
             {
-                case ClauseType.Otherwise:
+                case ClauseType.Basic:
                     return true;
-                case ClauseType.Condition:
+                case ClauseType.Comparison:
                     // A workflow state condition returns its cached result on its own and ignores
                     // m_ReferenceIsActive, since there is no parent item that could become
                     // inactive.
-                    if (m_ConditionModel.ParentType == QAWizard.Design.ConditionParentType.Current_Workflow_State)
+                    if (m_ConditionModel.ParentType == QAWizard.Design.ConditionParentType.State)
                     {
                         return m_ConditionResult;
                     }
-                    else if (ignoreActionConditions && m_ConditionModel.ParentType == QAWizard.Design.ConditionParentType.Previous_Action)
+                    else if (ignoreActionConditions && m_ConditionModel.ParentType == QAWizard.Design.ConditionParentType.Action)
                     {
                         return true;
                     }
@@ -80,14 +80,14 @@ namespace Cybevex.QAWizard
                         // condition false whatever its value.
                         return m_ConditionResult && m_ReferenceIsActive;
                     }
-                case ClauseType.And:
+                case ClauseType.AllOf:
                     // An empty And is true and an empty Or is false, as with the usual logic
                     // identities.
                     foreach (var clause in SubClauses)
                         if (!((Condition)clause).CheckCondition(ignoreActionConditions))
                             return false;
                     return true;
-                case ClauseType.Or:
+                case ClauseType.AnyOf:
                     foreach (var clause in SubClauses)
                         if (((Condition)clause).CheckCondition(ignoreActionConditions))
                             return true;
@@ -97,7 +97,7 @@ namespace Cybevex.QAWizard
             }
         }
 
-        public void SetParents(WizardFragment wizardFragment, bool allowRealTimeParent)
+        public void SetParents(WizardFragment wizardFragment, bool allowRealTimeParent = false)
         {
             SetParents(wizardFragment, null, null, null, allowRealTimeParent);
         }
@@ -119,9 +119,9 @@ namespace Cybevex.QAWizard
         private void SetParents(WizardFragment wizardFragment, ILayoutNode node, Page stopPage, Page currentPage, bool allowRealTimeParent)
         {
             //These break premature and therefore don't require associations
-            if (m_ConditionModel.Type == ClauseType.Otherwise) return;
+            if (m_ConditionModel.Type == ClauseType.Basic) return;
 
-            if (m_ConditionModel.Type == ClauseType.And || m_ConditionModel.Type == ClauseType.Or)
+            if (m_ConditionModel.Type == ClauseType.AllOf || m_ConditionModel.Type == ClauseType.AnyOf)
             {
                 foreach (var clause in SubClauses)
                 {
@@ -132,7 +132,7 @@ namespace Cybevex.QAWizard
 
             // A missing current state is evaluated as Guid.Empty, so the comparison runs against
             // that value instead of being skipped.
-            if (m_ConditionModel.ParentType == QAWizard.Design.ConditionParentType.Current_Workflow_State)
+            if (m_ConditionModel.ParentType == QAWizard.Design.ConditionParentType.State)
             {
                 if (wizardFragment.WizardSession.Workflow.CurrentState != null)
                 {
@@ -145,7 +145,7 @@ namespace Cybevex.QAWizard
                 return;
             }
 
-            if (m_ConditionModel.ParentType == QAWizard.Design.ConditionParentType.Previous_Action)
+            if (m_ConditionModel.ParentType == QAWizard.Design.ConditionParentType.Action)
             {
                 var parentAction = wizardFragment.WizardSession.FindAction(m_ConditionModel.ParentItemGuid);
                 // If the action cannot be found, no handler is attached and the cached result
@@ -167,7 +167,7 @@ namespace Cybevex.QAWizard
                         if (m_ConditionModel.ParentAttributeGuid == Guid.Empty)
                         {
                             //Default the condition to CantProcess
-                            SetCondition(QAWizard.Design.ActionResultType.Cant_Process);
+                            SetCondition(QAWizard.Design.ActionResultType.NotRun);
                         }
                         else
                         {
@@ -200,7 +200,7 @@ namespace Cybevex.QAWizard
 
                 return;
             }
-            else if (m_ConditionModel.ParentType == ConditionParentType.Web_Service_Parameter)
+            else if (m_ConditionModel.ParentType == ConditionParentType.ProjectProperty)
             {
                 // Only the first property with a matching model Id is used and subscribed. If none
                 // matches, the condition keeps its current state.
@@ -245,7 +245,7 @@ namespace Cybevex.QAWizard
                     return;
                 }
             }
-            else if (m_ConditionModel.ParentType == ConditionParentType.Output)
+            else if (m_ConditionModel.ParentType == ConditionParentType.FragmentOutput)
             {
                 // A repeat-row scoped lookup is used only when a layout node is given; otherwise
                 // null is passed.
@@ -439,13 +439,13 @@ namespace Cybevex.QAWizard
 
                 switch (child.QuestionModel.QuestionTypeID)
                 {
-                    case QuestionType.QuestionTypeEnum.Info:
+                    case QuestionType.QuestionTypeEnum.RichText:
                     case QuestionType.QuestionTypeEnum.Label:
                         //Info questions are already live updated, so there
                         //is no need to setup a realtime parent for anything that has the
                         //info question as a parent.
                         break;
-                    case QuestionType.QuestionTypeEnum.Attachment:
+                    case QuestionType.QuestionTypeEnum.ContentLibrary:
                         //If we are in a visibility rule then the attachment parent has live updates
                         parent.IsRealtimeParentQuestion = child.QuestionModel.Visibility;
                         break;
@@ -500,13 +500,13 @@ namespace Cybevex.QAWizard
 
             switch (m_ConditionModel.Type)
             {
-                case ClauseType.Otherwise:
+                case ClauseType.Basic:
                     m_ConditionResult = true;
                     break;
-                case ClauseType.Condition:
+                case ClauseType.Comparison:
                     m_ConditionResult = GetConditionResult(value);
                     break;
-                case ClauseType.And:
+                case ClauseType.AllOf:
                     m_ConditionResult = true;
                     foreach (var clause in SubClauses)
                     {
@@ -517,7 +517,7 @@ namespace Cybevex.QAWizard
                         }
                     }
                     break;
-                case ClauseType.Or:
+                case ClauseType.AnyOf:
                     foreach (var clause in SubClauses)
                     {
                         if (((Condition)clause).CheckCondition(false))
@@ -569,7 +569,7 @@ namespace Cybevex.QAWizard
                     case ClauseComparisonType.Equals:
                         conditionResult = value.ToString().EqualsIgnoreCase(m_ConditionModel.CompareTo);
                         break;
-                    case ClauseComparisonType.NotEquals:
+                    case ClauseComparisonType.IsNotEqual:
                         conditionResult = value.ToString().NotEqualsIgnoreCase(m_ConditionModel.CompareTo);
                         break;
                     case ClauseComparisonType.Contains:
@@ -590,10 +590,10 @@ namespace Cybevex.QAWizard
                                 case ClauseComparisonType.LessThan:
                                     conditionResult = Convert.ToDateTime(value) < Convert.ToDateTime(m_ConditionModel.CompareTo, CultureInfo.InvariantCulture);
                                     break;
-                                case ClauseComparisonType.EqualOrGreaterThan:
+                                case ClauseComparisonType.GreaterThanOrEquals:
                                     conditionResult = Convert.ToDateTime(value) >= Convert.ToDateTime(m_ConditionModel.CompareTo, CultureInfo.InvariantCulture);
                                     break;
-                                case ClauseComparisonType.EqualOrLessThan:
+                                case ClauseComparisonType.LessThanOrEquals:
                                     conditionResult = Convert.ToDateTime(value) <= Convert.ToDateTime(m_ConditionModel.CompareTo, CultureInfo.InvariantCulture);
                                     break;
                             }
@@ -608,24 +608,24 @@ namespace Cybevex.QAWizard
                                 case ClauseComparisonType.LessThan:
                                     conditionResult = Convert.ToDecimal(value) < Convert.ToDecimal(m_ConditionModel.CompareTo, CultureInfo.InvariantCulture);
                                     break;
-                                case ClauseComparisonType.EqualOrGreaterThan:
+                                case ClauseComparisonType.GreaterThanOrEquals:
                                     conditionResult = Convert.ToDecimal(value) >= Convert.ToDecimal(m_ConditionModel.CompareTo, CultureInfo.InvariantCulture);
                                     break;
-                                case ClauseComparisonType.EqualOrLessThan:
+                                case ClauseComparisonType.LessThanOrEquals:
                                     conditionResult = Convert.ToDecimal(value) <= Convert.ToDecimal(m_ConditionModel.CompareTo, CultureInfo.InvariantCulture);
                                     break;
                             }
                         }
                         break;
-                    case ClauseComparisonType.IsChecked:
-                    case ClauseComparisonType.IsNotChecked:
+                    case ClauseComparisonType.Is:
+                    case ClauseComparisonType.IsNot:
                         // An action result is matched against CompareTo as an exact,
                         // case-sensitive string, and IsNotChecked inverts that match. The
                         // truthiness rules below do not apply here.
-                        if (m_ConditionModel.ParentType == ConditionParentType.Previous_Action)
+                        if (m_ConditionModel.ParentType == ConditionParentType.Action)
                         {
                             conditionResult = value.ToString() == m_ConditionModel.CompareTo;
-                            if (m_ConditionModel.ComparisonType == ClauseComparisonType.IsNotChecked)
+                            if (m_ConditionModel.ComparisonType == ClauseComparisonType.IsNot)
                             {
                                 conditionResult = !conditionResult;
                             }
@@ -657,9 +657,9 @@ namespace Cybevex.QAWizard
                         // "True", and for IsChecked with "False". For example, IsNotChecked
                         // against "True" with value "yes" gives false. These CompareTo strings are
                         // compared case-sensitively.
-                        if ((m_ConditionModel.ComparisonType == ClauseComparisonType.IsNotChecked && m_ConditionModel.CompareTo == "Selected")
-                            || (m_ConditionModel.ComparisonType == ClauseComparisonType.IsNotChecked && m_ConditionModel.CompareTo == "True")
-                            || (m_ConditionModel.ComparisonType == ClauseComparisonType.IsChecked && m_ConditionModel.CompareTo == "False"))
+                        if ((m_ConditionModel.ComparisonType == ClauseComparisonType.IsNot && m_ConditionModel.CompareTo == "Selected")
+                            || (m_ConditionModel.ComparisonType == ClauseComparisonType.IsNot && m_ConditionModel.CompareTo == "True")
+                            || (m_ConditionModel.ComparisonType == ClauseComparisonType.Is && m_ConditionModel.CompareTo == "False"))
                         {
                             conditionResult = !conditionResult;
                         }
@@ -704,7 +704,7 @@ namespace Cybevex.QAWizard
         //Update from parent input value
         private void ParentValueChanged(object sender, ValueChangedEventArgs e)
         {
-            if (m_InputOutput != null && (m_ConditionModel.ParentType == ConditionParentType.Input || m_ConditionModel.ParentType == ConditionParentType.Output))
+            if (m_InputOutput != null && (m_ConditionModel.ParentType == ConditionParentType.Input || m_ConditionModel.ParentType == ConditionParentType.FragmentOutput))
             {
                 UpdateConditionResult(AnswerExpressionBuilder.RoutingOptionValue(m_InputOutput, e.WizardFragment, m_LayoutRepeatParent, null, null, null, null, null, null, null, null, null));
             }
@@ -781,9 +781,9 @@ namespace Cybevex.QAWizard
         /// </summary>
         public void SetCallbackRecursive(System.Action callback)
         {
-            if (m_ConditionModel.Type == ClauseType.Otherwise) return;
+            if (m_ConditionModel.Type == ClauseType.Basic) return;
 
-            if (m_ConditionModel.Type == ClauseType.And || m_ConditionModel.Type == ClauseType.Or)
+            if (m_ConditionModel.Type == ClauseType.AllOf || m_ConditionModel.Type == ClauseType.AnyOf)
             {
                 foreach (var clause in SubClauses)
                 {

@@ -41,7 +41,7 @@ namespace Cybevex.QAWizard
             {
                 // Under 2014 compatibility, an inactive question reports no answer. The other
                 // getters apply the same gate.
-                if (WizardFragment.IsCompatible(CompatibilityLevel.Level2014) && !IsActive)
+                if (WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !IsActive)
                     return string.Empty;
 
                 if (ContentItemGuid != Guid.Empty)
@@ -60,7 +60,7 @@ namespace Cybevex.QAWizard
                 // stored name is the evaluated name plus the extension of the given name. This
                 // path returns before the change check, so no change event is raised.
                 if ((((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == Cybevex.Model.ContentType.Image) ||
-                    (((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == Cybevex.Model.ContentType.Document))
+                    (((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == Cybevex.Model.ContentType.DocumentFragment))
                 {
                     if (value != null)
                     {
@@ -90,7 +90,7 @@ namespace Cybevex.QAWizard
         {
             get
             {
-                if (WizardFragment.IsCompatible(CompatibilityLevel.Level2014) && !IsActive)
+                if (WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !IsActive)
                     return null;
 
                 // In-memory data, either text or bytes, is returned before any stored asset.
@@ -156,7 +156,7 @@ namespace Cybevex.QAWizard
         {
             get
             {
-                if (WizardFragment.IsCompatible(CompatibilityLevel.Level2014) && !IsActive)
+                if (WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !IsActive)
                     return null;
 
                 if (m_ContentData != null)
@@ -233,7 +233,7 @@ namespace Cybevex.QAWizard
         {
             get
             {
-                if (WizardFragment.IsCompatible(CompatibilityLevel.Level2014) && !IsActive)
+                if (WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !IsActive)
                     return false;
                 return m_AddToContentLibrary;
             }
@@ -248,7 +248,7 @@ namespace Cybevex.QAWizard
         {
             get
             {
-                if (WizardFragment.IsCompatible(CompatibilityLevel.Level2014) && !IsActive)
+                if (WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !IsActive)
                     return string.Empty;
                     
                 return m_NewContentName;
@@ -264,7 +264,7 @@ namespace Cybevex.QAWizard
         {
             get
             {
-                if (WizardFragment.IsCompatible(CompatibilityLevel.Level2014) && !IsActive)
+                if (WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !IsActive)
                     return Guid.Empty;
                 return m_ContentItemGuid;
             }
@@ -298,16 +298,16 @@ namespace Cybevex.QAWizard
                 var isInvalid = false;
                 switch (QuestionModel.DisplayType)
                 {
-                    case QuestionDisplayType.ComboBox:
+                    case QuestionDisplayType.Search:
                         if (ContentItemGuid == Guid.Empty)
                             isInvalid = true;
                         break;
-                    case QuestionDisplayType.FileAttachment:
+                    case QuestionDisplayType.Upload:
                         // This checks for null only, so an empty file name counts as answered.
                         if (UploadedFileName == null)
                             isInvalid = true;
                         break;
-                    case QuestionDisplayType.TextBoxAndFile:
+                    case QuestionDisplayType.UploadOrSearch:
                         if (ContentItemGuid == Guid.Empty && UploadedFileName == null)
                             isInvalid = true;
                         break;
@@ -342,7 +342,7 @@ namespace Cybevex.QAWizard
 
             // Validation rules apply only to editable text content that has a non-empty value.
             if (QuestionModel.HasValidationRules &&
-                ((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == Cybevex.Model.ContentType.Text &&
+                ((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == Cybevex.Model.ContentType.UnformattedText &&
                 ((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).AllowEdit &&
                 !string.IsNullOrEmpty(Convert.ToString(Value)))
             {
@@ -367,7 +367,7 @@ namespace Cybevex.QAWizard
         protected override void SerializeDataInternal(AnswerFileFormat format, bool inProgress, bool includeDefaults, XDocument xmlDom, XElement labelsNode, Dictionary<Guid, string> providedData, XElement questionNode, ref bool forceQuestion)
         {
             // A plain text box with an unknown restriction writes no CustomData at all.
-            if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction != Cybevex.Model.ContentType.Unknown ||
+            if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction != Cybevex.Model.ContentType.None ||
                 QuestionModel.DisplayType != QuestionDisplayType.TextBox)
             {
                 XElement xmlData;
@@ -438,7 +438,7 @@ namespace Cybevex.QAWizard
                     // restriction, so a cleared editable text survives a round trip.
                     if (val != "" || 
                         (QuestionModel.DisplayType == QuestionDisplayType.TextBox &&
-                        ((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == Cybevex.Model.ContentType.Text &&
+                        ((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == Cybevex.Model.ContentType.UnformattedText &&
                         ((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).AllowEdit))
                     {
                         xmlData.Add(new XAttribute("ContentValue", val));
@@ -559,8 +559,8 @@ namespace Cybevex.QAWizard
                     bool isContentItem = false;
                     switch (QuestionModel.DisplayType)
                     {
-                        case QuestionDisplayType.ComboBox:
-                        case QuestionDisplayType.TextBoxAndFile:
+                        case QuestionDisplayType.Search:
+                        case QuestionDisplayType.UploadOrSearch:
                             Guid contentGuid;
                             if (Guid.TryParse(attr.Value, out contentGuid))
                             {
@@ -587,12 +587,12 @@ namespace Cybevex.QAWizard
             switch (QuestionModel.DisplayType)
             {
                 case QuestionDisplayType.TextBox:
-                case QuestionDisplayType.ComboBox:
+                case QuestionDisplayType.Search:
                     if (!string.IsNullOrEmpty(contentNode.Value))
                         Value = contentNode.Value;
                     return;
 
-                case QuestionDisplayType.TextBoxAndFile:
+                case QuestionDisplayType.UploadOrSearch:
                     //Only use when there is no file data
                     if (UploadedFileName == null && ContentItemGuid == Guid.Empty)
                     {
@@ -614,7 +614,7 @@ namespace Cybevex.QAWizard
             // FormatException.
             if (string.IsNullOrEmpty(ContentAssetId) && !string.IsNullOrEmpty(contentNode.Value))
             {
-                if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == ContentType.Text)
+                if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == ContentType.UnformattedText)
                     ContentData = contentNode.Value;
                 else
                     ContentData = Convert.FromBase64String(contentNode.Value);
@@ -690,7 +690,7 @@ namespace Cybevex.QAWizard
         /// </summary>
         public string GetContentText()
         {
-            if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == ContentType.Text)
+            if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)QuestionModel).ContentTypeRestriction == ContentType.UnformattedText)
             {
                 if (!HasContentData())
                 {

@@ -58,7 +58,7 @@ namespace Cybevex.QAWizard
         public override object OutputValue(bool formatOutput)
         {
             // Under 11.5 compatibility an inactive answer outputs null.
-            if (this.Question.WizardFragment.IsCompatible(CompatibilityLevel.Version11_5) && !IsActive)
+            if (this.Question.WizardFragment.IsCompatible(CompatibilityLevel.Version2001) && !IsActive)
             {
                 return null;
             }

@@ -100,7 +100,7 @@ namespace Cybevex.QAWizard
             }
             catch (Exception ex)
             {
-                WizardFragment.WizardSession.AddMessage(new Message("Custom Question Error (" + QuestionModel.Text + "): " + ex.Message, MessageLevel.Detailed));
+                WizardFragment.WizardSession.AddMessage(new Message("Custom Question Error (" + QuestionModel.Text + "): " + ex.Message, MessageLevel.Info));
             }
 
             return true;

@@ -43,7 +43,7 @@ namespace Cybevex.QAWizard
 
 		public void AddMessage(string message, string name)
 		{
-			Messages.Add(new Message(message, MessageLevel.Standard, name));
+			Messages.Add(new Message(message, MessageLevel.Info, name));
 		}
 
 		public void AddMessage(Message message)

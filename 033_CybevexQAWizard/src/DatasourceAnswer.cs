@@ -43,7 +43,7 @@ namespace Cybevex.QAWizard
                 {
                     // With the DbNull convert type, a missing value stays null instead of becoming
                     // an empty string, and the value is neither converted nor formatted.
-                    if (((Design.DatasourceAnswer)AnswerModel).DataConvertType == Design.DataConvertType.DbNull)
+                    if (((Design.DatasourceAnswer)AnswerModel).DataConvertType == Design.DataConvertType.Image)
                     {
                         if (bypassData)
                             return null;
@@ -191,7 +191,7 @@ namespace Cybevex.QAWizard
                 {
                     // The DbNull convert type returns the raw value, even when a format string is
                     // set.
-                    if (dsAnswer.DataConvertType == Design.DataConvertType.DbNull)
+                    if (dsAnswer.DataConvertType == Design.DataConvertType.Image)
                     {
                         return outputData;
                     }
@@ -256,7 +256,7 @@ namespace Cybevex.QAWizard
             try
             {
                 Design.DatasourceAnswer dsAnswer = (Design.DatasourceAnswer)AnswerModel;
-                if (dsAnswer.DataConvertType == Design.DataConvertType.None || dsAnswer.DataConvertType == Design.DataConvertType.DbNull)
+                if (dsAnswer.DataConvertType == Design.DataConvertType.None || dsAnswer.DataConvertType == Design.DataConvertType.Image)
                 {
                     return data;
                 }
@@ -297,8 +297,8 @@ namespace Cybevex.QAWizard
                         {
                             return dataString;
                         }
-                    case Design.DataConvertType.Number2DP:
-                    case Design.DataConvertType.String:
+                    case Design.DataConvertType.Text:
+                    case Design.DataConvertType.Html:
                         return dataString;
                 }
             }

@@ -276,7 +276,7 @@ namespace Cybevex.QAWizard
                         this.EvaluatedIndex = newIndex;
                     }
 
-                    if (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Match)
+                    if (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Value)
                     {
                         SelectedIndex = newIndex;
 
@@ -343,12 +343,12 @@ namespace Cybevex.QAWizard
 
                     if (!IsSelectionMade)
                     {
-                        if (this.QuestionModel.DisplayType == Model.QuestionDisplayType.DropDownList
-                            || this.QuestionModel.DisplayType == Model.QuestionDisplayType.Autocomplete)
+                        if (this.QuestionModel.DisplayType == Model.QuestionDisplayType.Dropdown
+                            || this.QuestionModel.DisplayType == Model.QuestionDisplayType.AutoComplete)
                         {
                             LastValidationMessage = Resources.Strings.SelectAnOption;
                         }
-                        else if (this.QuestionModel.DisplayType == Model.QuestionDisplayType.Lookup)
+                        else if (this.QuestionModel.DisplayType == Model.QuestionDisplayType.Search)
                         {
                             LastValidationMessage = Resources.Strings.SearchAndSelectAnOption;
                         }
@@ -542,7 +542,7 @@ namespace Cybevex.QAWizard
             {
                 return false;
             }
-            if (questionFilter.FilterModel.Type == Model.ClauseType.AND || questionFilter.FilterModel.Type == Model.ClauseType.OR)
+            if (questionFilter.FilterModel.Type == Model.ClauseType.AllOf || questionFilter.FilterModel.Type == Model.ClauseType.AnyOf)
             {
                 foreach (Filter subFilter in questionFilter.SubClauses)
                 {
@@ -552,7 +552,7 @@ namespace Cybevex.QAWizard
                     }
                 }
             }
-            else if (questionFilter.FilterModel.Type == Model.ClauseType.Criteria)
+            else if (questionFilter.FilterModel.Type == Model.ClauseType.Comparison)
             {
                 if (!questionFilter.FilterModel.IsAggregate 
                     && questionFilter.FilterModel.ParentItemGuid == parentQuestionGuid)
@@ -1052,14 +1052,14 @@ namespace Cybevex.QAWizard
 
         private void CheckDataParentRecursive(Filter currentfilter)
         {
-            if (currentfilter.FilterModel.Type == Model.ClauseType.AND || currentfilter.FilterModel.Type == Model.ClauseType.OR)
+            if (currentfilter.FilterModel.Type == Model.ClauseType.AllOf || currentfilter.FilterModel.Type == Model.ClauseType.AnyOf)
             {
                 foreach (Filter subFilter in currentfilter.SubClauses)
                 {
                     CheckDataParentRecursive(subFilter);
                 }
             }
-            else if (currentfilter.FilterModel.Type == Model.ClauseType.Criteria)
+            else if (currentfilter.FilterModel.Type == Model.ClauseType.Comparison)
             {
                 // Any failure while resolving a parent value is swallowed and leaves the filter
                 // value unchanged.
@@ -1073,7 +1073,7 @@ namespace Cybevex.QAWizard
                             currentfilter.Value = this.WizardFragment.InputValue(masterGuid, LayoutRepeatParent);
                         }
                     }
-                    else if (currentfilter.FilterModel.ParentType == Design.FilterParentType.Question && currentfilter.FilterModel.ParentItemGuid != System.Guid.Empty)
+                    else if (currentfilter.FilterModel.ParentType == Design.FilterParentType.Reference && currentfilter.FilterModel.ParentItemGuid != System.Guid.Empty)
                     {
                         var parentQn = WizardFragment.FindQuestion(currentfilter.FilterModel.ParentItemGuid, LayoutRepeatParent);
                         // When the parent sits in a different repeated row set, its value from
@@ -1158,26 +1158,26 @@ namespace Cybevex.QAWizard
                         return tempValue.ToString();
                     }
                     return null;
-                case Design.QuestionType.QuestionTypeEnum.CalculatedIndex:
-                case Design.QuestionType.QuestionTypeEnum.Intelliscript:
-                case Design.QuestionType.QuestionTypeEnum.Tabular:
+                case Design.QuestionType.QuestionTypeEnum.UserPrompt:
+                case Design.QuestionType.QuestionTypeEnum.Numeric:
+                case Design.QuestionType.QuestionTypeEnum.Barcode:
                     tempValue = parentQn.Value;
                     if (tempValue == null)
                     {
                         return null;
                     }
                     return tempValue.ToString();
-                case Design.QuestionType.QuestionTypeEnum.Calculator:
-                case Design.QuestionType.QuestionTypeEnum.DimensionCalculator:
-                case Design.QuestionType.QuestionTypeEnum.TextBox:
-                case Design.QuestionType.QuestionTypeEnum.Text:
+                case Design.QuestionType.QuestionTypeEnum.AddressPrompt:
+                case Design.QuestionType.QuestionTypeEnum.Variable:
+                case Design.QuestionType.QuestionTypeEnum.Custom:
+                case Design.QuestionType.QuestionTypeEnum.Geolocation:
                     tempValue = parentQn.Answers.FindAnswer(currentFilter.FilterModel.ParentAttributeGuid).OutputValue(false);
                     if (tempValue == null)
                     {
                         return null;
                     }
                     return tempValue.ToString();
-                case Design.QuestionType.QuestionTypeEnum.CheckBox:
+                case Design.QuestionType.QuestionTypeEnum.GroupLogic:
                     if (currentFilter.FilterModel.ParentAttributeGuid != System.Guid.Empty)
                     {
                         tempValue = ((Design.GroupLogicAnswer)parentQn.Answers.FindAnswer(currentFilter.FilterModel.ParentAttributeGuid).AnswerModel).TagValue;
@@ -1242,7 +1242,7 @@ namespace Cybevex.QAWizard
             {
                 combinedFilters = new Model.DataFilter 
                 { 
-                    DataFilterType = Model.ClauseType.AND
+                    DataFilterType = Model.ClauseType.AllOf
                 };
 
                 if (Filters != null)
@@ -1257,7 +1257,7 @@ namespace Cybevex.QAWizard
                     {
                         combinedFilters.SubFilters.Add(new Model.DataFilter 
                         {
-                            DataFilterType = Model.ClauseType.Criteria,
+                            DataFilterType = Model.ClauseType.Comparison,
                             CompareType = Cybevex.Model.ComparisonType.Equals,
                             FieldName = f.FieldName,
                             FieldValue = f.Value,
@@ -1279,14 +1279,14 @@ namespace Cybevex.QAWizard
                 return;
             }
 
-            if (combinedFilters.DataFilterType == Model.ClauseType.AND || combinedFilters.DataFilterType == Model.ClauseType.OR)
+            if (combinedFilters.DataFilterType == Model.ClauseType.AllOf || combinedFilters.DataFilterType == Model.ClauseType.AnyOf)
             {
                 foreach (Model.DataFilter subFilter in combinedFilters.SubFilters)
                 {
                     GetCriteriaRecursive(subFilter, cacheKey, filterDescription);
                 }
             }
-            else if(combinedFilters.DataFilterType == Model.ClauseType.Criteria)
+            else if(combinedFilters.DataFilterType == Model.ClauseType.Comparison)
             {
                 cacheKey.Add(combinedFilters.FieldValue);
                     
@@ -1329,7 +1329,7 @@ namespace Cybevex.QAWizard
                 // other display types counts as answered, meaning all rows.
                 if ((this.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Single && SelectedIndex == -1)
                  || (this.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Multiple && SelectedIndices.Count == 1 && SelectedIndices[0] == "None")
-                 || (this.QuestionModel.DisplayType == Cybevex.Model.QuestionDisplayType.DropDownList && QuestionModel.SelectionType == Model.SelectionType.Multiple && SelectedIndices.Count == 0))
+                 || (this.QuestionModel.DisplayType == Cybevex.Model.QuestionDisplayType.Dropdown && QuestionModel.SelectionType == Model.SelectionType.Multiple && SelectedIndices.Count == 0))
                 {
                     return false;
                 }
@@ -1446,7 +1446,7 @@ namespace Cybevex.QAWizard
         {
             List<object> results = new List<object>();
             // From compatibility level 3.11.0, an inactive question yields no values.
-            if (this.WizardFragment.IsCompatible(Design.CompatibilityLevel.Version3_11_0))
+            if (this.WizardFragment.IsCompatible(Design.CompatibilityLevel.Version2001))
             {
                 if (!this.IsActive)
                 {
@@ -1521,7 +1521,7 @@ namespace Cybevex.QAWizard
         /// <returns>Value of Answer</returns>
         public object OutputValue(Int32 index, String fieldName, bool onlySelectedValues)
         {
-            if (this.WizardFragment.IsCompatible(Design.CompatibilityLevel.Version3_11_0))
+            if (this.WizardFragment.IsCompatible(Design.CompatibilityLevel.Version2001))
             {
                 if (!this.IsActive)
                 {
@@ -1787,12 +1787,12 @@ namespace Cybevex.QAWizard
                 {
                     if (DatasourceQuestionModel.SelectionType == Model.SelectionType.Single)
                     {
-                        if ((DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Blank ||
+                        if ((DatasourceQuestionModel.DefaultType == Model.DefaultValueType.None ||
                              String.IsNullOrEmpty(QuestionModel.DefaultValue) ||
                              QuestionModel.DefaultValue == "None") &&
                             ((QuestionModel.Visibility && SelectedIndex != -1) || (!QuestionModel.Visibility && SelectedIndex != 0)) ||
                             (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Index && SelectedIndex != Convert.ToInt32(this.QuestionModel.DefaultValue) - 1) ||
-                            (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Match && QuestionModel.DefaultValue != DataSource.ColumnValue(DatasourceQuestionModel.ValueField).ToString()))
+                            (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Value && QuestionModel.DefaultValue != DataSource.ColumnValue(DatasourceQuestionModel.ValueField).ToString()))
                         {
                             if (SelectedIndex == -1)
                             {
@@ -1816,11 +1816,11 @@ namespace Cybevex.QAWizard
                             {
                                 newValues = new List<object>(1) { "None" };
                             }
-                            else if (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Blank
+                            else if (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.None
                                  || String.IsNullOrEmpty(QuestionModel.DefaultValue)
                                  || QuestionModel.DefaultValue == "None"
                                  || (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Index && Convert.ToInt32(SelectedIndices[0]) != Convert.ToInt32(this.QuestionModel.DefaultValue) - 1)
-                                 || (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Match 
+                                 || (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Value 
                                        && DataSource.GetIndexByValue(this.QuestionModel.DefaultValue).ToString() != SelectedIndices[0]))
                             {
                                 newValues = OutputValues(DatasourceQuestionModel.ValueField, true);
@@ -2134,7 +2134,7 @@ namespace Cybevex.QAWizard
                 case Cybevex.Model.ComparisonType.Contains:
                     return Resources.Strings.Contains;
 
-                case Cybevex.Model.ComparisonType.DoesntContain:
+                case Cybevex.Model.ComparisonType.NotContain:
                     return Resources.Strings.DoesntContain;
 
                 case Cybevex.Model.ComparisonType.EndsWith:
@@ -2142,15 +2142,15 @@ namespace Cybevex.QAWizard
 
                 case Cybevex.Model.ComparisonType.Equals:
                     return "=";
-                case Cybevex.Model.ComparisonType.Greater:
+                case Cybevex.Model.ComparisonType.GreaterThan:
                     return ">";
-                case Cybevex.Model.ComparisonType.GreaterEqual:
+                case Cybevex.Model.ComparisonType.GreaterThanOrEquals:
                     return ">=";
-                case Cybevex.Model.ComparisonType.Lesser:
+                case Cybevex.Model.ComparisonType.LessThan:
                     return "<";
-                case Cybevex.Model.ComparisonType.LesserEqual:
+                case Cybevex.Model.ComparisonType.LessThanOrEquals:
                     return "<=";
-                case Cybevex.Model.ComparisonType.NotEqual:
+                case Cybevex.Model.ComparisonType.NotEqualTo:
                     return "<>";
 
                 default:

@@ -71,9 +71,9 @@ namespace Cybevex.QAWizard
             {
                 try
                 {
-                    if (this.Question.QuestionModel.DisplayType == QuestionDisplayType.MutexOptional
+                    if (this.Question.QuestionModel.DisplayType == QuestionDisplayType.MultiChoice
                         ||
-                        this.Question.QuestionModel.DisplayType == QuestionDisplayType.MultiOptional)
+                        this.Question.QuestionModel.DisplayType == QuestionDisplayType.MultiSelect)
                     {
                         // The default is recalculated unless the user has set a value that differs
                         // from the last calculated default. For example, if the default is true
@@ -167,8 +167,8 @@ namespace Cybevex.QAWizard
         internal override void ResetSelectedIfNecessary(bool newActiveState)
         {
             // Only mandatory group types are reset when the active state changes.
-            if (this.GroupLogicQuestion.QuestionModel.DisplayType == QuestionDisplayType.MutexMandatory ||
-                this.GroupLogicQuestion.QuestionModel.DisplayType == QuestionDisplayType.MultiMandatory)
+            if (this.GroupLogicQuestion.QuestionModel.DisplayType == QuestionDisplayType.MultiChoice ||
+                this.GroupLogicQuestion.QuestionModel.DisplayType == QuestionDisplayType.MultiSelect)
             {
 
                 // Applies only when the question's default is the all-zero GUID string and no
@@ -222,8 +222,8 @@ namespace Cybevex.QAWizard
             {
                 return "1";
             }
-            else if (AnswerModel.Question.DisplayType == QuestionDisplayType.MutexOptional ||
-                     this.Question.QuestionModel.DisplayType == QuestionDisplayType.MultiOptional)
+            else if (AnswerModel.Question.DisplayType == QuestionDisplayType.MultiChoice ||
+                     this.Question.QuestionModel.DisplayType == QuestionDisplayType.MultiSelect)
             {
                 return "0";
             }

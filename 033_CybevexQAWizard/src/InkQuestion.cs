@@ -129,7 +129,7 @@ namespace Cybevex.QAWizard
             get
             {
                 //Gets blank background in base64 format from the source specified
-                if (InkQuestionModel.BackgroundSource == BackgroundSource.Answer)
+                if (InkQuestionModel.BackgroundSource == BackgroundSource.QuestionReference)
                 {
                     //get control providing the answer
                     Question question = WizardFragment.FindQuestion(InkQuestionModel.BackgroundQRQuestionGuid, LayoutRepeatParent);
@@ -158,7 +158,7 @@ namespace Cybevex.QAWizard
                                     rawBackground = (byte[])clQuestion.ContentData;
                                 }
                                 break;
-                            case QuestionType.QuestionTypeEnum.QRInterface:
+                            case QuestionType.QuestionTypeEnum.Barcode:
                                 object imageData = null;
 
                                 // Clears a previous bad-image message so a corrected answer is

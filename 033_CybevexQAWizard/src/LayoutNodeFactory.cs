@@ -28,7 +28,7 @@ namespace Cybevex.QAWizard
                 // plain Question. Every runtime node takes the same four constructor arguments.
                 switch ((QuestionType.QuestionTypeEnum)questionModel.QuestionTypeID)
                 {
-                    case QuestionType.QuestionTypeEnum.Address:
+                    case QuestionType.QuestionTypeEnum.AddressPrompt:
                         return new AddressQuestion(questionModel, wizardFragment, layoutRepeatParent, layoutParent);
                     case QuestionType.QuestionTypeEnum.AutoLogic:
                         return new AutoLogicQuestion(questionModel, wizardFragment, layoutRepeatParent, layoutParent);
@@ -54,7 +54,7 @@ namespace Cybevex.QAWizard
                         return new RichTextQuestion(questionModel, wizardFragment, layoutRepeatParent, layoutParent);
                     case QuestionType.QuestionTypeEnum.Ink:
                         return new InkQuestion(questionModel, wizardFragment, layoutRepeatParent, layoutParent);
-                    case QuestionType.QuestionTypeEnum.Validation:
+                    case QuestionType.QuestionTypeEnum.Validator:
                         return new ValidationQuestion(questionModel, wizardFragment, layoutRepeatParent, layoutParent);
                     case QuestionType.QuestionTypeEnum.Custom:
                         return new CustomQuestion(questionModel, wizardFragment, layoutRepeatParent, layoutParent);

@@ -111,7 +111,7 @@ namespace Cybevex.QAWizard
                 // Column and grid layouts allow several selections, so each answer follows its own
                 // IsDefaultSelected flag. Other layouts select at most the one answer whose Guid
                 // matches DefaultValue.
-                if (QuestionModel.DisplayType == QuestionDisplayType.Column || QuestionModel.DisplayType == QuestionDisplayType.Grid)
+                if (QuestionModel.DisplayType == QuestionDisplayType.MultiSelect || QuestionModel.DisplayType == QuestionDisplayType.MultiSelectToggleButton)
                 {
                     foreach (var answer in Answers)
                     {
@@ -250,8 +250,8 @@ namespace Cybevex.QAWizard
             // Load mode is switched off so ResetValue inside this method can act, and switched
             // back on at the end. An exception in between would leave it off.
             WizardFragment.WizardSession.AnswerFileLoadMode = false;
-            if (QuestionModel.DisplayType == QuestionDisplayType.Column 
-                || QuestionModel.DisplayType == QuestionDisplayType.Grid)
+            if (QuestionModel.DisplayType == QuestionDisplayType.MultiSelect 
+                || QuestionModel.DisplayType == QuestionDisplayType.MultiSelectToggleButton)
             {
                 // Multi-select layouts fall back to defaults only for a partial answer file
                 // without a stored value; an empty selection from a full file is kept as the
@@ -350,10 +350,10 @@ namespace Cybevex.QAWizard
             get
             {
                 Cybevex.QAWizard.Design.GroupLogicQuestion model = (Cybevex.QAWizard.Design.GroupLogicQuestion)QuestionModel;
-                if (model.DisplayType == QuestionDisplayType.DisplayAll
-                    || model.DisplayType == QuestionDisplayType.DropDown
-                    || model.DisplayType == QuestionDisplayType.ButtonList
-                    || model.DisplayType == QuestionDisplayType.ImageList)
+                if (model.DisplayType == QuestionDisplayType.List
+                    || model.DisplayType == QuestionDisplayType.Dropdown
+                    || model.DisplayType == QuestionDisplayType.TileButton
+                    || model.DisplayType == QuestionDisplayType.MultiChoiceToggleButton)
                 {
                     //We shouldn't allow removal of any unit from these list types
                     if (QuestionModel.DefaultValue != Guid.Empty.ToString())

@@ -109,7 +109,7 @@ namespace Cybevex.QAWizard
                 else
                 {
                     //Write to log if issue with conversion to number
-                    WizardFragment.WizardSession.AddMessage(new Message(string.Concat("Wizard to Answer File: Error converting ", objValue, " to a number for question ", ID), MessageLevel.Detailed, "ValidationMessage"));
+                    WizardFragment.WizardSession.AddMessage(new Message(string.Concat("Wizard to Answer File: Error converting ", objValue, " to a number for question ", ID), MessageLevel.Info, "ValidationMessage"));
                     retValue = "";
                 }
             }

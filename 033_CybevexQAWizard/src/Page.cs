@@ -61,7 +61,7 @@ namespace Cybevex.QAWizard
                 // Under the 2014 compatibility level an inactive page exposes an empty row set, so
                 // RepeatSourceForEach over it runs zero times; otherwise all rows are returned
                 // whether active or not.
-                if (WizardFragment.IsCompatible(CompatibilityLevel.Compatibility2014) && !IsActive)
+                if (WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !IsActive)
                 {
                     return new RepeatRows(this);
                 }
@@ -1937,7 +1937,7 @@ namespace Cybevex.QAWizard
             // becomes fatal.
             Message m = new Message(message + " (" + NameFormatted + ")", MessageLevel.Error, "ValidationMessage");
             if (WizardFragment.WizardSession.WizardModel.EnforceValidation)
-                m.Severity = MessageLevel.FatalError;
+                m.Severity = MessageLevel.Error;
             return m;
         }
 

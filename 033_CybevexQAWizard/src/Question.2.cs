@@ -294,7 +294,7 @@ namespace Cybevex.QAWizard
                 // below is skipped for empty answers. A DateTime answer is accepted as is. The
                 // only string accepted is "today", resolved in the session's local timezone. Any
                 // other non-empty string is reported as an invalid date.
-                if (UserPromptQuestionModel.ValidationType == ValidationType.Date)
+                if (UserPromptQuestionModel.ValidationType == ValidationType.DateType)
                 {
                     //Check the answer is a valid date
                     var val = new DateTime(DateTime.MaxValue.Ticks);
@@ -319,8 +319,8 @@ namespace Cybevex.QAWizard
                         isValid = CheckValidWeekDay(val);
                     }
                 }
-                else if (UserPromptQuestionModel.ValidationType == ValidationType.Integer ||
-                    UserPromptQuestionModel.ValidationType == ValidationType.Money)
+                else if (UserPromptQuestionModel.ValidationType == ValidationType.Numeric ||
+                    UserPromptQuestionModel.ValidationType == ValidationType.Currency)
                 {
                     //Check value is a number
                     if (!Functions.IsNumeric(value) && !string.IsNullOrEmpty(value as string))
@@ -370,7 +370,7 @@ namespace Cybevex.QAWizard
                 if (UserPromptQuestionModel.ValidationType == ValidationType.Text |
                     UserPromptQuestionModel.ValidationType == ValidationType.Email |
                     UserPromptQuestionModel.ValidationType == ValidationType.Password |
-                    UserPromptQuestionModel.ValidationType == ValidationType.MultilineText)
+                    UserPromptQuestionModel.ValidationType == ValidationType.PhoneNumber)
                 {
                     if (UserPromptQuestionModel.MaxLength > 0 && 
                         (messageText = value as string) != null && messageText.Length > UserPromptQuestionModel.MaxLength)
@@ -427,7 +427,7 @@ namespace Cybevex.QAWizard
             {
                 switch (UserPromptQuestionModel.ValidationType)
                 {
-                    case ValidationType.Date:
+                    case ValidationType.DateType:
                         var ticksAns = DateTime.MinValue;
                         if (value is DateTime)
                         {
@@ -450,8 +450,8 @@ namespace Cybevex.QAWizard
                             retVal = ticksAns.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
                         }
                         break;
-                    case ValidationType.Integer:
-                    case ValidationType.Money:
+                    case ValidationType.Numeric:
+                    case ValidationType.Currency:
                         decimal numAns;
                         if (decimal.TryParse(value.ToString(), out numAns))
                         {

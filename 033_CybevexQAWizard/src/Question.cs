@@ -260,7 +260,7 @@ namespace Cybevex.QAWizard {
                 m_ActiveChanged(this, e);
 
             //Quick fix for question active all the time.
-            if (WizardFragment.IsCompatible(CompatibilityLevel.Version_2014_SP1)) {
+            if (WizardFragment.IsCompatible(CompatibilityLevel.Version2014)) {
                 OnValueChanged(new ValueChangedEventArgs(this));
             }
         }
@@ -353,7 +353,7 @@ namespace Cybevex.QAWizard {
             // An empty value passes every non-mandatory rule on this question. Clauses (All and
             // One) are excluded, so their sub-rules still run. For example, an empty value under a
             // Min length rule passes.
-            if (string.IsNullOrEmpty(value?.ToString()) && (rule.QuestionGuid == QuestionGuid || rule.QuestionGuid == Guid.Empty) && rule.Type != ClauseType.All && rule.Type != ClauseType.One) {
+            if (string.IsNullOrEmpty(value?.ToString()) && (rule.QuestionGuid == QuestionGuid || rule.QuestionGuid == Guid.Empty) && rule.Type != ClauseType.AllOf && rule.Type != ClauseType.AnyOf) {
                 if (rule.RuleType != ValidationRuleType.Mandatory) {
                     return true;
                 }
@@ -361,9 +361,9 @@ namespace Cybevex.QAWizard {
                 return false;
             } else {
                 switch (rule.Type) {
-                    case ClauseType.Answer:
+                    case ClauseType.Comparison:
                         switch (rule.RuleType) {
-                            case ValidationRuleType.Formula:
+                            case ValidationRuleType.Compare:
                                 string ruleValue = rule.Expression;
                                 // Formula expressions are always evaluated with a leading '='. For
                                 // example, "[Q1]+1" becomes "=[Q1]+1".
@@ -426,12 +426,12 @@ namespace Cybevex.QAWizard {
                                                     msg = Cybevex.QAWizard.Resources.Strings.EndWith;
                                                     isError = true;
                                                 } break;
-                                            case ComparisonType.Equal:
+                                            case ComparisonType.Equals:
                                                 if (value.ToString() != ruleValue) {
                                                     msg = Cybevex.QAWizard.Resources.Strings.Equal;
                                                     isError = true;
                                                 } break;
-                                            case ComparisonType.NotEqual:
+                                            case ComparisonType.NotEqualTo:
                                                 if (value.ToString() == ruleValue) {
                                                     msg = Cybevex.QAWizard.Resources.Strings.NotEqual;
                                                     isError = true;
@@ -449,7 +449,7 @@ namespace Cybevex.QAWizard {
                                                                 isError = true;
                                                             }
                                                             break;
-                                                        case ComparisonType.GreaterOrEqual:
+                                                        case ComparisonType.GreaterThanOrEquals:
                                                             if (!((DateTime)value >= Convert.ToDateTime(ruleValue))) {
                                                                 msg = Cybevex.QAWizard.Resources.Strings.BeGreaterThanOrEqualTo;
                                                                 isError = true;
@@ -461,7 +461,7 @@ namespace Cybevex.QAWizard {
                                                                 isError = true;
                                                             }
                                                             break;
-                                                        case ComparisonType.LessOrEqual:
+                                                        case ComparisonType.LessThanOrEquals:
                                                             if (!((DateTime)value <= Convert.ToDateTime(ruleValue))) {
                                                                 msg = Cybevex.QAWizard.Resources.Strings.BeLessThanOrEqualTo;
                                                                 isError = true;
@@ -477,7 +477,7 @@ namespace Cybevex.QAWizard {
                                                                 isError = true;
                                                             }
                                                             break;
-                                                        case ComparisonType.GreaterOrEqual:
+                                                        case ComparisonType.GreaterThanOrEquals:
                                                             if (!(Convert.ToDecimal(value) >= Convert.ToDecimal(ruleValue))) {
                                                                 msg = Cybevex.QAWizard.Resources.Strings.BeGreaterThanOrEqualTo;
                                                                 isError = true;
@@ -489,7 +489,7 @@ namespace Cybevex.QAWizard {
                                                                 isError = true;
                                                             }
                                                             break;
-                                                        case ComparisonType.LessOrEqual:
+                                                        case ComparisonType.LessThanOrEquals:
                                                             if (!(Convert.ToDecimal(value) <= Convert.ToDecimal(ruleValue))) {
                                                                 msg = Cybevex.QAWizard.Resources.Strings.BeLessThanOrEqualTo;
                                                                 isError = true;
@@ -515,22 +515,22 @@ namespace Cybevex.QAWizard {
                                     }
                                 }
                                 break;
-                            case ValidationRuleType.LengthMin:
-                                if (rule.ComparisonType == ComparisonType.GreaterOrEqual) {
+                            case ValidationRuleType.FieldLength:
+                                if (rule.ComparisonType == ComparisonType.GreaterThanOrEquals) {
                                     // The length limit goes through decimal first, so "5.0" works.
                                     // Convert.ToInt32 rounds to even, so "4.5" becomes 4.
                                     if (Convert.ToString(value).Length < Convert.ToInt32(Convert.ToDecimal(rule.Expression))) {
                                         LastValidationMessage = string.Format(Cybevex.QAWizard.Resources.Strings.LengthAtLeast, Convert.ToString(Convert.ToInt32(Convert.ToDecimal(rule.Expression))), fieldName);
                                         return false;
                                     }
-                                } else if (rule.ComparisonType == ComparisonType.LessOrEqual) {
+                                } else if (rule.ComparisonType == ComparisonType.LessThanOrEquals) {
                                     if (Convert.ToString(value).Length > Convert.ToInt32(Convert.ToDecimal(rule.Expression))) {
                                         LastValidationMessage = string.Format(Cybevex.QAWizard.Resources.Strings.LengthNoMoreThan, Convert.ToString(Convert.ToInt32(Convert.ToDecimal(rule.Expression))), fieldName);
                                         return false;
                                     }
                                 }
                                 break;
-                            case ValidationRuleType.RegEx:
+                            case ValidationRuleType.RegularExpression:
                                 try {
                                     Match matchOutput = Regex.Match(Convert.ToString(value), rule.Expression);
                                     // The pattern must match the whole value, from index 0 to the
@@ -548,7 +548,7 @@ namespace Cybevex.QAWizard {
                         }
 
                         break;
-                    case ClauseType.All:
+                    case ClauseType.AllOf:
                         // All: every sub-rule must pass, and the first failure stops the loop. A
                         // sub-rule on another question uses that question's workflow value, with
                         // null treated as "".
@@ -566,7 +566,7 @@ namespace Cybevex.QAWizard {
                             }
                         }
                         return true;
-                    case ClauseType.One:
+                    case ClauseType.AnyOf:
                         // One: the first passing sub-rule clears the message and returns true.
                         // With no sub-clauses, the result is false.
                         foreach (ValidationRule subRule in rule.SubClauses) {
@@ -597,7 +597,7 @@ namespace Cybevex.QAWizard {
             } else {
                 // Without defaults, an unset or inactive (from 2014 SP1 on) question reads as "".
                 // This getter never evaluates the default.
-                if (m_Value == null || (WizardFragment.IsCompatible(CompatibilityLevel.Version_2014_SP1) && !this.IsActive)) {
+                if (m_Value == null || (WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !this.IsActive)) {
                     return "";
                 } else {
                     return m_Value;
@@ -777,7 +777,7 @@ namespace Cybevex.QAWizard {
             try {
                 // From the 2014 SP1 compatibility level on, an inactive question always reads as
                 // "" whatever it stores.
-                if (this.WizardFragment.IsCompatible(CompatibilityLevel.Version_2014_SP1) && !IsActive) {
+                if (this.WizardFragment.IsCompatible(CompatibilityLevel.Version2014) && !IsActive) {
                     return "";
                 }
 
@@ -870,7 +870,7 @@ namespace Cybevex.QAWizard {
                 result = unformattedResult;
             }
 
-            if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.CheckBox) {
+            if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.SimpleLogic) {
                 if (Functions.IsNumeric(result)) {
                     calculateDefault = GeneralFunctions.ToBool(result);
                 } else {
@@ -890,7 +890,7 @@ namespace Cybevex.QAWizard {
                             break;
                     }
                 }
-            } else if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.DropDown) {
+            } else if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.GroupLogic) {
                 Guid value;
                 // A drop-down default is applied only when it parses as a Guid of one of this
                 // question's own answers. Otherwise calculateDefault stays null.
@@ -945,7 +945,7 @@ namespace Cybevex.QAWizard {
                 } else {
                     calculateDefault = new Location();
                 }
-            } else if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.RatingScale) {
+            } else if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Numeric) {
                 if (Functions.IsNumeric(result)) {
                     calculateDefault = Convert.ToDecimal(result);
                 } else {
@@ -1592,8 +1592,8 @@ namespace Cybevex.QAWizard {
 
                 // Selections are cleared before reading, so answers missing from the file end up
                 // unselected.
-                if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.DropDown ||
-                    QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.CheckBox) {
+                if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.GroupLogic ||
+                    QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.SimpleLogic) {
                     //Clear existing selections
                     foreach (Answer ans in this.Answers) {
                         ans.Selected = false;
@@ -1670,7 +1670,7 @@ namespace Cybevex.QAWizard {
                     // A label source overrides any value taken from the answer file. Inside a
                     // repeat, the label entry for this row is looked up, and if none is found the
                     // file value (possibly null) is kept.
-                    if (defaultInfo.LabelsDictionary != null && ans.AnswerModel.SaveToAnswerFileBy == Cybevex.QAWizard.Design.Answer.SaveAnswerByEnum.AnswerLabel && defaultInfo.LabelsDictionary.ContainsKey(ans.AnswerModel.SaveToAnswerFileLabel)) {
+                    if (defaultInfo.LabelsDictionary != null && ans.AnswerModel.SaveToAnswerFileBy == Cybevex.QAWizard.Design.Answer.SaveAnswerByEnum.SaveByLabel && defaultInfo.LabelsDictionary.ContainsKey(ans.AnswerModel.SaveToAnswerFileLabel)) {
                         //Find value from labels file
                         valueFound = true;
                         XElement label = defaultInfo.LabelsDictionary[ans.AnswerModel.SaveToAnswerFileLabel];

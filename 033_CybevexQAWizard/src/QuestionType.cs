@@ -45,7 +45,15 @@ namespace Cybevex.QAWizard.Design
             /// <summary>
             /// New kinds need the next unused number and a matching case in QuestionFactory.Create.
             /// </summary>
-            RichText = 19
+            RichText = 19,
+            Ink = 20,
+            Validator = 21,
+            Custom = 22,
+            Geolocation = 23,
+            Numeric = 24,
+            Button = 25,
+            Summary = 26,
+            RunActionButton = 27
         }
     }
 }

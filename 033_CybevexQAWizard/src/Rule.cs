@@ -63,11 +63,11 @@ namespace Cybevex.QAWizard
             // OpenGroup always passes. Types not listed always fail.
             switch (m_RuleModel.Type)
             {
-                case ClauseType.OpenGroup:
+                case ClauseType.Basic:
                     return true;
                 case ClauseType.Comparison:
                     return ComparisonResult(wiz, autoLogicQuestion);
-                case ClauseType.AndGroup:
+                case ClauseType.AllOf:
                     // AND stops at the first failing sub-rule. An empty group passes.
                     foreach (Rule subRule in SubClauses)
                     {
@@ -75,7 +75,7 @@ namespace Cybevex.QAWizard
                             return false;
                     }
                     return true;
-                case ClauseType.OrGroup:
+                case ClauseType.AnyOf:
                     // OR stops at the first passing sub-rule. An empty group fails.
                     foreach (Rule subRule in SubClauses)
                     {
@@ -103,14 +103,14 @@ namespace Cybevex.QAWizard
                 // stopping evaluation.
                 switch (m_RuleModel.ParentType)
                 {
-                    case RuleParentType.Question:
+                    case RuleParentType.Reference:
                         return ComparisonResultQuestion(wiz, autoLogicQuestion, m_RuleModel.ParentItemGuid, m_RuleModel.ParentAttributeGuid);
-                    case RuleParentType.DatasourceDefinition:
-                    case RuleParentType.ParentScreen:
+                    case RuleParentType.Input:
+                    case RuleParentType.FragmentOutput:
                         RoutingOption routingValue;
                         string projectPropValue;
 
-                        if (m_RuleModel.ParentType == RuleParentType.DatasourceDefinition)
+                        if (m_RuleModel.ParentType == RuleParentType.Input)
                         {
                             // ChaseInput replaces wiz with the fragment the value was found in, so
                             // later lookups resolve against that fragment.
@@ -161,7 +161,7 @@ namespace Cybevex.QAWizard
                         if (!string.IsNullOrEmpty(builder.ErrorDescription))
                             return false;
                         return CheckValue(value, autoLogicQuestion);
-                    case RuleParentType.DefaultValue:
+                    case RuleParentType.Aggregate:
                         builder = new AnswerExpressionBuilder();
                         // Same as Formula, except the extra true argument resolves the expression
                         // in default-value mode.
@@ -221,7 +221,7 @@ namespace Cybevex.QAWizard
                 RepeatRow repeatParent = parentQuestion.LayoutRepeatParent;
                 // Seeds the result for an empty repeater. With no rows, "All" yields true and "one
                 // of" yields false.
-                value = (m_RuleModel.EveryOrOneOf == RepeaterChoice.All);
+                value = (m_RuleModel.EveryOrOneOf == RepeaterChoice.Every);
 
                 for (int i = 0; i < repeatParent.RepeatRows.Count; i++)
                 {
@@ -238,12 +238,12 @@ namespace Cybevex.QAWizard
 
                     // "All" stops at the first failing row and "one of" stops at the first passing
                     // row. If the loop finishes without a break, the seeded value stands.
-                    if (m_RuleModel.EveryOrOneOf == RepeaterChoice.All && !passed)
+                    if (m_RuleModel.EveryOrOneOf == RepeaterChoice.Every && !passed)
                     {
                         value = false;
                         break;
                     }
-                    else if (m_RuleModel.EveryOrOneOf != RepeaterChoice.All && passed)
+                    else if (m_RuleModel.EveryOrOneOf != RepeaterChoice.Every && passed)
                     {
                         value = true;
                         break;
@@ -253,7 +253,7 @@ namespace Cybevex.QAWizard
             }
             // Check for repeating datasource
             else if (parentQuestion is DatasourceQuestion &&
-                parentQuestion.QuestionModel.SelectionType == SelectionType.MultiSelect &&
+                parentQuestion.QuestionModel.SelectionType == SelectionType.Multiple &&
                 (autoLogicQuestion.QuestionModel.RepeatParent == Guid.Empty || autoLogicQuestion.QuestionModel.RepeatParent != parentQuestion.QuestionGuid))
             {
                 // The "[rowcount]" field, in any casing, compares the number of rows itself
@@ -267,12 +267,12 @@ namespace Cybevex.QAWizard
                     int rowCount = qnSource.DataSource.RowCount(true);
                     // Empty datasource: "All" yields true and "one of" yields false, as for
                     // repeaters.
-                    value = m_RuleModel.EveryOrOneOf == RepeaterChoice.All;
+                    value = m_RuleModel.EveryOrOneOf == RepeaterChoice.Every;
                     for (int i = 0; i < rowCount; i++)
                     {
                         object valueCheck = ((DatasourceAnswer)answer).OutputValue(i, true, false);
 
-                        if (m_RuleModel.EveryOrOneOf == RepeaterChoice.All)
+                        if (m_RuleModel.EveryOrOneOf == RepeaterChoice.Every)
                         {
                             if (!CheckValue(valueCheck, autoLogicQuestion))
                             {
@@ -303,28 +303,28 @@ namespace Cybevex.QAWizard
         {
             switch (q.QuestionModel.QuestionTypeID)
             {
-                case QuestionType.QuestionTypeEnum.PlainText:
-                case QuestionType.QuestionTypeEnum.MultiPickList:
-                case QuestionType.QuestionTypeEnum.SinglePickList:
-                case QuestionType.QuestionTypeEnum.ComboBox:
-                case QuestionType.QuestionTypeEnum.CommaDelimitedList:
-                case QuestionType.QuestionTypeEnum.MultiPickList_CheckBox:
+                case QuestionType.QuestionTypeEnum.AddressPrompt:
+                case QuestionType.QuestionTypeEnum.UserPrompt:
+                case QuestionType.QuestionTypeEnum.Variable:
+                case QuestionType.QuestionTypeEnum.Numeric:
+                case QuestionType.QuestionTypeEnum.Custom:
+                case QuestionType.QuestionTypeEnum.Geolocation:
                     return a.OutputValue(false);
                 case QuestionType.QuestionTypeEnum.Label:
-                case QuestionType.QuestionTypeEnum.LabeledCheckbox:
+                case QuestionType.QuestionTypeEnum.ContentLibrary:
                 case QuestionType.QuestionTypeEnum.RichText:
-                case QuestionType.QuestionTypeEnum.MultiPickImage:
+                case QuestionType.QuestionTypeEnum.Barcode:
                     return ((Question)q).Value;
-                case QuestionType.QuestionTypeEnum.DatasourceBlock:
+                case QuestionType.QuestionTypeEnum.Datasource:
                     // A multi-select datasource that is not the session's repeat source yields the
                     // value at its selected row. Otherwise the answer's single output value is
                     // used.
-                    if (q.QuestionModel.SelectionType == SelectionType.MultiSelect && q != q.WizardFragment.WizardSession.RepeatSource)
+                    if (q.QuestionModel.SelectionType == SelectionType.Multiple && q != q.WizardFragment.WizardSession.RepeatSource)
                         return ((DatasourceAnswer)a).OutputValue(((DatasourceQuestion)q).SelectedIndex, true, false);
                     else
                         return ((DatasourceAnswer)a).OutputValue(false);
                 // Logic questions and unlisted types have no comparable value and return null.
-                case QuestionType.QuestionTypeEnum.AutoLogicQuestion:
+                case QuestionType.QuestionTypeEnum.AutoLogic:
                 default:
                     return null;
             }
@@ -341,12 +341,12 @@ namespace Cybevex.QAWizard
             {
                 case ClauseComparisonType.Equals:
                     return value.ToString().EqualsIgnoreCase(compareTo);
-                case ClauseComparisonType.NotEquals:
+                case ClauseComparisonType.IsNotEqual:
                     return value.ToString().NotEqualsIgnoreCase(compareTo);
                 case ClauseComparisonType.Contains:
                     return value.ToString().ContainsIgnoreCase(compareTo);
-                case ClauseComparisonType.False:
-                case ClauseComparisonType.Selected:
+                case ClauseComparisonType.Is:
+                case ClauseComparisonType.IsNot:
                     // Numeric values count as set when non-zero, so 2 or -1 read as true and 0 as
                     // false. Other values are true only for "t", "true", "y" or "yes" in any
                     // casing.
@@ -365,9 +365,9 @@ namespace Cybevex.QAWizard
                     // under False, so the result depends on the raw CompareTo text, not the
                     // resolved compareTo. Any other CompareTo text returns the parsed flag
                     // unchanged.
-                    if ((m_RuleModel.ComparisonType == ClauseComparisonType.Selected && m_RuleModel.CompareTo == "Selected") ||
-                        (m_RuleModel.ComparisonType == ClauseComparisonType.Selected && m_RuleModel.CompareTo == "True") ||
-                        (m_RuleModel.ComparisonType == ClauseComparisonType.False && m_RuleModel.CompareTo == "False"))
+                    if ((m_RuleModel.ComparisonType == ClauseComparisonType.IsNot && m_RuleModel.CompareTo == "Selected") ||
+                        (m_RuleModel.ComparisonType == ClauseComparisonType.IsNot && m_RuleModel.CompareTo == "True") ||
+                        (m_RuleModel.ComparisonType == ClauseComparisonType.Is && m_RuleModel.CompareTo == "False"))
                         boolValue = !boolValue;
 
                     return boolValue;
@@ -384,13 +384,13 @@ namespace Cybevex.QAWizard
             {
                 switch (m_RuleModel.ComparisonType)
                 {
-                    case ClauseComparisonType.IsGreaterThan:
+                    case ClauseComparisonType.GreaterThan:
                         return Convert.ToDateTime(value) > Convert.ToDateTime(compareTo, CultureInfo.InvariantCulture);
-                    case ClauseComparisonType.IsLessThan:
+                    case ClauseComparisonType.LessThan:
                         return Convert.ToDateTime(value) < Convert.ToDateTime(compareTo, CultureInfo.InvariantCulture);
-                    case ClauseComparisonType.IsGreaterThanOrEqualTo:
+                    case ClauseComparisonType.GreaterThanOrEquals:
                         return Convert.ToDateTime(value) >= Convert.ToDateTime(compareTo, CultureInfo.InvariantCulture);
-                    case ClauseComparisonType.IsLessThanOrEqualTo:
+                    case ClauseComparisonType.LessThanOrEquals:
                         return Convert.ToDateTime(value) <= Convert.ToDateTime(compareTo, CultureInfo.InvariantCulture);
                 }
             }
@@ -398,13 +398,13 @@ namespace Cybevex.QAWizard
             {
                 switch (m_RuleModel.ComparisonType)
                 {
-                    case ClauseComparisonType.IsGreaterThan:
+                    case ClauseComparisonType.GreaterThan:
                         return Convert.ToDecimal(value) > Convert.ToDecimal(compareTo, CultureInfo.InvariantCulture);
-                    case ClauseComparisonType.IsLessThan:
+                    case ClauseComparisonType.LessThan:
                         return Convert.ToDecimal(value) < Convert.ToDecimal(compareTo, CultureInfo.InvariantCulture);
-                    case ClauseComparisonType.IsGreaterThanOrEqualTo:
+                    case ClauseComparisonType.GreaterThanOrEquals:
                         return Convert.ToDecimal(value) >= Convert.ToDecimal(compareTo, CultureInfo.InvariantCulture);
-                    case ClauseComparisonType.IsLessThanOrEqualTo:
+                    case ClauseComparisonType.LessThanOrEquals:
                         return Convert.ToDecimal(value) <= Convert.ToDecimal(compareTo, CultureInfo.InvariantCulture);
                 }
             }

@@ -1797,7 +1797,7 @@ namespace Cybevex.QAWizard
             var msg = new Message(message + " (s: " + SectionModel.Title + ")", MessageLevel.Error, "ValidationMessage");
             if (WizardFragment.WizardSession.WizardModel.EnforceValidation)
             {
-                msg.Severity = MessageLevel.Warn;
+                msg.Severity = MessageLevel.Warning;
             }
 
             return msg;

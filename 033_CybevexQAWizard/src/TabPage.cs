@@ -841,7 +841,7 @@ namespace Cybevex.QAWizard
                 TabGroup container = (TabGroup)this.LayoutParent;
                 // In a drawer layout, deselecting the selected page sets ActivePage to -1 so no
                 // page is open. In other layouts, passing false leaves the selection as it is.
-                if (container.TabGroupModel.DisplayType == Cybevex.Model.TabGroupDisplayType.Drawer && this.IsSelected && !value)
+                if (container.TabGroupModel.DisplayType == Cybevex.Model.TabGroupDisplayType.Accordion && this.IsSelected && !value)
                 {
                     container.ActivePage = -1;
                 }

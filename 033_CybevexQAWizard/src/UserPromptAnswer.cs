@@ -53,7 +53,7 @@ namespace Cybevex.QAWizard
         {
             // When formatting money, the question's currency string is returned and any format
             // string is ignored.
-            if (formatOutput && this.UserPromptQuestion.UserPromptQuestionModel.ValidationType == ValidationType.Money)
+            if (formatOutput && this.UserPromptQuestion.UserPromptQuestionModel.ValidationType == ValidationType.Currency)
             {
                 return this.UserPromptQuestion.ValueAsCurrencyString;
             }
@@ -95,7 +95,7 @@ namespace Cybevex.QAWizard
             // The validation type decides how the saved text is turned back into a value.
             switch (validationType)
             {
-                case ValidationType.Date:
+                case ValidationType.DateType:
                     if (string.IsNullOrEmpty(value))
                     {
                         this.Question.Value = string.Empty;
@@ -114,8 +114,8 @@ namespace Cybevex.QAWizard
 
                     break;
 
-                case ValidationType.Digits:
-                case ValidationType.Money:
+                case ValidationType.Numeric:
+                case ValidationType.Currency:
                     if (string.IsNullOrEmpty(value))
                     {
                         this.Question.Value = string.Empty;
@@ -127,7 +127,7 @@ namespace Cybevex.QAWizard
                     }
                     break;
 
-                case ValidationType.Encrypted:
+                case ValidationType.Password:
                     IDataProtect dataProtect = ServiceLocator.Current.GetInstance<IDataProtect>();
                     // The saved text is decrypted from Base64, using the question GUID as the
                     // second argument. A null value makes FromBase64String throw.

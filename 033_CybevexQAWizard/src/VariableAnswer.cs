@@ -49,7 +49,7 @@ namespace Cybevex.QAWizard
 
             // The && binds tighter than ||: an empty field always gives an empty string, and an
             // inactive answer does so only under 11.5 compatibility.
-            if (string.IsNullOrEmpty(dataField) || this.Question.WizardFragment.IsCompatible(CompatibilityLevel.Version11_5) && !IsActive)
+            if (string.IsNullOrEmpty(dataField) || this.Question.WizardFragment.IsCompatible(CompatibilityLevel.Version2001) && !IsActive)
                 return string.Empty;
 
             if (dataField.EqualsIgnoreCase("[formula]"))

@@ -242,7 +242,7 @@ namespace Cybevex.QAWizard
         /// </summary>
         public ValidationType GetVariableTypeId(string variableName, Guid businessUnitGuid)
         {
-            ValidationType returnType = ValidationType.None;
+            ValidationType returnType = ValidationType.Text;
 
             if (IsCustom(variableName))
             {
@@ -253,7 +253,7 @@ namespace Cybevex.QAWizard
                     // 11 is the length of "User Group ", so "User Group Badge" is matched against
                     // the field title "Badge".
                     variableLocation = variableName.Substring(11);
-                    collection = ServiceLocator.Current.GetInstance<IDataService>().GetCustomFields(CustomFieldLocation.UserGroup, businessUnitGuid);
+                    collection = ServiceLocator.Current.GetInstance<IDataService>().GetCustomFields(CustomFieldLocation.GroupAddress, businessUnitGuid);
                 }
                 else
                 {
@@ -277,7 +277,7 @@ namespace Cybevex.QAWizard
             }
             else
             {
-                returnType = ValidationType.None;
+                returnType = ValidationType.Text;
             }
 
             return returnType;
@@ -299,7 +299,7 @@ namespace Cybevex.QAWizard
             {
                 variableLocation = variableName.Substring(11);
 
-                foreach (CustomField field in ServiceLocator.Current.GetInstance<IDataService>().GetCustomFields(CustomFieldLocation.UserGroup, businessUnitGuid))
+                foreach (CustomField field in ServiceLocator.Current.GetInstance<IDataService>().GetCustomFields(CustomFieldLocation.GroupAddress, businessUnitGuid))
                 {
                     if (string.Equals(field.Title, variableLocation, StringComparison.OrdinalIgnoreCase))
                     {
@@ -581,7 +581,7 @@ namespace Cybevex.QAWizard
                         {
                             variableLocation = variableName.Substring(11);
 
-                            foreach (CustomField field in ServiceLocator.Current.GetInstance<IDataService>().GetCustomFields(CustomFieldLocation.UserGroup, businessUnitGuid))
+                            foreach (CustomField field in ServiceLocator.Current.GetInstance<IDataService>().GetCustomFields(CustomFieldLocation.GroupAddress, businessUnitGuid))
                             {
                                 if (string.Equals(field.Title, variableLocation, StringComparison.OrdinalIgnoreCase))
                                 {

@@ -867,7 +867,7 @@ namespace Cybevex.QAWizard
             var relativePage = currentPage;
             // In a QnA project, when the current page is the page hosting this fragment, wiring is
             // made relative to the source fragment's first page instead.
-            if (WizardModel.TypeId == Model.ProjectType.QnA &&
+            if (WizardModel.TypeId == Model.ProjectType.Content &&
                 currentPage == Children[0].LayoutParent.FindPage())
             {
                 relativePage = projectFragment.Children[0];

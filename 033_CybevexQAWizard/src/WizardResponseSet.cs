@@ -178,7 +178,7 @@ namespace Cybevex.QAWizard
                 }
             }
             else if (trans.StateTransitionModel.SendToType == Design.StateTransitionSendToType.QuestionReference
-                && trans.StateTransitionModel.SendTo == Design.StateTransitionSendTo.Initiator)
+                && trans.StateTransitionModel.SendTo == Design.StateTransitionSendTo.Creator)
             {
                 // Routing back to the initiator needs no selected user, so Guid.Empty is returned
                 // on purpose.
@@ -604,7 +604,7 @@ namespace Cybevex.QAWizard
 
             // For Vanilla and QuestionReference routing the assignee comes from the user's choice
             // or from a referenced answer; for Answer routing it is fixed in the transition model.
-            if (trans.StateTransitionModel.SendToType == Design.StateTransitionSendToType.Vanilla ||
+            if (trans.StateTransitionModel.SendToType == Design.StateTransitionSendToType.Search ||
 				trans.StateTransitionModel.SendToType == Design.StateTransitionSendToType.QuestionReference)
             {
                 if (trans.StateTransitionModel.SendTo == Design.StateTransitionSendTo.User && 
@@ -620,7 +620,7 @@ namespace Cybevex.QAWizard
                     return false;
                 }
             }
-            else if (trans.StateTransitionModel.SendToType == Design.StateTransitionSendToType.Answer)
+            else if (trans.StateTransitionModel.SendToType == Design.StateTransitionSendToType.Specified)
             {
                 if (trans.StateTransitionModel.SendTo == Design.StateTransitionSendTo.User
                     && trans.StateTransitionModel.SendToUser == Guid.Empty)

@@ -320,7 +320,7 @@ namespace Cybevex.QAWizard
             FirstLaunchTimeUtc = DateTime.UtcNow;
             // Optional items are never shown for the LivePreview project type, whatever the load
             // options say.
-            ShowOptional = loadProperties.ShowOptional && wizardModel.TypeId != ProjectType.LivePreview;
+            ShowOptional = loadProperties.ShowOptional && wizardModel.TypeId != ProjectType.Dashboard;
             EnableCommentsPurge = loadProperties.EnableCommentsPurge;
             m_ForceWorkflowLoad = loadProperties.ForceWorkflowLoad;
 
@@ -914,7 +914,7 @@ namespace Cybevex.QAWizard
             }
             catch (Exception e)
             {
-                AddMessage(new Message("Wizard to Answer File: " + e.Message, MessageLevel.Fatal));
+                AddMessage(new Message("Wizard to Answer File: " + e.Message, MessageLevel.Error));
                 return new XDocument();
             }
         }
@@ -1167,12 +1167,12 @@ namespace Cybevex.QAWizard
         {
             switch (q.QuestionModel.DisplayType)
             {
-                case QuestionDisplayType.Nav:
-                case QuestionDisplayType.Label:
+                case QuestionDisplayType.TextBox:
+                case QuestionDisplayType.Search:
                     if (!string.IsNullOrEmpty(contentNode.Value))
                         q.Value = contentNode.Value;
                     return;
-                case QuestionDisplayType.ButtonAction:
+                case QuestionDisplayType.UploadOrSearch:
                     // Without an uploaded file or content item, a value that parses as a guid is
                     // stored as a reference; otherwise the content data path below runs.
                     if (q.UploadedFileName == null && q.ContentItemGuid == Guid.Empty)
@@ -1193,7 +1193,7 @@ namespace Cybevex.QAWizard
 
             if (!string.IsNullOrEmpty(contentNode.Value))
             {
-                if (((Design.ContentLibraryQuestion)q.QuestionModel).ContentTypeRestriction == ContentType.QAWizardScript)
+                if (((Design.ContentLibraryQuestion)q.QuestionModel).ContentTypeRestriction == ContentType.UnformattedText)
                 {
                     q.ContentData = contentNode.Value;
                 }
@@ -1868,7 +1868,7 @@ namespace Cybevex.QAWizard
             {
                 foreach (var action in Actions)
                 {
-                    if (action.SubmissionStage != SubmissionStage.BeforeSubmitThenAfterSubmit)
+                    if (action.SubmissionStage != SubmissionStage.Submit)
                     {
                         // Any action outside BeforeSubmitThenAfterSubmit that has no custom
                         // document list requires every document.

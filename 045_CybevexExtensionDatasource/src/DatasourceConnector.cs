@@ -146,18 +146,18 @@ namespace Cybevex.Extension.Datasource
         {
             return new List<ComparisonType>()
             {
-                ComparisonType.ExactMatch,
+                ComparisonType.Equals,
                 ComparisonType.LessThan,
-                ComparisonType.MoreThan,
-                ComparisonType.NotEqual,
-                ComparisonType.IsNull,
-                ComparisonType.NotNull,
-                ComparisonType.LessThanOrEqual,
-                ComparisonType.MoreThanOrEqual,
-                ComparisonType.CodeOnly,
-                ComparisonType.ContainsOnly,
+                ComparisonType.GreaterThan,
+                ComparisonType.NotEqualTo,
+                ComparisonType.ContainedIn,
+                ComparisonType.NotContainedIn,
+                ComparisonType.LessThanOrEquals,
+                ComparisonType.GreaterThanOrEquals,
+                ComparisonType.BeginsWith,
+                ComparisonType.EndsWith,
                 ComparisonType.Contains,
-                ComparisonType.DoesNotContain
+                ComparisonType.NotContain
             };
         }
     }

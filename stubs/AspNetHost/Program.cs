@@ -78,6 +78,7 @@ namespace AspNetHost
         readonly HttpListenerContext ctx;
         readonly string path;
         readonly byte[] body;
+        readonly string pathInfo = "";
         readonly MemoryStream output = new MemoryStream();
 
         public ListenerWorkerRequest(HttpListenerContext ctx)
@@ -88,6 +89,9 @@ namespace AspNetHost
             // Default document, as IIS serves it for a folder.
             if (path.EndsWith("/") && File.Exists(Path.Combine(HttpRuntime.AppDomainAppPath, path.TrimStart('/'), "Default.aspx")))
                 path += "Default.aspx";
+            // Path info after a handler's file name (X.asmx/Method, Y.ashx/name.ext), as IIS splits it.
+            var m = System.Text.RegularExpressions.Regex.Match(path, @"^(.*?\.(?:asmx|ashx|aspx|svc))(/.*)$", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            if (m.Success) { path = m.Groups[1].Value; pathInfo = m.Groups[2].Value; }
             var buffer = new MemoryStream();
             if (ctx.Request.HasEntityBody) ctx.Request.InputStream.CopyTo(buffer);
             body = buffer.ToArray();
@@ -95,9 +99,9 @@ namespace AspNetHost
 
         public override string GetHttpVerbName() { return ctx.Request.HttpMethod; }
         public override string GetRawUrl() { return ctx.Request.RawUrl; }
-        public override string GetUriPath() { return path; }
+        public override string GetUriPath() { return path + pathInfo; }
         public override string GetFilePath() { return path; }
-        public override string GetPathInfo() { return ""; }
+        public override string GetPathInfo() { return pathInfo; }
         public override string GetQueryString() { return ctx.Request.Url.Query.TrimStart('?'); }
         public override string GetHttpVersion() { return "HTTP/" + ctx.Request.ProtocolVersion; }
         public override string GetRemoteAddress() { return ctx.Request.RemoteEndPoint.Address.ToString(); }

@@ -49,7 +49,7 @@ namespace Aspose.Cells
             ws.Save();
         }
 
-        internal static ImagePartType ImageType(byte[] data)
+        internal static PartTypeInfo ImageType(byte[] data)
         {
             if (data.Length > 3 && data[0] == 0x89 && data[1] == 'P') return ImagePartType.Png;
             if (data.Length > 2 && data[0] == 0xFF && data[1] == 0xD8) return ImagePartType.Jpeg;

@@ -109,7 +109,7 @@ namespace Microsoft.Office.Interop.Word
         public void Close(object SaveChanges = null, object OriginalFormat = null, object RouteDocument = null) { }
 
         public void SaveAs(object FileName = null, object FileFormat = null, object LockComments = null,
-            object Password = null, object AddToRecentFiles = null)
+            object Password = null, object AddToRecentFiles = null, object ReadOnlyRecommended = null)
         {
             FullName = FileName as string ?? FullName;
             Saved = true;

@@ -87,7 +87,7 @@ namespace Cybevex.QAWizard.Extensions
                         datasource.ValueChanged += new ValueChangedEventHandler(this.CreateDefaultRowsIfNotGenerating);
                     }
 
-                    isQARepeater = datasource.QuestionModel.IsQARepeater;
+                    isQARepeater = datasource.DatasourceQuestionModel.IsQARepeater;
 
                     selectedIndexes = datasource.SelectedIndices;
                     // A single "None" entry means the user explicitly chose nothing, so no rows
@@ -105,7 +105,7 @@ namespace Cybevex.QAWizard.Extensions
                                       .ToList();
                     }
 
-                    if (!string.IsNullOrEmpty(datasource.QuestionModel.ValueField))
+                    if (!string.IsNullOrEmpty(datasource.DatasourceQuestionModel.ValueField))
                     {
                         try
                         {
@@ -113,7 +113,7 @@ namespace Cybevex.QAWizard.Extensions
                             // position, so values and selectedIndexes must be the same length and
                             // in the same order. Any failure leaves presentValues null, which
                             // drops back to matching rows by index only.
-                            var values = datasource.OutputValues(datasource.QuestionModel.ValueField, true);
+                            var values = datasource.OutputValues(datasource.DatasourceQuestionModel.ValueField, true);
                             presentValues = new List<PresentValue>();
                             for (int i = 0; i < values.Count; i++)
                             {
@@ -645,19 +645,19 @@ namespace Cybevex.QAWizard.Extensions
             IRepeatSource source;
             switch (repeatSourceType)
             {
-                case RepeatSourceType.Question:
+                case RepeatSourceType.DataSource:
                     DatasourceQuestion question = (DatasourceQuestion)wizardFragment.FindQuestion(repeatSourceGuid, layoutRepeatParent);
                     return question;
                 case RepeatSourceType.Page:
                     Page repeatSourcePage = wizardFragment.Children.FirstOrDefault(p => p.PageGuid == repeatSourceGuid);
                     return repeatSourcePage;
-                case RepeatSourceType.Repeat:
+                case RepeatSourceType.Section:
                     IRepeatSource repeat = wizardFragment.FindRepeater(repeatSourceGuid, layoutRepeatParent);
                     return repeat;
                 // AutoProxy tries three places in turn: a repeater in this fragment, then a
                 // fragment input that leads to the parent fragment, then an output of a child
                 // fragment.
-                case RepeatSourceType.AutoProxy:
+                case RepeatSourceType.Unknown:
                     source = wizardFragment.FindRepeater(repeatSourceGuid, layoutRepeatParent);
                     if (source != null)
                     {
@@ -670,10 +670,10 @@ namespace Cybevex.QAWizard.Extensions
                     }
 
                     return FindFragmentDriver(wizardFragment, repeatSourceGuid, repeatSourceAttributeGuid, layoutRepeatParent);
-                case RepeatSourceType.FragmentInput:
+                case RepeatSourceType.Input:
                     TryFindInputDriver(wizardFragment, repeatSourceGuid, out source);
                     return source;
-                case RepeatSourceType.AutoFragment:
+                case RepeatSourceType.FragmentOutput:
                     return FindFragmentDriver(wizardFragment, repeatSourceGuid, repeatSourceAttributeGuid, layoutRepeatParent);
                 default:
                     return null;
@@ -693,11 +693,11 @@ namespace Cybevex.QAWizard.Extensions
                 // question-sourced, the search stops and returns false.
                 if (input.RoutingOptionGuid == repeatSourceGuid)
                 {
-                    if (input.SourceType == Cybevex.Model.RoutingSourceType.Question)
+                    if (input.SourceType == Cybevex.Model.RoutingSourceType.DataQuestion)
                     {
                         // Resolves against the parent fragment as AutoProxy, so chains of inputs
                         // across nested fragments are followed.
-                        source = FindDataDriver(wizardFragment.ParentFragment, RepeatSourceType.AutoProxy, input.QuestionGuid, input.AnswerGuid, wizardFragment.LayoutRepeatParent);
+                        source = FindDataDriver(wizardFragment.ParentFragment, RepeatSourceType.Unknown, input.QuestionGuid, input.AnswerGuid, wizardFragment.LayoutRepeatParent);
                         return true;
                     }
                     break;
@@ -721,7 +721,7 @@ namespace Cybevex.QAWizard.Extensions
                     {
                         // Recurses into the child fragment, so an output that itself comes from a
                         // deeper fragment is followed down.
-                        return FindDataDriver(repeatSourceFragment, RepeatSourceType.AutoProxy, option.QuestionGuid, option.AnswerGuid, repeatSourceFragment.LayoutRepeatParent);
+                        return FindDataDriver(repeatSourceFragment, RepeatSourceType.Unknown, option.QuestionGuid, option.AnswerGuid, repeatSourceFragment.LayoutRepeatParent);
                     }
                 }
             }

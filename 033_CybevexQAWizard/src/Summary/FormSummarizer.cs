@@ -227,16 +227,16 @@ namespace Cybevex.QAWizard.Summary
                     // excluded unless they are Previous buttons.
                     switch (q.QuestionModel.QuestionTypeID)
                     {
-                        case QuestionType.QuestionTypeEnum.Paragraph:
-                        case QuestionType.QuestionTypeEnum.Code:
-                        case QuestionType.QuestionTypeEnum.PageBreak:
+                        case QuestionType.QuestionTypeEnum.Chart:
+                        case QuestionType.QuestionTypeEnum.Label:
+                        case QuestionType.QuestionTypeEnum.Summary:
                         case QuestionType.QuestionTypeEnum.Image:
-                        case QuestionType.QuestionTypeEnum.Spacer:
-                        case QuestionType.QuestionTypeEnum.Rule:
+                        case QuestionType.QuestionTypeEnum.Validator:
+                        case QuestionType.QuestionTypeEnum.RunActionButton:
                             includeQuestion = false;
                             break;
                         case QuestionType.QuestionTypeEnum.Button:
-                            if (((Cybevex.QAWizard.Design.ButtonQuestion)q.QuestionModel).ButtonType != ButtonType.Previous)
+                            if (((Cybevex.QAWizard.Design.ButtonQuestion)q.QuestionModel).ButtonType != ButtonType.Toggle)
                             {
                                 includeQuestion = false;
                             }
@@ -248,24 +248,24 @@ namespace Cybevex.QAWizard.Summary
                         // The first three rules only re-include a question that is currently
                         // excluded. They also set isExtendedSettingsEnabled, which later lets
                         // display-only types such as Paragraph and Code render their Value.
-                        if (!includeQuestion && q.QuestionModel.Summary.Include == QuestionSummarySettings.QuestionSummaryInclude.QuestionIsVisible)
+                        if (!includeQuestion && q.QuestionModel.Summary.Include == QuestionSummarySettings.QuestionSummaryInclude.Visible)
                         {
                             includeQuestion = q.IsVisible;
                             isExtendedSettingsEnabled = true;
                         }
 
-                        if (!includeQuestion && q.QuestionModel.Summary.Include == QuestionSummarySettings.QuestionSummaryInclude.QuestionIsActive)
+                        if (!includeQuestion && q.QuestionModel.Summary.Include == QuestionSummarySettings.QuestionSummaryInclude.Active)
                         {
                             includeQuestion = q.IsActive;
                             isExtendedSettingsEnabled = true;
                         }
 
-                        if (!includeQuestion && q.QuestionModel.Summary.Include == QuestionSummarySettings.QuestionSummaryInclude.Always)
+                        if (!includeQuestion && q.QuestionModel.Summary.Include == QuestionSummarySettings.QuestionSummaryInclude.Include)
                         {
                             includeQuestion = true;
                             isExtendedSettingsEnabled = true;
                         }
-                        else if (includeQuestion && q.QuestionModel.Summary.Include == QuestionSummarySettings.QuestionSummaryInclude.Never)
+                        else if (includeQuestion && q.QuestionModel.Summary.Include == QuestionSummarySettings.QuestionSummaryInclude.Exclude)
                         {
                             includeQuestion = false;
                         }
@@ -309,8 +309,8 @@ namespace Cybevex.QAWizard.Summary
                         {
                             switch (q.QuestionModel.QuestionTypeID)
                             {
-                                case QuestionType.QuestionTypeEnum.Paragraph:
-                                case QuestionType.QuestionTypeEnum.PageBreak:
+                                case QuestionType.QuestionTypeEnum.Chart:
+                                case QuestionType.QuestionTypeEnum.Summary:
                                 case QuestionType.QuestionTypeEnum.Image:
                                     if (isExtendedSettingsEnabled)
                                     {
@@ -320,7 +320,7 @@ namespace Cybevex.QAWizard.Summary
                                         }
                                     }
                                     break;
-                                case QuestionType.QuestionTypeEnum.Code:
+                                case QuestionType.QuestionTypeEnum.Label:
                                     if (isExtendedSettingsEnabled)
                                     {
                                         if (!string.IsNullOrWhiteSpace(q.Value?.ToString()))
@@ -338,7 +338,7 @@ namespace Cybevex.QAWizard.Summary
                                     // For picture content, bytes already held on the prompt take
                                     // precedence. Otherwise the stored content item is fetched,
                                     // and its file name is built as Name.Extension.
-                                    if (contentQuestion.ContentTypeRestriction == ContentType.Picture)
+                                    if (contentQuestion.ContentTypeRestriction == ContentType.Image)
                                     {
                                         if (contentPrompt.ContentData != null)
                                         {
@@ -357,16 +357,16 @@ namespace Cybevex.QAWizard.Summary
                                             }
                                         }
                                     }
-                                    else if (contentQuestion.ContentTypeRestriction == ContentType.Word ||
-                                        contentQuestion.ContentTypeRestriction == ContentType.Excel ||
-                                        contentQuestion.ContentTypeRestriction == ContentType.PowerPoint)
+                                    else if (contentQuestion.ContentTypeRestriction == ContentType.DocumentFragment ||
+                                        contentQuestion.ContentTypeRestriction == ContentType.Attachment ||
+                                        contentQuestion.ContentTypeRestriction == ContentType.Audio)
                                     {
                                         if (!string.IsNullOrEmpty(contentPrompt.UploadedFileName))
                                         {
                                             answer = WebUtility.HtmlEncode(contentPrompt.UploadedFileName);
                                         }
                                     }
-                                    else if (contentQuestion.ContentTypeRestriction == ContentType.All)
+                                    else if (contentQuestion.ContentTypeRestriction == ContentType.None)
                                     {
                                         // For ContentType.All, the uploaded file name is
                                         // preferred. Otherwise Value is cast to string, and a
@@ -404,8 +404,8 @@ namespace Cybevex.QAWizard.Summary
                                     {
                                         switch (((DatasourceQuestion)q).DatasourceQuestionModel.DisplayType)
                                         {
-                                            case QuestionDisplayType.ImageLabel:
-                                            case QuestionDisplayType.ImageButton:
+                                            case QuestionDisplayType.TileButton:
+                                            case QuestionDisplayType.DataGrid:
                                                 if (datasourcequestion.SelectedIndex >= 0)
                                                 {
                                                     structuredresponse = summaryTemplate.DatabaseRow.Replace("{{col1}}", WebUtility.HtmlEncode(datasourcequestion.DataSource.ColumnValue(0).ToString()));
@@ -460,7 +460,7 @@ namespace Cybevex.QAWizard.Summary
                                     }
                                     break;
 
-                                case QuestionType.QuestionTypeEnum.MultiChoice:
+                                case QuestionType.QuestionTypeEnum.GroupLogic:
                                     bool includeAllChoices = m_SummarySettings.IncludeAllChoices;
                                     // A per-question ShowAll setting overrides the global
                                     // IncludeAllChoices setting in either direction.
@@ -561,7 +561,7 @@ namespace Cybevex.QAWizard.Summary
 
                                             if (!isFormatted)
                                             {
-                                                if (userPromptQuestion.UserPromptQuestionModel.ValidationType == ValidationType.Date)
+                                                if (userPromptQuestion.UserPromptQuestionModel.ValidationType == ValidationType.DateType)
                                                 {
                                                     // TryParse uses the current culture. An unparseable
                                                     // value leaves MinValue, and the raw text is shown
@@ -588,7 +588,7 @@ namespace Cybevex.QAWizard.Summary
                                     }
                                     break;
 
-                                case QuestionType.QuestionTypeEnum.Image_Capture:
+                                case QuestionType.QuestionTypeEnum.RichText:
                                     if (!string.IsNullOrWhiteSpace(q.Value?.ToString()))
                                     {
                                         answer = HtmlParsing.Sanitize(q.Value.ToString());
@@ -611,7 +611,7 @@ namespace Cybevex.QAWizard.Summary
                         {
                             // Inside repeating sections, inline-positioned questions lose their
                             // label, because the column heading already names the cell.
-                            if (q.QuestionModel.TextPosition == TextPosition.Inline)
+                            if (q.QuestionModel.TextPosition == TextPosition.Left)
                             {
                                 viewTitle = string.Empty;
                             }
@@ -964,10 +964,10 @@ namespace Cybevex.QAWizard.Summary
                 {
                     // The natural size is converted into the settings' unit so that it can be
                     // compared with MaxWidth and MaxHeight, which are expressed in that unit.
-                    if (imageSettings.UnitOfMeasure != UnitsOfMeasure.Pixel)
+                    if (imageSettings.UnitOfMeasure != UnitsOfMeasure.Pixels)
                     {
-                        actualWidth = (decimal)MeasureConversionHelper.Convert((double)actualWidth, UnitsOfMeasure.Pixel, imageSettings.UnitOfMeasure);
-                        actualHeight = (decimal)MeasureConversionHelper.Convert((double)actualHeight, UnitsOfMeasure.Pixel, imageSettings.UnitOfMeasure);
+                        actualWidth = (decimal)MeasureConversionHelper.Convert((double)actualWidth, UnitsOfMeasure.Pixels, imageSettings.UnitOfMeasure);
+                        actualHeight = (decimal)MeasureConversionHelper.Convert((double)actualHeight, UnitsOfMeasure.Pixels, imageSettings.UnitOfMeasure);
                     }
                 }
 
@@ -1061,15 +1061,15 @@ namespace Cybevex.QAWizard.Summary
                 // values.
                 if (imageSettings != null)
                 {
-                    if (imageSettings.UnitOfMeasure != UnitsOfMeasure.Pixel)
+                    if (imageSettings.UnitOfMeasure != UnitsOfMeasure.Pixels)
                     {
                         if (imageWidth > 0)
                         {
-                            imageWidth = MeasureConversionHelper.Convert(imageWidth, imageSettings.UnitOfMeasure, UnitsOfMeasure.Pixel);
+                            imageWidth = MeasureConversionHelper.Convert(imageWidth, imageSettings.UnitOfMeasure, UnitsOfMeasure.Pixels);
                         }
                         if (imageHeight > 0)
                         {
-                            imageHeight = MeasureConversionHelper.Convert(imageHeight, imageSettings.UnitOfMeasure, UnitsOfMeasure.Pixel);
+                            imageHeight = MeasureConversionHelper.Convert(imageHeight, imageSettings.UnitOfMeasure, UnitsOfMeasure.Pixels);
                         }
                     }
                 }
