@@ -47,7 +47,7 @@ namespace Cybevex.Controller
                 // type.
                 if (!found)
                 {
-                    newVar.TypeId = (int)AnswerVariableType.Text;
+                    newVar.TypeId = (int)ValidationType.Text;
                 }
 
                 result.Add(newVar);

@@ -197,7 +197,7 @@ namespace Cybevex.Controller
             businessUnitInfo.Disabled = DbUtils.ToBool(dr["Disabled"]);
             businessUnitInfo.TenantKey= DbUtils.ToBytes(dr["TenantKey"]);
 
-            // A missing tenant type defaults to Standard.
+            // A missing tenant type defaults to None.
             if ((dr["TenantType"] != System.DBNull.Value)
                 && (dr["TenantType"] != null))
             {
@@ -205,7 +205,7 @@ namespace Cybevex.Controller
             }
             else
             {
-                businessUnitInfo.TenantType = Model.TenantType.Standard;
+                businessUnitInfo.TenantType = Model.TenantType.None;
             }
 
             businessUnitInfo.Eula = dr["Eula"].ToString();

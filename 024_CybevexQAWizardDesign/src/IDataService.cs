@@ -101,7 +101,7 @@ namespace Cybevex.QAWizard.Design
         /// </summary>
         /// <param name="contentItemGuid"></param>
         /// <returns>The content library items needed by the runtime to generate a document</returns>
-        ContentItem GetContentItem(Guid contentItemGuid);
+        Cybevex.Model.ContentItem GetContentItem(Guid contentItemGuid);
 
         /// <summary>
         /// Get project group
@@ -207,6 +207,21 @@ namespace Cybevex.QAWizard.Design
         /// Content item binary
         /// </returns>
         byte[] GetContentItemBinary(Guid contentItemGuid, Guid businessUnitGuid, DateTime publishedBy);
+
+        /// <summary>
+        /// Lays a base64 foreground image over a base64 background image.
+        /// </summary>
+        byte[] CombineImages(string foreground, string background);
+
+        /// <summary>
+        /// Width and height of a base64 image.
+        /// </summary>
+        Tuple<int, int> GetImageSize(string base64String);
+
+        /// <summary>
+        /// Whether the data service can be reached.
+        /// </summary>
+        bool IsConnected();
 
         /// <summary>
         /// Gets the required Data Fields

@@ -139,6 +139,11 @@ namespace Cybevex.QAWizard.Design
 
 		public string RepeatTitle { get; set; }
 
+		/// <summary>
+		/// Per-page summary settings; null keeps the form-level settings.
+		/// </summary>
+		public Summary.PageSummarySettings Summary { get; set; }
+
         public string MaximumRepeats { get; set; }
 
         public string MinimumRepeats { get; set; }

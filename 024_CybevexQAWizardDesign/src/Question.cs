@@ -17,6 +17,11 @@ namespace Cybevex.QAWizard.Design
         public int ID { get; set; }
         public Guid QuestionGuid { get; set; }
         public string Text { get; set; }
+
+        /// <summary>
+        /// Per-question summary settings; null keeps the form-level settings.
+        /// </summary>
+        public Summary.QuestionSummarySettings Summary { get; set; }
         public Answers Answers { get; private set; }
         public MandatoryType Mandatory { get; set; }
         public string HelpText { get; set; }

@@ -45,7 +45,7 @@ namespace Cybevex.QAWizard.Design
             CompareTo = comparer;
             ParentItemGuid = qGuid;
             ParentAttributeGuid = aGuid;
-            EveryOrOneOf = Model.RepeaterChoice.NotRepeated;
+            EveryOrOneOf = RepeaterChoice.NotRepeated;
             Formula = "";
         }
 

@@ -44,7 +44,7 @@ namespace Cybevex.QAWizard.Design
                     Question thisQuestion = thisPage.Questions[question];
                     // Validator questions are kept even when they have no answers.
                     if (thisQuestion.Answers.Count == 0 && thisQuestion.QuestionTypeID !=
-                        Model.QuestionType.QuestionTypeEnum.Validator)
+                        QuestionType.QuestionTypeEnum.Validator)
                     {
                         thisPage.Questions.RemoveAt(question);
 

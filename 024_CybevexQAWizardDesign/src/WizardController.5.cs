@@ -7,6 +7,7 @@ using System.Linq;
 using System.Xml;
 using System.Xml.Linq;
 using Cybevex.Model;
+using ValidationType = Cybevex.Model.ValidationType;
 using Cybevex.QAWizard.Design.Resources;
 using Cybevex.QAWizard.Design.Validation;
 using Cybevex.QAWizard.Validation;
@@ -364,19 +365,19 @@ namespace Cybevex.QAWizard.Design
                         // The default text position depends on the question type: None for labels
                         // and Top for everything else. Example: a label at Top is written, a text
                         // box at Top is not.
-                        if ((q.QuestionTypeID != QuestionType.QuestionTypeEnum.Label && q.TextPosition != Model.TextPosition.Top) ||
-                            (q.QuestionTypeID == QuestionType.QuestionTypeEnum.Label && q.TextPosition != Model.TextPosition.None))
+                        if ((q.QuestionTypeID != QuestionType.QuestionTypeEnum.Label && q.TextPosition != TextPosition.Top) ||
+                            (q.QuestionTypeID == QuestionType.QuestionTypeEnum.Label && q.TextPosition != TextPosition.None))
                         {
-                            question.Add(new XAttribute("TextPosition", Enum.GetName(typeof(Model.TextPosition), q.TextPosition)));
+                            question.Add(new XAttribute("TextPosition", Enum.GetName(typeof(TextPosition), q.TextPosition)));
 
-                            if (q.TextPosition == Model.TextPosition.Left)
+                            if (q.TextPosition == TextPosition.Left)
                             {
                                 // Left-positioned questions default to Pixel width with LQWidth
                                 // 150. WidthType and LQWidth are written together whenever either
                                 // one differs, so a loader sees both or neither.
-                                if (q.WidthType != Model.WidthType.Pixel || q.LeftQuestionWidth != 150)
+                                if (q.WidthType != WidthType.Pixel || q.LeftQuestionWidth != 150)
                                 {
-                                    question.Add(new XAttribute("WidthType", Enum.GetName(typeof(Model.WidthType), q.WidthType)));
+                                    question.Add(new XAttribute("WidthType", Enum.GetName(typeof(WidthType), q.WidthType)));
                                     question.Add(new XAttribute("LQWidth", q.LeftQuestionWidth.ToString()));
                                 }
                             }
@@ -977,7 +978,7 @@ namespace Cybevex.QAWizard.Design
                                     seriesNode.Add(new XAttribute("BorderlineWidth", series.BorderlineWidth.ToString()));
                                 }
 
-                                if (series.DataPointLabel != DataPointLabel.None)
+                                if (series.DataPointLabel != ChartDataPointLabel.None)
                                 {
                                     seriesNode.Add(new XAttribute("DataPointLabel", ((int)series.DataPointLabel).ToString()));
                                 }
@@ -1270,7 +1271,7 @@ namespace Cybevex.QAWizard.Design
                                 answer.Add(rulesRootNode);
                             }
 
-                            if (a is DatasourceAnswer && ((DatasourceAnswer)a).DataConvertType != ConvertType.None)
+                            if (a is DatasourceAnswer && ((DatasourceAnswer)a).DataConvertType != DataConvertType.None)
                             {
                                 answer.Add(new XAttribute("DataConvertType", (int)((DatasourceAnswer)a).DataConvertType));
                                 // A null pattern is written as an empty string, so the attribute

@@ -131,7 +131,7 @@ namespace Cybevex.QAWizard.Design
 
                         // ParentType is written only when it is not None. CreateRules below always
                         // writes it.
-                        if (cond.ParentType != QAWizard.Model.PropertyType.None)
+                        if (cond.ParentType != ConditionParentType.Reference)
                         {
                             xmlConditions.Add(new XAttribute("ParentType", cond.ParentType));
                         }
@@ -253,7 +253,7 @@ namespace Cybevex.QAWizard.Design
                         // RepChoice is omitted when the value is AllRepeats, so AllRepeats is what
                         // a missing attribute stands for. Other values are written as their
                         // integer.
-                        if(cond.EveryOrOneOf != RepeatingChoice.AllRepeats)
+                        if(cond.EveryOrOneOf != RepeaterChoice.NotRepeated)
                         {
                             xmlConditions.Add(new XAttribute("RepChoice", ((int) cond.EveryOrOneOf).ToString()));
                         }

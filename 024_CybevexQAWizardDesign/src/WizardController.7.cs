@@ -183,7 +183,7 @@ namespace Cybevex.QAWizard.Design
                     placeholderElement.Add(new XAttribute("XmlNamespace", placeholder.XmlNamespace));
                 }
 
-                if (placeholder.Behaviour != Cybevex.Model.PlaceholderBehaviour.Normal)
+                if (placeholder.Behaviour != PlaceholderBehaviour.Normal)
                 {
                     placeholderElement.Add(new XAttribute("Behaviour", (int)placeholder.Behaviour));
                 }
@@ -260,7 +260,7 @@ namespace Cybevex.QAWizard.Design
                 stateElement.Add(new XAttribute("Name", state.Name));
             }
 
-            if (state.TransitionType != OutboundTransitionType.Default)
+            if (state.TransitionType != StateTransitionType.Single)
             {
                 stateElement.Add(new XAttribute("TransitionType", (int)state.TransitionType));
             }
@@ -427,7 +427,7 @@ namespace Cybevex.QAWizard.Design
                     transitionElement.Add(new XAttribute("SendTo", (int)transition.SendTo));
                     // Question is the implied SendToType, so the attribute is written only for
                     // other types.
-                    if (transition.SendToType != TransitionSendToType.Question)
+                    if (transition.SendToType != StateTransitionSendToType.Specified)
                     {
                         transitionElement.Add(new XAttribute("SendToType", (int)transition.SendToType));
                     }

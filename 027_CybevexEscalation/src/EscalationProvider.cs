@@ -1,7 +1,7 @@
 using System;
 using Cybevex.Controller;
 using Cybevex.Model;
-using Cybevex.Provider.TalrarixProviderBase;
+using Provider.TalrarixProviderBase;
 using System.ComponentModel;
 
 namespace Cybevex.Escalation

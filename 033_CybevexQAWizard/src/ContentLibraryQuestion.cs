@@ -48,7 +48,7 @@ namespace Cybevex.QAWizard
                 {
                     // A selected content item takes precedence over the uploaded name. The name is
                     // built as item name plus extension.
-                    ContentItem item = ServiceLocator.Current.GetInstance<IDataService>().GetContentItem(ContentItemGuid);
+                    Cybevex.Model.ContentItem item = ServiceLocator.Current.GetInstance<IDataService>().GetContentItem(ContentItemGuid);
                     return item.Name + item.Extension;
                 }
 

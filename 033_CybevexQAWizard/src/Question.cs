@@ -14,6 +14,7 @@ namespace Cybevex.QAWizard {
 
     using Cybevex.Common.Extensions;
     using Cybevex.Model;
+    using ValidationType = Cybevex.Model.ValidationType;
     using Cybevex.QAWizard.Design;
 
     /// <summary>

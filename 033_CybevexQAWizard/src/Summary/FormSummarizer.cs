@@ -348,7 +348,7 @@ namespace Cybevex.QAWizard.Summary
                                         }
                                         else
                                         {
-                                            ContentItem contentItem;
+                                            Cybevex.Model.ContentItem contentItem;
                                             byte[] returnData = GetContentItemImageBytes(contentPrompt, out contentItem);
                                             if (returnData != null)
                                             {
