@@ -12,6 +12,7 @@ namespace Cybevex.License
         {
             // One embedded file serves all four products.
             using (Stream stream = GetEmbeddedLicense())
+            if (stream != null)
             {
                 Aspose.Words.License words_license = new Aspose.Words.License();
                 words_license.SetLicense(stream);
@@ -36,8 +37,8 @@ namespace Cybevex.License
 
         private static Stream GetEmbeddedLicense()
         {
-            // Returns null if no resource has exactly this name, including namespace, and
-            // SetLicense then fails when it dereferences the stream.
+            // Returns null if no resource has exactly this name, including namespace; the four
+            // libraries then stay unlicensed.
             return Assembly.GetExecutingAssembly().GetManifestResourceStream("Cybevex.License.Aspose.Total.lic");
         }
     }

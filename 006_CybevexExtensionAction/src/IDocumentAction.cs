@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using Cybevex.QAWizard;
 using Cybevex.Model;
 using System.Threading.Tasks;
@@ -88,6 +89,14 @@ namespace Cybevex.Extension.Action
         /// Whether the action offers a configuration screen.
         /// </summary>
         public abstract bool SupportsUI();
+
+        /// <summary>
+        /// Writes the action's screen. Actions whose SupportsUI returns true override this; the
+        /// default writes nothing.
+        /// </summary>
+        public virtual void WriteHtml(ActionProperties properties, TextWriter writer)
+        {
+        }
 
         /// <summary>
         /// Whether the action can actually be run.

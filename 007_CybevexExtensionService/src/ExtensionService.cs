@@ -18,7 +18,6 @@ using ID = Cybevex.Extension.IdentityExtension;
 using Newtonsoft.Json;
 using QA = Cybevex.QAWizard;
 using QW = Cybevex.QAWizard.Design;
-using QWM = Cybevex.QAWizard.WizardModel;
 using S = Cybevex.Extension.State;
 namespace Cybevex.ExtensionService
 {
@@ -182,7 +181,7 @@ namespace Cybevex.ExtensionService
                 // settings, not a routing type or inputs.
                 if (ident.Id.ToString() != ident.Name)
                 {
-                    RoutingTypeController.RegisterType(ident.Id, ident.Name, ProviderType.Esc, false, true, false, kvp.Value.SupportsRecurring(), ident.ModuleId);
+                    RoutingTypeController.RegisterType(ident.Id, ident.Name, ProviderType.Escalation, false, true, false, kvp.Value.SupportsRecurring(), ident.ModuleId);
                     var inputs = kvp.Value.GetAvailableInputs();
                     if (inputs?.Count > 0)
                     {
@@ -540,7 +539,7 @@ namespace Cybevex.ExtensionService
                 // registers settings only, with no routing type, inputs, outputs or documents.
                 if (ident.Id.ToString() != ident.Name)
                 {
-                    RoutingTypeController.RegisterType(ident.Id, ident.Name, ProviderType.Act, false, kvp.Value.SupportsRun(), kvp.Value.SupportsUI(), false, ident.ModuleId, (int)ident.UsesDocuments);
+                    RoutingTypeController.RegisterType(ident.Id, ident.Name, ProviderType.Action, false, kvp.Value.SupportsRun(), kvp.Value.SupportsUI(), false, ident.ModuleId, (int)ident.UsesDocuments);
 
                     var inputs = kvp.Value.GetAvailableInputs();
                     if (inputs?.Count > 0)
@@ -574,7 +573,7 @@ namespace Cybevex.ExtensionService
             foreach (var input in inputs)
             {
                 string[] enumValues = null;
-                if (input.ValueType == Extension.Action.ValueTypes.EnumList)
+                if (input.ValueType == Extension.Action.ValueTypes.Enum)
                 {
                     enumValues = input.EnumValues;
                     if (enumValues != null && enumValues.Length > 0)
@@ -625,7 +624,7 @@ namespace Cybevex.ExtensionService
             {
                 // A merge source action runs here only when the wizard merges to a single
                 // document.
-                if (!properties.Action.IsMergeSourceAction(properties.Context.Wizard) || properties.Context.Wizard.MergeToSingleDoc)
+                if (!properties.Action.IsAMergeSourceAction(properties.Context.Wizard) || properties.Context.Wizard.MergeToSingleDoc)
                 {
                     if (CheckRunActionWhen(properties, properties.Action.ActionModel.RunActionWhen))
                     {
@@ -712,13 +711,13 @@ namespace Cybevex.ExtensionService
         {
             switch (runActionWhen)
             {
-                case RunActionWhen.WhenSuccessful:
-                    // WhenSuccessful and WhenError depend on messages already in the wizard, so
+                case RunActionWhen.OnDocGenSuccess:
+                    // OnDocGenSuccess and OnDocGenFail depend on messages already in the wizard, so
                     // the result depends on which actions ran before.
                     return !properties.Context.Wizard.HasSevereError();
                 case RunActionWhen.Always:
                     return true;
-                case RunActionWhen.WhenError:
+                case RunActionWhen.OnDocGenFail:
                     return properties.Context.Wizard.HasSevereError();
                 case RunActionWhen.Never:
                     return false;
@@ -806,7 +805,7 @@ namespace Cybevex.ExtensionService
                         await CommitActionRunDocumentsAsync(properties.Context.JobGuid, properties.Context.Wizard, properties.Action.Result, fullDocList, properties.Action.ActionModel.RepeaterGuid, actionIndex);
                         Trace.TraceInformation("End Action Run");
 
-                        if (properties.Action.Result.Result == ActionResults.Failed && properties.Action.Result.AllowRetry && properties.Action.ActionModel.HasRetries)
+                        if (properties.Action.Result.Result == QW.ActionResultType.Fail && properties.Action.Result.AllowRetry && properties.Action.ActionModel.HasRetries)
                         {
                             try
                             {
@@ -814,7 +813,7 @@ namespace Cybevex.ExtensionService
                                 // clears AllowRetry, or the attempt count reaches Retries. With
                                 // Retries = 3 the provider runs at most four times: the first run
                                 // plus three retries.
-                                while (properties.Action.Result.Result == ActionResults.Failed && properties.Action.Result.AllowRetry && attempt < properties.Action.ActionModel.Retries)
+                                while (properties.Action.Result.Result == QW.ActionResultType.Fail && properties.Action.Result.AllowRetry && attempt < properties.Action.ActionModel.Retries)
                                 {
                                     attempt++;
                                     Trace.TraceInformation("Start Action Retry Attempt " + attempt + " - " + provider.ExtensionIdentity.Name);
@@ -1009,11 +1008,11 @@ namespace Cybevex.ExtensionService
         {
             if (properties.Context.Wizard != null && properties.ActionFailedMessageGroup.Count > 0)
             {
-                // A failure that will still be retried is downgraded (Error becomes Retry,
-                // SevereError becomes SevereRetry), so HasSevereError stays false until the last
+                // A failure that will still be retried is downgraded (Error becomes AttemptError,
+                // Warning AttemptWarning, Info AttemptInfo), so HasSevereError stays false until the last
                 // attempt. This uses the same condition as the retry loop, so the final attempt
                 // keeps its original severity.
-                bool showWarnings = properties.Action.Result.Result == ActionResults.Failed && properties.Action.ActionModel.HasRetries && properties.Action.Result.AllowRetry && attemptNumber < properties.Action.ActionModel.Retries;
+                bool showWarnings = properties.Action.Result.Result == QW.ActionResultType.Fail && properties.Action.ActionModel.HasRetries && properties.Action.Result.AllowRetry && attemptNumber < properties.Action.ActionModel.Retries;
                 foreach (ActionFailedMessage message in properties.ActionFailedMessageGroup)
                 {
                     if (showWarnings)
@@ -1021,13 +1020,13 @@ namespace Cybevex.ExtensionService
                         switch (message.Severity)
                         {
                             case MessageLevel.Error:
-                                message.Severity = MessageLevel.Retry;
+                                message.Severity = MessageLevel.AttemptError;
                                 break;
-                            case MessageLevel.SevereError:
-                                message.Severity = MessageLevel.SevereRetry;
+                            case MessageLevel.Warning:
+                                message.Severity = MessageLevel.AttemptWarning;
                                 break;
-                            case MessageLevel.WarningIfNoDocuments:
-                                message.Severity = MessageLevel.WarningOnInteractingIfNoDocuments;
+                            case MessageLevel.Info:
+                                message.Severity = MessageLevel.AttemptInfo;
                                 break;
                         }
                     }
@@ -1095,11 +1094,11 @@ namespace Cybevex.ExtensionService
             // document flag and the old source are put back afterwards.
             if (properties.Action.ActionModel.IsRepeated && properties.Action.Repeater != null && properties.Action.Repeater is DatasourceQuestion dq)
             {
-                repeatRowEnabled = properties.Action.Repeater.IsDocumentEnabled;
+                repeatRowEnabled = dq.DatasourceQuestionModel.IsDocumentRepeatSource;
                 originalRespeatSource = properties.Context.Wizard.RepeatSource;
 
                 dq.DatasourceQuestionModel.IsDocumentRepeatSource = true;
-                properties.Context.Wizard.SetRepeatSource(properties.Action.Repeater);
+                properties.Context.Wizard.RepeatSource = properties.Action.Repeater;
             }
 
             UpdateActionInputs(properties, properties.Action.ActionInputs);
@@ -1109,7 +1108,7 @@ namespace Cybevex.ExtensionService
                 ((DatasourceQuestion)properties.Action.Repeater).DatasourceQuestionModel.IsDocumentRepeatSource = repeatRowEnabled;
                 // This restore does not run if input evaluation throws. Per-input exceptions are
                 // caught in the overload below, which makes that unlikely.
-                properties.Context.Wizard.SetRepeatSource(originalRespeatSource);
+                properties.Context.Wizard.RepeatSource = originalRespeatSource;
             }
         }
 
@@ -1147,9 +1146,9 @@ namespace Cybevex.ExtensionService
                         if (actionDocument.ProjectDocumentGuid == selectedDocument.DocumentGuid)
                         {
                             // A custom document is chosen when its extension matches the requested
-                            // format, or when the format is Auto and the document is not
+                            // format, or when no format is chosen (None) and the document is not
                             // action-only. A document listed twice is added twice.
-                            if (ExtensionMatchesFormatType(actionDocument.Extension, selectedDocument.Format) || (selectedDocument.Format == OutputType.Auto && !actionDocument.ActionOnly))
+                            if (ExtensionMatchesFormatType(actionDocument.Extension, selectedDocument.Format) || (selectedDocument.Format == OutputType.None && !actionDocument.ActionOnly))
                             {
                                 if (DocIsGoodForRepeatRow(actionDocument, properties, actionIndex))
                                 {
@@ -1183,46 +1182,46 @@ namespace Cybevex.ExtensionService
             {
                 case OutputType.Doc:
                     return extension.Equals(".doc", StringComparison.OrdinalIgnoreCase);
-                case OutputType.PDF:
-                case OutputType.PDFA:
+                case OutputType.Pdf:
+                case OutputType.PdfA:
                     return extension.Equals(".pdf", StringComparison.OrdinalIgnoreCase);
-                case OutputType.DocX:
-                case OutputType.DocXM:
+                case OutputType.Docx:
+                case OutputType.Docx2010:
                     return extension.Equals(".docm", StringComparison.OrdinalIgnoreCase) || extension.Equals(".docx", StringComparison.OrdinalIgnoreCase);
-                case OutputType.RTF:
+                case OutputType.Rtf:
                     return extension.Equals(".rtf", StringComparison.OrdinalIgnoreCase);
-                case OutputType.ODF:
+                case OutputType.Odt:
                     return extension.Equals(".odt", StringComparison.OrdinalIgnoreCase);
-                case OutputType.XPS:
+                case OutputType.Xps:
                     return extension.Equals(".xps", StringComparison.OrdinalIgnoreCase);
-                case OutputType.MHT:
+                case OutputType.Mht:
                     return extension.Equals(".mht", StringComparison.OrdinalIgnoreCase);
-                case OutputType.PPTX:
+                case OutputType.Pptx:
                     return extension.Equals(".pptx", StringComparison.OrdinalIgnoreCase);
-                case OutputType.ODP:
+                case OutputType.Odp:
                     return extension.Equals(".odp", StringComparison.OrdinalIgnoreCase);
-                case OutputType.XPS2007:
+                case OutputType.PresXps:
                     return extension.Equals(".xps", StringComparison.OrdinalIgnoreCase);
-                case OutputType.TXT:
-                case OutputType.FDF:
+                case OutputType.PresPdf:
+                case OutputType.PresPdfA:
                     return extension.Equals(".pdf", StringComparison.OrdinalIgnoreCase);
-                case OutputType.Postscript:
+                case OutputType.Ps:
                     return extension.Equals(".ps", StringComparison.OrdinalIgnoreCase);
-                case OutputType.XLSX:
+                case OutputType.Xlsx:
                     return extension.Equals(".xlsx", StringComparison.OrdinalIgnoreCase);
-                case OutputType.XLS:
+                case OutputType.Xls:
                     return extension.Equals(".xls", StringComparison.OrdinalIgnoreCase);
-                case OutputType.XPS2010:
+                case OutputType.SpreadXps:
                     return extension.Equals(".xps", StringComparison.OrdinalIgnoreCase);
-                case OutputType.CSV:
-                case OutputType.XFDF:
+                case OutputType.SpreadPdf:
+                case OutputType.SpreadPdfA:
                     return extension.Equals(".pdf", StringComparison.OrdinalIgnoreCase);
-                case OutputType.ODS:
+                case OutputType.Ods:
                     return extension.Equals(".ods", StringComparison.OrdinalIgnoreCase);
             }
 
             // Output types not listed never match by extension. Such documents are chosen only
-            // through the Auto rule.
+            // through the None rule.
             return false;
         }
 

@@ -106,6 +106,24 @@ namespace Cybevex.Controller
             return output;
         }
 
+        /// <summary>
+        /// As above, but finds the business unit by the host name it is reached at.
+        /// </summary>
+        public static Model.BusinessUnit IdentifyBusinessUnit(string url)
+        {
+            Model.BusinessUnit output = null;
+
+            using (DbDataReader dr = DataService.Instance().IdentifyBusinessUnit(DbUtils.Conn(), url))
+            {
+                if (dr.Read())
+                {
+                    output = new Model.BusinessUnit();
+                    FillBusinessUnit(output, dr);
+                }
+            }
+            return output;
+        }
+
 
         /// <summary>
         /// Call to get the tenant key for the given business unit.

@@ -78,6 +78,25 @@ namespace Cybevex.Controller
         /// Stores a value either as plain text or as encrypted bytes, never both; the unused one is
         /// passed as null.
         /// </summary>
+        /// <summary>
+        /// One setting looked up by its own id across all settings types; null when none has it.
+        /// </summary>
+        public static Model.ConnectorSettingsElementType GetConnectorSettingsElement(System.Guid businessUnitGuid, System.Guid connectorSettingsElementTypeId, byte[] tenantKey)
+        {
+            foreach (Model.ConnectorSettingsType settingsType in ConnectorSettingsTypeController.GetConnectorSettingsTypes())
+            {
+                foreach (Model.ConnectorSettingsElementType element in GetConnectorSettingsElementTypes(businessUnitGuid, settingsType.ConnectorSettingsTypeId, tenantKey))
+                {
+                    if (element.ConnectorSettingsElementTypeId == connectorSettingsElementTypeId)
+                    {
+                        return element;
+                    }
+                }
+            }
+
+            return null;
+        }
+
         public static void UpdateGlobalElementTypeValue(System.Guid businessUnitGuid, System.Guid connectorSettingsElementTypeId, string elementValue, byte[] tenantKey, bool encrypt)
         {
             string encryptedElementValue = null;

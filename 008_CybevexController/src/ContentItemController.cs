@@ -329,7 +329,7 @@ namespace Cybevex.Controller
         /// </summary>
         public static bool ConfirmUniqueName(Guid businessUnitGuid, Guid contentItemGuid, string name)
         {
-            foreach (ContentItem content in GetContentItems(businessUnitGuid, ApprovalState.All))
+            foreach (ContentItem content in GetContentItems(businessUnitGuid, ApprovalState.Both))
             {
                 if (content.ContentItemGuid != contentItemGuid)
                 {

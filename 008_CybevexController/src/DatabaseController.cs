@@ -51,5 +51,23 @@ namespace Cybevex.Controller
 
             DataService.Instance().CleanUp(DbUtils.Conn(), hasTransactional);
         }
+
+        public static bool IsBlankDb()
+        {
+            return DataService.Instance().IsBlankDb(DbUtils.DboConn());
+        }
+
+        public static void ConfirmDboPermissions()
+        {
+            DataService.Instance().ConfirmDboPermissions(DbUtils.DboConn());
+        }
+
+        /// <summary>
+        /// Grants the user of the normal connection its rights, through the dbo connection.
+        /// </summary>
+        public static void AssignExecutorReaderWriter()
+        {
+            DataService.Instance().AssignExecutorReaderWriter(DbUtils.DboConn(), DbUtils.Conn());
+        }
     }
 }

@@ -13,7 +13,7 @@ namespace Cybevex.Controller
     /// Provides the connection strings and null-tolerant conversions for values read from the
     /// database.
     /// </summary>
-    internal class DbUtils
+    public class DbUtils
     {
         static string m_Conn;
         static string m_SourceDB;

@@ -40,7 +40,7 @@ namespace Cybevex.Controller
             {
                 syncResult.Message = "Destination database not set";
                 DbUtils.IsSyncing = false;
-                EventLogController.Log("Environment sync failed - Destination DB not set", Model.EventLevel.Error);
+                EventLogController.Log("Environment sync failed - Destination DB not set", Model.EventLevel.Errored);
                 return syncResult;
             }
 
@@ -48,7 +48,7 @@ namespace Cybevex.Controller
             {
                 syncResult.Message = "Source connection string not set in web.config file";
                 DbUtils.IsSyncing = false;
-                EventLogController.Log("Environment sync failed - Source DB not set", Model.EventLevel.Error);
+                EventLogController.Log("Environment sync failed - Source DB not set", Model.EventLevel.Errored);
                 return syncResult;
             }
 
@@ -68,7 +68,7 @@ namespace Cybevex.Controller
                 syncResult.Success = false;
                 syncResult.Message = "Cannot synchronise. Database versions do not match.";
                 DbUtils.IsSyncing = false;
-                EventLogController.Log("Environment sync failed - Database versions do not match", Model.EventLevel.Error);
+                EventLogController.Log("Environment sync failed - Database versions do not match", Model.EventLevel.Errored);
                 return syncResult;
             }
 
@@ -112,7 +112,7 @@ namespace Cybevex.Controller
             if (!syncResult.Success)
             {
                 DbUtils.IsSyncing = false;
-                EventLogController.Log("Environment sync failed - could not sync projects", Model.EventLevel.Error);
+                EventLogController.Log("Environment sync failed - could not sync projects", Model.EventLevel.Errored);
                 return syncResult;
             }
 
@@ -123,7 +123,7 @@ namespace Cybevex.Controller
                 // Content sync sets LibraryService.IsSyncing, so a failed stage also resets that
                 // flag, not only DbUtils.IsSyncing.
                 LibraryService.IsSyncing = false;
-                EventLogController.Log("Environment sync failed - could not sync data sources", Model.EventLevel.Error);
+                EventLogController.Log("Environment sync failed - could not sync data sources", Model.EventLevel.Errored);
                 return syncResult;
             }
 
@@ -140,7 +140,7 @@ namespace Cybevex.Controller
             {
                 DbUtils.IsSyncing = false;
                 LibraryService.IsSyncing = false;
-                EventLogController.Log("Environment sync failed - could not sync content library", Model.EventLevel.Error);
+                EventLogController.Log("Environment sync failed - could not sync content library", Model.EventLevel.Errored);
                 return syncResult;
             }
 
@@ -380,7 +380,7 @@ namespace Cybevex.Controller
 
                 //Library Items
                 DbUtils.IsSource = true;
-                ContentItemCollection contentItems = ContentItemController.GetContentItems(sourceUser.BusinessUnitGuid, ApprovalState.All);
+                ContentItemCollection contentItems = ContentItemController.GetContentItems(sourceUser.BusinessUnitGuid, ApprovalState.Both);
                 // LibraryService keeps its own source and destination switches, separate from
                 // DbUtils. It is always aimed at the local SyncSource and DefaultConnection pair,
                 // whatever roles Sync was started with.
@@ -398,7 +398,7 @@ namespace Cybevex.Controller
                     // The latest published version is the published one with the highest Version.
                     // It stays null if nothing is published, and then only the per-version copies
                     // below run.
-                    List<ContentVersion> publishedVersions = versions.Where(x => x.Approved == ApprovedState.Published).ToList();
+                    List<ContentVersion> publishedVersions = versions.Where(x => x.Approved == ApprovedState.Yes).ToList();
                     if (publishedVersions.Count > 0)
                     {
                         var maxVersion = publishedVersions.Max(x => x.Version);
@@ -412,7 +412,7 @@ namespace Cybevex.Controller
                     // placeholders, their references.
                     if (contentItem.ProviderName.EqualsIgnoreCase("Cybevex"))
                     {
-                        if (contentItem.ContentTypeId == ContentType.Text)
+                        if (contentItem.ContentTypeId == ContentType.UnformattedText)
                         {
                             LibraryService.IsSource = true;
                             string data = LibraryService.GetText(contentItem.ProviderName, contentItem.ContentItemGuid.ToString(), DateTime.MaxValue);
@@ -459,7 +459,7 @@ namespace Cybevex.Controller
                         }
                     }
 
-                    if (contentItem.ContentTypeId == ContentType.Placeholder)
+                    if (contentItem.ContentTypeId == ContentType.DocumentFragment)
                     {
                         DbUtils.IsSource = true;
                         List<PlaceholderReference> placeholders = ContentItemController.GetContentItemPlaceholders(contentItem.ContentItemGuid);

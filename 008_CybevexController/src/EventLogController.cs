@@ -35,7 +35,7 @@ namespace Cybevex.Controller
             {
                 sMessage += exception.StackTrace;
             }
-            EventLogController.Log(sMessage, EventLevel.Error);
+            EventLogController.Log(sMessage, EventLevel.Errored);
         }
 
     }

@@ -16,16 +16,16 @@ namespace Cybevex.Controller
             var types = new FormatTypeCollection();
 
             // Document
-            types.Add(new FormatType() { FormatTypeId = TemplateFormatType.Word2007, Name = "Microsoft Word Document" });
+            types.Add(new FormatType() { FormatTypeId = TemplateFormatType.WordDocx, Name = "Microsoft Word Document" });
 
             // Macro enabled doc
-            types.Add(new FormatType() { FormatTypeId = TemplateFormatType.Word2007Macro, Name = "Microsoft Word Macro-Enabled Document" }); 
+            types.Add(new FormatType() { FormatTypeId = TemplateFormatType.WordDocm, Name = "Microsoft Word Macro-Enabled Document" }); 
 
             // Document
-            types.Add(new FormatType() { FormatTypeId = TemplateFormatType.Word2003, Name = "Microsoft Word 97-2003 Document" });
+            types.Add(new FormatType() { FormatTypeId = TemplateFormatType.WordBinary, Name = "Microsoft Word 97-2003 Document" });
 
             // Presentation
-            types.Add(new FormatType() { FormatTypeId = TemplateFormatType.PowerPoint, Name = "Microsoft PowerPoint Presentation" });
+            types.Add(new FormatType() { FormatTypeId = TemplateFormatType.PowerPointPptx, Name = "Microsoft PowerPoint Presentation" });
 
             return types;
         }

@@ -409,6 +409,86 @@ namespace Cybevex.Controller
             UpdateOption("STORE_LOCATION", storeLocation.ToString(), businessUnitGuid);
         }
 
+        public static bool GetShowProfilePage(Guid businessUnitGuid, bool bypassCache = false)
+        {
+            return GetBoolOption("SHOW_PROFILE_PAGE", businessUnitGuid, bypassCache);
+        }
+
+        public static void UpdateShowProfilePage(bool value, Guid businessUnitGuid)
+        {
+            UpdateOption("SHOW_PROFILE_PAGE", value.ToString(), businessUnitGuid);
+        }
+
+        public static bool GetDocuSignProductionEnvironment(Guid businessUnitGuid, bool bypassCache = false)
+        {
+            return GetBoolOption("DOCUSIGN_PRODUCTION_ENVIRONMENT", businessUnitGuid, bypassCache);
+        }
+
+        public static void UpdateDocuSignProductionEnvironment(bool value, Guid businessUnitGuid)
+        {
+            UpdateOption("DOCUSIGN_PRODUCTION_ENVIRONMENT", value.ToString(), businessUnitGuid);
+        }
+
+        public static bool GetDocuSignLogMode(Guid businessUnitGuid, bool bypassCache = false)
+        {
+            return GetBoolOption("DOCUSIGN_LOG_MODE", businessUnitGuid, bypassCache);
+        }
+
+        public static void UpdateDocuSignLogMode(bool value, Guid businessUnitGuid)
+        {
+            UpdateOption("DOCUSIGN_LOG_MODE", value.ToString(), businessUnitGuid);
+        }
+
+        public static string GetDocuSignAdminAPIUsername(Guid businessUnitGuid, bool bypassCache = false)
+        {
+            return GetOption("DOCUSIGN_ADMIN_API_USERNAME", businessUnitGuid, bypassCache);
+        }
+
+        public static void UpdateDocuSignAdminAPIUsername(string value, Guid businessUnitGuid)
+        {
+            UpdateOption("DOCUSIGN_ADMIN_API_USERNAME", value, businessUnitGuid);
+        }
+
+        public static string GetDocuSignIntegratorKey(Guid businessUnitGuid, bool bypassCache = false)
+        {
+            return GetOption("DOCUSIGN_INTEGRATOR_KEY", businessUnitGuid, bypassCache);
+        }
+
+        public static void UpdateDocuSignIntegratorKey(string value, Guid businessUnitGuid)
+        {
+            UpdateOption("DOCUSIGN_INTEGRATOR_KEY", value, businessUnitGuid);
+        }
+
+        public static string GetDocuSignEmbeddedSigningReturnUrl(Guid businessUnitGuid, bool bypassCache = false)
+        {
+            return GetOption("DOCUSIGN_EMBEDDED_SIGNING_RETURN_URL", businessUnitGuid, bypassCache);
+        }
+
+        public static void UpdateDocuSignEmbeddedSigningReturnUrl(string value, Guid businessUnitGuid)
+        {
+            UpdateOption("DOCUSIGN_EMBEDDED_SIGNING_RETURN_URL", value, businessUnitGuid);
+        }
+
+        public static string GetDocuSignRSAPrivateKey(Guid businessUnitGuid, bool bypassCache = false)
+        {
+            return GetOption("DOCUSIGN_RSA_PRIVATE_KEY", businessUnitGuid, bypassCache);
+        }
+
+        public static void UpdateDocuSignRSAPrivateKey(string value, Guid businessUnitGuid)
+        {
+            UpdateOption("DOCUSIGN_RSA_PRIVATE_KEY", value, businessUnitGuid);
+        }
+
+        public static string GetGenDocStamp(Guid businessUnitGuid, bool bypassCache = false)
+        {
+            return GetOption("GEN_DOC_STAMP", businessUnitGuid, bypassCache);
+        }
+
+        public static void UpdateGenDocStamp(Guid businessUnitGuid, string value)
+        {
+            UpdateOption("GEN_DOC_STAMP", value, businessUnitGuid);
+        }
+
         /// <summary>
         /// A missing or empty value gives an empty XDocument instead of throwing. Stored text that
         /// is not valid XML makes XDocument.Parse throw.

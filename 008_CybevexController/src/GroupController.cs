@@ -163,7 +163,7 @@ namespace Cybevex.Controller
             Group group = GetGroup(groupGuid);
             if (group != null)
             {
-                UserCollection users = UserController.GetUsers(group.BusinessUnitGuid, group.GroupId, string.Empty, string.Empty, string.Empty, (int)AuthenticationType.Quetzal);
+                UserCollection users = UserController.GetUsers(group.BusinessUnitGuid, group.GroupId, string.Empty, string.Empty, string.Empty, 1);
 
                 List<string> emails = new List<string>();
                 foreach (User user in users)
@@ -183,6 +183,43 @@ namespace Cybevex.Controller
             }
 
             return "";
+        }
+
+        /// <summary>
+        /// The members of a group, or an empty collection for an unknown group.
+        /// </summary>
+        public static UserCollection GetGroupUsers(Guid groupGuid)
+        {
+            Group group = GetGroup(groupGuid);
+            if (group == null)
+            {
+                return new UserCollection();
+            }
+
+            return UserController.GetUsers(group.BusinessUnitGuid, group.GroupId, string.Empty, string.Empty, string.Empty, 0);
+        }
+
+        /// <summary>
+        /// Each active member with an address-book e-mail, as (user guid, e-mail), picked as
+        /// BuildEmailList picks them.
+        /// </summary>
+        public static List<(Guid, string)> GetGroupEmailAddressList(Guid groupGuid)
+        {
+            var result = new List<(Guid, string)>();
+            Group group = GetGroup(groupGuid);
+            if (group != null)
+            {
+                foreach (User user in UserController.GetUsers(group.BusinessUnitGuid, group.GroupId, string.Empty, string.Empty, string.Empty, 1))
+                {
+                    AddressBookItem address = AddressController.GetAddress(user.AddressId);
+                    if (address != null && !string.IsNullOrEmpty(address.EmailAddress))
+                    {
+                        result.Add((user.UserGuid, address.EmailAddress));
+                    }
+                }
+            }
+
+            return result;
         }
 
         /// <summary>

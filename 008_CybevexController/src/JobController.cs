@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data.Common;
 using System.Linq;
+using System.Linq.Dynamic.Core;
 using Cybevex.Dal;
 using DataService = Cybevex.Dal.DataService;
 using Cybevex.Model;
@@ -212,7 +213,7 @@ namespace Cybevex.Controller
                 sortExpression = "Name";
             }
 
-            return returnValue.OrderBy(sortExpression).ToList();
+            return returnValue.AsQueryable().OrderBy(sortExpression).ToList();
         }
 
         /// <summary>
@@ -278,11 +279,11 @@ namespace Cybevex.Controller
 
             // These five statuses count as complete, and every other status counts as not
             // complete.
-            return status == JobStatus.Complete ||
+            return status == JobStatus.Completed ||
                 status == JobStatus.Notified ||
-                status == JobStatus.ValidationFailed ||
+                status == JobStatus.FailedWorkflowValidation ||
                 status == JobStatus.Cancelled ||
-                status == JobStatus.Error;
+                status == JobStatus.Failed;
         }
 
         /// <summary>

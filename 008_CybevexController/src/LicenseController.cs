@@ -268,18 +268,18 @@ namespace Cybevex.Controller
         {
             if (!GetLicense(businessUnitGuid).IsValid)
             {
-                message = LicenseCheckError.Invalid;
+                message = LicenseCheckError.LicenseExpired;
                 return false;
             }
 
             if (UserController.CheckUserAccessByFolder(folderGuid, true) && (!UserController.CheckUserAccessByProject(projectGuid, true) || skipProjectUserAccessCheck) && !LicenseController.IsProjectLicenseAvailable(businessUnitGuid, true, requiredLicenses))
             {
-                message = LicenseCheckError.AnonymousProject;
+                message = LicenseCheckError.AnonymousProjectLicensesExceedsLimit;
                 return false;
             }
             else if (UserController.CheckUserAccessByFolder(folderGuid, false) && (!UserController.CheckUserAccessByProject(projectGuid, false) || skipProjectUserAccessCheck) && !LicenseController.IsProjectLicenseAvailable(businessUnitGuid, false, requiredLicenses))
             {
-                message = LicenseCheckError.NamedProject;
+                message = LicenseCheckError.InternalProjectLicensesExceedsLimit;
                 return false;
             }
 

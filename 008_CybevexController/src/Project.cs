@@ -96,7 +96,7 @@ namespace Cybevex.Controller
             projectGroupInfo.ContentGuid = DbUtils.ToGuid(dr["Template_Guid"]);
             projectGroupInfo.LayoutGuid = DbUtils.ToNullableGuid(dr["Layout_Guid"]);
             projectGroupInfo.FolderGuid = DbUtils.ToGuid(dr["Folder_Guid"]);
-            projectGroupInfo.TroubleshootingMode = DbUtils.ToBool(dr["TroubleshootingMode"]);
+            projectGroupInfo.TroubleshootingMode = DbUtils.ToBool(dr["TroubleshootingMode"]) ? Model.TroubleshootingType.FullMessages : Model.TroubleshootingType.NoTroubleshooting;
             projectGroupInfo.IsHomePage = DbUtils.ToBool(dr["IsHomePage"]);
 
             // A missing version stays null rather than becoming an empty string, so callers can
@@ -308,7 +308,7 @@ namespace Cybevex.Controller
                 skinXml,
                 projectGroupInfo.AllowSave,
                 projectGroupInfo.IsHomePage,
-                projectGroupInfo.TroubleshootingMode);
+                projectGroupInfo.TroubleshootingMode != Model.TroubleshootingType.NoTroubleshooting);
             projectGroupInfo.ProjectGroupGuid = projectGroupGuid;
         }
 
@@ -390,24 +390,35 @@ namespace Cybevex.Controller
             return DataService.Instance().CheckReadOnly(DbUtils.Conn(), id, userGuid);
         }
 
+        public static Model.TroubleshootingMode TroubleshootingMode(Guid projectGroupGuid, Guid businessUnitGuid)
+        {
+            return new Model.TroubleshootingMode(TroubleshootingType(projectGroupGuid, businessUnitGuid));
+        }
+
+        public static Model.TroubleshootingMode TroubleshootingMode(ProjectGroup projectGroup, Guid businessUnitGuid)
+        {
+            return TroubleshootingMode(projectGroup.ProjectGroupGuid, businessUnitGuid);
+        }
+
         /// <summary>
-        /// Returns None unless the group has troubleshooting on. A config flag set to true forces
-        /// Error; otherwise two licence types give Error and all others give User. An unparsable
-        /// setting is treated as false. The group must exist, or projectGroup is null here.
+        /// Returns NoTroubleshooting unless the group has troubleshooting on. A config flag set to
+        /// true forces FullMessages; otherwise two licence types give FullMessages and all others
+        /// give HalfMessages. An unparsable setting is treated as false. The group must exist, or
+        /// projectGroup is null here.
         /// </summary>
         public static TroubleshootingType TroubleshootingType(Guid projectGroupGuid, Guid businessUnitGuid)
         {
             var projectGroup = ProjectGroupController.GetProjectGroup(projectGroupGuid);
-            if (!projectGroup.TroubleshootingMode)
+            if (projectGroup.TroubleshootingMode == Model.TroubleshootingType.NoTroubleshooting)
             {
-                return Model.TroubleshootingType.None;
+                return Model.TroubleshootingType.NoTroubleshooting;
             }
 
             var config = ServiceLocator.Current.GetInstance<IConfigurationRoot>();
             // Only the literal value "true" (any case) forces Error.
             if (bool.TryParse(config["AppSettings:ShowDatasourceTroubleshootingErrors"], out var forceErrorTroubleshootingType) && forceErrorTroubleshootingType == true)
             {
-                return Model.TroubleshootingType.Error;
+                return Model.TroubleshootingType.FullMessages;
             }
             else
             {
@@ -415,12 +426,12 @@ namespace Cybevex.Controller
 
                 if (license.Type == LicenseType.UL2018Plus || license.Type == LicenseType.AdvTrial15Day)
                 {
-                    return Model.TroubleshootingType.Error;
+                    return Model.TroubleshootingType.FullMessages;
 
                 }
                 else
                 {
-                    return Model.TroubleshootingType.User;                    
+                    return Model.TroubleshootingType.HalfMessages;                    
                 }                
             }
         }

@@ -7,6 +7,7 @@ using System.Xml.Linq;
 using Cybevex.Model;
 using CardEngine = Cybevex.Library.LibraryService;
 using DataService = Cybevex.Dal.DataService;
+using ContentItem = Cybevex.Model.ContentItem;
 using static Cybevex.Model.ImportSettings;
 using Cybevex.Common;
 using Talrarix.Encryption;
@@ -112,7 +113,7 @@ namespace Cybevex.Controller
 
         public static ProjectCollection GetProjects(Guid userGuid, string purpose)
         {
-            return GetProjects(userGuid, ProjectType.All, "", false, "", purpose);
+            return GetProjects(userGuid, ProjectType.None, "", false, "", purpose);
         }
 
         /// <summary>
@@ -122,7 +123,7 @@ namespace Cybevex.Controller
         /// <returns>List of templates</returns>
         public static ProjectCollection GetProjects(Guid userGuid)
         {
-            return GetProjects(userGuid, ProjectType.All, "", false, "");
+            return GetProjects(userGuid, ProjectType.None, "", false, "");
         }
 
         /// <summary>
@@ -906,8 +907,8 @@ namespace Cybevex.Controller
 
                         switch (contentItem.ContentTypeId) {
                             case ContentType.Image:
-                            case ContentType.Document:
-                            case ContentType.Binary:
+                            case ContentType.DocumentFragment:
+                            case ContentType.Attachment:
                                 // DateTime.MaxValue asks for the latest content.
                                 var data = CardEngine.GetData(contentItem.ProviderName, contentItem.ContentItemGuid.ToString(), contentItem.ReferenceId,DateTime.MaxValue);
                                 entryName = "ContentLibrary/" + contentItem.ContentItemGuid.ToString() + contentItem.Extension;
@@ -920,7 +921,7 @@ namespace Cybevex.Controller
                                     contentItemNode.Add(new XAttribute("File", entryName));
                                 }
                                 break;
-                            case ContentType.Text:
+                            case ContentType.UnformattedText:
                                 var text = CardEngine.GetText(contentItem.ProviderName, contentItem.ContentItemGuid.ToString(), DateTime.MaxValue);
                                 entryName = "ContentLibrary/" + contentItem.ContentItemGuid.ToString() + ".txt";
                                 if (text != null) {
@@ -1033,7 +1034,7 @@ namespace Cybevex.Controller
                             // Without the content management module, content items in the package
                             // are ignored. References to them in project definitions keep their
                             // source GUIDs.
-                            if (LicenseController.HasModule(businessUnitGuid, CybevexModule.ContentManagement))
+                            if (LicenseController.HasModule(businessUnitGuid, CybevexModule.ContentLibrary))
                             {
                                 var contentItemsEntry = archive.GetEntry("contentItems.xml");
                                 if (contentItemsEntry != null)
@@ -1103,7 +1104,7 @@ namespace Cybevex.Controller
 
                     if (xDoc.Root.Element("ContentItems") != null)
                     {
-                        if (LicenseController.HasModule(businessUnitGuid, CybevexModule.ContentManagement))
+                        if (LicenseController.HasModule(businessUnitGuid, CybevexModule.ContentLibrary))
                         {
                             ImportContentItems(businessUnitGuid, userGuid, overwriteContentLibrary, auditCallback, guidRemaps, null, xDoc.Root.Element("ContentItems"), importComment, importedVersionText);
                         }
@@ -1204,7 +1205,7 @@ namespace Cybevex.Controller
             {
                 // Only document-type projects have their template binary renamed to the project
                 // GUID. For other types, binaries keep their exported DocumentGuid.
-                if ((binaryElement.Name == "TemplateBinary") && (newProject.ProjectTypeId == (int)ProjectType.Document))
+                if ((binaryElement.Name == "TemplateBinary") && (newProject.ProjectTypeId == (int)ProjectType.Content))
                 {
                     binaryElement.Attribute("DocumentGuid").Value = newProject.ProjectGuid.ToString(); 
                 }
@@ -1804,13 +1805,13 @@ namespace Cybevex.Controller
                     // Import underlying resource
                     switch (ci.ContentTypeId) {
                         case ContentType.Image:
-                        case ContentType.Document:
-                        case ContentType.Binary:
+                        case ContentType.DocumentFragment:
+                        case ContentType.Attachment:
                             var ext = ci.Extension;
                             // Packages without an Extension attribute get ".doc" for documents and
                             // no extension for images and binaries.
                             if (itemNode.Attribute("Extension") == null) {
-                                if (ci.ContentTypeId == ContentType.Document) {
+                                if (ci.ContentTypeId == ContentType.DocumentFragment) {
                                     ext = ".doc";
                                 } else {
                                     ext = "";
@@ -1841,7 +1842,7 @@ namespace Cybevex.Controller
                                 CardEngine.UpdateData(ci.ProviderName, ci.ContentItemGuid.ToString(), data, ext, userGuid, comment);
                             }
                             break;
-                        case ContentType.Text:
+                        case ContentType.UnformattedText:
                             string text;
                             if (archive != null) {
                                 var entry = archive.GetEntry(itemNode.Attribute("File").Value);
@@ -2350,7 +2351,7 @@ namespace Cybevex.Controller
         /// <returns>List of templates</returns>
         public static ProjectCollection GetPublishableProjects(Guid userGuid)
         {
-            return GetProjects(userGuid, ProjectType.Report, "", false, "");
+            return GetProjects(userGuid, ProjectType.Content, "", false, "");
         }
 
         public static bool Rename(Project project, string name, byte[] tenantKey)
@@ -2401,9 +2402,9 @@ namespace Cybevex.Controller
             var docBinaries = new List<DocumentBinary>();
             foreach (var binary in binaries)
             {
-                if ((binary.FormatType == TemplateFormatType.Word) ||
-                    (binary.FormatType == TemplateFormatType.WordX) ||
-                    (binary.FormatType == TemplateFormatType.WordMacroX))
+                if ((binary.FormatType == TemplateFormatType.WordBinary) ||
+                    (binary.FormatType == TemplateFormatType.WordDocx) ||
+                    (binary.FormatType == TemplateFormatType.WordDocm))
                 {
                     docBinaries.Add(binary);
                 }

@@ -85,7 +85,7 @@ namespace Cybevex.Controller
                             {
                                 // Without overwrite, one name clash fails the whole import before
                                 // anything is written.
-                                results.FailureType = ImportFailure.DuplicateExistsException;
+                                results.FailureType = ImportFailure.ProjectAlreadyExists;
                                 return results;
                             }
                         }
@@ -103,7 +103,7 @@ namespace Cybevex.Controller
                 // the import.
                 if (settings.OverwriteProject && !string.IsNullOrEmpty(lockedByName) && UserController.FindUserByUsername(lockedByName).UserGuid != settings.UserGuid)
                 {
-                    results.FailureType = ImportFailure.UserLocksException;
+                    results.FailureType = ImportFailure.ProjectLockedByAnotherUser;
                     return results;
                 }
             }
@@ -131,16 +131,16 @@ namespace Cybevex.Controller
                 }
                 else
                 {
-                    results.FailureType = ImportFailure.FailedException;
+                    results.FailureType = ImportFailure.InvalidFile;
                 }
             }
             catch (XtfVersionException)
             {
-                results.FailureType = ImportFailure.XtfVersionException;
+                results.FailureType = ImportFailure.InvalidVersion;
             }
             catch (TooManyDSForBasicException)
             {
-                results.FailureType = ImportFailure.TooManyDSForBasicException;
+                results.FailureType = ImportFailure.TooManyDataSourcesForBasicLicence;
             }
             return results;
         }

@@ -345,21 +345,19 @@ namespace Cybevex.Controller
             var questionType = (Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum)Convert.ToInt32(questionElement.Attribute("TypeId").Value);
             switch (questionType)
             {
-                case QAWizard.Design.QuestionType.QuestionTypeEnum.List:
-                case QAWizard.Design.QuestionType.QuestionTypeEnum.Options:
-                case QAWizard.Design.QuestionType.QuestionTypeEnum.CalculatedValue:
-                case QAWizard.Design.QuestionType.QuestionTypeEnum.Currency:
-                case QAWizard.Design.QuestionType.QuestionTypeEnum.Percentage:
+                case QAWizard.Design.QuestionType.QuestionTypeEnum.GroupLogic:
+                case QAWizard.Design.QuestionType.QuestionTypeEnum.SimpleLogic:
+                case QAWizard.Design.QuestionType.QuestionTypeEnum.Numeric:
                 case QAWizard.Design.QuestionType.QuestionTypeEnum.Variable:
-                case QAWizard.Design.QuestionType.QuestionTypeEnum.Question_Set:
-                case QAWizard.Design.QuestionType.QuestionTypeEnum.DataSelection:
-                case QAWizard.Design.QuestionType.QuestionTypeEnum.Location:
+                case QAWizard.Design.QuestionType.QuestionTypeEnum.UserPrompt:
+                case QAWizard.Design.QuestionType.QuestionTypeEnum.Datasource:
+                case QAWizard.Design.QuestionType.QuestionTypeEnum.Geolocation:
 
                     // The column suffix "_q<ID>" ties answer columns back to their question.
                     var questionNameAndId = "_q" + questionElement.Attribute("ID").Value;
                     var currentFragment = resultFragmentList.First(r => r.ProjectGuid == fragmentGuid);
 
-                    if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.DataSelection)
+                    if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.Datasource)
                     {
                         var valueFieldAttribute = questionElement.Attribute("ValueField");
                         if (valueFieldAttribute != null)
@@ -369,7 +367,7 @@ namespace Cybevex.Controller
                             currentFragment.AnswerColumnList.Add(new AnswerColumn(questionElement.Attribute("Guid").Value, columnNameUniqueField, null, questionType));
                         }
                     }
-                    else if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.Location)
+                    else if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.Geolocation)
                     {
                         var columnNameLatitude = "Latitude" + questionNameAndId;
                         var columnNameLongitude = "Longitude" + questionNameAndId;
@@ -403,18 +401,18 @@ namespace Cybevex.Controller
                             {
                                 return;
                             }
-                            if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.CalculatedValue
-                                || (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.Question_Set && validationType == "2")
-                                || (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.Question_Set && validationType == "6"))
+                            if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.Numeric
+                                || (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.UserPrompt && validationType == "2")
+                                || (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.UserPrompt && validationType == "6"))
                             {
                                 table.Columns[columnName].DataType = typeof(decimal);
                             }
-                            else if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.Question_Set && validationType == "1")
+                            else if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.UserPrompt && validationType == "1")
                             {
                                 table.Columns[columnName].DataType = typeof(DateTime);
 
                             }
-                            else if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.List)
+                            else if (questionType == QAWizard.Design.QuestionType.QuestionTypeEnum.GroupLogic)
                             {
                                 table.Columns[columnName].DataType = typeof(bool);
 

@@ -8,6 +8,7 @@ namespace Cybevex.Controller
         Design = 0,
         Produce = 1,
         Manage = 2,
-        Json = 3
+        Json = 3,
+        Denormalized = 4
     }
 }

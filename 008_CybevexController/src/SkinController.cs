@@ -10,6 +10,7 @@ namespace Cybevex.Controller
     using FormatWith;
     using Cybevex.Common;
     using Cybevex.Dal;
+    using DataService = Cybevex.Dal.DataService;
     using Cybevex.Model;
     using Size = Cybevex.Model.Size;
 

@@ -60,7 +60,7 @@ namespace Cybevex.Controller
         {
             UserCollection col = new UserCollection();
 
-            using (DbDataReader dr = DataService.Instance().GetUsers(DbUtils.Conn(), usernameOrEmail))
+            using (DbDataReader dr = DataService.Instance().GetUsers(DbUtils.Conn(), Guid.Empty, usernameOrEmail))
             {
                 while (dr.Read())
                 {

@@ -30,6 +30,11 @@ namespace Cybevex.Controller
             // Returns the GUID of the user for the task list state, not a user object.
             return DataService.Instance().WorkflowUserByTaskListStateGuid(DbUtils.Conn(), taskListStateId);
         }
+
+        public static Guid WorkflowAssignedGuidByTaskListStateGuid(Guid taskListStateId, Model.TaskListStateAssignedType assignedType)
+        {
+            return DataService.Instance().WorkflowAssignedGuidByTaskListStateGuid(DbUtils.Conn(), taskListStateId, (int)assignedType);
+        }
     }
 
 }

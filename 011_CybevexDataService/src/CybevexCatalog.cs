@@ -273,8 +273,8 @@ namespace Cybevex.Data.Service
 
             modelBuilder.Entity<TaskListState>().ToTable("ActionListState");
             modelBuilder.Entity<TaskListState>().HasKey(a => a.TaskListStateId);
-            // TaskListId is a plain column here. No relationship is configured between states and
-            // their task lists or previous states.
+            // TaskListId links a state to its task list (TaskList.TaskListState, found by EF's
+            // naming convention). No relationship is configured to previous states.
             modelBuilder.Entity<TaskListState>().Property(a => a.TaskListId).HasColumnName("ActionListId");
             modelBuilder.Entity<TaskListState>().Property(a => a.TaskListStateId).HasColumnName("ActionListStateId");
             modelBuilder.Entity<TaskListState>().Property(a => a.PreviousTaskListStateId).HasColumnName("PreviousActionListStateId");

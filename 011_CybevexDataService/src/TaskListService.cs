@@ -86,8 +86,8 @@ namespace Cybevex.Data.Service
             // the filter below can test ids in memory.
             var queuedRunIds = (from queuedJob in db.QueuedJobs
                                 join projectLog in db.ProjectLogs on queuedJob.LogGuid equals projectLog.LogGuid
-                                where (queuedJob.Status == JobStatus.QueuedWaiting ||
-                                       queuedJob.Status == JobStatus.Processing)
+                                where (queuedJob.Status == JobStatus.Queued ||
+                                       queuedJob.Status == JobStatus.Started)
                                 && queuedJob.JobId != backgroundJob
                                 select projectLog.RunID).Distinct().ToList();
 

@@ -347,5 +347,23 @@ namespace Cybevex.Data.Service
             // The comparison is strict, so a state updated exactly at afterDate is not counted.
             return All().Where(als => als.TaskListId == taskListId && als.DateUpdatedUtc > afterDate && als.IsComplete == true).Count();
         }
+
+        /// <summary>
+        /// Builds the audit log details for an action on a task and hands back, in
+        /// lockedByUserGuid, the user currently holding the task's lock.
+        /// </summary>
+        public string GetAuditParameters(string action, Guid taskListStateId, ref Guid lockedByUserGuid)
+        {
+            TaskListState state = GetTaskListStateNoXml(taskListStateId);
+            string details = "Task Guid: " + taskListStateId + " | Action: " + action;
+            if (state == null)
+            {
+                return details;
+            }
+
+            lockedByUserGuid = state.LockedByUserGuid;
+            return details + " | Task Name: " + state.StateName + " | Task List Guid: " + state.TaskListId +
+                " | Assigned Guid: " + state.AssignedGuid + " | Locked By Guid: " + state.LockedByUserGuid;
+        }
     }
 }

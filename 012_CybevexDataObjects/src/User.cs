@@ -610,7 +610,7 @@ namespace Cybevex.DataObjects
             // A minimum of 0 or less turns the length rule off.
             if (intMinSize > 0 && password.Length < intMinSize)
             {
-                message = PasswordValidationError.MinLength;
+                message = PasswordValidationError.MinimumLength;
                 return false;
             }
 
@@ -620,7 +620,7 @@ namespace Cybevex.DataObjects
                 // Username makes IndexOf return 0, so every password would fail this test.
                 if (password.IndexOf(Username, StringComparison.OrdinalIgnoreCase) > -1)
                 {
-                    message = PasswordValidationError.NotComplexEnough;
+                    message = PasswordValidationError.ComplexPassword;
                     return false;
                 }
 
@@ -666,7 +666,7 @@ namespace Cybevex.DataObjects
                 // upper and digit, which makes 3 and passes. "abcdefgh" makes only 1 and fails.
                 if (count < 3)
                 {
-                    message = PasswordValidationError.NotComplexEnough;
+                    message = PasswordValidationError.ComplexPassword;
                     return false;
                 }
             }
@@ -678,7 +678,7 @@ namespace Cybevex.DataObjects
                 // NotComplexEnough.
                 if (password.IndexOf(Username, StringComparison.OrdinalIgnoreCase) > -1)
                 {
-                    message = PasswordValidationError.CommonlyUsed;
+                    message = PasswordValidationError.DisallowCommonPwd;
                     return false;
                 }
 
@@ -694,7 +694,7 @@ namespace Cybevex.DataObjects
                             // the assembly's default namespace and path.
                             if (!(item == default || String.IsNullOrEmpty(item)) && item.Equals(password))
                             {
-                                message = PasswordValidationError.CommonlyUsed;
+                                message = PasswordValidationError.DisallowCommonPwd;
                                 return false;
                             }
                         }
@@ -707,7 +707,7 @@ namespace Cybevex.DataObjects
             if ((GlobalOptionsController.GetPasswordHistoryCount(BusinessUnitGuid, false) > 0)
                 && UserController.HasPasswordBeenUsed(UserGuid, hash))
             {
-                message = PasswordValidationError.ReusedPassword;
+                message = PasswordValidationError.PasswordHistory;
                 return false;
             }
 
@@ -807,7 +807,7 @@ namespace Cybevex.DataObjects
                 {
                     return true;
                 }
-                else if (UserController.GetUsersCount(businessUnitGuid, groupId, "", "", "", (int)GeneralEnums.UserState.Mobile) < mobile_app_user_limit)
+                else if (UserController.GetUsersCount(businessUnitGuid, groupId, "", "", "", 1) < mobile_app_user_limit)
                 {
                     return true;
                 }

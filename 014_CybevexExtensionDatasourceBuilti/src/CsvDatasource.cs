@@ -47,7 +47,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Error querying CSV", ex);
             }
 
@@ -83,7 +83,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Error querying CSV", ex);
             }
             finally
@@ -116,7 +116,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve CSV fields", ex);
             }
 
@@ -133,7 +133,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve CSV parameters", ex);
             }
 
@@ -386,7 +386,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw ex;
             }
 
@@ -426,7 +426,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             {
                 // And/Or groups join the non-empty clauses of their sub-filters; empty sub-filters
                 // are dropped.
-                if (criteria.DataFilterType == ClauseType.And | criteria.DataFilterType == ClauseType.Or)
+                if (criteria.DataFilterType == ClauseType.AllOf | criteria.DataFilterType == ClauseType.AnyOf)
                 {
                     var currentWhere = "";
                     string newWhere = null;
@@ -435,7 +435,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         newWhere = ApplyCriteriaRecursive(subFilter);
                         if (!string.IsNullOrEmpty(newWhere))
                         {
-                            if (criteria.DataFilterType == ClauseType.And)
+                            if (criteria.DataFilterType == ClauseType.AllOf)
                             {
                                 currentWhere += newWhere + " AND ";
                             }
@@ -453,7 +453,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         where = "(" + currentWhere.Substring(0, currentWhere.Length - 5) + ")";
                     }
                 }
-                else if (criteria.DataFilterType == ClauseType.Filter &&
+                else if (criteria.DataFilterType == ClauseType.Comparison &&
                          criteria.FieldValue != null)
                 {
                     // A value containing % is treated as a like pattern whatever the comparison
@@ -494,7 +494,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     return " like '" + EscapeText(multiAnswer.FieldValue) + "%'";
                 case ComparisonType.Contains:
                     return " like '%" + EscapeText(multiAnswer.FieldValue) + "%'";
-                case ComparisonType.NotContains:
+                case ComparisonType.NotContain:
                     return " not like '%" + EscapeText(multiAnswer.FieldValue) + "%'";
                 case ComparisonType.EndsWith:
                     return " like '%" + EscapeText(multiAnswer.FieldValue) + "'";
@@ -502,18 +502,18 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 // "10" sorts before "9".
                 case ComparisonType.GreaterThan:
                     return " > '" + EscapeText(multiAnswer.FieldValue) + "'";
-                case ComparisonType.GreaterThanEqual:
+                case ComparisonType.GreaterThanOrEquals:
                     return " >= '" + EscapeText(multiAnswer.FieldValue) + "'";
                 case ComparisonType.LessThan:
                     return " < '" + EscapeText(multiAnswer.FieldValue) + "'";
-                case ComparisonType.LessThanEqual:
+                case ComparisonType.LessThanOrEquals:
                     return " <= '" + EscapeText(multiAnswer.FieldValue) + "'";
-                case ComparisonType.NotEquals:
+                case ComparisonType.NotEqualTo:
                     return " <> '" + EscapeText(multiAnswer.FieldValue) + "'";
-                case ComparisonType.FieldContainsValue:
+                case ComparisonType.ContainedIn:
                     fieldBeforeClause = false;
                     return "'" + EscapeText(multiAnswer.FieldValue) + "' like ";
-                case ComparisonType.FieldNotContainsValue:
+                case ComparisonType.NotContainedIn:
                     fieldBeforeClause = false;
                     return "'" + EscapeText(multiAnswer.FieldValue) + "' not like ";
                 default:

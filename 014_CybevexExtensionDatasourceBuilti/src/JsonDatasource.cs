@@ -41,7 +41,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Error querying JSON", ex);
             }
 
@@ -79,7 +79,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Error querying JSON. See the EventLog table in the database for more information", ex);
             }
 
@@ -108,7 +108,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve JSON fields", ex);
             }
 
@@ -124,7 +124,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve JSON parameters", ex);
             }
 
@@ -147,7 +147,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw ex;
             }
         }
@@ -365,7 +365,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             try
             {
-                if (criteria.DataFilterType == ClauseType.And || criteria.DataFilterType == ClauseType.Or)
+                if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
                 {
                     string subfilter = string.Empty;
                     string result = null;
@@ -378,7 +378,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         //add this filter to the result of the child including a bracket
                         if (!string.IsNullOrEmpty(result))
                         {
-                            if (criteria.DataFilterType == ClauseType.And)
+                            if (criteria.DataFilterType == ClauseType.AllOf)
                             {
                                 subfilter += result + " AND ";
                             }
@@ -433,11 +433,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
             fieldBeforeClause = true;
             switch (multiAnswer.CompareType)
             {
-                case ComparisonType.StartsWith:
+                case ComparisonType.BeginsWith:
                     return " like " + m_QuoteSign + EscapeText(multiAnswer.FieldValue) + m_WildcardSign + m_QuoteSign;
                 case ComparisonType.Contains:
                     return " like " + m_QuoteSign + m_WildcardSign + EscapeText(multiAnswer.FieldValue) + m_WildcardSign + m_QuoteSign;
-                case ComparisonType.DoesNotContain:
+                case ComparisonType.NotContain:
                     return " not like " + m_QuoteSign + m_WildcardSign + EscapeText(multiAnswer.FieldValue) + m_WildcardSign + m_QuoteSign;
                 case ComparisonType.EndsWith:
                     return " like " + m_QuoteSign + m_WildcardSign + EscapeText(multiAnswer.FieldValue) + m_QuoteSign;
@@ -451,11 +451,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " > " + m_QuoteSign + EscapeText(multiAnswer.FieldValue) + m_QuoteSign;
                     }
-                case ComparisonType.GreaterThanOrEqualTo:
+                case ComparisonType.GreaterThanOrEquals:
                     return " >= " + m_QuoteSign + EscapeText(multiAnswer.FieldValue) + m_QuoteSign;
                 case ComparisonType.LessThan:
                     return " < " + m_QuoteSign + EscapeText(multiAnswer.FieldValue) + m_QuoteSign;
-                case ComparisonType.LessThanOrEqualTo:
+                case ComparisonType.LessThanOrEquals:
                     if (Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
                         return " <= " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign;
@@ -474,10 +474,10 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " <> " + m_QuoteSign + EscapeText(multiAnswer.FieldValue) + m_QuoteSign;
                     }
-                case ComparisonType.ValueContainedInField:
+                case ComparisonType.ContainedIn:
                     fieldBeforeClause = false;
                     return m_QuoteSign + EscapeText(multiAnswer.FieldValue) + m_QuoteSign + " like ";
-                case ComparisonType.ValueNotContainedInField:
+                case ComparisonType.NotContainedIn:
                     fieldBeforeClause = false;
                     return m_QuoteSign + EscapeText(multiAnswer.FieldValue) + m_QuoteSign + " not like ";
                 default:

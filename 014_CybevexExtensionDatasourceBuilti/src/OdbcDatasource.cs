@@ -62,7 +62,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 conn.Close();
-                LogEvent(ex.ToString(), EventLevel.Fail);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve data source fields", ex);
             }
         }
@@ -100,7 +100,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 conn.Close();
-                LogEvent(ex.ToString(), EventLevel.Fail);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
         }
@@ -136,7 +136,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 conn.Close();
-                LogEvent(ex.ToString(), EventLevel.Fail);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
         }
@@ -161,7 +161,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             string whereClause = "";
             try
             {
-                if (criteria.DataFilterType == ClauseType.StandardAnd || criteria.DataFilterType == ClauseType.StandardOr)
+                if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
                 {
                     // loop on the sub filters
                     string fieldStatement = "";
@@ -171,7 +171,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         subFilterStatement = ApplyWhereClauseRecursive(subfilter, connectionString);
                         if (!string.IsNullOrEmpty(subFilterStatement))
                         {
-                            if (criteria.DataFilterType == ClauseType.StandardAnd)
+                            if (criteria.DataFilterType == ClauseType.AllOf)
                             {
                                 fieldStatement = fieldStatement + subFilterStatement + " AND ";
                             }
@@ -191,7 +191,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         whereClause = "(" + fieldStatement.Substring(0, fieldStatement.Length - 5) + ")";
                     }
                 }
-                else if (criteria.DataFilterType == ClauseType.Standard)
+                else if (criteria.DataFilterType == ClauseType.Comparison)
                 {
                     string comparisonStr = null;
                     bool fieldBeforeClause = true;
@@ -259,7 +259,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             switch (multiAnswer.CompareType)
             {
-                case ComparisonType.BeginWith:
+                case ComparisonType.BeginsWith:
                     // Text comparisons with like always need quotes, so they add them even when
                     // the numeric path passed none.
                     if (string.IsNullOrEmpty(quoteSign))
@@ -275,14 +275,14 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     }
 
                     return " like " + quoteSign + "%" + EscapeText(multiAnswer.FieldValue) + "%" + quoteSign;
-                case ComparisonType.DoesNotContain:
+                case ComparisonType.NotContain:
                     if (string.IsNullOrEmpty(quoteSign))
                     {
                         quoteSign = "'";
                     }
 
                     return " not like " + quoteSign + "%" + EscapeText(multiAnswer.FieldValue) + "%" + quoteSign;
-                case ComparisonType.EndWith:
+                case ComparisonType.EndsWith:
                     if (string.IsNullOrEmpty(quoteSign))
                     {
                         quoteSign = "'";
@@ -302,11 +302,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " > " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
                     }
-                case ComparisonType.GreaterThanOrEqual:
+                case ComparisonType.GreaterThanOrEquals:
                     return " >= " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
                 case ComparisonType.LessThan:
                     return " < " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
-                case ComparisonType.LessThanOrEqual:
+                case ComparisonType.LessThanOrEquals:
                     if (!Information.IsNumeric(multiAnswer.FieldValue) && Information.IsDate(multiAnswer.FieldValue))
                     {
                         // Less-or-equal on a date also uses the next midnight, so all times on the
@@ -317,7 +317,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " <= " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
                     }
-                case ComparisonType.NotBetween:
+                case ComparisonType.NotEqualTo:
                     if (!Information.IsNumeric(multiAnswer.FieldValue) && Information.IsDate(multiAnswer.FieldValue))
                     {
                         // Not-between mirrors the whole-day range of the default case; for
@@ -330,7 +330,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " <> " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
                     }
-                case ComparisonType.NotIn:
+                case ComparisonType.ContainedIn:
                     if (string.IsNullOrEmpty(quoteSign))
                     {
                         quoteSign = "'";
@@ -338,7 +338,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                     fieldBeforeClause = false;
                     return quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign + " like ";
-                case ComparisonType.NotMatching:
+                case ComparisonType.NotContainedIn:
                     if (string.IsNullOrEmpty(quoteSign))
                     {
                         quoteSign = "'";
@@ -512,7 +512,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Fail);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw ex;
             }
             finally
@@ -533,8 +533,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
         public override List<AuthenticationMode> SupportedAuthenticationModes()
         {
             return new List<AuthenticationMode> {
-                AuthenticationMode.Credential,
-                AuthenticationMode.Impersonate };
+                AuthenticationMode.UserNameAndPassword,
+                AuthenticationMode.Windows };
         }
 
         public override ExtensionIdentity ExtensionIdentity { get; protected set; } = new ExtensionIdentity

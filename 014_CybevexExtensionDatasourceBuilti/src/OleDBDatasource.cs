@@ -54,7 +54,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to open connection to data source", ex);
             }
 
@@ -85,7 +85,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 conn.Close();
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve data source fields", ex);
             }
         }
@@ -104,7 +104,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to open connection to data source", ex);
             }
             string strCommand;
@@ -142,7 +142,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 conn.Close();
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
         }
@@ -163,7 +163,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to open connection to data source", ex);
             }
 
@@ -206,7 +206,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
         }
@@ -237,8 +237,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             try
             {
-                if (criteria.DataFilterType == ClauseType.AndClause ||
-                    criteria.DataFilterType == ClauseType.OrClause)
+                if (criteria.DataFilterType == ClauseType.AllOf ||
+                    criteria.DataFilterType == ClauseType.AnyOf)
                 {
                     string strSubClause = "";
 
@@ -252,7 +252,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         if (!string.IsNullOrEmpty(tempSubClause))
                         {
                             //added AND for next
-                            if (criteria.DataFilterType == ClauseType.AndClause)
+                            if (criteria.DataFilterType == ClauseType.AllOf)
                             {
                                 strSubClause += tempSubClause + " AND ";
                             }
@@ -269,14 +269,14 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         strWhereClause = "(" + strSubClause.Substring(0, (strSubClause.Length - 5)) + ")";
                     }
                 }
-                else if (criteria.DataFilterType == ClauseType.ClauseElement && criteria.FieldValue != null)
+                else if (criteria.DataFilterType == ClauseType.Comparison && criteria.FieldValue != null)
                 {
                     strWhereClause = ComparisonSQL(criteria, command, fields, ref paramIndex);
                 }
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
             }
 
             return strWhereClause;
@@ -406,7 +406,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
             }
         }
 
@@ -417,7 +417,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             switch (multiAnswer.CompareType)
             {
-                case ComparisonType.StartsWith:
+                case ComparisonType.BeginsWith:
                     if (command != null)
                     {
                         command.Parameters.AddWithValue("@p" + (paramIndex++).ToString(), multiAnswer.FieldValue);
@@ -437,7 +437,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " like '%" + multiAnswer.FieldValue + "%'";
                     }
-                case ComparisonType.DoesNotContain:
+                case ComparisonType.NotContain:
                     if (command != null)
                     {
                         command.Parameters.AddWithValue("@p" + (paramIndex++).ToString(), multiAnswer.FieldValue);
@@ -480,7 +480,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " > " + EscapeText(multiAnswer.FieldValue);
                     }
-                case ComparisonType.GreaterThanEqual:
+                case ComparisonType.GreaterThanOrEquals:
                     if (!Microsoft.VisualBasic.Information.IsNumeric(multiAnswer.FieldValue)
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
@@ -526,7 +526,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " < " + EscapeText(multiAnswer.FieldValue);
                     }
-                case ComparisonType.LessThanEqual:
+                case ComparisonType.LessThanOrEquals:
                     if (!Microsoft.VisualBasic.Information.IsNumeric(multiAnswer.FieldValue)
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
@@ -549,7 +549,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " <= " + EscapeText(multiAnswer.FieldValue);
                     }
-                case ComparisonType.NotEqual:
+                case ComparisonType.NotEqualTo:
                     if (!Microsoft.VisualBasic.Information.IsNumeric(multiAnswer.FieldValue)
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
@@ -574,7 +574,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return " <> " + EscapeText(multiAnswer.FieldValue);
                     }
-                case ComparisonType.ContainsInList:
+                case ComparisonType.ContainedIn:
                     fieldBeforeClause = false;
                     if (command != null)
                     {
@@ -585,7 +585,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         return "'" + multiAnswer.FieldValue + "' like ";
                     }
-                case ComparisonType.DoesNotContainInList:
+                case ComparisonType.NotContainedIn:
                     fieldBeforeClause = false;
                     if (command != null)
                     {
@@ -823,7 +823,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 catch (Exception ex)
                 {
                     conn.Close();
-                    LogEvent(ex.ToString(), EventLevel.Error);
+                    LogEvent(ex.ToString(), EventLevel.Errored);
                     throw new DatasourceException("Unable to retrieve query data source", ex);
                 }
             }
@@ -857,7 +857,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw ex;
             }
             finally
@@ -915,7 +915,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 computedStr.Close();
             }
 
@@ -926,7 +926,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             if (!objectType.ToString().Equals(TABLE_GUID, StringComparison.OrdinalIgnoreCase))
             {
-                return new System.Collections.Generic.List<ComparisonType>() { ComparisonType.Equal };
+                return new System.Collections.Generic.List<ComparisonType>() { ComparisonType.Equals };
             }
 
             return base.SupportedFilterComparisons(objectType);
@@ -963,7 +963,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
         public override List<AuthenticationMode> SupportedAuthenticationModes()
         {
-            return new List<AuthenticationMode>() { AuthenticationMode.System, AuthenticationMode.ConnectionString };
+            return new List<AuthenticationMode>() { AuthenticationMode.Windows, AuthenticationMode.UserNameAndPassword };
         }
 
         public OleDBDatasource()

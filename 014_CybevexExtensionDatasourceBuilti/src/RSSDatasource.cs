@@ -171,7 +171,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             // Explicit credentials are sent only as Basic and only for the exact feed url; a
             // username with any mode other than current Windows user takes this path.
-            if (auth.Mode != AuthenticationMode.CurrentUserWindows && !string.IsNullOrEmpty(auth.Username))
+            if (auth.Mode != AuthenticationMode.Windows && !string.IsNullOrEmpty(auth.Username))
             {
                 CredentialCache cache = new CredentialCache
                         {
@@ -179,7 +179,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         };
                 requestObj.Credentials = cache;
             }
-            else if (auth.Mode == AuthenticationMode.CurrentUserWindows)
+            else if (auth.Mode == AuthenticationMode.Windows)
             {
                 // Sends the identity of the account running the process rather than any stored
                 // username.
@@ -260,8 +260,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
             return new List<AuthenticationMode>()
             {
                 AuthenticationMode.None,
-                AuthenticationMode.Credential,
-                AuthenticationMode.CurrentUserWindows
+                AuthenticationMode.UserNameAndPassword,
+                AuthenticationMode.Windows
             };
 
         }

@@ -194,7 +194,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.ErrorEvent);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Error querying REST. See the EventLog table in the database for more information", ex);
             }
 
@@ -205,17 +205,17 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             // UsernamePassword with an empty username is not used. It falls through to the default
             // (process) credentials, the same as NoCredentials and Integrated.
-            if (auth.Mode == AuthenticationMode.UsernamePassword && !string.IsNullOrEmpty(auth.Username))
+            if (auth.Mode == AuthenticationMode.UserNameAndPassword && !string.IsNullOrEmpty(auth.Username))
             {
                 handler.Credentials = new NetworkCredential(auth.Username, auth.Password);
             }
-            else if (auth.Mode == AuthenticationMode.BearerToken)
+            else if (auth.Mode == AuthenticationMode.AccessToken)
             {
                 // A bearer mode with no token fails before any request is sent. The error is
                 // logged rather than sent as an empty header.
                 if (string.IsNullOrEmpty(auth.Token))
                 {
-                    LogEvent("REST data source: Access token missing", EventLevel.ErrorEvent);
+                    LogEvent("REST data source: Access token missing", EventLevel.Errored);
                     throw new DatasourceException("Error querying REST. See the EventLog table in the database for more information");
                 }
                 request.Headers.Add("Authorization", "Bearer " + auth.Token);
@@ -333,7 +333,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.ErrorEvent);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve REST fields", ex);
             }
 
@@ -404,7 +404,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.ErrorEvent);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve REST definition", ex);
             }
         }
@@ -561,7 +561,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.ErrorEvent);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve JSON fields", ex);
             }
 
@@ -726,7 +726,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.ErrorEvent);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve REST parameters", ex);
             }
         }
@@ -757,7 +757,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 }
                 catch (Exception ex)
                 {
-                    LogEvent(ex.ToString(), EventLevel.ErrorEvent);
+                    LogEvent(ex.ToString(), EventLevel.Errored);
                     throw ex;
                 }
 
@@ -825,19 +825,19 @@ namespace Cybevex.Extension.DatasourceBuiltin
               }
               catch (Exception ex)
               {
-                  LogEvent(ex.ToString(), EventLevel.ErrorEvent);
+                  LogEvent(ex.ToString(), EventLevel.Errored);
                   throw;
               }
         }
 
         protected void ApplyParametersRecursive(Model.DataFilter criteria, NameValueCollection parameterValues)
         {
-            if (criteria.DataFilterType == ClauseType.And || criteria.DataFilterType == ClauseType.Or)
+            if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
             {
                 foreach (var subfilter in criteria.SubFilters)
                     ApplyParametersRecursive(subfilter, parameterValues);
             }
-            else if (criteria.DataFilterType == ClauseType.Condition)
+            else if (criteria.DataFilterType == ClauseType.Comparison)
             {
                 // Names starting with "$." or "$[]" refer to response fields, and "[...]" names
                 // are headers. Only the remaining conditions become URL template values. Null
@@ -866,19 +866,19 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.ErrorEvent);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw;
             }
         }
 
         protected void ApplyHeadersRecursive(HttpRequestMessage request, Model.DataFilter criteria)
         {
-            if (criteria.DataFilterType == ClauseType.And || criteria.DataFilterType == ClauseType.Or)
+            if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
             {
                 foreach (var subfilter in criteria.SubFilters)
                     ApplyHeadersRecursive(request, subfilter);
             }
-            else if (criteria.DataFilterType == ClauseType.Condition)
+            else if (criteria.DataFilterType == ClauseType.Comparison)
             {
                 // Only fully bracketed names become headers, with the brackets removed. For
                 // example, "[X-Key]" becomes the header X-Key.
@@ -919,14 +919,14 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
         private void BuildPostBodyRecursive(ref JToken root, Model.DataFilter criteria, List<JsonField> availableFields)
         {
-            if (criteria.DataFilterType == ClauseType.And || criteria.DataFilterType == ClauseType.Or)
+            if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
             {
                 foreach (var subfilter in criteria.SubFilters)
                 {
                     BuildPostBodyRecursive(ref root, subfilter, availableFields);
                 }
             }
-            else if (criteria.DataFilterType == ClauseType.Condition)
+            else if (criteria.DataFilterType == ClauseType.Comparison)
             {
                 // Header conditions are left out of the body. All other non-null conditions are
                 // written into it.
@@ -1044,7 +1044,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
         public override List<AuthenticationMode> SupportedAuthenticationModes()
         {
-            return new List<AuthenticationMode> { AuthenticationMode.NoCredentials, AuthenticationMode.UsernamePassword, AuthenticationMode.Integrated, AuthenticationMode.BearerToken };
+            return new List<AuthenticationMode> { AuthenticationMode.None, AuthenticationMode.UserNameAndPassword, AuthenticationMode.Windows, AuthenticationMode.AccessToken };
         }
 
         public override bool AllowSchema()

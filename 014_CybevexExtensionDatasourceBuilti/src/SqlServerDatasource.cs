@@ -53,7 +53,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to open connection to data source", ex);
             }
 
@@ -80,7 +80,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 conn.Close();
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve data source fields", ex);
             }
         }
@@ -99,7 +99,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to open connection to data source", ex);
             }
 
@@ -132,7 +132,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 conn.Close();
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
         }
@@ -150,7 +150,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to open connection to data source", ex);
             }
 
@@ -182,7 +182,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
         }
@@ -230,7 +230,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             try
             {
-                if (criteria.DataFilterType == ClauseType.And || criteria.DataFilterType == ClauseType.Or)
+                if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
                 {
                     string local_answer = "";
                     string subClause = null;
@@ -239,7 +239,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         subClause = ApplyWhereClauseRecursive(subFilter, command, fields, ref paramIndex);
                         if (!string.IsNullOrEmpty(subClause))
                         {
-                            if (criteria.DataFilterType == ClauseType.And)
+                            if (criteria.DataFilterType == ClauseType.AllOf)
                             {
                                 local_answer += subClause + " AND ";
                             }
@@ -248,7 +248,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                                 local_answer += subClause + "  OR ";
                             }
                         }
-                        else if (criteria.DataFilterType == ClauseType.Or)
+                        else if (criteria.DataFilterType == ClauseType.AnyOf)
                         {
                             local_answer = string.Empty;
                             break;
@@ -260,7 +260,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         strWhereClause = "(" + local_answer.Substring(0, local_answer.Length - 5) + ")";
                     }
                 }
-                else if (criteria.DataFilterType == ClauseType.SingleComparison)
+                else if (criteria.DataFilterType == ClauseType.Comparison)
                 {
                     if (criteria.FieldValue != null)
                     {
@@ -270,7 +270,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
             }
             return strWhereClause;
         }
@@ -398,7 +398,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
             }
         }
 
@@ -409,21 +409,21 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             switch (multiAnswer.CompareType)
             {
-                case ComparisonType.Contains:
+                case ComparisonType.BeginsWith:
                     if (command != null)
                     {
                         command.Parameters.AddWithValue(paramKey, multiAnswer.FieldValue);
                         return " like " + paramKey + " + '%'";
                     }
                     return " like '" + EscapeText(multiAnswer.FieldValue) + "%'";
-                case ComparisonType.ContainsAll:
+                case ComparisonType.Contains:
                     if (command != null)
                     {
                         command.Parameters.AddWithValue(paramKey, multiAnswer.FieldValue);
                         return " like '%' + " + paramKey + " + '%'";
                     }
                     return " like '%" + EscapeText(multiAnswer.FieldValue) + "%'";
-                case ComparisonType.DoesntContain:
+                case ComparisonType.NotContain:
                     if (command != null)
                     {
                         command.Parameters.AddWithValue(paramKey, multiAnswer.FieldValue);
@@ -464,7 +464,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     }
                     return " > " + EscapeText(multiAnswer.FieldValue);
 
-                case ComparisonType.GreaterThanEqual:
+                case ComparisonType.GreaterThanOrEquals:
                     if (!(Information.IsNumeric(multiAnswer.FieldValue)) && Information.IsDate(multiAnswer.FieldValue))
                     {
                         dateValue = Convert.ToDateTime(multiAnswer.FieldValue);
@@ -515,7 +515,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         return " < '" + EscapeText(multiAnswer.FieldValue) + "'";
                     }
                     return " < " + EscapeText(multiAnswer.FieldValue);
-                case ComparisonType.LessThanEqual:
+                case ComparisonType.LessThanOrEquals:
                     if (!(Information.IsNumeric(multiAnswer.FieldValue)) && Information.IsDate(multiAnswer.FieldValue))
                     {
                         dateValue = Convert.ToDateTime(multiAnswer.FieldValue);
@@ -541,7 +541,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     }
                     return " <= " + EscapeText(multiAnswer.FieldValue);
 
-                case ComparisonType.NotEqual:
+                case ComparisonType.NotEqualTo:
                     if (!(Information.IsNumeric(multiAnswer.FieldValue)) && Information.IsDate(multiAnswer.FieldValue))
                     {
                         dateValue = Convert.ToDateTime(multiAnswer.FieldValue);
@@ -566,7 +566,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         return " <> '" + EscapeText(multiAnswer.FieldValue) + "'";
                     }
                     return " <> " + EscapeText(multiAnswer.FieldValue);
-                case ComparisonType.ReverseContains:
+                case ComparisonType.ContainedIn:
                     fieldBeforeClause = false;
                     if (command != null)
                     {
@@ -574,7 +574,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         return paramKey + " like ";
                     }
                     return "'" + EscapeText(multiAnswer.FieldValue) + "' like ";
-                case ComparisonType.ReverseDoesntContain:
+                case ComparisonType.NotContainedIn:
                     fieldBeforeClause = false;
                     if (command != null)
                     {
@@ -773,7 +773,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 catch (Exception ex)
                 {
                     conn.Close();
-                    LogEvent(ex.ToString());
+                    LogEvent(ex.ToString(), EventLevel.Errored);
                     throw new DatasourceException("Unable to retrieve query data source", ex);
                 }
             }
@@ -811,7 +811,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw ex;
             }
             finally
@@ -868,7 +868,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString());
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 conn.Close();
             }
 
@@ -882,7 +882,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 return base.SupportedFilterComparisons(objectType);
             }
 
-            return new List<ComparisonType>() { ComparisonType.Equal };
+            return new List<ComparisonType>() { ComparisonType.Equals };
         }
 
         protected string GetSpName(string query, bool trimAll)
@@ -911,7 +911,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
         public override List<AuthenticationMode> SupportedAuthenticationModes()
         {
-            return new List<AuthenticationMode> { AuthenticationMode.UserPassword, AuthenticationMode.DigestAuth };
+            return new List<AuthenticationMode> { AuthenticationMode.UserNameAndPassword, AuthenticationMode.Windows };
         }
 
         #endregion

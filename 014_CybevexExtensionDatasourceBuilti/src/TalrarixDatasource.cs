@@ -175,7 +175,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             connectionString = ServiceLocator.Current.GetInstance<IConfigurationRoot>().GetConnectionString("DefaultConnection");
 
             if (query.ObjectType == ConstantValues.TALRARIX_ANALYTICS_RESULTSGUID)
-                return await ProjectResults.GetProjectResultsSchemaAsync(ProjectController.GetProject(new Guid(query.DataObjectQuery)), properties.Context.BusinessUnitGuid, SchemaType.FilterFields);
+                return await ProjectResults.GetProjectResultsSchemaAsync(ProjectController.GetProject(new Guid(query.DataObjectQuery)), properties.Context.BusinessUnitGuid, Controller.SchemaType.Produce);
             else
                 return await GetSchemaAsync(connectionString, query, null, auth, properties);
         }
@@ -194,7 +194,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 // Failure to connect is logged and reported as false rather than thrown.
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 return false;
             }
 
@@ -206,7 +206,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             connectionString = ServiceLocator.Current.GetInstance<IConfigurationRoot>().GetConnectionString("DefaultConnection");
 
             if (query.ObjectType == ConstantValues.TALRARIX_ANALYTICS_RESULTSGUID)
-                return await ProjectResults.GetProjectResultsSchemaAsync(ProjectController.GetProject(new Guid(query.DataObjectQuery)), properties.Context.BusinessUnitGuid, SchemaType.Schema);
+                return await ProjectResults.GetProjectResultsSchemaAsync(ProjectController.GetProject(new Guid(query.DataObjectQuery)), properties.Context.BusinessUnitGuid, Controller.SchemaType.Produce);
             
             SqlConnection conn = null;
             DataTable resultTable = new DataTable();
@@ -220,7 +220,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 }
                 catch (Exception ex1)
                 {
-                    LogEvent(ex1.ToString(), EventLevel.Error);
+                    LogEvent(ex1.ToString(), EventLevel.Errored);
                     throw new DatasourceException("Unable to open connection to data source", ex1);
                 }
 
@@ -239,7 +239,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 command.CommandText = sql;
 
                 SqlDataAdapter da = new SqlDataAdapter(command);
-                da.FillSchema(resultTable, SchemaType.Source);
+                da.FillSchema(resultTable, System.Data.SchemaType.Source);
 
                 List<string> excludedFields = new List<string>();
                 // The object-type guid is passed as a string in the "D" format, which
@@ -269,7 +269,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve data source fields", ex);
             }
             finally
@@ -297,8 +297,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 if (customFields.Count > 0)
                 {
                     customFieldCheck.TextCustomFields = customFields.Where(f => f.ValidationType == ValidationType.Text).Select(f => f.Title);
-                    customFieldCheck.DateCustomFields = customFields.Where(f => f.ValidationType == ValidationType.Date).Select(f => f.Title);
-                    customFieldCheck.BinaryCustomFields = customFields.Where(f => f.ValidationType == ValidationType.File).Select(f => f.Title);
+                    customFieldCheck.DateCustomFields = customFields.Where(f => f.ValidationType == ValidationType.DateType).Select(f => f.Title);
+                    customFieldCheck.BinaryCustomFields = customFields.Where(f => f.ValidationType == ValidationType.Image).Select(f => f.Title);
                 }
             }
             else if (string.Equals(dataObjectGuid, "96EF08A2-9876-4F6B-B523-A0AD7EE8CE15", StringComparison.OrdinalIgnoreCase) ||
@@ -337,7 +337,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex1)
             {
-                LogEvent(ex1.ToString(), EventLevel.Error);
+                LogEvent(ex1.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to open connection to data source", ex1);
             }
 
@@ -360,11 +360,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     CheckCriteria(criteria, ref hasCompletedFilter);
 
                     // AddRequired constrains the submissions to this project's template.
-                    criteria.AddRequired(new DataFilter { FieldName = TEMPLATEID, CompareType = ComparisonType.EqualToNumber, FieldValue = templateId.ToString() });
+                    criteria.AddRequired(new DataFilter { FieldName = TEMPLATEID, CompareType = ComparisonType.Equals, FieldValue = templateId.ToString() });
 
                     if (!hasCompletedFilter)
                     {
-                        criteria.AddRequired(new DataFilter { FieldName = "_Completed", CompareType = ComparisonType.EqualToNumber, FieldValue = "true" });
+                        criteria.AddRequired(new DataFilter { FieldName = "_Completed", CompareType = ComparisonType.Equals, FieldValue = "true" });
                     }
 
                     command.CommandText = BuildSQL(new Query { DataObjectQuery = SUBMISSION_VIEW, ObjectType = query.ObjectType, SelectedSchemaFields = query.SelectedSchemaFields }, criteria, command, null);
@@ -375,7 +375,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         submissions.Load(dr);
                     }
 
-                    dt = await ProjectResults.GetProjectResultsAsync(ProjectController.GetProject(new Guid(query.DataObjectQuery)), properties.Context.BusinessUnitGuid, submissions, SchemaType.Data);
+                    dt = await ProjectResults.GetProjectResultsAsync(ProjectController.GetProject(new Guid(query.DataObjectQuery)), properties.Context.BusinessUnitGuid, submissions, Controller.SchemaType.Produce);
 
                     //New approach to run criteria when adapter with DataTable has been used: http://msdn.microsoft.com/en-us/library/system.data.dataview.rowfilter(v=vs.110).aspx#Anchor_4
 
@@ -405,7 +405,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
             finally
@@ -496,18 +496,18 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             return new List<ComparisonType>()
             {
-                ComparisonType.EqualToText,
-                ComparisonType.GreaterThanOrEqualToNumber,
-                ComparisonType.GreaterThanOrEqualToText,
-                ComparisonType.EqualToNumber,
-                ComparisonType.LessThanOrEqualToNumber,
-                ComparisonType.LessThanOrEqualToText,
+                ComparisonType.Equals,
+                ComparisonType.GreaterThanOrEquals,
+                ComparisonType.GreaterThanOrEquals,
+                ComparisonType.Equals,
+                ComparisonType.LessThanOrEquals,
+                ComparisonType.LessThanOrEquals,
                 ComparisonType.Contains,
-                ComparisonType.DoesntContain,
-                ComparisonType.StartsWith,
+                ComparisonType.NotContain,
+                ComparisonType.BeginsWith,
                 ComparisonType.EndsWith,
-                ComparisonType.NotEqualToText,
-                ComparisonType.NotEqualToNumber
+                ComparisonType.NotEqualTo,
+                ComparisonType.NotEqualTo
             };
         }
 
@@ -660,7 +660,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                                     FROM Address_Book_Custom_Field v
                                     JOIN Custom_Field f ON v.Custom_Field_ID = f.Custom_Field_ID
                                     WHERE f.BusinessUnitGuid = @BusinessUnitGuid AND
-                                    f.Validation_Type = " + (int)ValidationType.Date + @"
+                                    f.Validation_Type = " + (int)ValidationType.DateType + @"
                                 ) verticalData PIVOT
                                 (
                                     MAX(verticalData.[{{FieldValue}}])
@@ -683,7 +683,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                                     JOIN Custom_Field f ON v.Custom_Field_ID = f.Custom_Field_ID
                                     JOIN ContentData_Binary b ON v.Custom_Value = b.ContentData_Guid
                                     WHERE f.BusinessUnitGuid = @BusinessUnitGuid AND
-                                    f.Validation_Type = " + (int)ValidationType.File + @" AND
+                                    f.Validation_Type = " + (int)ValidationType.Image + @" AND
                                     NULLIF(v.Custom_Value, '') IS NOT NULL AND
                                     v.Custom_Value <> '00000000-0000-0000-0000-000000000000'
                                 ) verticalData PIVOT
@@ -717,8 +717,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 DataFilter userGuidFilter = new DataFilter
                 {
                     FieldName = USERGUID,
-                    CompareType = ComparisonType.EqualToNumber,
-                    DataFilterType = ClauseType.ClauseType,
+                    CompareType = ComparisonType.Equals,
+                    DataFilterType = ClauseType.Comparison,
                     FieldValue = userGuid.ToString()
                 };
 
@@ -741,7 +741,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             try
             {
-                if (criteria.DataFilterType == ClauseType.AndOperator || criteria.DataFilterType == ClauseType.OrOperator)
+                if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
                 {
                     string clause = "";
                     // Go through setting the subfilters in criteria
@@ -751,7 +751,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                         if (!string.IsNullOrEmpty(subClause))
                         {
-                            if (criteria.DataFilterType == ClauseType.AndOperator)
+                            if (criteria.DataFilterType == ClauseType.AllOf)
                                 clause = clause + subClause + " AND ";
                             else
                                 clause = clause + subClause + "  OR ";
@@ -767,7 +767,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     }
                 }
 
-                else if (criteria.DataFilterType == ClauseType.ClauseType && criteria.FieldValue != null)
+                else if (criteria.DataFilterType == ClauseType.Comparison && criteria.FieldValue != null)
                 {
                     string clause = null;
 
@@ -855,7 +855,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception e)
             {
-                LogEvent(e.ToString(), EventLevel.Error);
+                LogEvent(e.ToString(), EventLevel.Errored);
             }
 
             return result;
@@ -868,29 +868,29 @@ namespace Cybevex.Extension.DatasourceBuiltin
             switch (dataObject.ToString().ToUpper())
             {
                 case "312228FA-6C99-421E-BC89-C86E0E72FCB3": //User Activity
-                    linkList.Add(LinkType.User);
-                    linkList.Add(LinkType.UserActivity);
+                    linkList.Add(LinkType.LaunchHistory);
+                    linkList.Add(LinkType.LaunchHistoryProject);
                     break;
                 case "96EF08A2-9876-4F6B-B523-A0AD7EE8CE15": //UserAssignedTasks
-                    linkList.Add(LinkType.UserAssignedTasks);
+                    linkList.Add(LinkType.LaunchTask);
                     break;
                 case "6A6E88E3-473B-41B4-B259-2CC3621EF602": //UserAssignedAndGroupTasks
-                    linkList.Add(LinkType.UserAssignedTasks);
+                    linkList.Add(LinkType.LaunchTask);
                     break;
                 case "B71E5A69-211B-4BED-B0C3-24AF01F4C783": //UserGroupTasks
-                    linkList.Add(LinkType.UserGroupTasks);
+                    linkList.Add(LinkType.LaunchGroupTask);
                     break;
                 case "AA323C07-4458-4F80-97FE-D5DF583BC681": //SystemInProgressTasks
-                   linkList.Add(LinkType.UserAssignedTasks);
+                   linkList.Add(LinkType.LaunchTask);
                     break;
                 case "25DDE218-5E04-4BDE-B7DB-62C892DD6489": //UserAvailableForms
-                    linkList.Add(LinkType.UserAvailableForms);
+                    linkList.Add(LinkType.LaunchNewProject);
                     break;
                 case "8C248311-8F3E-46AF-99FE-F54DADB4D88E": //UserAnswerFiles
-                    linkList.Add(LinkType.UserAnswerFiles);
+                    linkList.Add(LinkType.LaunchSavedAnswer);
                     break;
                 case "99C4B42D-E500-4C01-916D-A7428AAB2AB8": //UserDocuments
-                    linkList.Add(LinkType.UserDocuments);
+                    linkList.Add(LinkType.DownloadDocument);
                     break;
             }
 
@@ -915,7 +915,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex1)
             {
-                LogEvent(ex1.ToString(), EventLevel.Error);
+                LogEvent(ex1.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to open connection to data source", ex1);
             }
 
@@ -938,7 +938,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
         }
@@ -1196,14 +1196,14 @@ namespace Cybevex.Extension.DatasourceBuiltin
         /// </summary>
         private void CheckCriteria(DataFilter criteria, ref bool hasCompletedFilter)
         {
-            if (criteria.DataFilterType == ClauseType.AndOperator || criteria.DataFilterType == ClauseType.OrOperator)
+            if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
             {
                 foreach (DataFilter subFilter in criteria.SubFilters)
                 {
                     CheckCriteria(subFilter, ref hasCompletedFilter);
                 }
             }
-            else if (criteria.DataFilterType == ClauseType.ClauseType)
+            else if (criteria.DataFilterType == ClauseType.Comparison)
             {
                 switch (criteria.FieldName)
                 {
@@ -1267,7 +1267,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 {
                     FieldName = TASKLISTSTATENAME,
                     FieldValue = properties.Context.TaskListStateGuid.ToString(),
-                    DataFilterType = ClauseType.ClauseType,
+                    DataFilterType = ClauseType.Comparison,
 
                 };
 
@@ -1279,7 +1279,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 {
                     // The caller's criteria and the state filter are wrapped together in a new AND
                     // node, so the caller's own tree is left intact.
-                    DataFilter filter = new DataFilter { DataFilterType = ClauseType.AndOperator };
+                    DataFilter filter = new DataFilter { DataFilterType = ClauseType.AllOf };
                     filter.Add(criteria);
                     filter.Add(taskStateGuidFilter);
                     criteria = filter;
@@ -1291,8 +1291,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 {
                     FieldName = "Business_Unit_Guid",
                     FieldValue = properties.Context.BusinessUnitGuid.ToString(),
-                    DataFilterType = ClauseType.ClauseType,
-                    CompareType = ComparisonType.EqualToNumber,
+                    DataFilterType = ClauseType.Comparison,
+                    CompareType = ComparisonType.Equals,
 
                 };
 

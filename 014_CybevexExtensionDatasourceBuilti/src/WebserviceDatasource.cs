@@ -17,6 +17,7 @@ using System.Threading.Tasks;
 using System.Data;
 using System.Xml.Serialization;
 using System.Xml.Schema;
+using Message = System.Web.Services.Description.Message;
 namespace Cybevex.Extension.DatasourceBuiltin
 {
     public class WebserviceDatasource : XmlSchemaBase
@@ -155,13 +156,13 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 }
 
                 moreInfo += "\r\n\r\n" + ex.ToString();
-                LogEvent(moreInfo, EventLevel.Error);
+                LogEvent(moreInfo, EventLevel.Errored);
 
                 throw new DatasourceException("Error querying web service", ex);
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
 
                 throw new DatasourceException("Error querying web service", ex);
             }
@@ -198,7 +199,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve web service fields", ex);
             }
 
@@ -237,7 +238,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
 
                 throw new DatasourceException("Unable to retrieve web service parameters", ex);
             }
@@ -528,11 +529,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
             var retVal = "";
 
             // Token mode requires a token. It is placed as raw XML inside the WS-Security header.
-            if (auth.Mode == AuthenticationMode.Token)
+            if (auth.Mode == AuthenticationMode.AccessToken)
             {
                 if (string.IsNullOrEmpty(auth.Token))
                 {
-                    LogEvent("Webservice data source: Access token missing", EventLevel.Error);
+                    LogEvent("Webservice data source: Access token missing", EventLevel.Errored);
                     throw new DatasourceException("Error querying Webservice. See the EventLog table in the database for more information");
                 }
 
@@ -595,15 +596,15 @@ namespace Cybevex.Extension.DatasourceBuiltin
         }
         private void CreateParamNodesRecursive(DataFilter criteria, XmlDocument @params, List<string> multiValuefields, XmlNamespaceManager ns, List<string> extraKeyFields)
         {
-            if (criteria.DataFilterType == ClauseType.And ||
-                criteria.DataFilterType == ClauseType.Or)
+            if (criteria.DataFilterType == ClauseType.AllOf ||
+                criteria.DataFilterType == ClauseType.AnyOf)
             {
                 foreach (DataFilter subFilter in criteria.SubFilters)
                 {
                     CreateParamNodesRecursive(subFilter, @params, multiValuefields, ns, extraKeyFields);
                 }
             }
-            else if (criteria.DataFilterType == ClauseType.Predicate)
+            else if (criteria.DataFilterType == ClauseType.Comparison)
             {
                 string fieldName = criteria.FieldName;
 
@@ -1183,7 +1184,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw ex;
             }
 
@@ -1233,7 +1234,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             return new List<ComparisonType>
             {
-                ComparisonType.Equal
+                ComparisonType.Equals
             };
         }
 
@@ -1241,12 +1242,12 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             return new List<ComparisonType>
             {
-                ComparisonType.Equal,
-                ComparisonType.NotEqual,
-                ComparisonType.StartsWith,
+                ComparisonType.Equals,
+                ComparisonType.NotEqualTo,
+                ComparisonType.BeginsWith,
                 ComparisonType.EndsWith,
                 ComparisonType.Contains,
-                ComparisonType.DoesNotContain
+                ComparisonType.NotContain
             };
         }
         /// <summary>
@@ -1439,15 +1440,15 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             // A username takes priority in every mode except DefaultCredentials, including Token
             // mode. Without one, the process's default credentials are used.
-            if (auth.Mode != AuthenticationMode.DefaultCredentials && !string.IsNullOrEmpty(auth.Username))
+            if (auth.Mode != AuthenticationMode.None && !string.IsNullOrEmpty(auth.Username))
             {
                 return new NetworkCredential(auth.Username, auth.Password);
             }
 
             switch(auth.Mode)
             {
-                case AuthenticationMode.DefaultCredentials:
-                case AuthenticationMode.Token:
+                case AuthenticationMode.None:
+                case AuthenticationMode.AccessToken:
                 default:
                     return CredentialCache.DefaultCredentials;
             }
@@ -1456,10 +1457,10 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             return new List<AuthenticationMode>()
             {
-                AuthenticationMode.DefaultCredentials,
-                AuthenticationMode.Basic,
+                AuthenticationMode.None,
+                AuthenticationMode.UserNameAndPassword,
                 AuthenticationMode.Windows,
-                AuthenticationMode.Token
+                AuthenticationMode.AccessToken
             };
         }
 

@@ -51,7 +51,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Error querying XML", ex);
             }
 
@@ -120,7 +120,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Error querying XML. See the EventLog table in the database for more information", ex);
             }
 
@@ -176,7 +176,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve XML fields", ex);
             }
             return ListToTable(fields, nestRepeats, query.ObjectType == new Guid(HIERARCHICAL_GUID));
@@ -192,7 +192,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve XML parameters", ex);
             }
             return Task.FromResult(ListToTable(fields, false, query.ObjectType == new Guid(HIERARCHICAL_GUID))[0]);
@@ -556,7 +556,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 throw ex;
             }
 
@@ -588,7 +588,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 }
                 catch (Exception ex)
                 {
-                    LogEvent(ex.ToString(), EventLevel.Error);
+                    LogEvent(ex.ToString(), EventLevel.Errored);
                     throw ex;
                 }
             }
@@ -627,7 +627,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
             }
 
             return Task.FromResult(fields.Select(field => field.Name).ToArray());
@@ -650,14 +650,14 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
-                LogEvent(ex.ToString(), EventLevel.Error);
+                LogEvent(ex.ToString(), EventLevel.Errored);
                 return false;
             }
         }
 
         public override List<ComparisonType> SupportedFilterComparisons(Guid objectType)
         {
-            return new List<ComparisonType>() { ComparisonType.Equal, ComparisonType.GreaterThan, ComparisonType.GreaterThanOrEqual, ComparisonType.LessThan, ComparisonType.LessThanOrEqual, ComparisonType.NotEqual, ComparisonType.Between, ComparisonType.NotBetween, ComparisonType.Like, ComparisonType.NotLike };
+            return new List<ComparisonType>() { ComparisonType.Equals, ComparisonType.GreaterThan, ComparisonType.GreaterThanOrEquals, ComparisonType.LessThan, ComparisonType.LessThanOrEquals, ComparisonType.NotEqualTo, ComparisonType.ContainedIn, ComparisonType.NotContainedIn, ComparisonType.Contains, ComparisonType.NotContain };
         }
 
         private XmlNamespaceManager GetNamespace(XmlDocument responseXml)

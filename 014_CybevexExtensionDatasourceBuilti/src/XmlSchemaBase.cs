@@ -89,7 +89,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             try
             {
-                if (criteria.DataFilterType == ClauseType.MultiAnd || criteria.DataFilterType == ClauseType.MultiOr)
+                if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
                 {
                     string strSubClause = "";
                     string strWhereClause = null;
@@ -100,7 +100,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                         if (string.IsNullOrEmpty(strWhereClause) == false)
                         {
-                            if (criteria.DataFilterType == ClauseType.MultiAnd)
+                            if (criteria.DataFilterType == ClauseType.AllOf)
                             {
                                 strSubClause = strSubClause + strWhereClause + " and ";
                             }
@@ -114,7 +114,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     if (strSubClause.Length > 0)
                         strClause = "(" + strSubClause.Substring(0, strSubClause.Length - 5) + ")";
                 }
-                else if (criteria.DataFilterType == ClauseType.Normal)
+                else if (criteria.DataFilterType == ClauseType.Comparison)
                 {
                     strTemp = criteria.FieldName;
                     if (isBracketed)
@@ -128,23 +128,23 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                     if (criteria.FieldValue != null)
                     {
-                        if (criteria.CompareType == ComparisonType.DoesNotContain)
+                        if (criteria.CompareType == ComparisonType.NotContain)
                         {
                             strClause = "not(contains(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue.TrimEnd('%')) + "))";
                         }
-                        else if (criteria.FieldValue.ToString().IndexOf('%') > -1 || criteria.CompareType == ComparisonType.Contains || criteria.CompareType == ComparisonType.DoesNotStartsWith)
+                        else if (criteria.FieldValue.ToString().IndexOf('%') > -1 || criteria.CompareType == ComparisonType.Contains || criteria.CompareType == ComparisonType.EndsWith)
                         {
                             strClause = "contains(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue.TrimEnd('%')) + ")";
                         }
-                        else if (criteria.CompareType == ComparisonType.StartsWith)
+                        else if (criteria.CompareType == ComparisonType.BeginsWith)
                         {
                             strClause = "starts-with(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue) + ")";
                         }
-                        else if (criteria.CompareType == ComparisonType.NotProvided)
+                        else if (criteria.CompareType == ComparisonType.NotContainedIn)
                         {
                             strClause = "not (" + FixFieldName(strTemp) + ") or not(contains(" + EscapeText(criteria.FieldValue.TrimEnd('%')) + ", " + FixFieldName(strTemp) + "))";
                         }
-                        else if (criteria.CompareType == ComparisonType.Provided)
+                        else if (criteria.CompareType == ComparisonType.ContainedIn)
                         {
                             strClause = "(" + FixFieldName(strTemp) + ") and contains(" + EscapeText(criteria.FieldValue.TrimEnd('%')) + ", " + FixFieldName(strTemp) + ")";
                         }
@@ -223,15 +223,15 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             switch (multiAnswer.CompareType)
             {
-                case ComparisonType.IsGreaterThan:
+                case ComparisonType.GreaterThan:
                     return " > " + EscapeText(multiAnswer.FieldValue);
-                case ComparisonType.IsGreaterThanOrEqualTo:
+                case ComparisonType.GreaterThanOrEquals:
                     return " >= " + EscapeText(multiAnswer.FieldValue);
-                case ComparisonType.IsLessThan:
+                case ComparisonType.LessThan:
                     return " < " + EscapeText(multiAnswer.FieldValue);
-                case ComparisonType.IsLessThanOrEqualTo:
+                case ComparisonType.LessThanOrEquals:
                     return " <= " + EscapeText(multiAnswer.FieldValue);
-                case ComparisonType.IsNotEqualTo:
+                case ComparisonType.NotEqualTo:
                     return " != " + EscapeText(multiAnswer.FieldValue);
                 default:
                     return " = " + EscapeText(multiAnswer.FieldValue);

@@ -12,6 +12,7 @@ namespace Cybevex.Model
         public Int32 Id { get; set; }
         public string Title { get; set; }
         public ValidationType ValidationType { get; set; }
+        public Int32 FieldLength { get; set; }
         public Int32 Location { get; set; }
     }
 }

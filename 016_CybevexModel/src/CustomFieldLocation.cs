@@ -11,6 +11,10 @@ namespace Cybevex.Model
         All = 0,
         AddressBook = 1,
         GroupAddress = 2,
-        User = 3
+        User = 3,
+        /// <summary>
+        /// Response metadata fields, which the admin API lists beside the custom fields.
+        /// </summary>
+        ResponseMetadata = 4
     };
 }

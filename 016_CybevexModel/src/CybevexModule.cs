@@ -37,6 +37,14 @@ namespace Cybevex.Model
         FormSummaryQuestion = 9001,
         DocuSign = 9004,
         Summary = 4723,
-        PdfStitch = 7823
+        PdfStitch = 7823,
+        QAWeb = 1006,
+        LicenseDesktopClient = 3601,
+        AnalyticsReports = 3602,
+        InteractionLog = 3603,
+        PublicLinks = 3604,
+        UsageTrackingLocation = 3605,
+        Standard = 3606,
+        WorkflowTaskManagement = 3607
     }
 }

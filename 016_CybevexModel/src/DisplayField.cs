@@ -37,6 +37,11 @@ namespace Cybevex.Model
         [System.ComponentModel.DefaultValueAttribute("")]
         public string Formula { get; set; }
 
+        public DisplayField Clone()
+        {
+            return (DisplayField)MemberwiseClone();
+        }
+
         public override string ToString()
         {
             return this.Name;

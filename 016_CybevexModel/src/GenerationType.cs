@@ -11,6 +11,8 @@ namespace Cybevex.Model
         Completion = 0,
         Preview = 1,
         Workflow = 2,
-        RunActionButton = 3
+        RunActionButton = 3,
+        Answerfile = 4,
+        ListExport = 5
     }
 }

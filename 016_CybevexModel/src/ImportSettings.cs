@@ -25,6 +25,10 @@ namespace Cybevex.Model
         public bool OverwriteProjectNames { get; set; }
         public string ImportComment { get; set; }
         public Guid? FolderGuid { get; set; }
+        /// <summary>
+        /// True when FolderGuid is meant to replace the project's folder, also when it is null.
+        /// </summary>
+        public bool OverwriteFolderGuid { get; set; }
 
         /// <summary>
         /// Per-project choices for an import.

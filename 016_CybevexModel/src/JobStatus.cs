@@ -19,6 +19,12 @@ namespace Cybevex.Model
         WorkflowStep,
         FailedWorkflowValidation,
         RunActionButtonFail,
-        RunActionButton
+        RunActionButton,
+        Notified = 12,
+        /// <summary>
+        /// Success states the client API reports as "succeeded" besides Completed.
+        /// </summary>
+        OutcomeSucceeded = 20,
+        UploadSucceeded = 21
     }
 }

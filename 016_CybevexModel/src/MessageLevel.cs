@@ -13,6 +13,7 @@ namespace Cybevex.Model
         Info = 3,
         AttemptError = 4,
         AttemptWarning = 5,
-        AttemptInfo = 6
+        AttemptInfo = 6,
+        Fatal = 7
     }
 }

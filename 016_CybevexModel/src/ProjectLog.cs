@@ -15,6 +15,7 @@ namespace Cybevex.Model
         public DateTime FinishTimeUtc { get; set; }
         public string AnswerFile { get; set; }
         public Guid LastPageGuid { get; set; }
+        public string Messages { get; set; }
         public Guid ActionListStateId { get; set; }
         public CompletionState CompletionState { get; set; }
         public Guid RunID { get; set; }

@@ -8,5 +8,10 @@ namespace Cybevex.Model
     [Serializable]
     public class SortField { public string Name { get; set; }
         public SortFieldDirection Direction { get; set; }
+
+        public SortField Clone()
+        {
+            return (SortField)MemberwiseClone();
+        }
     }
 }

@@ -10,6 +10,7 @@ namespace Cybevex.Model
     {
         None = 0,
         WordBinary = 1,
+        Fragment = 2,
         WordDocx = 3,
         WordDocm = 4,
         PowerPointPptx = 5,

@@ -171,7 +171,7 @@ namespace Cybevex.Common.Web
             // Simulated value set when the log was created.
             if (dictionary.Count > 0)
             {
-                analyticsDeviceLog.LocationAccuracy = LocationAccuracy.Accurate;
+                analyticsDeviceLog.LocationAccuracy = LocationAccuracy.High;
 
                 decimal? latitude = null;
                 decimal? longitude = null;

@@ -39,7 +39,7 @@ namespace Cybevex.Common.Web
 
 			try
 			{
-				if (criteria.DataFilterType == ClauseType.And || criteria.DataFilterType == ClauseType.Or)
+				if (criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf)
 				{
 					// Process subClauses
 					string subClauses = "";
@@ -48,7 +48,7 @@ namespace Cybevex.Common.Web
 						string subClause = ApplyWhereClauseRecursive(filter, fields);
 						if (!string.IsNullOrEmpty(subClause))
 						{
-							if (criteria.DataFilterType == ClauseType.And)
+							if (criteria.DataFilterType == ClauseType.AllOf)
 							{
 								subClauses += subClause + " AND ";
 							}
@@ -65,7 +65,7 @@ namespace Cybevex.Common.Web
 						retval = "(" + subClauses.Substring(0, subClauses.Length - 5) + ")";
 					}
 				}
-				else if (criteria.DataFilterType == ClauseType.SingleComparison && criteria.FieldValue != null)
+				else if (criteria.DataFilterType == ClauseType.Comparison && criteria.FieldValue != null)
 				{
 					string comparisonClause = null;
 					bool fieldNameBeforeComparison = true;
@@ -155,7 +155,7 @@ namespace Cybevex.Common.Web
 
 			switch (multiAnswer.CompareType)
 			{
-				case ComparisonType.StartsWith:
+				case ComparisonType.BeginsWith:
 					if (string.IsNullOrEmpty(quoteSign))
 						quoteSign = "'";
 
@@ -165,7 +165,7 @@ namespace Cybevex.Common.Web
 						quoteSign = "'";
 
 					return " LIKE " + quoteSign + m_WildcardSign + EscapeText(multiAnswer.FieldValue) + m_WildcardSign + quoteSign;
-				case ComparisonType.DoesNotContain:
+				case ComparisonType.NotContain:
 					if (string.IsNullOrEmpty(quoteSign))
 						quoteSign = "'";
 
@@ -184,18 +184,18 @@ namespace Cybevex.Common.Web
 					{
 						return " > " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
 					}
-				case ComparisonType.GreaterThanOrEqual:
+				case ComparisonType.GreaterThanOrEquals:
 					return " >= " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
 				case ComparisonType.LessThan:
 					return " < " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
-				case ComparisonType.LessThanOrEqual:
+				case ComparisonType.LessThanOrEquals:
 					if (!Functions.IsNumeric(multiAnswer.FieldValue) && Functions.IsDate(multiAnswer.FieldValue))
 					{
 						return " <= " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign;
 					}
 
 					return " <= " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
-				case ComparisonType.NotEqual:
+				case ComparisonType.NotEqualTo:
 					if (!Functions.IsNumeric(multiAnswer.FieldValue) && Functions.IsDate(multiAnswer.FieldValue))
 					{
 						return " (not between " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign + " and " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign;
@@ -204,14 +204,14 @@ namespace Cybevex.Common.Web
 					{
 						return " <> " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
 					}
-				case ComparisonType.StartsWithReverse:
+				case ComparisonType.ContainedIn:
 					if (string.IsNullOrEmpty(quoteSign))
 						quoteSign = "'";
 
 					fieldBeforeClause = false;
 
 					return quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign + " like ";
-				case ComparisonType.DoesNotStartWithReverse:
+				case ComparisonType.NotContainedIn:
 					if (string.IsNullOrEmpty(quoteSign))
 						quoteSign = "'";
 

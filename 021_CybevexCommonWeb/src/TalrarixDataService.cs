@@ -8,6 +8,7 @@ using System.Drawing;
 using System.IO;
 using System.Runtime.Caching;
 using System.Threading.Tasks;
+using ContentItem = Cybevex.Model.ContentItem;
 
 namespace Cybevex.Common.Web
 {

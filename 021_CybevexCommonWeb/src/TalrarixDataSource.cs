@@ -90,7 +90,7 @@ namespace Cybevex.Common.Web
             // Under the 2014 compatibility level an inactive question yields an empty table, and
             // clearing LastCacheKey makes the next call treat its key as having no previous value,
             // so no default re-evaluation is triggered on reactivation.
-            if (Question.WizardFragment.IsCompatible(Design.CompatibilityLevel.Talrarix2014) && !Question.IsActive)
+            if (Question.WizardFragment.IsCompatible(Design.CompatibilityLevel.Version2014) && !Question.IsActive)
             {
                 this.LastCacheKey = null;
                 //Inactive questions have no edge path to get here. Return empty table to data engine.
@@ -126,7 +126,7 @@ namespace Cybevex.Common.Web
                     this.RequiresRefresh = false;
                 }
 
-                Question.CheckFilters();
+                Question.CheckFilters(false);
             }
 
             StringBuilder Troubleshooting = null;
@@ -221,12 +221,12 @@ namespace Cybevex.Common.Web
                         string colName = "Q" + qn.ID;
                         if (qn is Design.UserPromptQuestion)
                         {
-                            if (((Design.UserPromptQuestion)qn).ValidationType == ValidationType.Decimal ||
-                                ((Design.UserPromptQuestion)qn).ValidationType == ValidationType.Money)
+                            if (((Design.UserPromptQuestion)qn).ValidationType == ValidationType.Numeric ||
+                                ((Design.UserPromptQuestion)qn).ValidationType == ValidationType.Currency)
                             {
                                 data.Columns.Add(colName, typeof(decimal));
                             }
-                            else if (((Design.UserPromptQuestion)qn).ValidationType == ValidationType.Date)
+                            else if (((Design.UserPromptQuestion)qn).ValidationType == ValidationType.DateType)
                             {
                                 data.Columns.Add(colName, typeof(DateTime));
                             }
@@ -244,7 +244,7 @@ namespace Cybevex.Common.Web
                                     case Design.DataConvertType.Date:
                                         data.Columns.Add(colName + "." + ans.ID, typeof(DateTime));
                                         break;
-                                    case Design.DataConvertType.Numeric:
+                                    case Design.DataConvertType.Number:
                                         data.Columns.Add(colName + "." + ans.ID, typeof(decimal));
                                         break;
                                     default:
@@ -297,7 +297,7 @@ namespace Cybevex.Common.Web
                                     }
                                 }
                                 else if (qn is NumericQuestion ||
-                                    (qn is UserPromptQuestion && (((UserPromptQuestion)qn).UserPromptQuestionModel.ValidationType == ValidationType.Decimal || ((UserPromptQuestion)qn).UserPromptQuestionModel.ValidationType == ValidationType.Money)))
+                                    (qn is UserPromptQuestion && (((UserPromptQuestion)qn).UserPromptQuestionModel.ValidationType == ValidationType.Numeric || ((UserPromptQuestion)qn).UserPromptQuestionModel.ValidationType == ValidationType.Currency)))
                                 {
                                     var val = qn.Value;
                                     if (val is decimal)
@@ -305,7 +305,7 @@ namespace Cybevex.Common.Web
                                         row[colName] = (decimal)val;
                                     }
                                 }
-                                else if (qn is UserPromptQuestion && ((UserPromptQuestion)qn).UserPromptQuestionModel.ValidationType == ValidationType.Date)
+                                else if (qn is UserPromptQuestion && ((UserPromptQuestion)qn).UserPromptQuestionModel.ValidationType == ValidationType.DateType)
                                 {
                                     var val = qn.Value;
                                     if (val is DateTime)
@@ -398,7 +398,7 @@ namespace Cybevex.Common.Web
                             // A multi-select parent that is inside a repeat gets its full data,
                             // placeholders included, so RepeatRowIndex can address rows; otherwise
                             // only its selected rows are requested.
-                            if (parent.QuestionModel.SelectionType == SelectionType.MultipleAnswers &&
+                            if (parent.QuestionModel.SelectionType == SelectionType.Multiple &&
                                 parent.RepeatRowIndex > -1)
                             {
                                 filterOutPlaceholders = false;
@@ -418,7 +418,7 @@ namespace Cybevex.Common.Web
                         // rebuilt key.
                         if (!Question.CheckedFilters)
                         {
-                            Question.CheckFilters();
+                            Question.CheckFilters(false);
                             dataKeyUnFiltered = NewCacheList();
                             filterCriteria = Question.GetCriteria(dataKeyUnFiltered, null);
                             dataKey = dataKeyUnFiltered;
@@ -442,8 +442,8 @@ namespace Cybevex.Common.Web
                     // The result is empty when the parent has no rows, lacks the nested column, or
                     // has no selection where a selection decides which row to use.
                     if ((parentData != null && (parentData.Rows.Count == 0 || !parentData.Columns.Contains(Question.DatasourceQuestionModel.DataSourceRepeatXPath))) ||
-                        ((parent.QuestionModel.SelectionType == SelectionType.IndividualAnswer && parent.SelectedIndex == -1) ||
-                        (parent.QuestionModel.SelectionType == SelectionType.MultipleAnswers && parent.DatasourceQuestionModel.RepeatPlaceholders.Count > 0 && parent.SelectedIndex == -1)))
+                        ((parent.QuestionModel.SelectionType == SelectionType.Single && parent.SelectedIndex == -1) ||
+                        (parent.QuestionModel.SelectionType == SelectionType.Multiple && parent.DatasourceQuestionModel.RepeatPlaceholders.Count > 0 && parent.SelectedIndex == -1)))
                     {
                         //We check the parent has selection against the datatable
                         //rows above, to ensure we check Column presence on Data Refresh
@@ -453,8 +453,8 @@ namespace Cybevex.Common.Web
                     // A single parent row is chosen: the selected row for single selection, the
                     // repeat row for a multi-select parent in a repeat, or the full table from an
                     // open reader.
-                    if (parent.QuestionModel.SelectionType == SelectionType.IndividualAnswer || Question == Question.WizardFragment.WizardSession.RepeatSource ||
-                        (parent.QuestionModel.SelectionType == SelectionType.MultipleAnswers && (parent.DatasourceQuestionModel.RepeatPlaceholders.Count > 0 || parent.RepeatRowIndex > -1)))
+                    if (parent.QuestionModel.SelectionType == SelectionType.Single || Question == Question.WizardFragment.WizardSession.RepeatSource ||
+                        (parent.QuestionModel.SelectionType == SelectionType.Multiple && (parent.DatasourceQuestionModel.RepeatPlaceholders.Count > 0 || parent.RepeatRowIndex > -1)))
                     {
                         object dataInstance;
                         //If fullData has been resolved, it means a datasource nexussed
@@ -463,7 +463,7 @@ namespace Cybevex.Common.Web
                         {
                             dataInstance = fullData;
                         }
-                        else if (parent.QuestionModel.SelectionType == SelectionType.IndividualAnswer || parent.RepeatRowIndex == -1)
+                        else if (parent.QuestionModel.SelectionType == SelectionType.Single || parent.RepeatRowIndex == -1)
                         {
                             dataInstance = parentData.Rows[parent.SelectedIndex][Question.DatasourceQuestionModel.DataSourceRepeatXPath];
                         }
@@ -586,7 +586,7 @@ namespace Cybevex.Common.Web
                                     }
                                     else
                                     {
-                                        providedData = Cybevex.Controller.DataServiceController.GetDataServiceDefaultData(dataSourceInfo, BusinessUnitController.GetTenantKey(Question.WizardFragment.WizardSession.BusinessUnitGuid));
+                                        providedData = Cybevex.Controller.DataServiceController.GetDataServiceDefaultData(dataSourceInfo, BusinessUnitController.GetTenantKey(Question.WizardFragment.WizardSession.BusinessUnitGuid), false);
                                     }
 
                                     Trace.TraceInformation("Start Provided Data Access - " + Question.QuestionModel.Text);
@@ -695,7 +695,7 @@ namespace Cybevex.Common.Web
                 else
                 {
                     //Preset filtering on multi answers, expect user request for rows by index e.g. SelectedIndices.
-                    if (Question.QuestionModel.SelectionType == SelectionType.MultipleAnswers && Question.SelectedIndices.Count > 0)
+                    if (Question.QuestionModel.SelectionType == SelectionType.Multiple && Question.SelectedIndices.Count > 0)
                     {
                         DataTable newData = data.Clone();
 
@@ -724,7 +724,7 @@ namespace Cybevex.Common.Web
 
         private string GetDataSourceSchema(DataService dataSourceInfo)
         {
-            return dataSourceInfo.HasSchema ? DataServiceController.GetDataServiceSchema(dataSourceInfo) : null;
+            return dataSourceInfo.HasSchema ? DataServiceController.GetDataServiceSchema(dataSourceInfo, false) : null;
         }
 
         /// <summary>
@@ -738,7 +738,7 @@ namespace Cybevex.Common.Web
                 m_DataReader = null;
             }
 
-            if (Question.WizardFragment.IsCompatible(Design.CompatibilityLevel.Talrarix2014) && !Question.IsActive)
+            if (Question.WizardFragment.IsCompatible(Design.CompatibilityLevel.Version2014) && !Question.IsActive)
             {
                 //Inactive questions have no edge path to get here. Return empty table to data engine.
                 m_DataReader = new DataTable().CreateDataReader();
@@ -747,7 +747,7 @@ namespace Cybevex.Common.Web
 
             // Hierarchy, repeater and multi-select sources are read from the filtered table in
             // memory; only plain connector sources stream straight from the provider's reader.
-            if (Question.DatasourceQuestionModel.DataSourceHierarchyGuid != Guid.Empty || Question.DatasourceQuestionModel.IsQARepeater || (Question.QuestionModel.SelectionType == SelectionType.MultipleAnswers && Question.SelectedIndices.Count != 0))
+            if (Question.DatasourceQuestionModel.DataSourceHierarchyGuid != Guid.Empty || Question.DatasourceQuestionModel.IsQARepeater || (Question.QuestionModel.SelectionType == SelectionType.Multiple && Question.SelectedIndices.Count != 0))
             {
                 IDataResult dataResult = GetData(true);
 
@@ -764,7 +764,7 @@ namespace Cybevex.Common.Web
             {
                 List<string> key = NewCacheList();
                 var businessUnitGuid = Question.WizardFragment.WizardSession.BusinessUnitGuid;
-                Question.CheckFilters();
+                Question.CheckFilters(false);
                 var criteria = Question.GetCriteria(key, null);
                 var dataService = new TalrarixDataService();
                 var dataSourceInfo = dataService.GetDataService(Question.DatasourceQuestionModel.DataSourceGuid, businessUnitGuid);
@@ -783,7 +783,7 @@ namespace Cybevex.Common.Web
                         }
                         else
                         {
-                            providedData = Cybevex.Controller.DataServiceController.GetDataServiceDefaultData(dataSourceInfo, BusinessUnitController.GetTenantKey(Question.WizardFragment.WizardSession.BusinessUnitGuid));
+                            providedData = Cybevex.Controller.DataServiceController.GetDataServiceDefaultData(dataSourceInfo, BusinessUnitController.GetTenantKey(Question.WizardFragment.WizardSession.BusinessUnitGuid), false);
                         }
 
                         Query queryInfo = new Query

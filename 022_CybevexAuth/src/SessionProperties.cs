@@ -245,47 +245,47 @@ namespace Cybevex.Auth
             
             // The user is loaded by its real ID. The name arguments passed to the constructor
             // above are empty and play no part in the lookup.
-            userInfo.Load(userId, DataMemberBase.IDTypeEnum.Real);
+            userInfo.Load(userId, DataMemberBase.IDTypeEnum.typeUserID);
 
             // Permissions are the union over all of the user's roles. The Contains checks keep
             // each permission name to a single entry, so a user with two designer roles gets one
-            // ProjectDesigner claim.
-            foreach ( var ri in userInfo.Roles())
+            // Design claim.
+            foreach (DataObjects.Role ri in userInfo.Roles())
             {
                 if (ri.IsAdmin)
                 {
                     isAdmin = true;
                 }
 
-                if (ri.CanDesignProjects && !claimsStrings.Contains(Permissions.ProjectDesigner.ToString()))
+                if (ri.CanDesignProjects && !claimsStrings.Contains(Permissions.Design.ToString()))
                 {
-                    claimsStrings.Add(Permissions.ProjectDesigner.ToString());
+                    claimsStrings.Add(Permissions.Design.ToString());
                 }
-                if (ri.CanManageDataSources && !claimsStrings.Contains(Permissions.DataSourceManager.ToString()))
+                if (ri.CanManageDataSources && !claimsStrings.Contains(Permissions.Datasources.ToString()))
                 {
-                    claimsStrings.Add(Permissions.DataSourceManager.ToString());
+                    claimsStrings.Add(Permissions.Datasources.ToString());
                 }
-                if (ri.CanManageGroups && !claimsStrings.Contains(Permissions.AssetsManager.ToString()))
+                if (ri.CanManageGroups && !claimsStrings.Contains(Permissions.Groups.ToString()))
                 {
-                    claimsStrings.Add(Permissions.AssetsManager.ToString());
+                    claimsStrings.Add(Permissions.Groups.ToString());
                 }
-                // ContentManager is granted only when the business unit is licensed for the
+                // ContentLibrary is granted only when the business unit is licensed for the
                 // Standard module. Having the role flag alone is not enough.
-                if (ri.CanManageContent && LicenseController.HasModule(userInfo.BusinessUnitGuid, CybevexModule.Standard) && !claimsStrings.Contains(Permissions.ContentManager.ToString()))
+                if (ri.CanManageContent && LicenseController.HasModule(userInfo.BusinessUnitGuid, CybevexModule.Standard) && !claimsStrings.Contains(Permissions.ContentLibrary.ToString()))
                 {
-                    claimsStrings.Add(Permissions.ContentManager.ToString());
+                    claimsStrings.Add(Permissions.ContentLibrary.ToString());
                 }
-                if (ri.CanManageSecurity && !claimsStrings.Contains(Permissions.SecurityManager.ToString()))
+                if (ri.CanManageSecurity && !claimsStrings.Contains(Permissions.Security.ToString()))
                 {
-                    claimsStrings.Add(Permissions.SecurityManager.ToString());
+                    claimsStrings.Add(Permissions.Security.ToString());
                 }
-                if (ri.CanManageUsers && !claimsStrings.Contains(Permissions.UserManager.ToString()))
+                if (ri.CanManageUsers && !claimsStrings.Contains(Permissions.User.ToString()))
                 {
-                    claimsStrings.Add(Permissions.UserManager.ToString());
+                    claimsStrings.Add(Permissions.User.ToString());
                 }
-                if (ri.CanPublishProjects && !claimsStrings.Contains(Permissions.PublishProjects.ToString()))
+                if (ri.CanPublishProjects && !claimsStrings.Contains(Permissions.Publish.ToString()))
                 {
-                    claimsStrings.Add(Permissions.PublishProjects.ToString());
+                    claimsStrings.Add(Permissions.Publish.ToString());
                 }
                 if (ri.CanChangeSettings && !claimsStrings.Contains(Permissions.Settings.ToString()))
                 {
@@ -299,15 +299,15 @@ namespace Cybevex.Auth
                 {
                     claimsStrings.Add(Permissions.Console.ToString());
                 }
-                if (ri.CanApproveContent && !claimsStrings.Contains(Permissions.ApproveContent.ToString()))
+                if (ri.CanApproveContent && !claimsStrings.Contains(Permissions.Approver.ToString()))
                 {
-                    claimsStrings.Add(Permissions.ApproveContent.ToString());
+                    claimsStrings.Add(Permissions.Approver.ToString());
                 }
-                // WorkflowTaskManager also requires the WorkflowTaskManagement licence module as
+                // Workflow also requires the WorkflowTaskManagement licence module as
                 // well as the role flag.
-                if (ri.CanManageWorkflowTasks && LicenseController.HasModule(userInfo.BusinessUnitGuid, CybevexModule.WorkflowTaskManagement) && !claimsStrings.Contains(Permissions.WorkflowTaskManager.ToString()))
+                if (ri.CanManageWorkflowTasks && LicenseController.HasModule(userInfo.BusinessUnitGuid, CybevexModule.WorkflowTaskManagement) && !claimsStrings.Contains(Permissions.Workflow.ToString()))
                 {
-                    claimsStrings.Add(Permissions.WorkflowTaskManager.ToString());
+                    claimsStrings.Add(Permissions.Workflow.ToString());
                 }
             }
 

@@ -192,6 +192,45 @@ namespace Cybevex.QAWizard.Design
             return null;
         }
 
+        /// <summary>
+        /// The repeating sources (pages, sections, data source questions) that enclose question,
+        /// outermost first, searching from parentNode down. Empty when none repeats or the
+        /// question is not found.
+        /// </summary>
+        public Queue<IRepeatSource> FindRepeatPathToQuestion(Question question, ILayoutNode parentNode)
+        {
+            var path = new Stack<IRepeatSource>();
+            if (!FindRepeatPath(question, parentNode, path))
+            {
+                path.Clear();
+            }
+            return new Queue<IRepeatSource>(path.Reverse());
+        }
+
+        private static bool FindRepeatPath(Question question, ILayoutNode node, Stack<IRepeatSource> path)
+        {
+            if (node == question)
+                return true;
+
+            var repeater = node as IRepeatSource;
+            bool repeats = repeater != null && repeater.IsRepeated;
+            if (repeats)
+                path.Push(repeater);
+
+            if (node is IContainer)
+            {
+                foreach (ILayoutNode child in ((IContainer)node).Children)
+                {
+                    if (FindRepeatPath(question, child, path))
+                        return true;
+                }
+            }
+
+            if (repeats)
+                path.Pop();
+            return false;
+        }
+
 		public bool IsDocumentEnabled
 		{
 			get { return IsDocumentRepeatSource; }

@@ -14,6 +14,11 @@ namespace Cybevex.QAWizard.Design
     {
         //The ID of the state this transition leads to
         public Guid StateId { get; set; }
+
+        /// <summary>
+        /// Project property values set when this transition is taken.
+        /// </summary>
+        public List<AlterProperty> Properties { get; set; } = new List<AlterProperty>();
         public StateTransitionSendTo SendTo { get; set; }
         public StateTransitionSendToType SendToType { get; set; }
         public Guid QuestionGuid { get; set; }

@@ -162,6 +162,16 @@ namespace Cybevex.QAWizard.Design
 
         public List<ProtectedField> ProtectedFields { get; set; }
 
+        /// <summary>
+        /// Project properties whose values actions and workflow transitions may change.
+        /// </summary>
+        public List<ProjectProperty> Properties { get; set; } = new List<ProjectProperty>();
+
+        /// <summary>
+        /// Whether submission waits for the project's processing to finish.
+        /// </summary>
+        public bool WaitForProject { get; set; }
+
         public List<LanguageTranslation> LanguageTranslations { get; set; }
 
         public bool AllowSave { get; set; }
@@ -465,7 +475,7 @@ namespace Cybevex.QAWizard.Design
         {
             foreach (var page in Pages)
             {
-                if (page.ObjectId == repeatGuid)
+                if (((ILayoutNode)page).ObjectId == repeatGuid)
                 {
                     return page;
                 }
@@ -548,7 +558,7 @@ namespace Cybevex.QAWizard.Design
         {
             foreach (var page in Pages)
             {
-                if (page.ObjectId == nodeGuid)
+                if (((ILayoutNode)page).ObjectId == nodeGuid)
                 {
                     return page;
                 }
@@ -638,7 +648,7 @@ namespace Cybevex.QAWizard.Design
 
                 foreach (var fragment in GetChildrenOfType<FragmentReference>(page))
                 {
-                    if (fragment.Name.EqualsIgnoreCase(fragmentName) && fragment.ObjectId != currentFragmentGuid)
+                    if (fragment.Name.EqualsIgnoreCase(fragmentName) && ((ILayoutNode)fragment).ObjectId != currentFragmentGuid)
                     {
                         return false;
                     }

@@ -4,11 +4,8 @@ using System.IO;
 using System.Linq;
 using System.Xml.Linq;
 using Cybevex.Common;
-using Cybevex.Common.PlatformSpecific;
 using Cybevex.Model;
 using Microsoft.Practices.ServiceLocation;
-using Cybevex.QAWizard.Upgrade.No2to3;
-using Cybevex.QAWizard.Upgrade.No3to4;
 
 namespace Cybevex.QAWizard.Design
 {

@@ -9,8 +9,6 @@ using System.Xml.Linq;
 using Cybevex.Model;
 using ValidationType = Cybevex.Model.ValidationType;
 using Cybevex.QAWizard.Design.Resources;
-using Cybevex.QAWizard.Design.Validation;
-using Cybevex.QAWizard.Validation;
 using Cybevex.Upgrade.Packaging;
 
 namespace Cybevex.QAWizard.Design
@@ -300,7 +298,7 @@ namespace Cybevex.QAWizard.Design
 
                             // Alphanumeric is the default validation type. TextRows is saved only
                             // for that type, and ValidationType only for the others.
-                            if (upq.ValidationType == ValidationType.Alphanumeric)
+                            if (upq.ValidationType == ValidationType.Text)
                             {
                                 if (upq.TextRows > 0)
                                 {
@@ -314,7 +312,7 @@ namespace Cybevex.QAWizard.Design
 
                             // MaxLength is not saved for LongText or Currency, even when it is
                             // set.
-                            if (upq.MaxLength > 0 && upq.ValidationType != ValidationType.LongText && upq.ValidationType != ValidationType.Currency)
+                            if (upq.MaxLength > 0 && upq.ValidationType != ValidationType.Image && upq.ValidationType != ValidationType.Currency)
                             {
                                 question.Add(new XAttribute("MaxLength", upq.MaxLength.ToString()));
                             }

@@ -183,7 +183,7 @@ namespace Cybevex.QAWizard.Design
                     placeholderElement.Add(new XAttribute("XmlNamespace", placeholder.XmlNamespace));
                 }
 
-                if (placeholder.Behaviour != PlaceholderBehaviour.Normal)
+                if (placeholder.Behaviour != PlaceholderBehaviour.Default)
                 {
                     placeholderElement.Add(new XAttribute("Behaviour", (int)placeholder.Behaviour));
                 }

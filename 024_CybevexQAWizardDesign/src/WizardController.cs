@@ -188,7 +188,7 @@ namespace Cybevex.QAWizard.Design
             {
                 // Older files are upgraded before any element is read, so the reads below only see
                 // the current format.
-                UpgradePackage.UpgradeXtf(ref xmlDOM);
+                UpgradePackage.UpgradeXtf(ref xmlDOM, false);
 
                 XElement xmlProject = xmlDOM.Element("Cybevex_TemplateFile");
                 if (xmlProject == null)

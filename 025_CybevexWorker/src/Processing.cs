@@ -12,6 +12,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Xml.Linq;
 using Action = Cybevex.QAWizard.Action;
+using RunActionButtonQuestion = Cybevex.QAWizard.RunActionButtonQuestion;
 
 namespace Cybevex.Worker
 {
@@ -54,7 +55,7 @@ namespace Cybevex.Worker
       if (Wizard.InProgressAnswerFileGuid != Guid.Empty)
       {
         // Clear file 
-        if (GenType == GenerationType.Generation || GenType == GenerationType.GenerationWithAnswerFile)
+        if (GenType == GenerationType.Completion)
         {
           AnswerFileController.Delete(Wizard.InProgressAnswerFileGuid);
         }
@@ -66,7 +67,7 @@ namespace Cybevex.Worker
         // marked comment and the current answers, and no documents are generated.
         if (ValidateWorkflow && !Wizard.Workflow.IsValid(Wizard))
         {
-          JobController.Queue(JobGuid, Wizard.UserGuid, Wizard.ProjectGroupGuid, LogGuid, JobStatus.WorkflowValidationError, false);
+          JobController.Queue(JobGuid, Wizard.UserGuid, Wizard.ProjectGroupGuid, LogGuid, JobStatus.FailedWorkflowValidation);
           if (Wizard.Workflow.TaskListStateGuid != Guid.Empty)
           {
             var taskStateService = new TaskListStateService();
@@ -108,13 +109,13 @@ namespace Cybevex.Worker
           }
           else if (taskStateService.ActiveParallelStates(Wizard.Workflow.TaskListStateGuid).Count != 1)
           {
-            JobController.Queue(JobGuid, Wizard.UserGuid, Wizard.ProjectGroupGuid, LogGuid, JobStatus.WorkflowAwaiting, false);
+            JobController.Queue(JobGuid, Wizard.UserGuid, Wizard.ProjectGroupGuid, LogGuid, JobStatus.WorkflowStep);
             Generation.WorkflowGeneration.UpdateTask(Wizard, DateTime.UtcNow);
             worker.StoreWizard(true, JobGuid, Wizard);
-            JobController.UpdateStatus(JobGuid, JobStatus.WorkflowReassigning, Wizard.Messages);
+            JobController.UpdateStatus(JobGuid, JobStatus.WorkflowStep);
             // The log is completed here because the early return below skips
             // ProcessJobViaWizardAsync.
-            ProjectLogController.Complete(LogGuid, false, true, longitude: location.longitude, latitude: location.latitude, runId: Wizard.Variables.RunId);
+            ProjectLogController.Complete(LogGuid, Wizard.Messages, false, true, longitude: location.longitude, latitude: location.latitude, runId: Wizard.Variables.RunId);
             return;
           }
         }
@@ -183,16 +184,16 @@ namespace Cybevex.Worker
       // The question's actions are kept on the instance so that BuildResults serialises the same
       // list later.
       Actions = question.Actions;
-      await ActionRunner.ExecuteStageAsync(Actions, SubmissionStage.BeforeGeneration, JobGuid, Wizard, null, projectLink);
+      await ActionRunner.ExecuteStageAsync(Actions, SubmissionStage.Submit, JobGuid, Wizard, null, projectLink);
 
       // Produce document if reqiured for actions
-      GenType = GenerationType.ActionGeneration;
+      GenType = GenerationType.RunActionButton;
       await RunTaskImmediate(Location);
 
       // The stages run in a fixed order: before generation, then document creation, then after
       // generation, then after submission.
-      await ActionRunner.ExecuteStageAsync(Actions, SubmissionStage.AfterGeneration, JobGuid, Wizard, null, projectLink);
-      await ActionRunner.ExecuteStageAsync(Actions, SubmissionStage.AfterSubmission, JobGuid, Wizard, null, projectLink);
+      await ActionRunner.ExecuteStageAsync(Actions, SubmissionStage.DocumentGeneration, JobGuid, Wizard, null, projectLink);
+      await ActionRunner.ExecuteStageAsync(Actions, SubmissionStage.Finish, JobGuid, Wizard, null, projectLink);
 
       var actionButtonResult = new RunActionButtonResult();
       actionButtonResult.Result = ActionButtonResult(Actions);
@@ -209,7 +210,7 @@ namespace Cybevex.Worker
         question.ActionResult = actionButtonResult.Result;
       }
 
-      JobController.UpdateStatus(JobGuid, (actionButtonResult.Result == ActionResultType.Failed ? JobStatus.ActionGenerationFailed : JobStatus.ActionGenerationComplete), Wizard.Messages);
+      JobController.UpdateStatus(JobGuid, (actionButtonResult.Result == ActionResultType.Fail ? JobStatus.RunActionButtonFail : JobStatus.RunActionButton));
 
       return actionButtonResult;
     }
@@ -227,9 +228,9 @@ namespace Cybevex.Worker
         // checked.
         if (action.Result != null)
         {
-          if (action.Result.Result == ActionResultType.Failed)
+          if (action.Result.Result == ActionResultType.Fail)
           {
-            return ActionResultType.Failed;
+            return ActionResultType.Fail;
           }
           else if (action.Result.Result == ActionResultType.Warning)
           {
@@ -241,7 +242,7 @@ namespace Cybevex.Worker
         {
           var childResult = ActionButtonResult(action.Children);
 
-          if (childResult == ActionResultType.Failed)
+          if (childResult == ActionResultType.Fail)
           {
             return childResult;
           }

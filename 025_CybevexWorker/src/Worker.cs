@@ -59,7 +59,7 @@ namespace Cybevex.Worker
                 projectLog.StartTimeUtc = DateTime.UtcNow;
                 projectLog.ProjectGroupGuid = projectGroupGuid;
                 projectLog.UserGuid = userGuid;
-                await ProjectLogController.InsertAsync(projectLog);
+                await ProjectLogController.InsertAsync(projectLog, false);
 
                 //set job's projectLogGuid
                 job.LogGuid = logGuid;
@@ -71,7 +71,7 @@ namespace Cybevex.Worker
                 // Stays empty if listing fails, although in that case the catch returns first.
                 string[] files = Array.Empty<string>();
 
-                JobController.UpdateStatus(jobId, JobStatus.Processing);
+                JobController.UpdateStatus(jobId, JobStatus.Started);
                 try
                 {
                     files = Directory.GetFiles(jobDefinition.WatchFolder);
@@ -80,8 +80,8 @@ namespace Cybevex.Worker
                 {
                     var messages = new List<Message>();
                     messages.Add(new Message(ex.ToString(), MessageLevel.Error));
-                    JobController.UpdateStatus(jobId, JobStatus.Error, messages);
-                    ProjectLogController.Complete(logGuid, false, false);
+                    JobController.UpdateStatus(jobId, JobStatus.Failed);
+                    ProjectLogController.Complete(logGuid, messages, false, false);
                     return;
                 }
 
@@ -113,19 +113,19 @@ namespace Cybevex.Worker
                                 isXml = false;
                             }
 
-                            // An unreadable answer file still gets its own log and an Error job,
+                            // An unreadable answer file still gets its own log and a Failed job,
                             // so the failure is visible per file. The file is then deleted so it
                             // is not picked up again.
                             if (!isXml)
                             {
                                 var xmlFailMessages = new List<Message>();
                                 xmlFailMessages.Add(new Message("Watch file invalid answer file xml: " + currentFile, MessageLevel.Error));
-                                await ProjectLogController.InsertAsync(dataLog);
-                                ProjectLogController.Complete(dataLog.LogGuid, false, false);
+                                await ProjectLogController.InsertAsync(dataLog, false);
+                                ProjectLogController.Complete(dataLog.LogGuid, xmlFailMessages, false, false);
 
                                 var logJobId = Guid.NewGuid();
-                                JobController.Queue(logJobId, userGuid, projectGroupGuid, dataLog.LogGuid, JobStatus.Error, true);
-                                JobController.UpdateStatus(logJobId, JobStatus.Error, xmlFailMessages);
+                                JobController.Queue(logJobId, userGuid, projectGroupGuid, dataLog.LogGuid, JobStatus.Failed);
+                                JobController.UpdateStatus(logJobId, JobStatus.Failed);
 
                                 File.Delete(currentFile);
                                 continue;
@@ -139,17 +139,17 @@ namespace Cybevex.Worker
                             dataLog.AnswerFile = AnswerFileController.GetProvidedDataAnswerFile(userGuid, projectGroupGuid, dataDictionary);
                         }
 
-                        await ProjectLogController.InsertAsync(dataLog);
+                        await ProjectLogController.InsertAsync(dataLog, false);
 
                         // Each file becomes a separate job in Queued status, pointing at its own
                         // project log.
-                        JobController.Queue(Guid.NewGuid(), userGuid, projectGroupGuid, dataLog.LogGuid, JobStatus.Queued, true);
+                        JobController.Queue(Guid.NewGuid(), userGuid, projectGroupGuid, dataLog.LogGuid, JobStatus.Queued);
                         File.Delete(currentFile);
                     }
                 }
 
-                JobController.UpdateStatus(jobId, JobStatus.Complete);
-                ProjectLogController.Complete(logGuid, false, false);
+                JobController.UpdateStatus(jobId, JobStatus.Completed);
+                ProjectLogController.Complete(logGuid, null, false, false);
             }
             else
             {
@@ -180,7 +180,7 @@ namespace Cybevex.Worker
                         }
 
                         // If user is null, reading user.UserGuid throws. The catch below then
-                        // marks the job Error.
+                        // marks the job Failed.
                         completedWizard = new WizardSession(new WizardLoadProperties
                         { UserGuid = user.UserGuid, UserId = user.UserId, AnswerFiles = new List<string> { answerXml }, BusinessUnitGuid = user.BusinessUnitGuid, ProjectGroupGuid = projectGroupGuid, TenantKey = tenantKey,
                             PublishedBy = DateTime.MaxValue, Troubleshooting = ProjectGroupController.TroubleshootingMode(projectGroupGuid, user.BusinessUnitGuid) });
@@ -188,8 +188,8 @@ namespace Cybevex.Worker
                     }
                     catch
                     {
-                        JobController.UpdateStatus(jobId, JobStatus.Error);
-                        ProjectLogController.Complete(job.LogGuid, false, false);
+                        JobController.UpdateStatus(jobId, JobStatus.Failed);
+                        ProjectLogController.Complete(job.LogGuid, null, false, false);
 
                         //We can't propagate the exception back up as the original thread no longer exists!
                         return;
@@ -200,10 +200,10 @@ namespace Cybevex.Worker
                         completedWizard.Validate();
                     }
 
-                    await ProcessJobViaWizardAsync(job.LogGuid, jobId, completedWizard, options, GenerationType.Document, true, false, null, completedWizard.Messages);
+                    await ProcessJobViaWizardAsync(job.LogGuid, jobId, completedWizard, options, GenerationType.Completion, true, false, null, completedWizard.Messages);
                     // The second flag is true when a workflow exists and its next state is not
                     // Finish.
-                    ProjectLogController.Complete(job.LogGuid, false, completedWizard.Workflow.WorkflowModel.HasWorkflow && !completedWizard.Workflow.IsNextStateFinish(), null, null, completedWizard.Variables.RunId);
+                    ProjectLogController.Complete(job.LogGuid, completedWizard.Messages, false, completedWizard.Workflow.WorkflowModel.HasWorkflow && !completedWizard.Workflow.IsNextStateFinish(), null, null, completedWizard.Variables.RunId);
                 });
             }
         }
@@ -230,13 +230,13 @@ namespace Cybevex.Worker
                     return;
                 }
 
-                JobController.UpdateStatus(jobGuid, JobStatus.Processing, messages);
+                JobController.UpdateStatus(jobGuid, JobStatus.Started);
             }
             else
             {
                 // A job that was not queued has no job row yet, so one is created directly in
-                // Processing.
-                JobController.Queue(jobGuid, completedWizard.UserGuid, completedWizard.ProjectGroupGuid, logGuid, JobStatus.Processing, false);
+                // Started.
+                JobController.Queue(jobGuid, completedWizard.UserGuid, completedWizard.ProjectGroupGuid, logGuid, JobStatus.Started);
             }
 
             var tenantKey = BusinessUnitController.GetTenantKey(completedWizard.BusinessUnitGuid);
@@ -313,7 +313,7 @@ namespace Cybevex.Worker
                 }
             }
 
-            var docDisplayNames = completedWizard.DocumentDisplayNames();
+            var docDisplayNames = completedWizard.DocumentDisplayNames(true);
             if (completedWizard.DocumentUserEnteredNames != null)
             {
                 foreach (var documentId in completedWizard.DocumentUserEnteredNames.Keys)
@@ -416,7 +416,7 @@ namespace Cybevex.Worker
             if (genType == GenerationType.Answerfile || genType == GenerationType.ListExport)
             {
                 StoreWizard(serializeWizard, jobGuid, completedWizard);
-                JobController.UpdateStatus(jobGuid, genType == GenerationType.Answerfile ? JobStatus.AnswerfileSaved : JobStatus.Completed, messages);
+                JobController.UpdateStatus(jobGuid, JobStatus.Completed);
                 return;
             }
             else
@@ -426,7 +426,7 @@ namespace Cybevex.Worker
                 if (processResults != null && !processResults.IsComplete)
                 {
                     StoreWizard(serializeWizard, jobGuid, completedWizard);
-                    JobController.UpdateStatus(jobGuid, JobStatus.WaitingForUser, messages);
+                    JobController.UpdateStatus(jobGuid, JobStatus.Paused);
                 }
                 else
                 {
@@ -439,20 +439,20 @@ namespace Cybevex.Worker
 
                     if (options == null || options.RunProviders)
                     {
-                        await ActionRunner.ExecuteStageAsync(SubmissionStage.BeforeComplete, jobGuid, completedWizard);
+                        await ActionRunner.ExecuteStageAsync(SubmissionStage.Finish, jobGuid, completedWizard);
 
                         await ActionRunner.ExecuteRunForAllAsync(jobGuid, completedWizard);
                     }
 
-                    // Status is Error when the session has a severe error after validation and
-                    // providers have run; otherwise it is Complete.
-                    JobStatus status = completedWizard.HasSevereError() ? JobStatus.Error : JobStatus.Complete;
+                    // Status is Failed when the session has a severe error after validation and
+                    // providers have run; otherwise it is Completed.
+                    JobStatus status = completedWizard.HasSevereError() ? JobStatus.Failed : JobStatus.Completed;
                     StoreWizard(serializeWizard, jobGuid, completedWizard);
-                    JobController.UpdateStatus(jobGuid, status, messages);
+                    JobController.UpdateStatus(jobGuid, status);
                 }
             }
 
-            ProjectLogController.Complete(logGuid, finished, completedWizard.Workflow.WorkflowModel.HasWorkflow && !completedWizard.Workflow.IsNextStateFinish(), location.Item1, location.Item2, completedWizard.Variables.RunId);
+            ProjectLogController.Complete(logGuid, messages, finished, completedWizard.Workflow.WorkflowModel.HasWorkflow && !completedWizard.Workflow.IsNextStateFinish(), location.Item1, location.Item2, completedWizard.Variables.RunId);
             if (completedWizard.LogPageTransition)
             {
                 ProjectLogController.InsertInteractionSubmit(logGuid, DateTime.UtcNow);

@@ -162,39 +162,39 @@ namespace Cybevex.Designer
             FormatTypeCollection results = new FormatTypeCollection();
 
             FormatType newFormat = new FormatType();
-            newFormat.FormatTypeId = TemplateFormatType.NormalDoc;
+            newFormat.FormatTypeId = TemplateFormatType.WordDocx;
             newFormat.Name = "Microsoft Word Document";
             results.Add(newFormat);
 
             newFormat = new FormatType();
-            newFormat.FormatTypeId = TemplateFormatType.MacroDoc;
+            newFormat.FormatTypeId = TemplateFormatType.WordDocm;
             newFormat.Name = "Microsoft Word Macro-Enabled Document";
             results.Add(newFormat);
             
             newFormat = new FormatType();
-            newFormat.FormatTypeId = TemplateFormatType.NormalDocOld;
+            newFormat.FormatTypeId = TemplateFormatType.WordBinary;
             newFormat.Name = "Microsoft Word 97-2003 Document";
             results.Add(newFormat);
 
             if (!isLayout)
             {
                 newFormat = new FormatType();
-                newFormat.FormatTypeId = TemplateFormatType.PowerPointPresentation;
+                newFormat.FormatTypeId = TemplateFormatType.PowerPointPptx;
                 newFormat.Name = "Microsoft PowerPoint Presentation";
                 results.Add(newFormat);
 
                 newFormat = new FormatType();
-                newFormat.FormatTypeId = TemplateFormatType.ExcelSpreadsheet;
+                newFormat.FormatTypeId = TemplateFormatType.ExcelXlsx;
                 newFormat.Name = "Microsoft Excel Spreadsheet";
                 results.Add(newFormat);
 
                 newFormat = new FormatType();
-                newFormat.FormatTypeId = TemplateFormatType.ExcelSpreadsheetMacro;
+                newFormat.FormatTypeId = TemplateFormatType.ExcelXlsm;
                 newFormat.Name = "Microsoft Excel Macro-Enabled Spreadsheet";
                 results.Add(newFormat);
 
                 newFormat = new FormatType();
-                newFormat.FormatTypeId = TemplateFormatType.XmlSourceFile;
+                newFormat.FormatTypeId = TemplateFormatType.Xsd;
                 newFormat.Name = "XML From Schema File (.xsd)";
                 results.Add(newFormat);
 
@@ -204,7 +204,7 @@ namespace Cybevex.Designer
                 results.Add(newFormat);
 
                 newFormat = new FormatType();
-                newFormat.FormatTypeId = TemplateFormatType.Text;
+                newFormat.FormatTypeId = TemplateFormatType.Txt;
                 newFormat.Name = "Text (.txt)";
                 results.Add(newFormat);
 
@@ -421,8 +421,8 @@ namespace Cybevex.Designer
         {
             // Editing needs the matching Office application in the registry. XML schema and text
             // files are edited without Office; PDF, HTML, CSV and JSON are not editable here.
-            if (formatType == TemplateFormatType.ExcelSpreadsheet
-                || formatType == TemplateFormatType.ExcelSpreadsheetMacro)
+            if (formatType == TemplateFormatType.ExcelXlsx
+                || formatType == TemplateFormatType.ExcelXlsm)
             {
                 if (this.HasExcel())
                 {
@@ -430,7 +430,7 @@ namespace Cybevex.Designer
                 }
             }
 
-            if (formatType == TemplateFormatType.PowerPointPresentation)
+            if (formatType == TemplateFormatType.PowerPointPptx)
             {
                 if (this.HasPowerPoint())
                 {
@@ -438,19 +438,19 @@ namespace Cybevex.Designer
                 }
             }
 
-            if ((formatType == TemplateFormatType.NormalDocOld || formatType == TemplateFormatType.MacroDoc ||
-                formatType == TemplateFormatType.NormalDoc) && HasWord())
+            if ((formatType == TemplateFormatType.WordBinary || formatType == TemplateFormatType.WordDocm ||
+                formatType == TemplateFormatType.WordDocx) && HasWord())
             {
                 return true;
             }
 
             // Other file types
-            if (formatType == TemplateFormatType.XmlSourceFile)
+            if (formatType == TemplateFormatType.Xsd)
             {
                 return true;
             }
             
-            if (formatType == TemplateFormatType.Text)
+            if (formatType == TemplateFormatType.Txt)
             {
                 return true;
             }
@@ -832,7 +832,7 @@ namespace Cybevex.Designer
                 {
                     // On Word 2013, we need to handle compatibility mode
                     if (double.Parse(WordApp.Version, CultureInfo.InvariantCulture) >= 15 &&
-                        m_FileTypes[docGuid] == TemplateFormatType.NormalDoc)
+                        m_FileTypes[docGuid] == TemplateFormatType.WordDocx)
                     {
                         // The first SaveAs writes the template to its registered path. The second
                         // moves Word back to the automation file, so that later saves and
@@ -1022,7 +1022,7 @@ namespace Cybevex.Designer
         {
             try
             {
-                if (formatType == TemplateFormatType.PowerPointPresentation)
+                if (formatType == TemplateFormatType.PowerPointPptx)
                 {
                     if (this.HasPowerPoint())
                     {
@@ -1044,8 +1044,8 @@ namespace Cybevex.Designer
                     }
                 }
                 else
-                    if (formatType == TemplateFormatType.ExcelSpreadsheet ||
-                        formatType == TemplateFormatType.ExcelSpreadsheetMacro)
+                    if (formatType == TemplateFormatType.ExcelXlsx ||
+                        formatType == TemplateFormatType.ExcelXlsm)
                     {
                         if (this.HasExcel())
                         {
@@ -1064,7 +1064,7 @@ namespace Cybevex.Designer
 
                     }
                     else
-                        if (formatType == TemplateFormatType.XmlSourceFile)
+                        if (formatType == TemplateFormatType.Xsd)
                         {
                             // Create new XSD file and add the basic XSD version tagline
                             // for XML Source editing
@@ -1087,7 +1087,7 @@ namespace Cybevex.Designer
                                 aspDoc.Save(tempFilename);
                             }
                         }
-                        else if (formatType == TemplateFormatType.Text || 
+                        else if (formatType == TemplateFormatType.Txt || 
                             formatType == TemplateFormatType.Html ||
                             formatType == TemplateFormatType.Csv ||
                             formatType == TemplateFormatType.Json)
@@ -1108,7 +1108,7 @@ namespace Cybevex.Designer
 
                                 // On Word 2013, we need to handle compatibility mode
                                 if (double.Parse(WordApp.Version, CultureInfo.InvariantCulture) >= 15 &&
-                                    formatType == TemplateFormatType.NormalDoc)
+                                    formatType == TemplateFormatType.WordDocx)
                                 {
                                     doc.SaveAs2(tempFilename, GetWordFormatType(formatType), AddToRecentFiles: false, ReadOnlyRecommended: false, CompatibilityMode: Microsoft.Office.Interop.Word.WdCompatibilityMode.wdWord2010);
                                 }
@@ -1144,10 +1144,10 @@ namespace Cybevex.Designer
         {
             switch (formatType)
             {
-                case TemplateFormatType.NormalDoc:
+                case TemplateFormatType.WordDocx:
                     return (int)Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatXMLDocument;
 
-                case TemplateFormatType.MacroDoc:
+                case TemplateFormatType.WordDocm:
                     return (int)Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatXMLDocumentMacroEnabled;
 
                 // Every other format, including NormalDocOld, saves in the binary .doc format.
@@ -1158,7 +1158,7 @@ namespace Cybevex.Designer
 
         private Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType GetPowerpointFormatType(TemplateFormatType formatType)
         {
-            if (formatType == TemplateFormatType.PowerPointPresentation)
+            if (formatType == TemplateFormatType.PowerPointPptx)
             {
                 return Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsOpenXMLPresentation;
             }
@@ -1218,17 +1218,17 @@ namespace Cybevex.Designer
             // save and not unsaved edits in Office.
             foreach (Guid docGuid in m_FileNames.Keys)
             {
-                if (m_FileTypes[docGuid] == TemplateFormatType.PowerPointPresentation)
+                if (m_FileTypes[docGuid] == TemplateFormatType.PowerPointPptx)
                 {
                     asposeDocs.Add(docGuid, new Aspose.Slides.Presentation(m_FileNames[docGuid]));
                 }
                 else
-                    if (m_FileTypes[docGuid] == TemplateFormatType.ExcelSpreadsheet ||
-                        m_FileTypes[docGuid] == TemplateFormatType.ExcelSpreadsheetMacro)
+                    if (m_FileTypes[docGuid] == TemplateFormatType.ExcelXlsx ||
+                        m_FileTypes[docGuid] == TemplateFormatType.ExcelXlsm)
                     {
                         asposeDocs.Add(docGuid, new Aspose.Cells.Workbook(m_FileNames[docGuid]));
                     }
-                    else if (m_FileTypes[docGuid] == TemplateFormatType.XmlSourceFile)
+                    else if (m_FileTypes[docGuid] == TemplateFormatType.Xsd)
                     {
                         asposeDocs.Add(docGuid, new XsdDoc(m_FileNames[docGuid]));
                     }
@@ -1237,7 +1237,7 @@ namespace Cybevex.Designer
                         asposeDocs.Add(docGuid, new Aspose.Pdf.Document(m_FileNames[docGuid]));
                     }
                     else if (m_FileTypes[docGuid] == TemplateFormatType.Html || 
-                        m_FileTypes[docGuid] == TemplateFormatType.Text ||
+                        m_FileTypes[docGuid] == TemplateFormatType.Txt ||
                         m_FileTypes[docGuid] == TemplateFormatType.Csv)
                     {
                         asposeDocs.Add(docGuid, new DocumentInterface.TextDoc(m_FileNames[docGuid]));

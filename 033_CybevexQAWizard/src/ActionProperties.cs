@@ -471,7 +471,7 @@ namespace Cybevex.QAWizard
                 {
                     // The value -1 is cast to RepeatSourceType as the first argument to
                     // FindDataDriver.
-                    var src = Action.WizardFragment.FindDataDriver((RepeatSourceType)(-1), input.QuestionGuid, input.AnswerGuid, Action.CurrentRow);
+                    var src = RepeatRowHelper.FindDataDriver(Action.WizardFragment, (RepeatSourceType)(-1), input.QuestionGuid, input.AnswerGuid, Action.CurrentRow);
                     // A repeater input holds a repeat source in place of a string value; it
                     // becomes null when no data driver is found.
                     input.RepeatSource = src == null ? null : new ActionInputRepeater(this, input, src);

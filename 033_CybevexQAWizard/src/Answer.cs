@@ -228,7 +228,7 @@ namespace Cybevex.QAWizard
 		/// <param name="formatOutput">If true the output value will have any format string applied
 		/// to the value before returning.</param>
 		/// <returns></returns>
-		public virtual object OutputValue(bool formatOutput)
+		public virtual object OutputValue(bool formatOutput = false)
 		{	
 			return m_Question.Value;
 		}

@@ -34,7 +34,7 @@ namespace Cybevex.QAWizard
         /// Evaluates valid answer and routing option references.  
         /// Unlike Evaluate, references aren't resolved if not found.
         /// </summary>
-        public static string EvaluateValidReferences(string content, WizardFragment wizardFragment, RepeatRow state, bool protectAll = false)
+        public static string EvaluateValidReferences(string content, WizardFragment wizardFragment, RepeatRow state = null, bool protectAll = false)
         {
             if (string.IsNullOrEmpty(content))
             {
@@ -182,7 +182,7 @@ namespace Cybevex.QAWizard
 
                     if (IsInputReference(thisExpression))
                     {
-                        foreach (var ai in wizardFragment.WizardModel.AvailableInputs)
+                        foreach (AvailableInput ai in wizardFragment.WizardModel.AvailableInputs)
                         {
                             // Input descriptions are matched case-insensitively. The value bound
                             // on this fragment's inputs wins, and the declared default is used
@@ -2218,7 +2218,7 @@ namespace Cybevex.QAWizard
         /// set source: fixed value, type value, answer, data-source field, then a group logic tag.
         /// Lookup failures leave the value empty.
         /// </summary>
-        public static Object RoutingOptionValue(RoutingOption route, WizardFragment wiz, RepeatRow state, StateTransition trans,
+        public static Object RoutingOptionValue(RoutingOption route, WizardFragment wiz, RepeatRow state, StateTransition trans = null,
                 ProjectLink projectLink = null, string comments = null, string projectName = null, 
                 string stateName = null, string assigneeFullName = null, Action currentAction = null, string accessCode = null, Guid? taskListStateId = null)
         {

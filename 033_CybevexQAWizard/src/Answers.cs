@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
-using Cybevex.Common.Logic;
 using Cybevex.QAWizard.Design;
-using Cybevex.QAWizard.Design.PageLogic;
 using Cybevex.Model;
 
 namespace Cybevex.QAWizard

@@ -1,6 +1,5 @@
 using System;
 using Cybevex.QAWizard.Design;
-using Cybevex.Common.Logic;
 using Cybevex.Common.Extensions;
 using Cybevex.Model;
 

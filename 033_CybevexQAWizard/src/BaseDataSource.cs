@@ -198,7 +198,7 @@ namespace Cybevex.QAWizard
 		/// the value or key is empty, or any error occurs. When an answer is given, its output
 		/// value is compared instead of the raw column.
 		/// </summary>
-		public virtual int GetIndexByKeyValue(string value, string key, bool caseSensitive, bool determineDefault, Answer answer)
+		public virtual int GetIndexByKeyValue(string value, string key, bool caseSensitive, bool determineDefault, Answer answer = null)
 		{
 			int index = -1;
 			try

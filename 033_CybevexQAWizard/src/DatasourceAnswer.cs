@@ -133,7 +133,7 @@ namespace Cybevex.QAWizard
         /// <summary>
         /// Output value for this answer with given datasource row
         /// </summary>
-        public object OutputValue(IDataRow row, bool formatOutput)
+        public object OutputValue(IDataRow row, bool formatOutput = false)
         {
             object outputData;
 

@@ -5,7 +5,6 @@ using System.Text;
 using System.Xml.Linq;
 
 using System.Threading.Tasks;
-using Cybevex.Common.Communication;
 using Cybevex.Common;
 using Microsoft.Practices.ServiceLocation;
 

@@ -2,7 +2,6 @@ using System;
 using System.Globalization;
 using Cybevex.Common.Extensions;
 using Cybevex.QAWizard.Design;
-using Cybevex.QAWizard.Design.Validation;
 
 namespace Cybevex.QAWizard
 {

@@ -37,7 +37,7 @@ namespace Cybevex.QAWizard
         /// <summary>
         /// get the row Index based on the column value
         /// </summary>
-        int GetIndexByKeyValue(string value, string key, bool caseSensitive, bool determineDefault, Answer answer);
+        int GetIndexByKeyValue(string value, string key, bool caseSensitive, bool determineDefault, Answer answer = null);
 
         /// <summary>
         /// Looks a row up by its display field rather than its key column.

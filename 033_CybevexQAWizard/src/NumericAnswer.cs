@@ -1,7 +1,6 @@
 using System;
 using Cybevex.QAWizard.Design;
 using Cybevex.Common.Extensions;
-using Cybevex.QAWizard.Design.Validation;
 using System.Globalization;
 
 namespace Cybevex.QAWizard

@@ -160,22 +160,22 @@ namespace Cybevex.QAWizard
             {
                 // Each condition gets the matching Set* method as its change callback; it is given
                 // no parents until SetDefaults calls SetParents.
-                m_ActiveConditions = new Condition(pageModel.ActiveConditions, null, new Action(ActiveConditionChanged));
+                m_ActiveConditions = new Condition(pageModel.ActiveConditions, null, new System.Action(ActiveConditionChanged));
             }
 
             if (pageModel.VisibleConditions != null)
             {
-                m_VisibleConditions = new Condition(pageModel.VisibleConditions, null, new Action(VisibleConditionChanged));
+                m_VisibleConditions = new Condition(pageModel.VisibleConditions, null, new System.Action(VisibleConditionChanged));
             }
 
             if (pageModel.EditableConditions != null)
             {
-                m_EditableConditions = new Condition(pageModel.EditableConditions, null, new Action(EditableConditionChanged));
+                m_EditableConditions = new Condition(pageModel.EditableConditions, null, new System.Action(EditableConditionChanged));
             }
 
             if (pageModel.RepeatConditions != null)
             {
-                m_RepeatConditions = new Condition(pageModel.RepeatConditions, null, new Action(RepeatConditionChanged));
+                m_RepeatConditions = new Condition(pageModel.RepeatConditions, null, new System.Action(RepeatConditionChanged));
             }
 
 
@@ -1937,7 +1937,7 @@ namespace Cybevex.QAWizard
             // becomes fatal.
             Message m = new Message(message + " (" + NameFormatted + ")", MessageLevel.Error, "ValidationMessage");
             if (WizardFragment.WizardSession.WizardModel.EnforceValidation)
-                m.Severity = MessageLevel.Error;
+                m.Severity = MessageLevel.Fatal;
             return m;
         }
 

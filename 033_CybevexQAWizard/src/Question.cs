@@ -389,7 +389,7 @@ namespace Cybevex.QAWizard {
                                 // as that type makes the comparison skipped, so the rule passes.
                                 if (this.QuestionModel is Design.UserPromptQuestion) {
                                     switch (((Design.UserPromptQuestion)this.QuestionModel).ValidationType) {
-                                        case ValidationType.Date:
+                                        case ValidationType.DateType:
                                             if (!Functions.IsDate(ruleValue)) {
                                                 isRuleValueValid = false;
                                             }
@@ -507,7 +507,7 @@ namespace Cybevex.QAWizard {
                                     if (isError) {
                                         // Date messages show the rule value in the current short
                                         // date pattern, not its raw text.
-                                        if (this.QuestionModel is Design.UserPromptQuestion && ((Design.UserPromptQuestion)this.QuestionModel).ValidationType == ValidationType.Date) {
+                                        if (this.QuestionModel is Design.UserPromptQuestion && ((Design.UserPromptQuestion)this.QuestionModel).ValidationType == ValidationType.DateType) {
                                             LastValidationMessage = string.Format(Cybevex.QAWizard.Resources.Strings.Value1CompareTo2, msg, Convert.ToDateTime(ruleValue).ToString(DateTimeFormatInfo.CurrentInfo.ShortDatePattern), fieldName);
                                         } else {
                                             LastValidationMessage = string.Format(Cybevex.QAWizard.Resources.Strings.Value1CompareTo2, msg, ruleValue, fieldName);
@@ -904,7 +904,7 @@ namespace Cybevex.QAWizard {
                     }
                 }
             } else if (QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.UserPrompt) {
-                if (((Design.UserPromptQuestion) QuestionModel).ValidationType == ValidationType.Date) {
+                if (((Design.UserPromptQuestion) QuestionModel).ValidationType == ValidationType.DateType) {
                     DateTime dateResult = DateTime.MinValue;
                     if (DateHelper.TryParseDate(result.ToString(), ref dateResult, WizardFragment.WizardSession.LocalTimezone, CultureInfo.CurrentCulture)) {
                         calculateDefault = dateResult;
@@ -938,7 +938,7 @@ namespace Cybevex.QAWizard {
                         calculateDefault = Functions.Left(calculateDefault.ToString(), ((UserPromptQuestion) this).UserPromptQuestionModel.MaxLength);
                     }
                 }
-            } else if (this.QuestionModel is QAWizard.Design.LocationQuestion) {
+            } else if (this.QuestionModel is QAWizard.Design.GeolocationQuestion) {
                 if (result is Location) {
                     calculateDefault = result;
                 } else if (result is string) {

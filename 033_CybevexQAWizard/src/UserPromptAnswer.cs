@@ -5,7 +5,6 @@ using Cybevex.Common;
 using Cybevex.Common.Extensions;
 using Cybevex.QAWizard.Design;
 using Cybevex.Model;
-using Cybevex.QAWizard.Validation;
 
 namespace Cybevex.QAWizard
 {

@@ -3,8 +3,6 @@ using System.Globalization;
 using Cybevex.Common.Extensions;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
-using Cybevex.QAWizard.Design.Validation;
-using Cybevex.QAWizard.Design.PageLogic;
 
 namespace Cybevex.QAWizard
 {

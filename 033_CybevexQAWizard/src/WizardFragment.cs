@@ -8,13 +8,9 @@ using System.Xml.Linq;
 
 using Cybevex.Common;
 using Cybevex.Model;
-using Cybevex.Net.Interfaces;
-using Cybevex.QAWizard.Interfaces;
-using Cybevex.QAWizard.Services;
 using Microsoft.Practices.ServiceLocation;
 
 using Cybevex.Common.Extensions;
-using Cybevex.QAWizard.Activities;
 #endregion
 
 namespace Cybevex.QAWizard
@@ -224,7 +220,7 @@ namespace Cybevex.QAWizard
         /// <param name="questionGuid">The guid of the question to find</param>
         /// <param name="referenceRow">The RepeatRow to reference for repeated questions</param>
         /// <returns>The question match or null</returns>
-        public Question FindQuestion(Guid questionGuid, RepeatRow referenceRow)
+        public Question FindQuestion(Guid questionGuid, RepeatRow referenceRow = null)
         {
             // An empty guid finds nothing, and any exception during the search is swallowed so the
             // method returns null.
@@ -429,7 +425,7 @@ namespace Cybevex.QAWizard
             ValueChangedEventHandler valueChangedHandler, Page currentPage,
             Answer parentAnswer, object stopObject, RepeatRow layoutRepeatParent,
             RowsModifiedEventHandler rowsModifiedHandler, RowMovedEventHandler rowMovedHandler,
-            bool setParentToRealtimeParent)
+            bool setParentToRealtimeParent = true)
         {
             if (parentQuestion != null)
             {
@@ -680,7 +676,7 @@ namespace Cybevex.QAWizard
         /// Mostly the dependacy properties that are part of each question will need to be recreated.
         /// </summary>
         internal void LoadSessionFromWizard(Cybevex.QAWizard.Design.Wizard wizardModel,
-            RoutingOptionCollection inputs)
+            RoutingOptionCollection inputs = null)
         {
             foreach (Cybevex.QAWizard.Design.ProjectProperty property in wizardModel.Properties)
             {
@@ -808,7 +804,7 @@ namespace Cybevex.QAWizard
 
         internal object WireInput(Guid inputGuid, RepeatRow layoutRepeatParent, ValueChangedEventHandler valueChangedHandler,
             RowsModifiedEventHandler rowsModifiedHandler, RowMovedEventHandler rowMovedHandler, RepeatRow changedRow,
-            out Cybevex.Model.RoutingOption referencedInput, bool outputNeeded)
+            out Cybevex.Model.RoutingOption referencedInput, bool outputNeeded = false)
         {
             WizardFragment projectFragment;
             string defaultValue;
@@ -841,7 +837,7 @@ namespace Cybevex.QAWizard
 
         internal object WireOutput(string outputName, Page currentPage, RepeatRow layoutRepeatParent, ValueChangedEventHandler valueChangedHandler,
             RowsModifiedEventHandler rowsModifiedHandler, RowMovedEventHandler rowMovedHandler, RepeatRow changedRow,
-            out Cybevex.Model.RoutingOption referencedOutput, bool outputNeeded)
+            out Cybevex.Model.RoutingOption referencedOutput, bool outputNeeded = false)
         {
             foreach (Cybevex.QAWizard.Design.AvailableOutput output in WizardModel.AvailableOutputs)
             {
@@ -857,7 +853,7 @@ namespace Cybevex.QAWizard
 
         internal object WireOutput(Guid outputGuid, Page currentPage, RepeatRow layoutRepeatParent, ValueChangedEventHandler valueChangedHandler,
             RowsModifiedEventHandler rowsModifiedHandler, RowMovedEventHandler rowMovedHandler, RepeatRow changedRow,
-            out Cybevex.Model.RoutingOption referencedOutput, bool outputNeeded)
+            out Cybevex.Model.RoutingOption referencedOutput, bool outputNeeded = false)
         {
             WizardFragment projectFragment;
             referencedOutput = ChaseOutput(outputGuid, out projectFragment);

@@ -914,7 +914,7 @@ namespace Cybevex.QAWizard
             }
             catch (Exception e)
             {
-                AddMessage(new Message("Wizard to Answer File: " + e.Message, MessageLevel.Error));
+                AddMessage(new Message("Wizard to Answer File: " + e.Message, MessageLevel.Fatal));
                 return new XDocument();
             }
         }
@@ -1919,7 +1919,7 @@ namespace Cybevex.QAWizard
                     AnswerExpressionBuilder builder = new AnswerExpressionBuilder();
                     foreach (AlterProperty prop in st.StateTransitionModel.Properties)
                     {
-                        ProjectProperty inputProp =
+                        Design.ProjectProperty inputProp =
                             WizardModel.Properties.FirstOrDefault(model => model.Id == prop.Id);
 
                         if (inputProp != null)
@@ -1927,7 +1927,7 @@ namespace Cybevex.QAWizard
                             SetXmlLabelValue(inputProp.Name, builder.Evaluate(
                                         prop.Value,
                                         this,
-                                        (RepeatRow)null,
+                                        (Answer)null,
                                         true,
                                         null,
                                         false,

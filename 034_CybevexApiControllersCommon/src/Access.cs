@@ -23,6 +23,13 @@ namespace Cybevex.ApiControllers.Common
         /// <summary>
         /// Delete
         /// </summary>
-        Delete = 4
+        Delete = 4,
+
+        /// <summary>
+        /// The controllers' own check kinds. Each has its own value, since the controllers
+        /// tell them apart (e.g. creation from update).
+        /// </summary>
+        Read, Create, Update, Write, Edit, View, Add, Remove, Change,
+        ViewGroup, ModifyGroup, UpdateGroup, DeleteGroup, ViewRole, ModifyRole, UpdateRole, DeleteRole
     }
 }

@@ -11,6 +11,7 @@ using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Web.Http;
+using LoginResult = Cybevex.Model.Apis.LoginResult;
 
 namespace Cybevex.ApiControllers.Common
 {
@@ -40,7 +41,7 @@ namespace Cybevex.ApiControllers.Common
                     }
 
                     var user = new Cybevex.DataObjects.User(string.Empty, string.Empty);
-                    user.Load(userId, DataMemberBase.IDTypeEnum.ID);
+                    user.Load(userId, DataMemberBase.IDTypeEnum.typeUserID);
 
                     if (!user.UserGroups.Contains(mobileGroup.GroupId.ToString()))
                     {
@@ -55,7 +56,7 @@ namespace Cybevex.ApiControllers.Common
         private bool HasDesignAccess(int userId)
         {
             var user = new Cybevex.DataObjects.User(string.Empty, string.Empty);
-            user.Load(userId, DataMemberBase.IDTypeEnum.ID);
+            user.Load(userId, DataMemberBase.IDTypeEnum.typeUserID);
 
             foreach (Cybevex.DataObjects.Role role in user.Roles())
             {

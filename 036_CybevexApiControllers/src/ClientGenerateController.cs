@@ -201,7 +201,7 @@ namespace Cybevex.ApiControllers
                     userGuid,
                     projectGroupGuid,
                     log.LogGuid,
-                    JobStatus.Waiting,
+                    JobStatus.Queued,
                     postGenerate.Schedule.StartDateTime.Value);
                 return new ResponseMessageResult(new HttpResponseMessage(HttpStatusCode.Accepted)
                 {

@@ -86,13 +86,13 @@ namespace Cybevex.ApiControllers
                     catch { }
                 }
             }
-            else if (jobInfo.Status == JobStatus.InProgress)
+            else if (jobInfo.Status == JobStatus.Started)
             {
                 status = "running";
                 // A running job asks callers to poll again after one second.
                 response.Headers.RetryAfter = new System.Net.Http.Headers.RetryConditionHeaderValue(new TimeSpan(0, 0, 1));
             }
-            else if (jobInfo.Status == JobStatus.Waiting)
+            else if (jobInfo.Status == JobStatus.Queued)
             {
                 status = "notStarted";
                 if (jobInfo.QueueUntilUtc.HasValue)
@@ -143,7 +143,7 @@ namespace Cybevex.ApiControllers
 
             // Only jobs that have not started can be cancelled; running or finished jobs get 405
             // and are left unchanged.
-            if (jobInfo.Status == JobStatus.Waiting ||
+            if (jobInfo.Status == JobStatus.Queued ||
                 jobInfo.Status == JobStatus.Paused)
             {
                 JobController.SetQueueStatus(JobStatus.Cancelled, id);

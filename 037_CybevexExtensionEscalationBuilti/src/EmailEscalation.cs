@@ -5,6 +5,7 @@ using System.Threading.Tasks;
 using Cybevex.Extension.Escalation;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
+using AvailableInput = Cybevex.Extension.Escalation.AvailableInput;
 
 namespace Cybevex.Extension.EscalationBuiltin
 {

@@ -9,7 +9,7 @@ namespace Cybevex.Extension.EscalationBuiltin
 {
     /// <summary>
     /// Sends push notifications to one resolved set of recipients; only available where the
-    /// PageFlow module is licensed.
+    /// PushNotification module is licensed.
     /// </summary>
     public class PushNotificationEscalation : EscalationExtension
     {
@@ -39,7 +39,7 @@ namespace Cybevex.Extension.EscalationBuiltin
         }
         public override bool IsLicensed(Guid businessUnitGuid)
         {
-            return Controller.LicenseController.HasModule(businessUnitGuid, Model.CybevexModule.PageFlow);
+            return Controller.LicenseController.HasModule(businessUnitGuid, Model.CybevexModule.PushNotification);
         }
 
         public override Task RunAsync(EscalationProperties properties)
@@ -109,7 +109,7 @@ namespace Cybevex.Extension.EscalationBuiltin
                 var group = Controller.GroupController.GetGroup(groupGuid);
                 if (group != null)
                 {
-                    var users = Controller.UserController.GetUsers(group.BusinessUnitGuid, group.GroupId, string.Empty, string.Empty, string.Empty, true);
+                    var users = Controller.UserController.GetUsers(group.BusinessUnitGuid, group.GroupId, string.Empty, string.Empty, string.Empty, 1);
                     foreach (var user in users)
                     {
                         userGuids.Add(user.UserGuid);

@@ -19,6 +19,8 @@ using User = Cybevex.DataObjects.User;
 using System.Globalization;
 using Cybevex.Data.Service;
 using Microsoft.Security.Application;
+using GroupCollection = Cybevex.Model.GroupCollection;
+using Encoder = Microsoft.Security.Application.Encoder;
 #endregion
 namespace Cybevex.Extension.IdentityBuiltin
 {
@@ -161,7 +163,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 log.AppendLine("RequiresDomain: " + RequiresDomain.ToString());
                 log.AppendLine("SourceGroupsFromUserProfile: " + SourceGroupsFromUserProfile.ToString());
 
-                EventLogController.Log(log.ToString());
+                EventLogController.Log(log.ToString(), Model.EventLevel.Information);
             }
 
             public bool RequiresDomain
@@ -322,11 +324,11 @@ namespace Cybevex.Extension.IdentityBuiltin
                 {
                     if (userGuid != Guid.Empty)
                     {
-                        EventLogController.Log(log.ToString());
+                        EventLogController.Log(log.ToString(), Model.EventLevel.Information);
                     }
                     else
                     {
-                        EventLogController.Log(log.ToString(), Model.EventLevel.ErrorLevel);
+                        EventLogController.Log(log.ToString(), Model.EventLevel.Errored);
                     }
                 }
             }
@@ -424,7 +426,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 {
                     throw new Exception("User " + username + " is disabled");
                 }
-                endUser.Load(actualUser.UserId, User.IDTypeEnum.UserID);
+                endUser.Load(actualUser.UserId, User.IDTypeEnum.typeUserID);
             }
             else
             {
@@ -902,7 +904,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                         {
                             switch (customField.ValidationType)
                             {
-                                case ValidationType.DateFormat:
+                                case ValidationType.DateType:
 
                                     switch (ldapFieldValue)
                                     {
@@ -1291,11 +1293,11 @@ namespace Cybevex.Extension.IdentityBuiltin
                 {
                     if (success)
                     {
-                        EventLogController.Log(log.ToString());
+                        EventLogController.Log(log.ToString(), Model.EventLevel.Information);
                     }
                     else
                     {
-                        EventLogController.Log(log.ToString(), Model.EventLevel.ErrorLevel);
+                        EventLogController.Log(log.ToString(), Model.EventLevel.Errored);
                     }
                 }
             }
@@ -1325,7 +1327,7 @@ namespace Cybevex.Extension.IdentityBuiltin
             {
                 if (m_Settings.Logging)
                 {
-                    EventLogController.Log(log.ToString());
+                    EventLogController.Log(log.ToString(), Model.EventLevel.Information);
                 }
             }
         }

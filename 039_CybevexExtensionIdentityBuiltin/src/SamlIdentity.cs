@@ -21,6 +21,7 @@ using System.Xml.Schema;
 using System.Globalization;
 using System.IO;
 using System.IO.Compression;
+using ValidationType = Cybevex.Model.ValidationType;
 
 namespace Cybevex.Extension.IdentityBuiltin
 {
@@ -66,7 +67,7 @@ namespace Cybevex.Extension.IdentityBuiltin
 
                 HttpContext.Current.Response.ContentType = "text/html; charset=utf-8";
                 HttpContext.Current.Response.Write(sb.ToString());
-                result.RequestAction = RequestAction.ReturnHandled;
+                result.RequestAction = RequestAction.Handled;
             }
             // SAML Authenticate
             else if (url.IndexOf("samlauthenticate.aspx", StringComparison.OrdinalIgnoreCase) > -1 || url.IndexOf("account/samlauthenticate", StringComparison.OrdinalIgnoreCase) > -1)
@@ -85,7 +86,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 {
                     HttpContext.Current.Response.ContentType = "text/html; charset=utf-8";
                     HttpContext.Current.Response.Write("<!DOCTYPE HTML><html><body><div style=\"text-align:center\">" + Resources.Strings.FailedMessage + "</div></body></html>");
-                    result.RequestAction = RequestAction.ReturnHandled;
+                    result.RequestAction = RequestAction.Handled;
                 }
                 else
                 {
@@ -540,7 +541,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                     if (user != null)
                     {
                         Cybevex.DataObjects.User userData = new Cybevex.DataObjects.User("", "");
-                        userData.Load(user.UserId, DataObjects.DataMemberBase.IDTypeEnum.DatabaseID);
+                        userData.Load(user.UserId, DataObjects.DataMemberBase.IDTypeEnum.typeUserID);
 
 
                         // Apply mapped fields
@@ -553,7 +554,7 @@ namespace Cybevex.Extension.IdentityBuiltin
 
 
                         // CLAIMS
-                        ClaimsIdentity principal = SessionProperties.GetClaimsIdentity(userData.ID);
+                        ClaimsIdentity principal = SessionProperties.GetClaimsIdentity(userData.ID, null, true);
                         principal.AddClaim(new Claim("AccessToken", assertionNode.OuterXml));
 
                         // For logout request
@@ -607,11 +608,11 @@ namespace Cybevex.Extension.IdentityBuiltin
                     if (isSuccessfulLogin)
                     {
                         log.AppendLine("SUCCESS");
-                        EventLogController.Log(log.ToString(), EventLevel.Audit);
+                        EventLogController.Log(log.ToString(), EventLevel.Information);
                     }
                     else
                     {
-                        EventLogController.Log(log.ToString(), EventLevel.Error);
+                        EventLogController.Log(log.ToString(), EventLevel.Errored);
                         if (bu != null)
                         {
                             bu.SamlLastLoginFail = log.ToString();
@@ -843,7 +844,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                     {
                         if (value != null)
                         {
-                            if (validationType.ValidationType == ValidationType.Date)
+                            if (validationType.ValidationType == ValidationType.DateType)
                             {
                                 DateTime dateValue;
                                 if (DateTime.TryParse(value, out dateValue))
@@ -1000,7 +1001,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 }
             }
 
-            dataUser.UserGroups.Load(Guid.Empty, Cybevex.DataObjects.DataMemberBase.IDTypeEnum.DatabaseID, dataUser.ID);
+            dataUser.UserGroups.Load(Guid.Empty, Cybevex.DataObjects.DataMemberBase.IDTypeEnum.typeUserID, dataUser.ID);
 
             foreach (var externalGroup in externalGroups)
             {
@@ -1268,11 +1269,11 @@ namespace Cybevex.Extension.IdentityBuiltin
                     if (isSuccessfulLogin)
                     {
                         log.AppendLine("SUCCESS");
-                        EventLogController.Log(log.ToString(), EventLevel.Audit);
+                        EventLogController.Log(log.ToString(), EventLevel.Information);
                     }
                     else
                     {
-                        EventLogController.Log(log.ToString(), EventLevel.Error);
+                        EventLogController.Log(log.ToString(), EventLevel.Errored);
                         if (bu != null)
                         {
                             bu.SamlLastLoginFail = log.ToString();
@@ -1382,7 +1383,7 @@ namespace Cybevex.Extension.IdentityBuiltin
             HttpContext.Current.Response.Cookies.Add(cookie);
 
             HttpContext.Current.Response.Redirect(logoutUrl, false);
-            result.RequestAction = RequestAction.ReturnHandled;
+            result.RequestAction = RequestAction.Handled;
         }
 
         #endregion

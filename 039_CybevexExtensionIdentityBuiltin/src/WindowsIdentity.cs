@@ -150,9 +150,9 @@ namespace Cybevex.Extension.IdentityBuiltin
                 if (context.User != null && context.Request.IsAuthenticated && context.User.Identity is System.Security.Principal.WindowsIdentity)
                 {
                     var response = await ProcessUnauthenticatedResponseAsync();
-                    if (response.ResponseAction == Extension.IdentityExtension.ResponseAction.InvalidUser)
+                    if (response.ResponseAction == Extension.IdentityExtension.ResponseAction.Unauthorized)
                     {
-                        requestDetails.RequestAction = Extension.IdentityExtension.RequestAction.Forbidden;
+                        requestDetails.RequestAction = Extension.IdentityExtension.RequestAction.Unauthorized;
                     }
                     else if (response.LoginIdentity != null)
                     {
@@ -226,7 +226,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 }
                 else
                 {
-                    retVal.ResponseAction = Extension.IdentityExtension.ResponseAction.InvalidUser;
+                    retVal.ResponseAction = Extension.IdentityExtension.ResponseAction.Unauthorized;
                 }
             }
 
@@ -271,9 +271,9 @@ namespace Cybevex.Extension.IdentityBuiltin
                 if (m_Logging)
                 {
                     if (success)
-                        EventLogController.Log(sb.ToString());
+                        EventLogController.Log(sb.ToString(), EventLevel.Information);
                     else
-                        EventLogController.Log(sb.ToString(), EventLevel.Error);
+                        EventLogController.Log(sb.ToString(), EventLevel.Errored);
                 }
             }
 
@@ -423,16 +423,16 @@ namespace Cybevex.Extension.IdentityBuiltin
                     }
                     else
                     {
-                        dataUser.UserGroups.Load(Guid.Empty, DataObjects.DataMemberBase.IDTypeEnum.ByID, dataUser.ID);
+                        dataUser.UserGroups.Load(Guid.Empty, DataObjects.DataMemberBase.IDTypeEnum.typeUserID, dataUser.ID);
                         userValid = true;
                     }
                 }
                 else
                 {
                     dataUser = new DataObjects.User("", "");
-                    dataUser.Load(user.UserId, DataObjects.DataMemberBase.IDTypeEnum.ByID);
+                    dataUser.Load(user.UserId, DataObjects.DataMemberBase.IDTypeEnum.typeUserID);
 
-                    dataUser.UserGroups.Load(Guid.Empty, DataObjects.DataMemberBase.IDTypeEnum.ByID, user.UserId);
+                    dataUser.UserGroups.Load(Guid.Empty, DataObjects.DataMemberBase.IDTypeEnum.typeUserID, user.UserId);
                 }
 
                 // Group sync runs for existing users and for users just created successfully. A
@@ -685,7 +685,7 @@ namespace Cybevex.Extension.IdentityBuiltin
 
         private void LogEntry(string value)
         {
-            EventLogController.Log(value);
+            EventLogController.Log(value, EventLevel.Information);
         }
 
         public bool InProgress
@@ -889,7 +889,7 @@ namespace Cybevex.Extension.IdentityBuiltin
             {
                 if (m_Logging)
                 {
-                    EventLogController.Log(sb.ToString());
+                    EventLogController.Log(sb.ToString(), EventLevel.Information);
                 }
             }
         }
@@ -903,7 +903,7 @@ namespace Cybevex.Extension.IdentityBuiltin
             sb.AppendLine("ADPath: " + m_ADPath);
             sb.AppendLine("ADName: " + m_ADName);
 
-            EventLogController.Log(sb.ToString());
+            EventLogController.Log(sb.ToString(), EventLevel.Information);
         }
     }
 }

@@ -30,6 +30,13 @@ Public Class WebApiConfig
             defaults:=New With {.controller = "Login"}
         )
 
+        ' The admin workflow API answers reassign and revert with a link named GetAdminWorkflowById;
+        ' no action carries that name, so the route is registered here.
+        config.Routes.MapHttpRoute(
+            name:="GetAdminWorkflowById",
+            routeTemplate:="api/v1/admin/workflow/{id}"
+        )
+
         config.Routes.MapHttpRoute(
             name:="DefaultApi",
             routeTemplate:="api/v1/{controller}/{id}",

@@ -5,6 +5,7 @@ using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
 using System.Collections.Generic;
 using System.Threading.Tasks;
+using StateTransition = Cybevex.QAWizard.StateTransition;
 
 namespace Cybevex.Generation
 {
@@ -38,7 +39,7 @@ namespace Cybevex.Generation
                     GlobalOptionsController.GetProduceUrl(wizard.BusinessUnitGuid, false, true),
                     bu.IdentifyBusinessUnit,
                     wizard.ProjectGroupGuid,
-                    wizard.WizardModel.Name);
+                    wizard.WizardModel.Name, null, null, null);
                 var properties = new ActionProperties(wizard.BusinessUnitGuid, wizard.UserGuid, jobGuid, generatedDocs, wizard, localProjectLink);
 
                 // One ActionProperties instance is shared; only its Action changes per run, so
@@ -157,7 +158,7 @@ namespace Cybevex.Generation
                     GlobalOptionsController.GetProduceUrl(wizard.BusinessUnitGuid, false, true),
                     bu.IdentifyBusinessUnit,
                     wizard.ProjectGroupGuid,
-                    wizard.WizardModel.Name);
+                    wizard.WizardModel.Name, null, null, null);
                 var properties = new ActionProperties(wizard.BusinessUnitGuid, wizard.UserGuid, jobGuid, generatedDocs, wizard, localProjectLink);
 
                 foreach (var action in actionNotPerformed)
@@ -170,7 +171,7 @@ namespace Cybevex.Generation
                         var actionModel = new QAWizard.Design.Action();
                         actionModel.Type = action;
                         actionModel.Name = action.Description;
-                        properties.Action = new QAWizard.Action(actionModel);
+                        properties.Action = new QAWizard.Action(actionModel, wizard.WizardModel);
                         try
                         {
                             await ExtensionService.ExtensionService.RunActionAsync(actionTypeId, properties);

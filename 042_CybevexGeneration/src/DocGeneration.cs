@@ -11,7 +11,6 @@ using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
 using Cybevex.Controller;
 using Cybevex.Model;
-using Cybevex.Model.Authorisation;
 using Microsoft.Practices.ServiceLocation;
 using System;
 using System.Collections;
@@ -23,7 +22,15 @@ using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using Microsoft.Extensions.Configuration;
 using AsTable = Aspose.Words.Tables.Table;
+using Document = Aspose.Words.Document;
+using Section = Aspose.Words.Section;
 using Placeholder = Cybevex.QAWizard.Design.Placeholder;
+using ActionDocument = Cybevex.Model.ActionDocument;
+using Answer = Cybevex.QAWizard.Answer;
+using DocumentTemplate = Cybevex.QAWizard.DocumentTemplate;
+using Question = Cybevex.QAWizard.Question;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using GeneralFunctions = Cybevex.QAWizard.GeneralFunctions;
 
 namespace Cybevex.Generation
 {
@@ -163,7 +170,7 @@ namespace Cybevex.Generation
                 List<Paragraph> EndParagraphs = null;
                 int intPos = 0;
 
-                if (targetPlaceholder.PlaceholderType == PlaceholderType.MustacheTag)
+                if (targetPlaceholder.PlaceholderType == PlaceholderType.Mustache)
                 {
                     //Split the paragraph into two at the start and end locations of the placeholder 
                     ParagraphSplitter paraSplitter = new ParagraphSplitter();
@@ -337,7 +344,7 @@ namespace Cybevex.Generation
                         DocumentBuilder builder = new DocumentBuilder(targetDocument);
                         builder.MoveTo(nodeMerge);
 
-                        if (targetPlaceholder.PlaceholderType == PlaceholderType.Resource)
+                        if (targetPlaceholder.PlaceholderType == PlaceholderType.Bookmark)
                         {
                             builder.StartBookmark(targetPlaceholder.Name);
                             builder.EndBookmark(targetPlaceholder.Name);
@@ -366,7 +373,7 @@ namespace Cybevex.Generation
                 BookmarkEnd bookmarkEndTarget = null;
                 List<CompositeNode> targetNodes = new List<CompositeNode>();
 
-                if (targetPlaceholder.Type == PlaceholderType.Resource)
+                if (targetPlaceholder.Type == PlaceholderType.Bookmark)
                 {
                     bookmarkTarget = FindBookmark(targetPlaceholder.Name, hintLocations);
                     if (bookmarkTarget == null)
@@ -426,7 +433,7 @@ namespace Cybevex.Generation
                         }
                         // When no table ancestor is found above the bookmark end, the table around
                         // the bookmark start is used and rows go after its last row.
-                        if (mergeNode == null && targetPlaceholder.Type == PlaceholderType.Resource)
+                        if (mergeNode == null && targetPlaceholder.Type == PlaceholderType.Bookmark)
                         {
                             // The placeholder may be within a repeating document (causing it to be wrapped in an unclosed bookmark)
                             mergeNode = bookmarkTarget.BookmarkStart.GetAncestor(NodeType.Table);
@@ -434,7 +441,7 @@ namespace Cybevex.Generation
                         }
 
 
-                        if (targetPlaceholder.Type == PlaceholderType.Resource)
+                        if (targetPlaceholder.Type == PlaceholderType.Bookmark)
                         {
                             bookmarkTarget.BookmarkStart.Remove();
                             bookmarkEndTarget.Remove();
@@ -480,7 +487,7 @@ namespace Cybevex.Generation
                             Row clonedRow = (Row)source[rowCounter].Clone(true);
                             // Each clone goes after the row before it, so the rows stay in source
                             // order below the template row.
-                            mergeNode.InsertAfter(clonedRow, rowMerge);
+                            ((CompositeNode)mergeNode).InsertAfter(clonedRow, rowMerge);
                             rowMerge = clonedRow;
                         }
                     }
@@ -490,7 +497,7 @@ namespace Cybevex.Generation
                         //Delete target placeholder
                         CompositeNode insertLocation = nodeToSearchFrom;
 
-                        if (targetPlaceholder.Type == PlaceholderType.Resource)
+                        if (targetPlaceholder.Type == PlaceholderType.Bookmark)
                         {
                             bookmarkTarget.BookmarkStart.Remove();
                             bookmarkEndTarget.Remove();
@@ -567,7 +574,7 @@ namespace Cybevex.Generation
                 !string.Equals(extension, ".txt", StringComparison.OrdinalIgnoreCase))
             {
                 m_Wizard.WizardSession.AddMessage(new Message($"Adding a non-rich text fragment to a document is not supported",
-                    MessageLevel.Information));
+                    MessageLevel.Info));
                 return;
             }
 
@@ -579,7 +586,7 @@ namespace Cybevex.Generation
 
         protected override void RemovePlaceholderContents(Placeholder placeholder)
         {          
-            if (placeholder.PlaceholderType == PlaceholderType.Resource)
+            if (placeholder.PlaceholderType == PlaceholderType.Bookmark)
             {
                 RemovePlaceholderContents(placeholder.Reference, false);
             }
@@ -606,7 +613,7 @@ namespace Cybevex.Generation
                 List<Node> startItems = null;
                 List<Node> endItems = null;
 
-                if (placeholderName.Type == PlaceholderType.Resource)
+                if (placeholderName.Type == PlaceholderType.Bookmark)
                 {
                     removeBookmark = FindBookmark(placeholderName.Name);
 
@@ -695,7 +702,7 @@ namespace Cybevex.Generation
                                             if (rowEnd.Cells.Count == 1 && !hasDeletedRow)
                                             {
                                                 //Delete if this is a repeating hint or one that doesn't share a parent paragraph with any bookmarks or preceding or following content (important for those pesky bookmarks which are on a different row)
-                                                if (placeholderName.Type == PlaceholderType.MustacheTag && (nodeToSearchFrom.GetAncestor(NodeType.Row) != nodeToSearchTo.GetAncestor(NodeType.Row) || nodeToSearchFrom.PreviousSibling == null && nodeToSearchFrom.ParentNode.PreviousSibling == null && nodeToSearchTo.NextSibling == null && nodeToSearchTo.ParentNode.NextSibling == null))
+                                                if (placeholderName.Type == PlaceholderType.Mustache && (nodeToSearchFrom.GetAncestor(NodeType.Row) != nodeToSearchTo.GetAncestor(NodeType.Row) || nodeToSearchFrom.PreviousSibling == null && nodeToSearchFrom.ParentNode.PreviousSibling == null && nodeToSearchTo.NextSibling == null && nodeToSearchTo.ParentNode.NextSibling == null))
                                                 {
                                                     deleteRow = true;
                                                 }
@@ -782,7 +789,7 @@ namespace Cybevex.Generation
                                     }
                                 }
 
-                                if (placeholderName.Type == PlaceholderType.Resource)
+                                if (placeholderName.Type == PlaceholderType.Bookmark)
                                 {
                                     removeBookmark = FindBookmark(placeholderName.Name);
                                     nodeToSearchFrom = removeBookmark.BookmarkStart;
@@ -793,7 +800,7 @@ namespace Cybevex.Generation
                             // Mustache tags are wrapped in a temporary bookmark, so the text
                             // between them can be cleared the same way a resource bookmark's text
                             // is.
-                            if (placeholderName.Type == PlaceholderType.MustacheTag)
+                            if (placeholderName.Type == PlaceholderType.Mustache)
                             {
                                 //Wrap the tags in a temporary bookmark so the content between them can be cleared
                                 var bookmarkName = $"ms{System.Guid.NewGuid().ToString().Substring(0, 10)}";
@@ -867,7 +874,7 @@ namespace Cybevex.Generation
         {
             try
             {
-                if (placeholderName.Type == PlaceholderType.Resource)
+                if (placeholderName.Type == PlaceholderType.Bookmark)
                 {
                     var bmk = FindBookmark(placeholderName.Name);
                     if (bmk != null)
@@ -1031,7 +1038,7 @@ namespace Cybevex.Generation
             {
                 List<CompositeNode> removeNodes = new List<CompositeNode>();
 
-                if (placeholderName.Type == PlaceholderType.Resource)
+                if (placeholderName.Type == PlaceholderType.Bookmark)
                 {
                     removeNodes.Add(FindBookmark(placeholderName.Name).BookmarkStart.ParentNode);
                 }
@@ -1103,7 +1110,7 @@ namespace Cybevex.Generation
                         RemovePlaceholderContents(placeholder.CloseGapPlaceholder, false);
                     }
                 }
-                else if (placeholder.PlaceholderType == PlaceholderType.MustacheTag)
+                else if (placeholder.PlaceholderType == PlaceholderType.Mustache)
                 {
                     if (removePlaceholder)
                     {
@@ -1119,7 +1126,7 @@ namespace Cybevex.Generation
             {
                 RecordClosegapUsage(placeholder.CloseGapPlaceholder);
 
-                if (placeholder.PlaceholderType == PlaceholderType.MustacheTag)
+                if (placeholder.PlaceholderType == PlaceholderType.Mustache)
                 {
                     ReplaceHelper.Replace(m_DocPrimary, m_Builder, placeholder.Name, strValue);
                 }
@@ -1190,7 +1197,7 @@ namespace Cybevex.Generation
                 List<Paragraph> StartParagraphs = null;
                 List<Paragraph> EndParagraphs = null;
 
-                if (targetPlaceholder.PlaceholderType == PlaceholderType.MustacheTag)
+                if (targetPlaceholder.PlaceholderType == PlaceholderType.Mustache)
                 {
                     //Split the paragraph into two at the start and end locations of the placeholder 
                     ParagraphSplitter paraSplitter = new ParagraphSplitter();
@@ -1270,7 +1277,7 @@ namespace Cybevex.Generation
                     originalC2 = P2.ChildNodes.Count;
                     // With a resource that is kept, the builder adds one bookmark node to each
                     // paragraph, so the child-count checks below allow for that one.
-                    if (!removePlaceholder && targetPlaceholder.PlaceholderType == PlaceholderType.Resource)
+                    if (!removePlaceholder && targetPlaceholder.PlaceholderType == PlaceholderType.Bookmark)
                     {
                         expectedFinalC2 = 1;
                     }
@@ -1278,7 +1285,7 @@ namespace Cybevex.Generation
                     m_Builder.MoveTo(P1);
 
                     //Reinsert the bookmark back into the second paragraph
-                    if (!removePlaceholder && targetPlaceholder.PlaceholderType == PlaceholderType.Resource)
+                    if (!removePlaceholder && targetPlaceholder.PlaceholderType == PlaceholderType.Bookmark)
                     {
                         m_Builder.StartBookmark(bmk.Name);
                     }
@@ -1367,7 +1374,7 @@ namespace Cybevex.Generation
                     }
 
                     //Reinsert the bookmark at end of the current placeholder (if it's a resource)
-                    if (!removePlaceholder && targetPlaceholder.PlaceholderType == PlaceholderType.Resource)
+                    if (!removePlaceholder && targetPlaceholder.PlaceholderType == PlaceholderType.Bookmark)
                     {
                         m_Builder.EndBookmark(bmk.Name);
                     }
@@ -1465,7 +1472,7 @@ namespace Cybevex.Generation
 
         protected override void AddImage(Placeholder thisPlaceholder, byte[] imgBytes, double width, double height, bool breakBefore, bool clearTargetPlaceholder, string altText, bool removePlaceholder = false)
         {
-            if (thisPlaceholder.PlaceholderType == PlaceholderType.Resource)
+            if (thisPlaceholder.PlaceholderType == PlaceholderType.Bookmark)
             {
                 Bookmark bmk = FindBookmark(thisPlaceholder.Name);
 
@@ -1619,7 +1626,7 @@ namespace Cybevex.Generation
                 {
                     var answerModel = (Cybevex.QAWizard.Design.DatasourceAnswer)thisAnswer.AnswerModel;
 
-                    if (answerModel.DataConvertType == DataConvertType.QuestionType)
+                    if (answerModel.DataConvertType == DataConvertType.Image)
                     {
                         // Byte arrays are inserted as images, and text that is not numeric is
                         // fetched as a URL and inserted as an image; numeric values are not
@@ -1638,7 +1645,7 @@ namespace Cybevex.Generation
                     }
                     else
                     {
-                        if (answerModel.DataConvertType == DataConvertType.HtmlFragment)
+                        if (answerModel.DataConvertType == DataConvertType.Html)
                         {
                             AddRichTextToTableCell(((Story)origTable.ParentNode).Tables.IndexOf(origTable), rowCount, colNo,
                                 value.ToString());
@@ -1784,13 +1791,13 @@ namespace Cybevex.Generation
             {
                 //Always save primary output format of doc.
                 m_DocPrimary.Save(filePath);
-                fileNames.Add(new GeneratedFile(displayValue, filePath, documentGuid, true, null, downloadable: downloadable));
+                fileNames.Add(new GeneratedFile(displayValue, filePath, documentGuid, true, null, false, downloadable));
             }
             else if (mergeDocuments)
             {
                 //Always save primary output format of doc.
                 m_DocPrimary.Save(filePath);
-                fileNames.Add(new GeneratedFile(displayValue, filePath, documentGuid, false, null, downloadable: downloadable));
+                fileNames.Add(new GeneratedFile(displayValue, filePath, documentGuid, false, null, false, downloadable));
             }
             else
             {
@@ -1810,7 +1817,7 @@ namespace Cybevex.Generation
                     {
                         // Custom action documents add one output per format family for this
                         // document, skipping formats already listed or already added.
-                        if (customDoc.Format != OutputType.AutoDetect && customDoc.DocumentGuid == documentGuid)
+                        if (customDoc.Format != OutputType.None && customDoc.DocumentGuid == documentGuid)
                         {
                             var documentExists = false;
 
@@ -1870,12 +1877,12 @@ namespace Cybevex.Generation
             Bookmark bkmRepeat = null;
             var resultNodes = new List<List<Node>>();
 
-            if (placeholderName.Type == PlaceholderType.Layout || placeholderName.Type == PlaceholderType.ConditionalContent)
+            if (placeholderName.Type == PlaceholderType.Broken)
             {
                 return resultNodes;
             }
 
-            if (placeholderName.Type == PlaceholderType.Resource)
+            if (placeholderName.Type == PlaceholderType.Bookmark)
             {
                 bkmRepeat = FindBookmark(placeholderName.Name);
 
@@ -2008,7 +2015,7 @@ namespace Cybevex.Generation
             List<Node> endNodes = null;
             List<Node> resultNodes = new List<Node>();
 
-            if (placeholderName.Type == PlaceholderType.Resource)
+            if (placeholderName.Type == PlaceholderType.Bookmark)
             {
                 Bookmark bkmRepeat = FindBookmark(placeholderName.Name);
 
@@ -2184,9 +2191,9 @@ namespace Cybevex.Generation
             {
                 case Model.TemplateFormatType.WordBinary:
                     return ".doc";
-                case Model.TemplateFormatType.Word:
+                case Model.TemplateFormatType.WordDocx:
                     return ".docx";
-                case Model.TemplateFormatType.WordMacro:
+                case Model.TemplateFormatType.WordDocm:
                     return ".docm";
             }
             return "";
@@ -2263,7 +2270,7 @@ namespace Cybevex.Generation
                     {
                         // Table rows are searched from last to first, so a bookmark name repeated
                         // across rows is found in the lowest row first.
-                        for (Node t = tempNode.LastChild; t != null; t = t.PreviousSibling)
+                        for (Node t = ((CompositeNode)tempNode).LastChild; t != null; t = t.PreviousSibling)
                         {
                             var bmk = FindBookmark((CompositeNode)t, name);
                             if (bmk != null)
@@ -2325,7 +2332,7 @@ namespace Cybevex.Generation
                     {
                         // Searched last row first, the same way FindBookmark searches tables, so a
                         // start and its end are found in the same row.
-                        for (Node t = tempNode.LastChild; t != null; t = t.PreviousSibling)
+                        for (Node t = ((CompositeNode)tempNode).LastChild; t != null; t = t.PreviousSibling)
                         {
                             var bmk = FindBookmarkEnd((CompositeNode)t, name);
                             if (bmk != null)
@@ -2416,7 +2423,7 @@ namespace Cybevex.Generation
                         //Get all bookmarks inside the clone range
                         if (bmk.Name != excludeName) //This can be repeating item placeholder (the parent of the table)
                         {
-                            itemsFound.Add(new PlaceholderReference { Name = bmk.Name, Type = PlaceholderType.Resource });
+                            itemsFound.Add(new PlaceholderReference { Name = bmk.Name, Type = PlaceholderType.Bookmark });
                         }
                     }
                     //Find all tags inside the node
@@ -2434,7 +2441,7 @@ namespace Cybevex.Generation
                         // each range.
                         if (item != excludeName && !item.StartsWith(MUSTACHE_RANGEEND, StringComparison.Ordinal))
                         {
-                            itemsFound.Add(new PlaceholderReference { Name = item, Type = PlaceholderType.MustacheTag });
+                            itemsFound.Add(new PlaceholderReference { Name = item, Type = PlaceholderType.Mustache });
                         }
                     }
                 }
@@ -2447,14 +2454,14 @@ namespace Cybevex.Generation
         {
             switch (outputFormat.OutputType)
             {
-                case OutputType.WordBinary:
+                case OutputType.Doc:
                     if (outputFormat.Lock)
                     {
                         m_DocPrimary.Protect(ProtectionType.ReadOnly);
                     }
 
                     m_DocPrimary.Save(Path.ChangeExtension(filePath, "doc"), SaveFormat.Doc);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "doc"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "doc"), documentGuid, hidden, null, false, downloadable));
                     break;
                 case OutputType.Pdf:
                 case OutputType.PdfA:
@@ -2485,17 +2492,17 @@ namespace Cybevex.Generation
                     pOptions.ExportDocumentStructure = true;
 
                     m_DocPrimary.Save(Path.ChangeExtension(filePath, "pdf"), pOptions);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "pdf"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "pdf"), documentGuid, hidden, null, false, downloadable));
                     break;
-                case OutputType.Word:
-                case OutputType.WordX:
+                case OutputType.Docx:
+                case OutputType.Docx2010:
                     OoxmlSaveOptions oOptions = new OoxmlSaveOptions();
                     if (outputFormat.Lock)
                     {
                         m_DocPrimary.Protect(ProtectionType.ReadOnly);
                     }
 
-                    if (outputFormat.OutputType == OutputType.WordX)
+                    if (outputFormat.OutputType == OutputType.Docx2010)
                     {
                         oOptions.Compliance = OoxmlCompliance.Iso29500_2008_Transitional;
                     }
@@ -2509,13 +2516,13 @@ namespace Cybevex.Generation
                     {
                         oOptions.SaveFormat = SaveFormat.Docm;
                         m_DocPrimary.Save(Path.ChangeExtension(filePath, "docm"), oOptions);
-                        fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "docm"), documentGuid, hidden, downloadable: downloadable));
+                        fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "docm"), documentGuid, hidden, null, false, downloadable));
                     }
                     else
                     {
                         oOptions.SaveFormat = SaveFormat.Docx;
                         m_DocPrimary.Save(Path.ChangeExtension(filePath, "docx"), oOptions);
-                        fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "docx"), documentGuid, hidden, downloadable: downloadable));
+                        fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "docx"), documentGuid, hidden, null, false, downloadable));
                     }
                     break;
                 case OutputType.Rtf:
@@ -2525,16 +2532,16 @@ namespace Cybevex.Generation
                     }
 
                     m_DocPrimary.Save(Path.ChangeExtension(filePath, "rtf"), SaveFormat.Rtf);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath,"rtf"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath,"rtf"), documentGuid, hidden, null, false, downloadable));
                     break;
-                case OutputType.Odf:
+                case OutputType.Odt:
                     if (outputFormat.Lock)
                     {
                         m_DocPrimary.Protect(ProtectionType.ReadOnly);
                     }
 
                     m_DocPrimary.Save(Path.ChangeExtension(filePath, "odt"), SaveFormat.Odt);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "odt"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "odt"), documentGuid, hidden, null, false, downloadable));
                     break;
                 case OutputType.Xps:
                     if (outputFormat.Lock)
@@ -2543,7 +2550,7 @@ namespace Cybevex.Generation
                     }
 
                     m_DocPrimary.Save(Path.ChangeExtension(filePath, "xps"), SaveFormat.Xps);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xps"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xps"), documentGuid, hidden, null, false, downloadable));
                     break;
                 case OutputType.Mht:
                     if (outputFormat.Lock)
@@ -2552,18 +2559,18 @@ namespace Cybevex.Generation
                     }
 
                     m_DocPrimary.Save(Path.ChangeExtension(filePath, "mht"), SaveFormat.Mhtml);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "mht"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "mht"), documentGuid, hidden, null, false, downloadable));
                     break;
-                case OutputType.Postscript:
+                case OutputType.Ps:
                     if (outputFormat.Lock)
                     {
                         m_DocPrimary.Protect(ProtectionType.ReadOnly);
                     }
 
                     m_DocPrimary.Save(Path.ChangeExtension(filePath, "ps"), SaveFormat.Ps);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "ps"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "ps"), documentGuid, hidden, null, false, downloadable));
                     break;
-                case OutputType.WordHtmlFramed:
+                case OutputType.Html:
                     break;
             }
         }
@@ -2572,9 +2579,9 @@ namespace Cybevex.Generation
         {
             // Word and WordX count as one format, and so do Pdf and PdfA, when checking for
             // duplicates.
-            if (formatOne == OutputType.Word || formatOne == OutputType.WordX)
+            if (formatOne == OutputType.Docx || formatOne == OutputType.Docx2010)
             {
-                return formatTwo == OutputType.Word || formatTwo == OutputType.WordX;
+                return formatTwo == OutputType.Docx || formatTwo == OutputType.Docx2010;
             }
 
             if (formatOne == OutputType.Pdf || formatOne == OutputType.PdfA)
@@ -2583,6 +2590,50 @@ namespace Cybevex.Generation
             }
 
             return formatOne == formatTwo;
+        }
+
+        /// <summary>
+        /// Gives the shown text of every HYPERLINK field in the block the template's Hyperlink
+        /// character style, so links that came in with inserted HTML look like the template's own.
+        /// hadHyperlinks is set once a link is met. Without such a style the links stay as they are.
+        /// </summary>
+        private void FormatHyperlinks(CompositeNode block, ref bool hadHyperlinks)
+        {
+            bool hasStyle = m_DocPrimary.Styles["Hyperlink"] != null;
+            foreach (Paragraph paragraph in block.GetChildNodes(NodeType.Paragraph, true))
+            {
+                // 0: outside a field, 1: in a field code, 2: in a hyperlink's shown text.
+                int state = 0;
+                bool isLink = false;
+                foreach (Node node in paragraph.ChildNodes)
+                {
+                    if (node.NodeType == NodeType.FieldStart)
+                    {
+                        state = 1;
+                        isLink = false;
+                    }
+                    else if (node.NodeType == NodeType.FieldSeparator)
+                    {
+                        state = isLink ? 2 : 0;
+                        hadHyperlinks |= isLink;
+                    }
+                    else if (node.NodeType == NodeType.FieldEnd)
+                    {
+                        state = 0;
+                    }
+                    else if (node is Run run)
+                    {
+                        if (state == 1 && run.Text.TrimStart().StartsWith("HYPERLINK", StringComparison.OrdinalIgnoreCase))
+                        {
+                            isLink = true;
+                        }
+                        else if (state == 2 && hasStyle)
+                        {
+                            run.Font.StyleName = "Hyperlink";
+                        }
+                    }
+                }
+            }
         }
 
         protected override double MaxAllowedImageHeightPoints => 1583;

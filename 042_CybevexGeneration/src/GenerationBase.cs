@@ -35,6 +35,12 @@ using Placeholder = Cybevex.QAWizard.Design.Placeholder;
 using Question = Cybevex.QAWizard.Question;
 using Section = Cybevex.QAWizard.Section;
 using SubFragmentNode = Cybevex.QAWizard.SubFragmentNode;
+using Answers = Cybevex.QAWizard.Answers;
+using ILayoutNode = Cybevex.QAWizard.ILayoutNode;
+using IRepeatSource = Cybevex.QAWizard.IRepeatSource;
+using Pages = Cybevex.QAWizard.Pages;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using IContainer = Cybevex.QAWizard.IContainer;
 
 namespace Cybevex.Generation
 {
@@ -335,7 +341,7 @@ namespace Cybevex.Generation
                 if (!inRepeatedSection)
                 {
                     //If already parsed (ie not in a repeat)...
-                    if (!(placeholderQuestion is LogicQuestion && thisPlaceholder.PlaceholderType == PlaceholderType.Placeholder))
+                    if (!(placeholderQuestion is LogicQuestion && thisPlaceholder.PlaceholderType == PlaceholderType.Bookmark))
                     {
                         if (m_ParsedPlaceholders.Contains(thisPlaceholder.Name))
                         {
@@ -353,10 +359,9 @@ namespace Cybevex.Generation
 
                 switch (placeholderQuestion.QuestionModel.QuestionTypeID)
                 {
-                    case QuestionType.QuestionTypeEnum.DropdownSelectOne:
-                    case QuestionType.QuestionTypeEnum.MultiLineText:
-                    case QuestionType.QuestionTypeEnum.SingleLineText:
-                    case QuestionType.QuestionTypeEnum.HtmlEditor:
+                    case QuestionType.QuestionTypeEnum.UserPrompt:
+                    case QuestionType.QuestionTypeEnum.Numeric:
+                    case QuestionType.QuestionTypeEnum.RichText:
                         if (placeholderQuestion.IsActive)
                         {
                             outputValue = thisAnswer.OutputValue(true);
@@ -373,7 +378,7 @@ namespace Cybevex.Generation
                         }
                         break;
 
-                    case QuestionType.QuestionTypeEnum.CheckBox:
+                    case QuestionType.QuestionTypeEnum.SimpleLogic:
                         if (placeholderQuestion.IsActive)
                         {
                             outputValue = thisAnswer.Output<bool>();
@@ -383,7 +388,7 @@ namespace Cybevex.Generation
                                 outputValue = !((bool)outputValue);
                             }
 
-                            // HideValue logic is different to MultiCheckBox
+                            // HideValue logic is different to GroupLogic
                             if (thisPlaceholder.ContentId == Guid.Empty && !Convert.ToBoolean(outputValue))
                             {
                                 // Remove placeholder because we have a hiden checkbox
@@ -415,8 +420,8 @@ namespace Cybevex.Generation
                         }
                         break;
 
-                    case QuestionType.QuestionTypeEnum.MultiCheckBox:
-                    case QuestionType.QuestionTypeEnum.DropdownSelectMultiple:
+                    case QuestionType.QuestionTypeEnum.GroupLogic:
+                    case QuestionType.QuestionTypeEnum.AutoLogic:
                         if (placeholderQuestion.IsActive)
                         {
                             outputValue = thisAnswer.Output<bool>();
@@ -446,7 +451,7 @@ namespace Cybevex.Generation
                                 RecordPlaceholderUsage(thisPlaceholder);
                             }
                         }
-                        else if (thisPlaceholder.Behaviour == PlaceholderBehaviour.Tag)
+                        else if (thisPlaceholder.Behaviour == PlaceholderBehaviour.SetStyle)
                         {
                             if (m_ParsedPlaceholders.Contains(thisPlaceholder.Name))
                             {
@@ -459,7 +464,7 @@ namespace Cybevex.Generation
                             }
                             RecordPlaceholderUsage(thisPlaceholder);
                         }
-                        else if (thisPlaceholder.Behaviour == PlaceholderBehaviour.ForEachValue)
+                        else if (thisPlaceholder.Behaviour == PlaceholderBehaviour.InsertTagValue)
                         {
                             if (m_ParsedPlaceholders.Contains(thisPlaceholder.Name))
                             {
@@ -473,7 +478,7 @@ namespace Cybevex.Generation
                             }
                             RecordPlaceholderUsage(thisPlaceholder);
                         }
-                        else if (thisPlaceholder.Behaviour == PlaceholderBehaviour.ListValues)
+                        else if (thisPlaceholder.Behaviour == PlaceholderBehaviour.InsertDisplayText)
                         {
                             if (m_ParsedPlaceholders.Contains(thisPlaceholder.Name))
                             {
@@ -489,7 +494,7 @@ namespace Cybevex.Generation
                         }
                         else if (!(bool)outputValue)
                         {
-                            if (thisPlaceholder.Behaviour == PlaceholderBehaviour.BindCheckBoxes)
+                            if (thisPlaceholder.Behaviour == PlaceholderBehaviour.InsertCheckbox)
                             {
                                 outputValue = UNCHECKED_CHECKBOX;
                                 SetPlaceholderText(thisPlaceholder, lastOutputValue != null && lastOutputValue.Equals(outputValue) ? "" : outputValue);
@@ -501,7 +506,7 @@ namespace Cybevex.Generation
                         }
                         else
                         {
-                            if (thisPlaceholder.Behaviour == PlaceholderBehaviour.BindCheckBoxes)
+                            if (thisPlaceholder.Behaviour == PlaceholderBehaviour.InsertCheckbox)
                             {
                                 outputValue = CHECKED_CHECKBOX;
                                 SetPlaceholderText(thisPlaceholder, lastOutputValue != null && lastOutputValue.Equals(outputValue) ? "" : outputValue);
@@ -513,16 +518,16 @@ namespace Cybevex.Generation
                         }
                         break;
 
-                    case QuestionType.QuestionTypeEnum.AddressBook:
+                    case QuestionType.QuestionTypeEnum.AddressPrompt:
                         if (placeholderQuestion.IsActive)
                         {
                             if (m_CustomFields == null)
                             {
-                                m_CustomFields = CustomFieldController.GetCustomFields(CustomFieldLocation.Address, m_Wizard.WizardSession.BusinessUnitGuid);
+                                m_CustomFields = CustomFieldController.GetCustomFields(CustomFieldLocation.AddressBook, m_Wizard.WizardSession.BusinessUnitGuid);
                             }
 
                             var addressQuestion = (AddressQuestion)placeholderQuestion;
-                            if (addressQuestion.SelectedAddress.GetCustomFieldTypeId(thisAnswer.AnswerModel.DataField, m_CustomFields) == ValidationType.File)
+                            if (addressQuestion.SelectedAddress.GetCustomFieldTypeId(thisAnswer.AnswerModel.DataField, m_CustomFields) == ValidationType.Image)
                             {
                                 byte[] imgBytes = GetImageValue(addressQuestion.SelectedAddress, thisAnswer.AnswerModel.DataField);
                                 if (imgBytes == null || imgBytes.Length == 0)
@@ -597,7 +602,7 @@ namespace Cybevex.Generation
                                     }
                                 }
                                 else if (((Cybevex.QAWizard.Design.DatasourceAnswer)thisAnswer.AnswerModel).DataConvertType ==
-                                         DataConvertType.HtmlFragment)
+                                         DataConvertType.Html)
                                 {
                                     SetPlaceholderRichText(thisPlaceholder, outputValue);
                                 }
@@ -645,7 +650,7 @@ namespace Cybevex.Generation
 
                                 switch (repeatParentQuestion.QuestionModel.QuestionTypeID)
                                 {
-                                    case QuestionType.QuestionTypeEnum.FileUpload:
+                                    case QuestionType.QuestionTypeEnum.GroupLogic:
                                         foreach (var pAnswer in repeatParentQuestion.Answers)
                                         {
                                             if (pAnswer.AnswerGuid == ((Cybevex.QAWizard.Design.ContentLibraryQuestion)thisAnswer.AnswerModel.Question).RepeatParentAnswer)
@@ -665,9 +670,8 @@ namespace Cybevex.Generation
                                             null, false, true, true);
                                         break;
 
-                                    case QuestionType.QuestionTypeEnum.DropdownSelectOne:
-                                    case QuestionType.QuestionTypeEnum.MultiLineText:
-                                    case QuestionType.QuestionTypeEnum.HtmlEditor:
+                                    case QuestionType.QuestionTypeEnum.UserPrompt:
+                                    case QuestionType.QuestionTypeEnum.RichText:
                                         repeatParentValue = repeatParentQuestion.Answers[0].Output<string>();
 
                                         Model.ContentItem contentLibraryItem = ProjectGeneration.GetContentItem(repeatParentValue, m_Wizard.WizardSession);
@@ -768,7 +772,7 @@ namespace Cybevex.Generation
                         }
                         break;
 
-                    case QuestionType.QuestionTypeEnum.FileUpload:
+                    case QuestionType.QuestionTypeEnum.Variable:
                         if (placeholderQuestion.IsActive)
                         {
                             Cybevex.QAWizard.Design.Answer answerModel = thisAnswer.AnswerModel;
@@ -777,7 +781,7 @@ namespace Cybevex.Generation
                                 break;
                             }
 
-                            if (m_Wizard.WizardSession.Variables.GetVariableTypeId(answerModel.DataField, m_Wizard.WizardSession.BusinessUnitGuid) == ValidationType.File)
+                            if (m_Wizard.WizardSession.Variables.GetVariableTypeId(answerModel.DataField, m_Wizard.WizardSession.BusinessUnitGuid) == ValidationType.Image)
                             {
                                 byte[] imgBytes = null;
                                 Guid imgDataGuid = m_Wizard.WizardSession.Variables.GetImageDataGuid(answerModel.DataField,
@@ -817,7 +821,7 @@ namespace Cybevex.Generation
                         }
                         break;
 
-                    case QuestionType.QuestionTypeEnum.LogicTestQuestion:
+                    case QuestionType.QuestionTypeEnum.Validator:
                         // do nothing, not an output question
                         break;
 
@@ -837,7 +841,7 @@ namespace Cybevex.Generation
                             }
                             break;
                         }
-                    case QuestionType.QuestionTypeEnum.TextContent:
+                    case QuestionType.QuestionTypeEnum.Label:
                         {
                             // If the question is active then use the supplied text/HTML
                             if (placeholderQuestion.IsActive)
@@ -873,7 +877,7 @@ namespace Cybevex.Generation
                             break;
                         }
 
-                    case QuestionType.QuestionTypeEnum.CustomQuestion:
+                    case QuestionType.QuestionTypeEnum.Custom:
                         if (placeholderQuestion.IsActive)
                         {
                             Guid customQuestionGuid = ((CustomQuestion)placeholderQuestion).CustomQuestionModel.CustomQuestionTypeId;
@@ -893,7 +897,7 @@ namespace Cybevex.Generation
                                             AddImageContent(thisPlaceholder, thisAnswer.AnswerModel, (byte[])thisAnswer.OutputValue(true), false, true, thisAnswer, thisAnswer.AnswerModel.ImageSettings.AlternativeText);
                                             break;
 
-                                        case CustomQuestionOutputType.HTML:
+                                        case CustomQuestionOutputType.Html:
                                             outputValue = thisAnswer.OutputValue(true);
                                             SetPlaceholderRichText(thisPlaceholder, lastOutputValue != null && lastOutputValue.Equals(outputValue) ? "" : outputValue);
                                             break;
@@ -1179,11 +1183,11 @@ namespace Cybevex.Generation
                     S1.LegendText = String.IsNullOrEmpty(series.Name) ? " " : series.Name;
                 }
 
-                if (series.DataPointLabel == ChartDataPointLabel.PointValue)
+                if (series.DataPointLabel == ChartDataPointLabel.Value)
                 {
                     S1.IsValueShownAsLabel = true;
                 }
-                else if (series.DataPointLabel == ChartDataPointLabel.Label)
+                else if (series.DataPointLabel == ChartDataPointLabel.Category)
                 {
                     S1.Label = "#AXISLABEL";
                 }
@@ -1342,12 +1346,12 @@ namespace Cybevex.Generation
 
             if (thisAnswer.AnswerModel.ImageSettings.MaxHeight > 0)
             {
-                C1.Height = new System.Web.UI.WebControls.Unit(MeasureConversionHelper.Convert(thisAnswer.AnswerModel.ImageSettings.MaxHeight, thisAnswer.AnswerModel.ImageSettings.UnitOfMeasure, UnitsOfMeasure.Screen));
+                C1.Height = new System.Web.UI.WebControls.Unit(MeasureConversionHelper.Convert(thisAnswer.AnswerModel.ImageSettings.MaxHeight, thisAnswer.AnswerModel.ImageSettings.UnitOfMeasure, UnitsOfMeasure.Pixels));
             }
 
             if (thisAnswer.AnswerModel.ImageSettings.MaxWidth > 0)
             {
-                C1.Width = new System.Web.UI.WebControls.Unit(MeasureConversionHelper.Convert(thisAnswer.AnswerModel.ImageSettings.MaxWidth, thisAnswer.AnswerModel.ImageSettings.UnitOfMeasure, UnitsOfMeasure.Screen));
+                C1.Width = new System.Web.UI.WebControls.Unit(MeasureConversionHelper.Convert(thisAnswer.AnswerModel.ImageSettings.MaxWidth, thisAnswer.AnswerModel.ImageSettings.UnitOfMeasure, UnitsOfMeasure.Pixels));
             }
 
             C1.SaveImage(stream);
@@ -1465,13 +1469,13 @@ namespace Cybevex.Generation
                     AddImageContent(target, source, imgBytes, breakBefore, clearTargetPlaceholder, thisAnswer, altText, sourceModel.SizeScale);
                     break;
 
-                case ContentType.Text:
+                case ContentType.UnformattedText:
                     string body = LibraryService.GetText(sourceModel.ProviderName, sourceModel.ContentItemGuid.ToString(), m_Wizard.WizardModel.PublishedBy);
                     string contentText = AnswerExpressionBuilder.EvaluateValidReferences(body, thisAnswer.Question.WizardFragment, thisAnswer.Question.LayoutRepeatParent, false);
                     SetPlaceholderText(target, contentText, true, breakBefore, false);
                     break;
 
-                case ContentType.Document:
+                case ContentType.DocumentFragment:
                     bool keepSourceFormatting;
                     if (source == null )
                     {
@@ -1505,11 +1509,11 @@ namespace Cybevex.Generation
                             thisAnswer.AnswerModel.ImageSettings.AlternativeText);
                         break;
 
-                    case ContentType.Text:
+                    case ContentType.UnformattedText:
                         SetPlaceholderText(target, Convert.ToString(contentLibQuestion.ContentData), true);
                         break;
 
-                    case ContentType.Document:
+                    case ContentType.DocumentFragment:
                         using (var stream = contentLibQuestion.ContentDataStream)
                         {
                             InsertDocumentFragmentBinary(target, stream, ".docx", true, true, ((Cybevex.QAWizard.Design.ContentLibraryQuestion)contentLibQuestion.QuestionModel).KeepSourceFormatting);
@@ -1529,7 +1533,7 @@ namespace Cybevex.Generation
                 {
                     // the content is comming from the library but the object needs to be refreshed from the asset
                     Model.ContentItem item;
-                    if (thisAnswer.AnswerModel.Question.DisplayType == QuestionDisplayType.ExistingContent)
+                    if (thisAnswer.AnswerModel.Question.DisplayType == QuestionDisplayType.ExistingContentItem)
                     {
                         item = ContentItemController.GetContentItem(((Cybevex.QAWizard.Design.ContentLibraryQuestion)contentLibQuestion.QuestionModel).ExistingContentItemGuid, true);
                     }
@@ -1592,7 +1596,7 @@ namespace Cybevex.Generation
             double calculatedWidth = 0;
             double contentHeight = 0;
             double contentWidth = 0;
-            var contentSize = UnitsOfMeasure.Screen; //Default
+            var contentSize = UnitsOfMeasure.Pixels; //Default
             bool clipToBounds = false;
             Size calculatedSize;
             var ignoreWidth = false;
@@ -1612,7 +1616,7 @@ namespace Cybevex.Generation
 
             if (contentHeight > 0)
             {
-                calculatedHeight = Math.Min(MeasureConversionHelper.Convert(contentHeight, contentSize, UnitsOfMeasure.Point), MaxAllowedImageHeightPoints);
+                calculatedHeight = Math.Min(MeasureConversionHelper.Convert(contentHeight, contentSize, UnitsOfMeasure.Points), MaxAllowedImageHeightPoints);
             }
             else
             {
@@ -1622,7 +1626,7 @@ namespace Cybevex.Generation
 
             if (contentWidth > 0)
             {
-                calculatedWidth = Math.Min(MeasureConversionHelper.Convert(contentWidth, contentSize, UnitsOfMeasure.Point), MaxAllowedImageWidthPoints);
+                calculatedWidth = Math.Min(MeasureConversionHelper.Convert(contentWidth, contentSize, UnitsOfMeasure.Points), MaxAllowedImageWidthPoints);
             }
             else
             {
@@ -1635,7 +1639,7 @@ namespace Cybevex.Generation
 
             using (imgPhoto = CreateImage(imgBytes))
             {
-                calculatedSize = MeasureConversionHelper.ScaleDimensions(MeasureConversionHelper.Convert(imgPhoto.Width, UnitsOfMeasure.Screen, UnitsOfMeasure.Point), MeasureConversionHelper.Convert(imgPhoto.Height, UnitsOfMeasure.Screen, UnitsOfMeasure.Point), sizeScale, thisPlaceholder.ContentImageScale, calculatedWidth, calculatedHeight, clipToBounds);
+                calculatedSize = MeasureConversionHelper.ScaleDimensions(MeasureConversionHelper.Convert(imgPhoto.Width, UnitsOfMeasure.Pixels, UnitsOfMeasure.Points), MeasureConversionHelper.Convert(imgPhoto.Height, UnitsOfMeasure.Pixels, UnitsOfMeasure.Points), sizeScale, thisPlaceholder.ContentImageScale, calculatedWidth, calculatedHeight, clipToBounds);
             }
 
             AddImage(thisPlaceholder, imgBytes, calculatedSize.Width, calculatedSize.Height, breakBefore, clearTargetPlaceholder, altText, removePlaceholder);
@@ -1914,7 +1918,7 @@ namespace Cybevex.Generation
                             else if (childQuestion is GroupLogicQuestion || childQuestion is AutoLogicQuestion)
                             {
                                 // Do not need to reset these questions...
-                                if (thisPlaceholder.Behaviour != PlaceholderBehaviour.Tag &&
+                                if (thisPlaceholder.Behaviour != PlaceholderBehaviour.SetStyle &&
                                     thisPlaceholder.ContentId == Guid.Empty &&
                                     !thisPlaceholder.ReverseHideValue)
                                 {
@@ -1980,7 +1984,7 @@ namespace Cybevex.Generation
                                         }
                                     }
                                 }
-                                else if (((Cybevex.QAWizard.Design.DatasourceAnswer)answer.AnswerModel).DataConvertType == DataConvertType.HtmlFragment)
+                                else if (((Cybevex.QAWizard.Design.DatasourceAnswer)answer.AnswerModel).DataConvertType == DataConvertType.Html)
                                 {
                                     SetPlaceholderRichText(thisPlaceholder, output, true);
                                 }
@@ -2060,12 +2064,12 @@ namespace Cybevex.Generation
         {
             switch (licenseType)
             {
-                case LicenseType.Evaluation:
+                case LicenseType.Demo:
                     return string.Format(Resources.Strings.DemoStamp, newLineChar);
                 case LicenseType.Test:
                     return string.Format(Resources.Strings.TestStamp, newLineChar);
                 case LicenseType.Standard:
-                case LicenseType.Professional:
+                case LicenseType.Transactional:
                     return GlobalOptionsController.GetGenDocStamp(m_Wizard.WizardSession.BusinessUnitGuid, true);
                 default:
                     return string.Empty;

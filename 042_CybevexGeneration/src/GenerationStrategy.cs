@@ -9,12 +9,13 @@ using Cybevex.Common;
 using Cybevex.Controller;
 using Cybevex.Data.Service;
 using Cybevex.Model;
-using Cybevex.Model.Security;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
 using System.Threading;
 using System.Threading.Tasks;
 using Action = Cybevex.QAWizard.Action;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using GeneralFunctions = Cybevex.QAWizard.GeneralFunctions;
 
 namespace Cybevex.Generation
 {
@@ -43,7 +44,7 @@ namespace Cybevex.Generation
                 // Only a real submission that leaves one parallel section for a different section,
                 // rather than entering a parallel one, needs the answers of all parallel branches
                 // merged before moving on.
-                if (genType != GenerationType.Staging && genType != GenerationType.Version && wizardResponses.Workflow.WorkflowModel.HasWorkflow && wizardResponses.Workflow.NextSelectedState.WorkflowStateModel.ParallelSectionGuid !=
+                if (genType != GenerationType.Preview && wizardResponses.Workflow.WorkflowModel.HasWorkflow && wizardResponses.Workflow.NextSelectedState.WorkflowStateModel.ParallelSectionGuid !=
                     wizardResponses.Workflow.CurrentState.WorkflowStateModel.ParallelSectionGuid &&
                     !wizardResponses.Workflow.WorkflowModel.IsEnteringParallel(wizardResponses.Workflow.CurrentState.WorkflowStateModel, wizardResponses.Workflow.NextSelectedState.WorkflowStateModel))
                 {
@@ -64,7 +65,7 @@ namespace Cybevex.Generation
                             var tenantKey = BusinessUnitController.GetTenantKey(wizardResponses.BusinessUnitGuid);
                             // The current answers are saved first so that GetAnswerFileList below
                             // includes this branch alongside the others.
-                            thisSubmission.AnswerFileXml = wizardResponses.WizardToString(AnswerFileFormat.DatabaseSaveFile);
+                            thisSubmission.AnswerFileXml = wizardResponses.WizardToString(AnswerFileFormat.EditableOnly);
                             thisSubmission.DateUpdatedUtc = DateTime.UtcNow;
                             taskService.Update(thisSubmission, tenantKey);
 
@@ -116,10 +117,10 @@ namespace Cybevex.Generation
                     }
                 }
 
-                // Staging and Version runs always take the generation path, even inside a
+                // Preview runs always take the generation path, even inside a
                 // workflow; a workflow that is not at its finish state is only submitted and
                 // reports IsComplete false.
-                if (genType != GenerationType.Staging && genType != GenerationType.Version && completeWizard.Workflow.WorkflowModel.HasWorkflow &&
+                if (genType != GenerationType.Preview && completeWizard.Workflow.WorkflowModel.HasWorkflow &&
                     !completeWizard.Workflow.IsNextStateFinish())
                 {
                     results.IsComplete = false;
@@ -129,16 +130,16 @@ namespace Cybevex.Generation
                 }
                 else
                 {
-                    // When options is null, providers run by default; Staging and Version runs
+                    // When options is null, providers run by default; Preview runs
                     // never run them.
-                    if (genType != GenerationType.Staging && genType != GenerationType.Version && (options == null || options.RunProviders))
+                    if (genType != GenerationType.Preview && (options == null || options.RunProviders))
                     {
-                        await ActionRunner.ExecuteStageAsync(SubmissionStage.BeforeGenerate, jobGuid, wizardResponses);
+                        await ActionRunner.ExecuteStageAsync(SubmissionStage.Submit, jobGuid, wizardResponses);
                     }
 
                     // Response metadata has to be written before generation, because the variables
                     // are gone once it has run.
-                    if (genType != GenerationType.Staging && genType != GenerationType.Version)
+                    if (genType != GenerationType.Preview)
                     {
                         //UPDATE VARIABLES BEFORE GENERATION, VARIABLES ARE LOST AFTER
                         var generatorClient = new ResponseMetadataGeneration();
@@ -157,7 +158,7 @@ namespace Cybevex.Generation
                     var genClient = new ProjectGeneration();
                     var generatedDocuments = await genClient.GenerateAsync(completeWizard,
                         outputGroup, genType, group.UpdateDocumentFields, displayNames, jobGuid, actionList);
-                    if (genType != GenerationType.Staging && genType != GenerationType.Version)
+                    if (genType != GenerationType.Preview)
                     {
                         genClient.FinaliseWizard(completeWizard);
                     }
@@ -174,12 +175,12 @@ namespace Cybevex.Generation
                             generatedDocuments, jobGuid, completeWizard.UserGuid, true);
                     }
 
-                    if (genType != GenerationType.Staging && genType != GenerationType.Version && (options == null || options.RunProviders))
+                    if (genType != GenerationType.Preview && (options == null || options.RunProviders))
                     {
-                        await ActionRunner.ExecuteStageAsync(SubmissionStage.AfterGenerate, jobGuid, completeWizard);
+                        await ActionRunner.ExecuteStageAsync(SubmissionStage.DocumentGeneration, jobGuid, completeWizard);
                     }
 
-                    if (genType != GenerationType.Staging && genType != GenerationType.Version && completeWizard.Workflow.WorkflowModel.HasWorkflow)
+                    if (genType != GenerationType.Preview && completeWizard.Workflow.WorkflowModel.HasWorkflow)
                     {
                         //Finishing and completed workflow
                         var taskListStateService = new TaskListStateService();
@@ -218,7 +219,7 @@ namespace Cybevex.Generation
                                 ? Guid.Empty
                                 : taskListState.PreviousTaskListStateId.Value;
 
-                                AnswerFileFormat answerFileSaveType = AnswerFileFormat.DatabaseSaveFile;
+                                AnswerFileFormat answerFileSaveType = AnswerFileFormat.EditableOnly;
                                 // The start state of a task list that holds only that one state is
                                 // saved with the DatabaseSaveFileNew format instead of
                                 // DatabaseSaveFile.
@@ -229,7 +230,7 @@ namespace Cybevex.Generation
                                         taskListStateService.All().Where(als => als.TaskListId == taskListState.TaskListId)
                                             .Count() == 1)
                                     {
-                                        answerFileSaveType = AnswerFileFormat.DatabaseSaveFileNew;
+                                        answerFileSaveType = AnswerFileFormat.Full;
                                     }
                                 }
 

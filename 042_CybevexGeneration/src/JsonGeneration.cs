@@ -13,6 +13,11 @@ using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Xml.Linq;
+using Answer = Cybevex.QAWizard.Answer;
+using DocumentTemplate = Cybevex.QAWizard.DocumentTemplate;
+using Placeholder = Cybevex.QAWizard.Design.Placeholder;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using GeneralFunctions = Cybevex.QAWizard.GeneralFunctions;
 
 namespace Cybevex.Generation
 {
@@ -70,7 +75,7 @@ namespace Cybevex.Generation
                 await ParseRootAsync();
 
                 var license = LicenseController.GetLicense(m_Wizard.WizardSession.BusinessUnitGuid);
-                if (license.Type == LicenseType.DemonstrationVersion)
+                if (license.Type == LicenseType.Demo)
                 {
                     // The demo wrapper replaces the document before both writing and validation,
                     // so the wrapped output is what gets checked against the schema.
@@ -140,7 +145,7 @@ namespace Cybevex.Generation
         protected override List<List<JsonContentNode>> ExtractContent(PlaceholderReference placeholder)
         {
             var result = new List<List<JsonContentNode>>();
-            if (placeholder.Type == PlaceholderType.JsonPlaceholder)
+            if (placeholder.Type == PlaceholderType.Json)
             {
                 // Only the last array item is cloned as the template for a repeat. An empty array,
                 // a null last item or a missing target yields a null node.

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using Aspose.Pdf;
+using Cybevex.Common.Extensions;
 
 namespace Cybevex.Generation
 {
@@ -114,7 +115,7 @@ namespace Cybevex.Generation
             {
                 m_PdfPrimary.Save(filePath);
 
-                fileNames.Add(new Model.GeneratedFile(fileDisplayName, filePath, documentGuid, false, downloadable: downloadable));
+                fileNames.Add(new Model.GeneratedFile(fileDisplayName, filePath, documentGuid, false, null, false, downloadable));
             }
             else
             {
@@ -131,7 +132,7 @@ namespace Cybevex.Generation
 
         private string GetExtension(Model.TemplateFormatType formatTypeId)
         {
-            if (formatTypeId == Model.TemplateFormatType.PDF)
+            if (formatTypeId == Model.TemplateFormatType.Pdf)
                 return ".pdf";
 
             // Any format other than PDF gives an empty extension. The file then gains ".pdf" only
@@ -147,7 +148,7 @@ namespace Cybevex.Generation
 
             try
             {
-                info.Author = m_Wizard.WizardSession.Variables.GetValue("User Full Name", m_Wizard.WizardSession.BusinessUnitGuid);
+                info.Author = m_Wizard.WizardSession.Variables.GetValue("User Full Name", m_Wizard.WizardSession.BusinessUnitGuid, null);
                 info.Title = m_Wizard.WizardModel.ProjectGroupName;
                 info.Add("Generator", "Powered by Talrarix");
                 info.CreationDate = DateTime.Now;
@@ -215,8 +216,8 @@ namespace Cybevex.Generation
 
         protected override void SetPlaceholderText(QAWizard.Design.Placeholder placeholder, object setText, bool convertBreaks = false, bool breakBefore = false, bool removePlaceholder = false, HintLocation hintLocations = null)
         {
-            // Only WebForm placeholders are filled; other placeholder types are silently ignored.
-            if (placeholder.PlaceholderType == Model.PlaceholderType.WebForm)
+            // Only PdfField placeholders are filled; other placeholder types are silently ignored.
+            if (placeholder.PlaceholderType == Model.PlaceholderType.PdfField)
             {
                 string stringValue;
                 try
@@ -342,7 +343,7 @@ namespace Cybevex.Generation
             signo.BindPdf(m_PdfPrimary);
             signo.RemoveUsageRights();
             m_PdfPrimary.Save(System.IO.Path.ChangeExtension(filePath, "pdf"));
-            fileNames.Add(new Model.GeneratedFile(fileDisplayName, System.IO.Path.ChangeExtension(filePath, "pdf"), documentGuid, hidden, downloadable: downloadable));
+            fileNames.Add(new Model.GeneratedFile(fileDisplayName, System.IO.Path.ChangeExtension(filePath, "pdf"), documentGuid, hidden, null, false, downloadable));
         }
 
         private void StampGeneratedDocument(string stamp)

@@ -19,6 +19,11 @@ using System.Threading.Tasks;
 using System.Xml.Linq;
 using Talrarix.XmlHandling;
 using Cybevex.Common.Extensions;
+using Answer = Cybevex.QAWizard.Answer;
+using DocumentTemplate = Cybevex.QAWizard.DocumentTemplate;
+using Placeholder = Cybevex.QAWizard.Design.Placeholder;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using GeneralFunctions = Cybevex.QAWizard.GeneralFunctions;
 
 namespace Cybevex.Generation
 {
@@ -150,7 +155,7 @@ namespace Cybevex.Generation
                     {
                         // Preview outputs are skipped. Any PDF kind counts as matching any other
                         // through FormatMatches, so one PDF is produced.
-                        if (doc.Format != OutputType.Preview && doc.DocumentGuid == documentGuid)
+                        if (doc.Format != OutputType.None && doc.DocumentGuid == documentGuid)
                         {
                             bool matchFound = false;
                             foreach (var outputFormat in DocumentFormatOutputs(documentGuid))
@@ -180,7 +185,7 @@ namespace Cybevex.Generation
 
         private string GetExtension(TemplateFormatType formatTypeId)
         {
-            if (formatTypeId == TemplateFormatType.Pptx)
+            if (formatTypeId == TemplateFormatType.PowerPointPptx)
                 return ".pptx";
             else
                 return "";
@@ -229,7 +234,7 @@ namespace Cybevex.Generation
 
         protected override void AddImage(Placeholder thisPlaceholder, byte[] imgBytes, double width, double height, bool breakBefore, bool clearTargetPlaceholder, string altText, bool removePlaceholder = false)
         {
-            if (thisPlaceholder.PlaceholderType == PlaceholderType.Text)
+            if (thisPlaceholder.PlaceholderType == PlaceholderType.Mustache)
             {
                 List<ITextFrame> frames = IsolatePortions(thisPlaceholder.Name);
                 if (frames.Count() == 0)
@@ -288,14 +293,14 @@ namespace Cybevex.Generation
 
         /// <summary>
         /// Text markers are blanked, and for a range the matching closing marker is blanked too. A
-        /// Loop slide only loses its name, so it stays in the deck but can no longer be found by
+        /// Slide placeholder only loses its name, so it stays in the deck but can no longer be found by
         /// GetSlide.
         /// </summary>
         protected override void RemovePlaceholder(PlaceholderReference placeholderName)
         {
             try
             {
-                if (placeholderName.Type == PlaceholderType.Text)
+                if (placeholderName.Type == PlaceholderType.Mustache)
                 {
                     ReplaceText(placeholderName.Name, "");
                     if (placeholderName.Name.StartsWith(MUSTACHE_RANGESTART))
@@ -303,7 +308,7 @@ namespace Cybevex.Generation
                         ReplaceText(placeholderName.Name.Replace(MUSTACHE_RANGESTART, MUSTACHE_RANGEEND), "");
                     }
                 }
-                else if(placeholderName.Type == PlaceholderType.Loop)
+                else if(placeholderName.Type == PlaceholderType.Slide)
                 {
                     ISlide slide = GetSlide(placeholderName.Name);
                     if (slide != null)
@@ -314,9 +319,9 @@ namespace Cybevex.Generation
         }
 
         /// <summary>
-        /// For Text placeholders this removes the content between the opening marker and the
+        /// For Mustache placeholders this removes the content between the opening marker and the
         /// matching closing marker, found by swapping MUSTACHE_RANGESTART for MUSTACHE_RANGEEND.
-        /// For Loop placeholders it removes the slide with that name. Failures are ignored.
+        /// For Slide placeholders it removes the slide with that name. Failures are ignored.
         /// </summary>
         protected override void RemovePlaceholderContents(PlaceholderReference placeholderName, bool removeContainingParagraph)
         {
@@ -331,7 +336,7 @@ namespace Cybevex.Generation
                 bool bulletJoint = false;
                 bool closeEndParagraph = false;
 
-                if (placeholderName.Type == PlaceholderType.Text)
+                if (placeholderName.Type == PlaceholderType.Mustache)
                 {
                     frames = IsolatePortions(placeholderName.Name);
                     if (frames.Count() == 0)
@@ -428,7 +433,7 @@ namespace Cybevex.Generation
                         }
                     }
                 }
-                else if (placeholderName.Type == PlaceholderType.Loop)
+                else if (placeholderName.Type == PlaceholderType.Slide)
                 {
                     var slide = GetSlide(placeholderName.Name);
                     if (slide != null)
@@ -440,7 +445,7 @@ namespace Cybevex.Generation
 
         protected override void RemovePlaceholderContents(Placeholder placeholder)
         {
-            if (placeholder.PlaceholderType == PlaceholderType.Text)
+            if (placeholder.PlaceholderType == PlaceholderType.Mustache)
             {
                 //Handle fragment type placeholders where the text is in {{a}} and {{/a}} formats
                 if (placeholder.Name.StartsWith(MUSTACHE_RANGESTART))
@@ -452,7 +457,7 @@ namespace Cybevex.Generation
                     ReplaceText(placeholder.Name, "");
                 }
             }
-            else if(placeholder.PlaceholderType == PlaceholderType.Loop)
+            else if(placeholder.PlaceholderType == PlaceholderType.Slide)
             {
                 RemovePlaceholderContents(placeholder.Reference, false);
             }
@@ -574,7 +579,7 @@ namespace Cybevex.Generation
         protected override void SetPlaceholderText(Placeholder placeholder, object setText,
             bool convertBreaks = false, bool breakBefore = false, bool removePlaceholder = false, HintLocation hintLocations = null)
         {
-            if (placeholder.PlaceholderType == PlaceholderType.Text)
+            if (placeholder.PlaceholderType == PlaceholderType.Mustache)
             {
                 string textValue;
                 try
@@ -893,7 +898,7 @@ namespace Cybevex.Generation
                         {
                             if(match.Value != repeatPlaceholder.Name && match.Value != paraclose)
                             {
-                                RemovePlaceholder(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Text });
+                                RemovePlaceholder(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Mustache });
                             }
                         }
                     }
@@ -907,7 +912,7 @@ namespace Cybevex.Generation
 
                             foreach (Match match in matches)
                             {
-                                RemovePlaceholder(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Text });
+                                RemovePlaceholder(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Mustache });
                             }
                         }
 
@@ -922,7 +927,7 @@ namespace Cybevex.Generation
                             {
                                 if (match.Value != repeatPlaceholder.Name && match.Value != paraclose)
                                 {
-                                    RemovePlaceholder(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Text });
+                                    RemovePlaceholder(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Mustache });
                                 }
                             }
                         }
@@ -940,7 +945,7 @@ namespace Cybevex.Generation
 
             string paraclose = placeholderName.Name.Replace(MUSTACHE_RANGESTART, MUSTACHE_RANGEEND);
 
-            if (placeholderName.Type == PlaceholderType.Text)
+            if (placeholderName.Type == PlaceholderType.Mustache)
             {
                 frames = IsolatePortions(placeholderName.Name);
                 if (frames.Count() == 0)
@@ -1020,7 +1025,7 @@ namespace Cybevex.Generation
                     }
                 }
             }
-            else if (placeholderName.Type == PlaceholderType.Loop)
+            else if (placeholderName.Type == PlaceholderType.Slide)
             {
                 var contents = new List<PresentationContentNode>();
                 var slide = GetSlide(placeholderName.Name);
@@ -1054,7 +1059,7 @@ namespace Cybevex.Generation
                             //remove end paragraph and matching begin paragraph references
                             if (match.Value != excludeName && !match.Value.StartsWith(MUSTACHE_RANGEEND))
                             {
-                                results.Add(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Text });
+                                results.Add(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Mustache });
                             }
                         }
                     }
@@ -1070,7 +1075,7 @@ namespace Cybevex.Generation
                             {
                                 if (match.Value != excludeName && !match.Value.StartsWith(MUSTACHE_RANGEEND))
                                 {
-                                    results.Add(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Text });
+                                    results.Add(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Mustache });
                                 }
                             }
                         }
@@ -1087,7 +1092,7 @@ namespace Cybevex.Generation
                                 //remove end paragraph and matching begin paragraph references
                                 if (match.Value != excludeName && !match.Value.StartsWith(MUSTACHE_RANGEEND))
                                 {
-                                    results.Add(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Text });
+                                    results.Add(new PlaceholderReference() { Name = match.Value, Type = PlaceholderType.Mustache });
                                 }
                             }
                         }
@@ -1106,7 +1111,7 @@ namespace Cybevex.Generation
                 List<PresentationContentNode> targetFrameNodeList = new List<PresentationContentNode>();
                 string searchName = targetPlaceholder.Name.Replace(MUSTACHE_RANGESTART, MUSTACHE_RANGEEND);
 
-                if (targetPlaceholder.Type == PlaceholderType.Text)
+                if (targetPlaceholder.Type == PlaceholderType.Mustache)
                 {
                     foreach (var frame in SlideUtil.GetAllTextFrames(m_PptPrimary, false))
                     {
@@ -1194,7 +1199,7 @@ namespace Cybevex.Generation
                     }
 
                 }
-                else if (targetPlaceholder.Type == PlaceholderType.Loop)
+                else if (targetPlaceholder.Type == PlaceholderType.Slide)
                 {
                     var location = GetSlide(targetPlaceholder.Name);
                     // The target slide loses its name, so later lookups find the inserted copy,
@@ -1378,18 +1383,18 @@ namespace Cybevex.Generation
                     m_PptPrimary.Save(Path.ChangeExtension(filePath, "odp"), SaveFormat.Odp);
                     fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "odp"), documentGuid, hidden, null, false, downloadable));
                     break;
-                case OutputType.Xps:
+                case OutputType.PresXps:
                     if (outputFormat.Lock)
                         m_PptPrimary.ProtectionManager.SetWriteProtection(Guid.NewGuid().ToString());
                     m_PptPrimary.Save(Path.ChangeExtension(filePath, "xps"), SaveFormat.Xps);
                     fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xps"), documentGuid, hidden, null, false, downloadable));
                     break;
-                case OutputType.PptxPdf:
-                case OutputType.PptxPdfa:
+                case OutputType.PresPdf:
+                case OutputType.PresPdfA:
                     PdfOptions opts = new PdfOptions();
                     if (outputFormat.Lock)
                         m_PptPrimary.ProtectionManager.SetWriteProtection(Guid.NewGuid().ToString());
-                    if (outputFormat.OutputType == OutputType.PptxPdfa)
+                    if (outputFormat.OutputType == OutputType.PresPdfA)
                     {
                         opts.Compliance = PdfCompliance.PdfA1b;
                     }
@@ -1407,9 +1412,9 @@ namespace Cybevex.Generation
         /// </summary>
         private bool FormatMatches(OutputType formatOne, OutputType formatTwo)
         {
-            if (formatOne == OutputType.PptxPdf || formatOne == OutputType.PptxPdfa)
+            if (formatOne == OutputType.PresPdf || formatOne == OutputType.PresPdfA)
             {
-                return (formatTwo == OutputType.PptxPdf || formatTwo == OutputType.PptxPdfa);
+                return (formatTwo == OutputType.PresPdf || formatTwo == OutputType.PresPdfA);
             }
             else
             {

@@ -30,32 +30,32 @@ namespace Cybevex.Generation
                 var binaryStream = await Controller.ProjectController.GetBinaryStreamAsync(projectGuid, documentGuid, version);
                 switch (binaryStream.FormatType)
                 {
-                    case Model.TemplateFormatType.WORD:
-                    case Model.TemplateFormatType.WORD_NAME:
-                    case Model.TemplateFormatType.WORD_VALUE:
+                    case Model.TemplateFormatType.WordBinary:
+                    case Model.TemplateFormatType.WordDocx:
+                    case Model.TemplateFormatType.WordDocm:
                         cachedValue = new Aspose.Words.Document(binaryStream.DocumentStream);
                         break;
-                    case Model.TemplateFormatType.PPT:
+                    case Model.TemplateFormatType.PowerPointPptx:
                         cachedValue = new Aspose.Slides.Presentation(binaryStream.DocumentStream);
                         break;
-                    case Model.TemplateFormatType.EXCEL2007:
-                    case Model.TemplateFormatType.EXCEL:
+                    case Model.TemplateFormatType.ExcelXlsx:
+                    case Model.TemplateFormatType.ExcelXlsm:
                         cachedValue = new Aspose.Cells.Workbook(binaryStream.DocumentStream);
                         break;
-                    case Model.TemplateFormatType.XML:
+                    case Model.TemplateFormatType.Xsd:
                         cachedValue = System.Xml.Schema.XmlSchema.Read(binaryStream.DocumentStream, null);
                         break;
-                    case Model.TemplateFormatType.PDF:
+                    case Model.TemplateFormatType.Pdf:
                         cachedValue = new Aspose.Pdf.Document(binaryStream.DocumentStream);
                         break;
-                    case Model.TemplateFormatType.TEXT:
-                    case Model.TemplateFormatType.TEXT_NAME:
-                    case Model.TemplateFormatType.TEXT_VALUE:
+                    case Model.TemplateFormatType.Txt:
+                    case Model.TemplateFormatType.Html:
+                    case Model.TemplateFormatType.Csv:
                         var textDoc = new TextDocument(binaryStream.DocumentStream);
                         textDoc.IsolatePlaceholders();
                         cachedValue = textDoc;
                         break;
-                    case Model.TemplateFormatType.JSON:
+                    case Model.TemplateFormatType.Json:
                         using (System.IO.StreamReader reader = new System.IO.StreamReader(binaryStream.DocumentStream))
                         using (Newtonsoft.Json.JsonTextReader jsonReader = new Newtonsoft.Json.JsonTextReader(reader))
                         {

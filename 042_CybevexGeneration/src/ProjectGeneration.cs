@@ -4,7 +4,6 @@ using Cybevex.Extension.Action;
 using Cybevex.ExtensionService;
 using Cybevex.Library;
 using Cybevex.Model;
-using Cybevex.Model.Extensions;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
 using Cybevex.QAWizard.Extensions;
@@ -18,6 +17,18 @@ using Answer = Cybevex.QAWizard.Answer;
 using ContentItem = Cybevex.Model.ContentItem;
 using ContentLibraryQuestion = Cybevex.QAWizard.ContentLibraryQuestion;
 using FragmentPage = Cybevex.QAWizard.FragmentPage;
+using AddressQuestion = Cybevex.QAWizard.AddressQuestion;
+using ILayoutNode = Cybevex.QAWizard.ILayoutNode;
+using Question = Cybevex.QAWizard.Question;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using GeneralFunctions = Cybevex.QAWizard.GeneralFunctions;
+using ActionDocument = Cybevex.Model.ActionDocument;
+using DatasourceQuestion = Cybevex.QAWizard.DatasourceQuestion;
+using DocumentTemplate = Cybevex.QAWizard.DocumentTemplate;
+using IContainer = Cybevex.QAWizard.IContainer;
+using IRepeatSource = Cybevex.QAWizard.IRepeatSource;
+using Page = Cybevex.QAWizard.Page;
+using StateTransition = Cybevex.QAWizard.StateTransition;
 
 namespace Cybevex.Generation
 {
@@ -64,7 +75,7 @@ namespace Cybevex.Generation
                 businessTypeId = businessUnit.IdentifyBusinessUnit;
             }
 			// The link is built once and handed to every repeat action through ActionProperties.
-			ProjectLink projectLink = new ProjectLink(GlobalOptionsController.GetProduceUrl(wizardResponses.WizardSession.BusinessUnitGuid, false, true), businessTypeId, m_Wizard.WizardSession.ProjectGroupGuid, m_Wizard.WizardModel.Name);
+			ProjectLink projectLink = new ProjectLink(GlobalOptionsController.GetProduceUrl(wizardResponses.WizardSession.BusinessUnitGuid, false, true), businessTypeId, m_Wizard.WizardSession.ProjectGroupGuid, m_Wizard.WizardModel.Name, null, null, null);
 
             // Metadata must be parsed before the fragments are generated, because Metadata is
             // assigned from m_MetaDatas just below and generation reads it.
@@ -136,8 +147,8 @@ namespace Cybevex.Generation
                                 }
 
                                 // A document is built only if it can be downloaded or, outside
-                                // Test runs, an action needs it. Anything else is never generated.
-                                if (isDownloadable || (m_GenType != GenerationType.Test && DeriveWhetherActionRequiresDocument(m_Wizard, tempDoc.DocumentTemplateModel.DocumentGuid, actionList)))
+                                // Preview runs, an action needs it. Anything else is never generated.
+                                if (isDownloadable || (m_GenType != GenerationType.Preview && DeriveWhetherActionRequiresDocument(m_Wizard, tempDoc.DocumentTemplateModel.DocumentGuid, actionList)))
                                 {
                                     saveFileNames.Add(tempDoc.DocumentTemplateModel.DocumentGuid, new List<GeneratedFile>());
                                 }
@@ -149,11 +160,11 @@ namespace Cybevex.Generation
                         // Per-row actions run only for Document projects. For other project types
                         // documentRepeatSourceJobs stays empty, and the row loop then runs no
                         // actions.
-                        if (m_Wizard.WizardModel.TypeId == ProjectType.Document)
+                        if (m_Wizard.WizardModel.TypeId == ProjectType.Content)
                         {
                             foreach (Action action in actionList)
                             {
-                                if (action.ActionModel.RunActionWhen != RunActionWhen.GenerationOnly
+                                if (action.ActionModel.RunActionWhen != RunActionWhen.Never
                                     && action.IsCurrentMergeSourceAction(m_Wizard))
                                 {
                                     var actionConnector = ExtensionService.ExtensionService.GetAction(action.ActionModel.Type.RoutingTypeId);
@@ -211,7 +222,7 @@ namespace Cybevex.Generation
                     // (DeriveWhetherDocumentRequired). For repeating documents this check is not
                     // made.
                     bool isDownloadable = DeriveWhetherDocumentDownloadable(doc.DocumentTemplateModel.DocumentGuid, fragmentList, m_Wizard.WizardSession);
-                    if (isDownloadable || DeriveWhetherDocumentRequired(doc.DocumentTemplateModel.DocumentGuid, fragmentList, m_Wizard) || (m_GenType != GenerationType.Test && DeriveWhetherActionRequiresDocument(m_Wizard, doc.DocumentTemplateModel.DocumentGuid, actionList)))
+                    if (isDownloadable || DeriveWhetherDocumentRequired(doc.DocumentTemplateModel.DocumentGuid, fragmentList, m_Wizard) || (m_GenType != GenerationType.Preview && DeriveWhetherActionRequiresDocument(m_Wizard, doc.DocumentTemplateModel.DocumentGuid, actionList)))
                     {
                         // A null Conditions object means the document is always produced.
                         if (doc.Conditions == null || doc.Conditions.CheckCondition(false))
@@ -323,7 +334,7 @@ namespace Cybevex.Generation
             // If generating a test, results or saving to Producer, don't worry about attachments, and the repeats on the way out
             // the attachments will result in duplicated attachments and the repeats will attach the repeats to the
             // outer fragments.
-            if (m_GenType != GenerationType.Test && !m_Wizard.WizardSession.MergeToSingleDoc && documentRepeatSourceJobs.Count > 0)
+            if (m_GenType != GenerationType.Preview && !m_Wizard.WizardSession.MergeToSingleDoc && documentRepeatSourceJobs.Count > 0)
             {
                 foreach (KeyValuePair<Guid, List<GeneratedFile>> createdDocument in createdDocuments)
                 {
@@ -390,7 +401,7 @@ namespace Cybevex.Generation
             // attachment is added.
             if (file == null)
             {
-                Message msg = new Message("Missing attachment (q" + parentQuestion.ID + ": " + parentQuestion.QuestionModel.Text + ")", MessageLevel.Information);
+                Message msg = new Message("Missing attachment (q" + parentQuestion.ID + ": " + parentQuestion.QuestionModel.Text + ")", MessageLevel.Info);
                 m_Wizard.WizardSession.AddMessage(msg);
             }
             else
@@ -435,12 +446,12 @@ namespace Cybevex.Generation
                     if (question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.ContentLibrary)
                     {
                         bool isDownloadable = DeriveWhetherDocumentDownloadable(question.QuestionGuid, fragmentList, m_Wizard.WizardSession);
-                        if (isDownloadable || (m_GenType != GenerationType.Test && DeriveWhetherActionRequiresDocument(m_Wizard, question.QuestionGuid, actionList)))
+                        if (isDownloadable || (m_GenType != GenerationType.Preview && DeriveWhetherActionRequiresDocument(m_Wizard, question.QuestionGuid, actionList)))
                         {
                             // File and Any restrictions take a chosen or uploaded file. Other
                             // restrictions are only handled when the question is driven by a
                             // repeat parent.
-                            if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)question.QuestionModel).ContentTypeRestriction == ContentType.File || ((Cybevex.QAWizard.Design.ContentLibraryQuestion)question.QuestionModel).ContentTypeRestriction == ContentType.Any)
+                            if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)question.QuestionModel).ContentTypeRestriction == ContentType.Attachment || ((Cybevex.QAWizard.Design.ContentLibraryQuestion)question.QuestionModel).ContentTypeRestriction == ContentType.None)
                             {
                                 if (question.IsActive)
                                 {
@@ -476,13 +487,13 @@ namespace Cybevex.Generation
                             {
                                 // Only File items become attachments. Images, text and other item
                                 // types are rendered elsewhere or ignored.
-                                if (ci.ContentTypeId != ContentType.File) continue;
+                                if (ci.ContentTypeId != ContentType.Attachment) continue;
 
                                 if (answer.IsActive)
                                 {
                                     // Get the downloadable status of this ContentItem answer.
                                     bool isDownloadableContent = DeriveWhetherDocumentDownloadable(ci.ContentItemGuid, fragmentList, m_Wizard.WizardSession);
-                                    if (isDownloadableContent || (m_GenType != GenerationType.Test && DeriveWhetherActionRequiresDocument(m_Wizard, ci.ContentItemGuid, actionList)))
+                                    if (isDownloadableContent || (m_GenType != GenerationType.Preview && DeriveWhetherActionRequiresDocument(m_Wizard, ci.ContentItemGuid, actionList)))
                                     {
                                         await CreateContentLibraryAttachmentAsync(ci, question, isDownloadableContent);
                                     }
@@ -506,14 +517,14 @@ namespace Cybevex.Generation
 
             switch (q.QuestionModel.DisplayType)
             {
-                case QuestionDisplayType.LibraryItem_SearchTextBox:
-                case QuestionDisplayType.LibraryItem_BrowseButton:
+                case QuestionDisplayType.Search:
+                case QuestionDisplayType.Popup:
                     if (q.ContentItemGuid != Guid.Empty)
                     {
                         validSearch = true;
                     }
                     break;
-                case QuestionDisplayType.LibraryItem_ThumbnailUploaded:
+                case QuestionDisplayType.Upload:
                     if (!string.IsNullOrEmpty(q.UploadedFileName) && q.HasContentData())
                     {
                         // An upload is keyed by the question guid through
@@ -522,7 +533,7 @@ namespace Cybevex.Generation
                             await AddAttachmentFileAsync(q.UploadedFileName, data, q.QuestionGuid, q, downloadable, true);
                     }
                     break;
-                case QuestionDisplayType.LibraryItem_SearchTextboxOrThumbUpload:
+                case QuestionDisplayType.UploadOrSearch:
                     if (q.ContentItemGuid != Guid.Empty)
                     {
                         validSearch = true;
@@ -609,9 +620,9 @@ namespace Cybevex.Generation
                 };
 
                 // Any is stored as File, so every library item gets a concrete type.
-                if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)q.QuestionModel).ContentTypeRestriction == ContentType.Any)
+                if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)q.QuestionModel).ContentTypeRestriction == ContentType.None)
                 {
-                    item.ContentTypeId = ContentType.File;
+                    item.ContentTypeId = ContentType.Attachment;
                 }
                 else // A specific Content Type restriction is used as the Content Type
                 {
@@ -636,11 +647,11 @@ namespace Cybevex.Generation
                             // a string.
                             LibraryService.UpdateData(item.ProviderName, item.ContentItemGuid.ToString(), (byte[])q.ContentData, Functions.SafeGetExtension(q.Value.ToString()), q.WizardFragment.WizardSession.UserGuid, string.Empty);
                             break;
-                        case ContentType.Text:
+                        case ContentType.UnformattedText:
                             LibraryService.UpdateText(item.ProviderName, item.ContentItemGuid.ToString(), q.ContentData.ToString(), q.WizardFragment.WizardSession.UserGuid, string.Empty);
                             break;
-                        case ContentType.Document:
-                        case ContentType.File:
+                        case ContentType.DocumentFragment:
+                        case ContentType.Attachment:
                             LibraryService.UpdateData(item.ProviderName, item.ContentItemGuid.ToString(), (byte[])q.ContentData, Functions.SafeGetExtension(q.UploadedFileName), q.WizardFragment.WizardSession.UserGuid, string.Empty);
                             break;
                     }
@@ -659,15 +670,15 @@ namespace Cybevex.Generation
         /// </summary>
         private IFileGeneration GetGenerationInstance(TemplateFormatType formatType)
         {
-            if (formatType == TemplateFormatType.Presentation)
+            if (formatType == TemplateFormatType.PowerPointPptx)
             {
                 return new PresentationGeneration();
             }
-            else if (formatType == TemplateFormatType.ExcelUnicode || formatType == TemplateFormatType.Xlsx)
+            else if (formatType == TemplateFormatType.ExcelXlsx || formatType == TemplateFormatType.ExcelXlsm)
             {
                 return new SpreadsheetGeneration();
             }
-            else if (formatType == TemplateFormatType.Xml)
+            else if (formatType == TemplateFormatType.Xsd)
             {
                 return new XmlGeneration();
             }
@@ -675,7 +686,7 @@ namespace Cybevex.Generation
             {
                 return new PdfGeneration();
             }
-            else if (formatType == TemplateFormatType.Text || formatType == TemplateFormatType.CSVUnicode || formatType == TemplateFormatType.CommaDelimited)
+            else if (formatType == TemplateFormatType.Txt || formatType == TemplateFormatType.Csv || formatType == TemplateFormatType.Html)
             {
                 return new TextGeneration();
             }
@@ -717,7 +728,7 @@ namespace Cybevex.Generation
                     {
                         switch ((ElementTypeEnum)metadata.ElementTypeId)
                         {
-                            case ElementTypeEnum.Boolean:
+                            case ElementTypeEnum.etypeBoolean:
                                 try
                                 {
                                     // A boolean fixed value is stored as 1 or 0, not as a bool.
@@ -729,7 +740,7 @@ namespace Cybevex.Generation
                                     metaValue = 0;
                                 }
                                 break;
-                            case ElementTypeEnum.Date:
+                            case ElementTypeEnum.etypeDate:
                                 if (Functions.IsDate(metadata.FixedValue))
                                 {
                                     // An unparsable date or number leaves the default empty string
@@ -737,19 +748,19 @@ namespace Cybevex.Generation
                                     metaValue = Convert.ToDateTime(metadata.FixedValue);
                                 }
                                 break;
-                            case ElementTypeEnum.Decimal:
+                            case ElementTypeEnum.etypeFloat:
                                 if (Functions.IsNumeric(metadata.FixedValue))
                                 {
                                     metaValue = Convert.ToDouble(metadata.FixedValue);
                                 }
                                 break;
-                            case ElementTypeEnum.Integer:
+                            case ElementTypeEnum.etypeNumber:
                                 if (Functions.IsNumeric(metadata.FixedValue))
                                 {
                                     metaValue = Convert.ToInt64(metadata.FixedValue);
                                 }
                                 break;
-                            case ElementTypeEnum.String:
+                            case ElementTypeEnum.etypeString:
                                 isLiteral = true;
                                 metaValue = Convert.ToString(metadata.FixedValue);
                                 break;
@@ -771,19 +782,19 @@ namespace Cybevex.Generation
                             {
                                 switch ((ElementTypeEnum)metadata.ElementTypeId)
                                 {
-                                    case ElementTypeEnum.Boolean:
+                                    case ElementTypeEnum.etypeBoolean:
                                         metaValue = Convert.ToBoolean(GetAnswerValue(metadata.AnswerGuid, "bool"));
                                         break;
-                                    case ElementTypeEnum.Date:
+                                    case ElementTypeEnum.etypeDate:
                                         metaValue = Convert.ToDateTime(GetAnswerValue(metadata.AnswerGuid, "date"));
                                         break;
-                                    case ElementTypeEnum.Decimal:
+                                    case ElementTypeEnum.etypeFloat:
                                         metaValue = Convert.ToDouble(GetAnswerValue(metadata.AnswerGuid, "string"));
                                         break;
-                                    case ElementTypeEnum.Integer:
+                                    case ElementTypeEnum.etypeNumber:
                                         metaValue = Convert.ToInt64(GetAnswerValue(metadata.AnswerGuid, "string"));
                                         break;
-                                    case ElementTypeEnum.String:
+                                    case ElementTypeEnum.etypeString:
                                         metaValue = Convert.ToString(GetAnswerValue(metadata.AnswerGuid, "string"));
                                         break;
                                 }
@@ -908,7 +919,7 @@ namespace Cybevex.Generation
             {
                 // Under 2014 compatibility an inactive fragment is skipped entirely, children
                 // included. Otherwise it is still generated.
-                if (!fragmentNode.IsActive && fragmentNode.WizardFragment.IsCompatible(CompatibilityLevel._2014))
+                if (!fragmentNode.IsActive && fragmentNode.WizardFragment.IsCompatible(CompatibilityLevel.Version2014))
                 {
                     // We are no doing layout activity and fragment activity is not
                     // required for this document so just bail.
@@ -922,7 +933,7 @@ namespace Cybevex.Generation
             }
             else if (node is FragmentPage page)
             {
-                if (!page.IsActive && page.WizardFragment.IsCompatible(CompatibilityLevel._2014))
+                if (!page.IsActive && page.WizardFragment.IsCompatible(CompatibilityLevel.Version2014))
                 {
                     // We are no doing layout activity and fragment activity is not
                     // required for this document so just bail.
@@ -963,7 +974,7 @@ namespace Cybevex.Generation
                 if (doc.HasPlaceholders)
                 {
                     formatOutputs.Add(doc.DocumentGuid, new GroupOutputCollection());
-                    formatOutputs[doc.DocumentGuid].Add(new GroupOutput() { OutputType = OutputType.Document });
+                    formatOutputs[doc.DocumentGuid].Add(new GroupOutput() { OutputType = OutputType.None });
                 }
                 else if (doc.IsAttachment)
                 {
@@ -1056,8 +1067,8 @@ namespace Cybevex.Generation
                         }
                         break;
 
-                    case QuestionType.QuestionTypeEnum.LibraryItem:
-                    case QuestionType.QuestionTypeEnum.FileAttachment:
+                    case QuestionType.QuestionTypeEnum.UserPrompt:
+                    case QuestionType.QuestionTypeEnum.RichText:
                         // Only the first answer of library or file questions is read.
                         contentItemGuid = questionBase.Answers[0].Output<string>();
                         ContentItem ci = GetContentItem(contentItemGuid, m_Wizard.WizardSession);
@@ -1067,9 +1078,9 @@ namespace Cybevex.Generation
                         }
                         break;
 
-                    case QuestionType.QuestionTypeEnum.Grid:
+                    case QuestionType.QuestionTypeEnum.Datasource:
 
-                        if (questionBase.QuestionModel.SelectionType == SelectionType.SingleSelection)
+                        if (questionBase.QuestionModel.SelectionType == SelectionType.Single)
                         {
                             // Single Selection Grids just need the selected row in the source field
                             if (!string.IsNullOrEmpty(((Cybevex.QAWizard.Design.ContentLibraryQuestion)contentQuestion.QuestionModel).RepeatParentField))
@@ -1169,7 +1180,7 @@ namespace Cybevex.Generation
             if (actions != null)
             {
                 //Dealing with subfragment who's parent document is expected to drive the attachment
-                if (wiz.WizardModel.TypeId == ProjectType.SubFragment)
+                if (wiz.WizardModel.TypeId == ProjectType.FragmentPortion)
                 {
                     // This assumes the first child's LayoutParent is the sub-fragment node. A
                     // document that is not a placeholder falls through to the action check.
@@ -1189,7 +1200,7 @@ namespace Cybevex.Generation
                         }
                     }
                 }
-                else if (wiz.WizardModel.TypeId == ProjectType.Fragment)
+                else if (wiz.WizardModel.TypeId == ProjectType.FragmentPage)
                 {
                     foreach (var doc in ((Cybevex.QAWizard.Design.FragmentPage)((FragmentPage)wiz.Children[0].LayoutParent).PageModel).Documents)
                     {
@@ -1212,7 +1223,7 @@ namespace Cybevex.Generation
                 foreach (Action action in actions)
                 {
                     // Actions at this stage never require documents.
-                    if (action.ActionModel.SubmissionStage == SubmissionStage.AfterProjectCompletionAndCanComplete)
+                    if (action.ActionModel.SubmissionStage == SubmissionStage.Submit)
                     {
                         //Until client side workflow status changes are executed, they will appear for before completion
                         continue;
@@ -1287,7 +1298,7 @@ namespace Cybevex.Generation
         /// </summary>
         private static bool DeriveWhetherDocumentRequiredRecursive(WizardFragment wiz, Guid documentGuid, string downloadableDocuments, string fragmentList)
         {
-            if (wiz.WizardModel.TypeId == ProjectType.SubFragment)
+            if (wiz.WizardModel.TypeId == ProjectType.FragmentPortion)
             {
                 foreach (var doc in ((SubFragmentNode)wiz.Children[0].LayoutParent).SubFragmentNodeModel.Documents)
                 {
@@ -1312,7 +1323,7 @@ namespace Cybevex.Generation
                     }
                 }
             }
-            else if (wiz.WizardModel.TypeId == ProjectType.Fragment)
+            else if (wiz.WizardModel.TypeId == ProjectType.FragmentPage)
             {
                 foreach (var doc in ((Cybevex.QAWizard.Design.FragmentPage)((FragmentPage)wiz.Children[0].LayoutParent).PageModel).Documents)
                 {

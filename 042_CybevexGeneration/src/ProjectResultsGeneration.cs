@@ -6,6 +6,7 @@ using System;
 using System.Data;
 using System.IO;
 using System.Threading.Tasks;
+using SchemaType = Cybevex.Controller.SchemaType;
 
 namespace Cybevex.Generation
 {
@@ -45,7 +46,7 @@ namespace Cybevex.Generation
                 movedWorkflow,
                 workflowState,
                 wizardResponses.WizardSession.WizardToString(),
-                SchemaType.JoinedTables);
+                SchemaType.Denormalized);
 
             var json = await ProjectResults.GetJsonResult(wizardResponses.ProjectGuid, wizardResponses.WizardModel.Name, dt);
             File.WriteAllText(filename, json.ToString());

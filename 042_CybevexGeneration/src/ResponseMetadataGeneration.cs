@@ -74,12 +74,9 @@ namespace Cybevex.Generation
                     }
                 }
                 else if (iLayoutnode is Question question &&
-                    (question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.SingleSelect ||
-                    question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.MultipleSelect ||
-                    question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Tree ||
-                    question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Listbox ||
-                    question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Cascade ||
-                    question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Map))
+                    (question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.GroupLogic ||
+                    question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Datasource ||
+                    question.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Geolocation))
                 {
                     foreach (var answer in question.Answers)
                     {
@@ -120,7 +117,7 @@ namespace Cybevex.Generation
             {
                 // ChaseOutput sets foundFragment to the fragment that holds the routed question.
                 // Outputs without a routing option, or whose question is not found, are skipped.
-                routingOption = fragment.ChaseOutput(output.OutputGuid, ref foundFragment);
+                routingOption = fragment.ChaseOutput(output.OutputGuid, out foundFragment);
                 if (routingOption != null)
                 {
                     foreach (var field in output.ResponseMetadataFields)

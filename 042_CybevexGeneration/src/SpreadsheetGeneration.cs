@@ -14,6 +14,11 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Linq;
+using Answer = Cybevex.QAWizard.Answer;
+using DocumentTemplate = Cybevex.QAWizard.DocumentTemplate;
+using Placeholder = Cybevex.QAWizard.Design.Placeholder;
+using GeneralFunctions = Cybevex.QAWizard.GeneralFunctions;
+using ActionDocument = Cybevex.Model.ActionDocument;
 
 namespace Cybevex.Generation
 {
@@ -107,10 +112,10 @@ namespace Cybevex.Generation
         private List<GeneratedFile> SaveDocument(WizardFragment fragment, string filePath, bool mergeDocuments, 
             string displayName, Guid documentGuid, bool downloadable)
         {
-            // Demo and Lite licences stamp every sheet before any output is written, including
+            // Demo and trial licences stamp every sheet before any output is written, including
             // merge intermediates.
             var license = Controller.LicenseController.GetLicense(fragment.WizardSession.BusinessUnitGuid);
-            if (license.Type == LicenseType.Demo || license.Type == LicenseType.Lite)
+            if (license.Type == LicenseType.Demo || license.Type == LicenseType.AdvTrial15Day)
                 AddDemoWatermark(license.Type);
 
             List<GeneratedFile> fileNames = new List<GeneratedFile>();
@@ -144,13 +149,13 @@ namespace Cybevex.Generation
                 // The macro-enabled format is used whenever the workbook has macros, so the macros
                 // are kept.
                 m_XlsPrimary.Save(filePath, m_XlsPrimary.HasMacro ? SaveFormat.Xlsm : SaveFormat.Xlsx);
-                fileNames.Add(new GeneratedFile(fileDisplayName, filePath, documentGuid, true, downloadable: downloadable));
+                fileNames.Add(new GeneratedFile(fileDisplayName, filePath, documentGuid, true, null, false, downloadable));
                 return fileNames;
             }
             else if (mergeDocuments)
             {
                 m_XlsPrimary.Save(filePath, m_XlsPrimary.HasMacro ? SaveFormat.Xlsm : SaveFormat.Xlsx);
-                fileNames.Add(new GeneratedFile(fileDisplayName, filePath, documentGuid, false, downloadable: downloadable));
+                fileNames.Add(new GeneratedFile(fileDisplayName, filePath, documentGuid, false, null, false, downloadable));
             }
             else
             {
@@ -194,15 +199,15 @@ namespace Cybevex.Generation
         }
 
         /// <summary>
-        /// Any format other than Xlsx or Xlsm gives no extension.
+        /// Any format other than ExcelXlsx or ExcelXlsm gives no extension.
         /// </summary>
         private string GetExtension(TemplateFormatType formatTypeId)
         {
             switch (formatTypeId)
             {
-                case TemplateFormatType.Xlsx:
+                case TemplateFormatType.ExcelXlsx:
                     return ".xlsx";
-                case TemplateFormatType.Xlsm:
+                case TemplateFormatType.ExcelXlsm:
                     return ".xlsm";
                 default:
                     return "";
@@ -247,8 +252,8 @@ namespace Cybevex.Generation
 
                 // Author and company come from session variables, and the title from the project
                 // group name.
-                docInfo.Author = m_Wizard.WizardSession.Variables.GetValue("User Full Name", m_Wizard.WizardSession.BusinessUnitGuid);
-                docInfo.Company = m_Wizard.WizardSession.Variables.GetValue("User Organisation", m_Wizard.WizardSession.BusinessUnitGuid);
+                docInfo.Author = m_Wizard.WizardSession.Variables.GetValue("User Full Name", m_Wizard.WizardSession.BusinessUnitGuid, null);
+                docInfo.Company = m_Wizard.WizardSession.Variables.GetValue("User Organisation", m_Wizard.WizardSession.BusinessUnitGuid, null);
                 docInfo.Title = m_Wizard.WizardModel.ProjectGroupName;
                 m_XlsPrimary.CustomDocumentProperties.Add("Generator", "Powered by Talrarix");
             }
@@ -261,7 +266,7 @@ namespace Cybevex.Generation
         {
             // The picture is anchored at the range's top-left cell and sized in points. Other
             // placeholder types are ignored.
-            if (thisPlaceholder.PlaceholderType == PlaceholderType.Range)
+            if (thisPlaceholder.PlaceholderType == PlaceholderType.NamedRange)
             {
                 Range targetRange = m_XlsPrimary.Worksheets.GetRangeByName(thisPlaceholder.Name);
                 if (targetRange != null)
@@ -298,7 +303,7 @@ namespace Cybevex.Generation
 
         protected override void RemoveParagraph(PlaceholderReference placeholderName)
         {
-            if (placeholderName.Type == PlaceholderType.Range)
+            if (placeholderName.Type == PlaceholderType.NamedRange)
             {
                 Range targetRange = m_XlsPrimary.Worksheets.GetRangeByName(placeholderName.Name);
                 if (targetRange != null)
@@ -323,7 +328,7 @@ namespace Cybevex.Generation
         {
             try
             {
-                if (placeholderName.Type == PlaceholderType.Range)
+                if (placeholderName.Type == PlaceholderType.NamedRange)
                 {
                     Range targetRange = m_XlsPrimary.Worksheets.GetRangeByName(placeholderName.Name);
                     if (targetRange != null)
@@ -349,7 +354,7 @@ namespace Cybevex.Generation
         {
             try
             {
-                if (placeholderName.Type == PlaceholderType.Range)
+                if (placeholderName.Type == PlaceholderType.NamedRange)
                 {
                     if (removeContainingParagraph)
                     {
@@ -394,7 +399,7 @@ namespace Cybevex.Generation
 
         protected override void SetHTML(Placeholder targetPlaceholder, string html, bool removePlaceholder = false)
         {
-            if (targetPlaceholder.PlaceholderType == PlaceholderType.Range)
+            if (targetPlaceholder.PlaceholderType == PlaceholderType.NamedRange)
             {
                 Range targetRange = m_XlsPrimary.Worksheets.GetRangeByName(targetPlaceholder.Name);
                 // Only the top-left cell of the range receives the HTML.
@@ -405,7 +410,7 @@ namespace Cybevex.Generation
 
         protected override void SetPlaceholderText(Placeholder placeholder, object setText, bool convertBreaks = false, bool breakBefore = false, bool removePlaceholder = false, HintLocation hintLocations = null)
         {
-            if (placeholder.PlaceholderType == PlaceholderType.Range)
+            if (placeholder.PlaceholderType == PlaceholderType.NamedRange)
             {
                 string replaceText;
                 try
@@ -471,7 +476,7 @@ namespace Cybevex.Generation
         protected override List<List<SpreadsheetContentNode>> ExtractContent(PlaceholderReference placeholderName)
         {
             var result = new List<List<SpreadsheetContentNode>>();
-            if (placeholderName.Type == PlaceholderType.Range)
+            if (placeholderName.Type == PlaceholderType.NamedRange)
             {
                 Range targetRange = m_XlsPrimary.Worksheets.GetRangeByName(placeholderName.Name);
                 if (targetRange == null)
@@ -544,7 +549,7 @@ namespace Cybevex.Generation
                                 result.Add(new PlaceholderReference()
                                 {
                                     Name = rng.Name,
-                                    Type = PlaceholderType.Range
+                                    Type = PlaceholderType.NamedRange
                                 });
                             }
 
@@ -562,7 +567,7 @@ namespace Cybevex.Generation
         {
             try
             {
-                if (targetPlaceholder.Type == PlaceholderType.Range)
+                if (targetPlaceholder.Type == PlaceholderType.NamedRange)
                 {
                     var sourceContent = sourceContentList[0][0];
 
@@ -675,44 +680,44 @@ namespace Cybevex.Generation
         {
             switch (outputFormat.OutputType)
             {
-                case OutputType.XlsxOutput:
+                case OutputType.Xlsx:
                     if (m_XlsPrimary.HasMacro)
                     {
                         m_XlsPrimary.Save(Path.ChangeExtension(filePath, "xlsm"), SaveFormat.Xlsm);
-                        fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xlsm"), documentGuid, hidden, downloadable: downloadable));
+                        fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xlsm"), documentGuid, hidden, null, false, downloadable));
                     }
                     else
                     {
                         m_XlsPrimary.Save(Path.ChangeExtension(filePath, "xlsx"), SaveFormat.Xlsx);
-                        fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xlsx"), documentGuid, hidden, downloadable: downloadable));
+                        fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xlsx"), documentGuid, hidden, null, false, downloadable));
                     }
 
                     break;
-                case OutputType.XlsOutput:
+                case OutputType.Xls:
                     m_XlsPrimary.Save(Path.ChangeExtension(filePath, "xls"), SaveFormat.Excel97To2003);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xls"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xls"), documentGuid, hidden, null, false, downloadable));
 
                     break;
-                case OutputType.XPSOutput:
+                case OutputType.SpreadXps:
                     m_XlsPrimary.Save(Path.ChangeExtension(filePath, "xps"), SaveFormat.Xps);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xps"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "xps"), documentGuid, hidden, null, false, downloadable));
 
                     break;
-                case OutputType.OdsOutput:
+                case OutputType.Ods:
                     m_XlsPrimary.Save(Path.ChangeExtension(filePath, "ods"), SaveFormat.Ods);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "ods"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "ods"), documentGuid, hidden, null, false, downloadable));
 
                     break;
-                case OutputType.PDFOutput:
+                case OutputType.SpreadPdf:
                 // Both PDF types share this path. Only PDF/A-1b sets a compliance level.
-                case OutputType.PDFA1bOutput:
+                case OutputType.SpreadPdfA:
                     PdfSaveOptions pdfSaveOptions = new PdfSaveOptions();
 
-                    if (outputFormat.OutputType == OutputType.PDFA1bOutput)
+                    if (outputFormat.OutputType == OutputType.SpreadPdfA)
                         pdfSaveOptions.Compliance = PdfCompliance.PdfA1b;
 
                     m_XlsPrimary.Save(Path.ChangeExtension(filePath, "pdf"), pdfSaveOptions);
-                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "pdf"), documentGuid, hidden, downloadable: downloadable));
+                    fileNames.Add(new GeneratedFile(fileDisplayName, Path.ChangeExtension(filePath, "pdf"), documentGuid, hidden, null, false, downloadable));
 
                     break;
             }

@@ -4,8 +4,6 @@ using Aspose.Words.Replacing;
 using Cybevex.Common;
 using Cybevex.Controller;
 using Cybevex.ExtensionService;
-using Cybevex.ExtensionService.Action;
-using Cybevex.ExtensionService.Data;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
@@ -18,6 +16,11 @@ using System.Net;
 using System.Text;
 using System.Threading.Tasks;
 using Aspose.Words.Tables;
+using Answer = Cybevex.QAWizard.Answer;
+using DocumentTemplate = Cybevex.QAWizard.DocumentTemplate;
+using Placeholder = Cybevex.QAWizard.Design.Placeholder;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using GeneralFunctions = Cybevex.QAWizard.GeneralFunctions;
 
 namespace Cybevex.Generation
 {
@@ -339,9 +342,9 @@ namespace Cybevex.Generation
         private List<GeneratedFile> SaveDocument(WizardFragment fragment, string filePath, bool mergeDocuments, string displayName, Guid documentGuid, bool downloadable)
         {
             var license = LicenseController.GetLicense(fragment.WizardSession.BusinessUnitGuid);
-            // Personal licences always get the stamp. Evaluation licences get it only for non-CSV
+            // Trial licences always get the stamp. Demo licences get it only for non-CSV
             // output. The stamp is followed by a blank line and then the document.
-            if (license.Type == LicenseType.Personal || (license.Type == LicenseType.Evaluation && m_TemplateFormatType != TemplateFormatType.Csv))
+            if (license.Type == LicenseType.AdvTrial15Day || (license.Type == LicenseType.Demo && m_TemplateFormatType != TemplateFormatType.Csv))
             {
                 TextDocument firstPage = new TextDocument(GeneratedDocumentStamp(license.Type, "\r\n") + "\r\n");
                 firstPage.AppendDocument(m_DocPrimary);
@@ -371,8 +374,8 @@ namespace Cybevex.Generation
 
         protected override List<List<CharSpan>> ExtractContent(PlaceholderReference placeholderName)
         {
-            // Only Open references carry content. Any other type yields an empty list.
-            if (placeholderName.Type != PlaceholderType.Open)
+            // Only Mustache references carry content. Any other type yields an empty list.
+            if (placeholderName.Type != PlaceholderType.Mustache)
             {
                 return new List<List<CharSpan>>();
             }
@@ -402,7 +405,7 @@ namespace Cybevex.Generation
         {
             switch (formatTypeId)
             {
-                case TemplateFormatType.Text:
+                case TemplateFormatType.Txt:
                     return ".txt";
                 case TemplateFormatType.Html:
                     return ".html";
@@ -433,7 +436,7 @@ namespace Cybevex.Generation
                             // its start name.
                             if (!test.StartsWith(MUSTACHE_RANGEEND, StringComparison.Ordinal))
                             {
-                                placeholders.Add(new PlaceholderReference() { Name = test, Type = PlaceholderType.Open });
+                                placeholders.Add(new PlaceholderReference() { Name = test, Type = PlaceholderType.Mustache });
                             }
                         }
                     }

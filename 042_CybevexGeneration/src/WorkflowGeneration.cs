@@ -13,6 +13,10 @@ using System.Linq;
 using System.Net;
 using System.Threading.Tasks;
 using System.Xml.Linq;
+using StateTransition = Cybevex.QAWizard.StateTransition;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using GeneralFunctions = Cybevex.Common.Web.GeneralFunctions;
+using Escalation = Cybevex.QAWizard.Escalation;
 
 namespace Cybevex.Generation
 {
@@ -118,7 +122,7 @@ namespace Cybevex.Generation
         {
             DateTime? dueDate = null;
 
-            if (stateModel.DueType != WorkflowStateDueType.Unspecified)
+            if (stateModel.DueType != WorkflowStateDueType.None)
             {
                 if (stateModel.DueDateQuestionReference != Guid.Empty)
                 {
@@ -215,7 +219,7 @@ namespace Cybevex.Generation
                 PreviousTaskListStateId = Guid.Empty,
                 StateGuid = wizardResponses.Workflow.CurrentState.Id,
                 StateName = GetStateNameFormatted(wizardResponses, GetTranslationDefault(wizardResponses, wizardResponses.Workflow.CurrentState.WorkflowStateModel.Id, Guid.Empty, "Name", wizardResponses.Workflow.CurrentState.WorkflowStateModel.Name)),
-                AnswerFileXml = wizardResponses.WizardToString(AnswerFileFormat.WithoutResponseXml),
+                AnswerFileXml = wizardResponses.WizardToString(AnswerFileFormat.Minimal),
                 IsComplete = true,
                 DateDueUtc = CalculateStateDueDate(wizardResponses, wizardResponses.Workflow.CurrentState.WorkflowStateModel),
                 RunID = wizardResponses.Variables.RunId
@@ -323,7 +327,7 @@ namespace Cybevex.Generation
                                         }
                                         break;
 
-                                    case EscalationInitialisationType.Minutes:
+                                    case EscalationInitialisationType.Mins:
                                         timing = DateTime.UtcNow.AddMinutes(escal.EscalationModel.ExpireAfter);
                                         break;
 
@@ -363,7 +367,7 @@ namespace Cybevex.Generation
                                         // Older compatibility levels keep the answer date
                                         // unconverted. It is turned to UTC below only for the
                                         // comparison, while the stored end stays local.
-                                        if (wizardResponses.IsCompatible(CompatibilityLevel.Web2014))
+                                        if (wizardResponses.IsCompatible(CompatibilityLevel.Version2014))
                                         {
                                             recur.RepeatUntilUtc = Convert.ToDateTime(value).ToUniversalTime();
                                         }
@@ -474,7 +478,7 @@ namespace Cybevex.Generation
                 portalId,
                 wizardResponses.ProjectGroupGuid,
                 GetTranslationDefault(wizardResponses, wizardResponses.WizardModel.ProjectGuid, Guid.Empty, "Name", wizardResponses.WizardModel.Name),
-                newTaskState.TaskListStateId, nextStateName);
+                newTaskState.TaskListStateId, nextStateName, null);
         }
 
         /// <summary>
@@ -514,7 +518,7 @@ namespace Cybevex.Generation
                     if ((!act.ActionModel.HasCustomDocuments || act.ActionModel.CustomDocuments.Count > 0) &&
                         (act.ActionModel.IsRepeated || act.Conditions.CheckCondition(true)))
                     {
-                        if (act.ActionModel.SubmissionStage != SubmissionStage.PreProcessing)
+                        if (act.ActionModel.SubmissionStage != SubmissionStage.Submit)
                         {
                             createDocuments = true;
                         }
@@ -523,7 +527,7 @@ namespace Cybevex.Generation
 
                 act.SetupRepeatedAction();
             }
-            await ActionRunner.ExecuteStageAsync(trans.Actions, SubmissionStage.PreProcessing, jobGuid, wizardResponses, trans, null);
+            await ActionRunner.ExecuteStageAsync(trans.Actions, SubmissionStage.Submit, jobGuid, wizardResponses, trans, null);
 
             if (isFirstTransition)
             {
@@ -539,7 +543,7 @@ namespace Cybevex.Generation
             // configured recipient.
             if (userGuid == Guid.Empty && groupGuid == Guid.Empty)
             {
-                if (trans.StateTransitionModel.SendToType == StateTransitionSendToType.Workflow)
+                if (trans.StateTransitionModel.SendToType == StateTransitionSendToType.Specified)
                 {
                     var taskListService2 = new TaskListService();
                     switch (trans.StateTransitionModel.SendTo)
@@ -551,7 +555,7 @@ namespace Cybevex.Generation
                             assignedType = TaskListStateAssignedType.User;
                             break;
 
-                        case StateTransitionSendTo.CurrentUser:
+                        case StateTransitionSendTo.Previous:
                             var currentTask = taskListService.GetTaskListStateNoXml(wizardResponses.Workflow.TaskListStateGuid);
                             // The current task's predecessor holds whoever submitted it. This path
                             // throws when the current task has no predecessor.
@@ -560,23 +564,23 @@ namespace Cybevex.Generation
                             assignedType = (TaskListStateAssignedType)previousTask.AssignedType;
                             break;
 
-                        case StateTransitionSendTo.SpecificUser:
+                        case StateTransitionSendTo.User:
                             assignedGuid = trans.StateTransitionModel.SendToUser;
                             assignedType = TaskListStateAssignedType.User;
                             break;
 
-                        case StateTransitionSendTo.SpecificGroup:
+                        case StateTransitionSendTo.Group:
                             assignedGuid = trans.StateTransitionModel.SendToGroup;
                             assignedType = TaskListStateAssignedType.Group;
                             break;
 
-                        case StateTransitionSendTo.ProjectUser:
+                        case StateTransitionSendTo.CurrentUser:
                             assignedGuid = wizardResponses.UserGuid;
                             assignedType = TaskListStateAssignedType.User;
                             break;
                     }
                 }
-                else if (trans.StateTransitionModel.SendToType == StateTransitionSendToType.Email &&
+                else if (trans.StateTransitionModel.SendToType == StateTransitionSendToType.QuestionReference &&
                     trans.StateTransitionModel.SendTo == StateTransitionSendTo.Temporary)
                 {
                     isTemporaryUser = true;
@@ -676,7 +680,7 @@ namespace Cybevex.Generation
 
             // Before-completion actions run after documents exist but before the next task is
             // written.
-            await ActionRunner.ExecuteStageAsync(trans.Actions, SubmissionStage.BeforeCompletion, jobGuid, wizardResponses, trans, null);
+            await ActionRunner.ExecuteStageAsync(trans.Actions, SubmissionStage.DocumentGeneration, jobGuid, wizardResponses, trans, null);
 
             // An existing task for this state that follows the current one means this transition
             // was already recorded. That task is not duplicated, and newTaskState keeps the
@@ -759,7 +763,7 @@ namespace Cybevex.Generation
                 }
             }
 
-            await ActionRunner.ExecuteStageAsync(trans.Actions, SubmissionStage.AfterCompletion, jobGuid, wizardResponses, trans, newTaskLink);
+            await ActionRunner.ExecuteStageAsync(trans.Actions, SubmissionStage.WorkflowAssignment, jobGuid, wizardResponses, trans, newTaskLink);
 
             if (trans.StateTransitionModel.SendEmail)
             {
@@ -771,7 +775,7 @@ namespace Cybevex.Generation
             CreateEscalations(wizardResponses, newTaskState, state, tenantkey, assigneeFullName);
             WorkflowEscalationService.ClearWorkflowRecurrences(wizardResponses.Workflow.TaskListStateGuid, true);
 
-            await ActionRunner.ExecuteStageAsync(trans.Actions, SubmissionStage.PostProcessing, jobGuid, wizardResponses, trans, newTaskLink);
+            await ActionRunner.ExecuteStageAsync(trans.Actions, SubmissionStage.Finish, jobGuid, wizardResponses, trans, newTaskLink);
         }
 
         /// <summary>
@@ -806,7 +810,7 @@ namespace Cybevex.Generation
                 var task = service.All().Where(als => als.TaskListStateId == taskListStateGuid && als.PreviousTaskListStateId == Guid.Empty).Any();
                 if (task)
                 {
-                    answerFileFormat = AnswerFileFormat.WithoutResponseXml;
+                    answerFileFormat = AnswerFileFormat.Minimal;
                 }
             }
 
@@ -828,12 +832,12 @@ namespace Cybevex.Generation
             string accessCode = string.Empty;
 
             if (wizard.WizardModel.TemporaryUserSaveSettings.AccessCodeGeneration
-                            == Model.AccessCodeGeneration.RandomString)
+                            == Model.AccessCodeGeneration.Auto)
             {
                 accessCode = UserController.InsertIntoAccessCode(userGuid, accessCode);
             }
             else if (wizard.WizardModel.TemporaryUserSaveSettings.AccessCodeGeneration
-                            == Model.AccessCodeGeneration.QuestionAnswer)
+                            == Model.AccessCodeGeneration.QuestionReference)
             {
                 var questionGen = wizard.FindQuestion(wizard.WizardModel.TemporaryUserSaveSettings.AccessCodeGenerationQuestion, null);
                 if (wizard.WizardModel.TemporaryUserSaveSettings.AccessCodeGenerationAnswer != Guid.Empty)
@@ -1066,7 +1070,7 @@ namespace Cybevex.Generation
             {
                 // Reached when there is no address to use, for example a group with no members.
                 // The result is an informational message rather than an error.
-                wizard.AddMessage(new Message("No workflow notification email sent: No email defined against user/group profile", MessageLevel.Message, "Workflow Error"));
+                wizard.AddMessage(new Message("No workflow notification email sent: No email defined against user/group profile", MessageLevel.Info, "Workflow Error"));
             }
         }
     }

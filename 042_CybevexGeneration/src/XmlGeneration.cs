@@ -4,7 +4,6 @@ using Cybevex.Controller;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
-using Cybevex.QAWizard.Helpers;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -18,6 +17,11 @@ using System.Web;
 using System.Xml;
 using System.Xml.Linq;
 using System.Xml.Schema;
+using Answer = Cybevex.QAWizard.Answer;
+using DocumentTemplate = Cybevex.QAWizard.DocumentTemplate;
+using Design = Cybevex.QAWizard.Design;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using GeneralFunctions = Cybevex.QAWizard.GeneralFunctions;
 
 namespace Cybevex.Generation
 {
@@ -89,7 +93,7 @@ namespace Cybevex.Generation
                 RemoveMarkedCloseGaps();
 
                 var license = LicenseController.GetLicense(m_Wizard.WizardSession.BusinessUnitGuid);
-                if (license.Type == LicenseType.Trial)
+                if (license.Type == LicenseType.AdvTrial15Day)
                 {
                     var root = new XDocument();
                     var message = new XElement("content");
@@ -639,7 +643,7 @@ namespace Cybevex.Generation
 
                 // Sequence element name<Repeat> has been desciding (and slightly nasty) to handle locating
                 // the target element from the template to be extracted from the document.
-                if (placeholder.Type == PlaceholderType.ContentRepeating && placeholderName.EndsWith("_Repeat"))
+                if (placeholder.Type == PlaceholderType.XmlRepeat && placeholderName.EndsWith("_Repeat"))
                 {
                     placeholderName = placeholderName.Remove(placeholderName.Length - "_Repeat".Length);
                 }
@@ -791,7 +795,7 @@ namespace Cybevex.Generation
 
             // Sequence element name<Repeat> has been desciding (and slightly nasty) to handle locating
             // the target element from the template to be extracted from the document.
-            if (placeholder.Type == PlaceholderType.ContentRepeating && placeholderName.EndsWith("_Repeat"))
+            if (placeholder.Type == PlaceholderType.XmlRepeat && placeholderName.EndsWith("_Repeat"))
             {
                 placeholderName = placeholderName.Remove(placeholderName.Length - "_Repeat".Length);
             }
@@ -845,7 +849,7 @@ namespace Cybevex.Generation
 
         protected override void RemovePlaceholder(PlaceholderReference placeholderName)
         {
-            if (placeholderName.Type != PlaceholderType.ContentRepeating)
+            if (placeholderName.Type != PlaceholderType.XmlRepeat)
             {
                 RemoveParagraph(placeholderName);
             }

@@ -13,6 +13,7 @@ using Microsoft.Security.Application;
 using Cybevex.Extension.Action;
 using System.Web.Hosting;
 using Cybevex.Controller;
+using ValueTypes = Cybevex.Extension.Action.ValueTypes;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -34,7 +35,7 @@ namespace Cybevex.Extension.ActionBuiltin
         {
             Id = new Guid("AF6B7A2C-7DED-449B-B706-13B60DE5BE86"),
             Name = "Display Message",
-            UsesDocuments = DocumentUsage.None
+            UsesDocuments = DocumentUsage.Never
         };
 
         public override List<AvailableInput> GetAvailableInputs()

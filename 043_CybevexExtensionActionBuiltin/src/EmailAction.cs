@@ -14,6 +14,8 @@ using Cybevex.QAWizard;
 using System.Web.Hosting;
 using System.Linq;
 using Cybevex.Extension.Action;
+using Design = Cybevex.QAWizard.Design;
+using ValueTypes = Cybevex.Extension.Action.ValueTypes;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -35,7 +37,7 @@ namespace Cybevex.Extension.ActionBuiltin
         {
             Id = new Guid("230DD56C-0018-4D49-945E-5B6E5B08EAF6"),
             Name = "Send Email",
-            UsesDocuments = DocumentUsage.Download
+            UsesDocuments = DocumentUsage.Sometimes
         };
 
         public override List<AvailableInput> GetAvailableInputs()
@@ -76,7 +78,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 new AvailableInput() {
                     Id = m_AttributeBodyDocument,
                     Name = "Body Document (Mht/Html)",
-                    ValueType = ValueTypes.LookupDocumentDownload
+                    ValueType = ValueTypes.Document
                 },
                 new AvailableInput() {
                     Id = m_AttributeReplyTo,
@@ -131,7 +133,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 if (string.IsNullOrEmpty(subject))
                 {
                     properties.AddMessage("No Subject supplied. Check action properties in Design.", "Send Email Action Error");
-                    results.Result = Design.ActionResultType.Failure;
+                    results.Result = Design.ActionResultType.Fail;
                 }
 
                 if (string.IsNullOrEmpty(fromAddress))
@@ -142,7 +144,7 @@ namespace Cybevex.Extension.ActionBuiltin
                     if (string.IsNullOrEmpty(fromAddress))
                     {
                         properties.AddMessage("No From Address supplied. Check action properties in Design.", "Send Email Action Error");
-                        results.Result = Design.ActionResultType.Failure;
+                        results.Result = Design.ActionResultType.Fail;
                     }
                 }
 
@@ -156,10 +158,10 @@ namespace Cybevex.Extension.ActionBuiltin
                 if (string.IsNullOrEmpty(body) && (string.IsNullOrEmpty(documentSource)))
                 {
                     properties.AddMessage("No Email Body supplied. Check action properties in Design.", "Send Email Action Error");
-                    results.Result = Design.ActionResultType.Failure;
+                    results.Result = Design.ActionResultType.Fail;
                 }
 
-                if (results.Result != Design.ActionResultType.Failure)
+                if (results.Result != Design.ActionResultType.Fail)
                 {
                     Document bodyDoc = null;
                     if (!string.IsNullOrEmpty(documentSource))
@@ -219,7 +221,8 @@ namespace Cybevex.Extension.ActionBuiltin
                                     properties.Context.Wizard.ProjectGroupGuid,
                                     properties.Context.Wizard.WizardModel.Name,
                                     properties.Context.Wizard.Workflow.TaskListStateGuid,
-                                    properties.Context.Wizard.Workflow.CurrentState?.WorkflowStateModel.Name);
+                                    properties.Context.Wizard.Workflow.CurrentState?.WorkflowStateModel.Name,
+                                    null);
 
                             // Placeholder constants in the archive body are replaced using a link
                             // back to this project, workflow state and comment.
@@ -302,7 +305,7 @@ namespace Cybevex.Extension.ActionBuiltin
                         catch (Exception ex)
                         {
                             properties.AddMessage(ex.Message, "Send Email Action Error");
-                            results.Result = Design.ActionResultType.Failure;
+                            results.Result = Design.ActionResultType.Fail;
                         }
                         finally
                         {
@@ -368,12 +371,12 @@ namespace Cybevex.Extension.ActionBuiltin
                             // The SMTP status code is appended so the console message shows why
                             // the server refused.
                             properties.AddMessage(ex.Message + " - Status code:" + ex.StatusCode, "Send Email Action Error");
-                            results.Result = Design.ActionResultType.Failure;
+                            results.Result = Design.ActionResultType.Fail;
                         }
                         catch (Exception ex)
                         {
                             properties.AddMessage(ex.Message, "Send Email Action Error");
-                            results.Result = Design.ActionResultType.Failure;
+                            results.Result = Design.ActionResultType.Fail;
                         }
                     }
                 }
@@ -381,7 +384,7 @@ namespace Cybevex.Extension.ActionBuiltin
             catch (Exception ex)
             {
                 properties.AddMessage(ex.Message, "Send Email Action Error");
-                results.Result = Design.ActionResultType.Failure;
+                results.Result = Design.ActionResultType.Fail;
             }
 
             return results;

@@ -7,6 +7,9 @@ using Cybevex.Extension.Action;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
+using ValueTypes = Cybevex.Extension.Action.ValueTypes;
+using AvailableOutput = Cybevex.Extension.Action.AvailableOutput;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -174,7 +177,7 @@ namespace Cybevex.Extension.ActionBuiltin
                     else
                     {
                         properties.AddMessage(("Folder '" + path + "' does not exist"), "Save to Disk Action Error");
-                        actionResult.Result = ActionResultType.Failure;
+                        actionResult.Result = ActionResultType.Fail;
                     }
                 }
                 else
@@ -188,12 +191,12 @@ namespace Cybevex.Extension.ActionBuiltin
                 // Illegal characters in the folder path surface here as NotSupportedException, so
                 // the message points at the folder property.
                 properties.AddMessage(nsex.Message + " Check output folder '" + path + "' property for illegal characters in Design.", "Save to Disk Action Error");
-                actionResult.Result = ActionResultType.Failure;
+                actionResult.Result = ActionResultType.Fail;
             }
             catch (Exception ex)
             {
                 properties.AddMessage(ex.Message, "Save to Disk Action Error");
-                actionResult.Result = ActionResultType.Failure;
+                actionResult.Result = ActionResultType.Fail;
             }
 
             return actionResult;

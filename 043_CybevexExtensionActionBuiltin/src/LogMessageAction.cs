@@ -5,6 +5,8 @@ using Cybevex.Extension;
 using Cybevex.Model;
 using Cybevex.Extension.Action;
 using Cybevex.QAWizard;
+using Design = Cybevex.QAWizard.Design;
+using ValueTypes = Cybevex.Extension.Action.ValueTypes;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -21,7 +23,7 @@ namespace Cybevex.Extension.ActionBuiltin
         {
             Id = new Guid("442632fa-2710-4bac-affb-73bc5e77cb17"),
             Name = "Add Message to Management Console",
-            UsesDocuments = DocumentUsage.None
+            UsesDocuments = DocumentUsage.Never
         };
 
         public override List<AvailableInput> GetAvailableInputs()
@@ -40,7 +42,7 @@ namespace Cybevex.Extension.ActionBuiltin
             {
                 Id = m_LevelInput,
                 Name = "Level",
-                ValueType = ValueTypes.LookupText,
+                ValueType = ValueTypes.Enum,
                 EnumValues = new string[] { "Info", "Warning", "Error" }
             });
 
@@ -83,7 +85,7 @@ namespace Cybevex.Extension.ActionBuiltin
             catch (Exception ex)
             {
                 properties.AddMessage(ex.Message, "Log Message Action Error");
-                result.Result = Design.ActionResultType.Failure;
+                result.Result = Design.ActionResultType.Fail;
             }
 
             return Task.FromResult(result);

@@ -7,6 +7,8 @@ using Cybevex.Extension.Action;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
+using AvailableOutput = Cybevex.Extension.Action.AvailableOutput;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -25,7 +27,7 @@ namespace Cybevex.Extension.ActionBuiltin
         {
             Id = new Guid("6C8F8992-D770-4309-9BDD-1911014565F2"),
             Name = ACTIONNAME,
-            UsesDocuments = DocumentUsage.No
+            UsesDocuments = DocumentUsage.Never
         };
 
         public override List<GlobalSetting> GetAvailableGlobalSettings()
@@ -118,7 +120,7 @@ namespace Cybevex.Extension.ActionBuiltin
             catch (Exception ex)
             {
                 properties.AddMessage(ex.Message, "Oracle Action Error");
-                oleDbRoutingResult.Result = ActionResultType.Failure;
+                oleDbRoutingResult.Result = ActionResultType.Fail;
             }
 
             return oleDbRoutingResult;
@@ -164,7 +166,7 @@ namespace Cybevex.Extension.ActionBuiltin
                     }
                     else
                     {
-                        dictParams.Add(paramName, wizard.WizardToString(AnswerFileFormat.Xml));
+                        dictParams.Add(paramName, wizard.WizardToString(AnswerFileFormat.Standard));
                     }
                 }
             }

@@ -13,6 +13,12 @@ using ContentLibraryQuestion = Cybevex.QAWizard.ContentLibraryQuestion;
 using FragmentPage = Cybevex.QAWizard.FragmentPage;
 using Page = Cybevex.QAWizard.Page;
 using Question = Cybevex.QAWizard.Question;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
+using DatasourceQuestion = Cybevex.QAWizard.DatasourceQuestion;
+using ILayoutNode = Cybevex.QAWizard.ILayoutNode;
+using IContainer = Cybevex.QAWizard.IContainer;
+using ContentItem = Cybevex.QAWizard.Design.ContentItem;
+using ActionDocument = Cybevex.QAWizard.ActionDocument;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -266,7 +272,7 @@ namespace Cybevex.Extension.ActionBuiltin
             catch (Exception e)
             {
                 //There was an error - let finish so user can see
-                result.Result = ActionResultType.Error;
+                result.Result = ActionResultType.Fail;
                 // The exception message is surfaced to the user as a message rather than rethrown.
                 properties.AddMessage("Failure: " + e.Message);
             }
@@ -590,7 +596,7 @@ namespace Cybevex.Extension.ActionBuiltin
                            {
                                Id = m_DocumentStitchedPdf,
                                TemplateName = "Stitched Pdf",
-                               Format = OutputType.PDF
+                               Format = OutputType.Pdf
                            }
                        };
         }

@@ -14,6 +14,8 @@ using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Practices.ServiceLocation;
+using ValueTypes = Cybevex.Extension.Action.ValueTypes;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -102,7 +104,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 new AvailableInput() { Id = m_ActionOptionCopies, Name = "Copies" },
                 new AvailableInput() { Id = m_ActionOptionTray, Name = "Source Tray Name" },
                 new AvailableInput() { Id = m_ActionDuplex, Name = "Duplex" },
-                new AvailableInput() { Id = m_ActionXpsPrint, Name = "Use XPS Print", ValueType = ValueTypes.Bool}
+                new AvailableInput() { Id = m_ActionXpsPrint, Name = "Use XPS Print", ValueType = ValueTypes.Boolean}
             };
         }
 
@@ -124,7 +126,7 @@ namespace Cybevex.Extension.ActionBuiltin
             List<Guid> processedDocs = new List<Guid>();
             var trayFound = false;
             var actionResult = new Cybevex.QAWizard.ActionResult();
-            actionResult.Result = ActionResultType.Succeeded;
+            actionResult.Result = ActionResultType.Success;
 
             try
             {
@@ -375,7 +377,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 if (docsToPrint.Count > 0)
                 {
                     properties.AddMessage("Documents must be sent to the Action in .doc, .docx, .ppt, .pptx or .pdf format in order to be printed", "Print Action Error");
-                    actionResult.Result = ActionResultType.Failed;
+                    actionResult.Result = ActionResultType.Fail;
                 }
             }
             catch (Exception ex)
@@ -396,7 +398,7 @@ namespace Cybevex.Extension.ActionBuiltin
                     message = ex.Message + " - " + ex.InnerException + " - " + ex.InnerException.InnerException;
                 }
                 properties.AddMessage(message, "Print Action Error");
-                actionResult.Result = ActionResultType.Failed;
+                actionResult.Result = ActionResultType.Fail;
             }
             return actionResult;
         }

@@ -6,6 +6,7 @@ using Cybevex.Extension.Action;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -25,7 +26,7 @@ namespace Cybevex.Extension.ActionBuiltin
             {
                 Id = new Guid("74F5A0D8-0599-43B2-9D3C-22FAB5790E2D"),
                 Name = "Set Project Property",
-                UsesDocuments = DocumentUsage.None
+                UsesDocuments = DocumentUsage.Never
             };
 
         public override List<AvailableInput> GetAvailableInputs() => new List<AvailableInput>
@@ -52,11 +53,11 @@ namespace Cybevex.Extension.ActionBuiltin
             if (wizard is null)
             {
                 properties.AddMessage("Wizard is required to set project properties", "Set Project Property Action Error");
-                retVal.Result = ActionResultType.cCommandActionErrorExit;
+                retVal.Result = ActionResultType.Fail;
             }
             else
             {
-                retVal.Result = ActionResultType.FinishAndExit;
+                retVal.Result = ActionResultType.Success;
                 // Any number of pairs can be given, because the instance limit is 0. Names are
                 // matched without regard to case.
                 foreach(var prop in properties.GetInputKeyValues<string>(m_AttributeProjectProperty))
@@ -67,7 +68,7 @@ namespace Cybevex.Extension.ActionBuiltin
                         // A missing property marks the result as an error, but the other pairs are
                         // still applied.
                         properties.AddMessage(string.Format("Project property '{0}' not found", prop.Key), "Set Project Property Action Error");
-                        retVal.Result = ActionResultType.cCommandActionErrorExit;
+                        retVal.Result = ActionResultType.Fail;
                     }
                     else
                     {

@@ -97,7 +97,7 @@ namespace Cybevex.Extension.ActionBuiltin
                                 // If this value isn't null, our subscription changed and we should update our database
                                 Trace.WriteLine("Device RegistrationId Changed To: " + newId);
                                 UserController.RegisterDeviceToken(userGuid, newId, DeviceType.Android,
-                                    DeviceEnvironment.Prod);
+                                    DeviceEnvironment.Production);
                             }
 
                             UserController.RemoveDeviceToken(userGuid, oldId);
@@ -288,7 +288,7 @@ namespace Cybevex.Extension.ActionBuiltin
 					foreach (DeviceRegistrationToken token in tokens)
 					{
                         //Make sure the certificate environment matches the environment of the token
-                        if ((token.DeviceEnvironment == DeviceEnvironment.Prod && config.ServerEnvironment == ApnsConfiguration.ApnsServerEnvironment.Production) || (token.DeviceEnvironment == DeviceEnvironment.Dev && config.ServerEnvironment == ApnsConfiguration.ApnsServerEnvironment.Sandbox)) {
+                        if ((token.DeviceEnvironment == DeviceEnvironment.Production && config.ServerEnvironment == ApnsConfiguration.ApnsServerEnvironment.Production) || (token.DeviceEnvironment == DeviceEnvironment.Sandbox && config.ServerEnvironment == ApnsConfiguration.ApnsServerEnvironment.Sandbox)) {
                             // Spaces are stripped because tokens may be stored in grouped hex
                             // form, such as "ab12 cd34".
                             var deviceToken = token.Token.Replace (" ", "");
@@ -337,7 +337,7 @@ namespace Cybevex.Extension.ActionBuiltin
                             properties.AddInfoMessage("Environment mismatch for token " + token.Token, "Push Notification Action Information");
                             Trace.WriteLine("Environment mismatch for token " + token.Token, "Push Notification Action Information");
                         } else { //A process is being run outside of a job, so cannot use the jobs error log
-                            EventLogController.Log("Unable to send push notification escalation to " + token.Token + " this could be a certificate environment mismatch", EventLevel.Error);
+                            EventLogController.Log("Unable to send push notification escalation to " + token.Token + " this could be a certificate environment mismatch", EventLevel.Errored);
                         }
                     }
 

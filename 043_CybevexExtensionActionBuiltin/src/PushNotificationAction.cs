@@ -8,6 +8,7 @@ using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
 using System.Linq;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -27,7 +28,7 @@ namespace Cybevex.Extension.ActionBuiltin
         {
             Id = new Guid("2f59f7b6-3647-495b-8398-a825709ed96c"),
             Name = "Push Notification",
-            UsesDocuments = DocumentUsage.None
+            UsesDocuments = DocumentUsage.Never
         };
 
         public override List<AvailableInput> GetAvailableInputs()
@@ -117,7 +118,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 // message.
                 return Task.FromResult(new ActionResult{ Result = ActionResultType.Success });
             } else {
-                return Task.FromResult(new ActionResult { Result = ActionResultType.Failed });
+                return Task.FromResult(new ActionResult { Result = ActionResultType.Fail });
             }
         }
 

@@ -19,7 +19,7 @@ namespace Cybevex.Extension.ActionBuiltin
         {
             Id = new Guid("AFCAF706-F65A-4808-8F1F-4AA11257EFE0"),
             Name = "Redirect",
-            UsesDocuments = DocumentUsage.None
+            UsesDocuments = DocumentUsage.Never
         };
 
         private readonly Guid m_AttributeUrl = new Guid("B982467B-8000-4B81-BA27-30AC83B1395A");

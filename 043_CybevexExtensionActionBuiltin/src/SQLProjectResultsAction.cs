@@ -11,6 +11,9 @@ using Cybevex.Extension.Action;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using SchemaType = Cybevex.Controller.SchemaType;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -45,7 +48,7 @@ namespace Cybevex.Extension.ActionBuiltin
             Id = new Guid("BE2021EB-8A4A-4C9E-B9B3-AD4B1CA4D6BE"),
             Name = "Copy Project Results to SQL",
             ModuleId = "1003",
-            UsesDocuments = DocumentUsage.None
+            UsesDocuments = DocumentUsage.Never
         };
 
         /// <inheritdoc/>
@@ -90,7 +93,7 @@ namespace Cybevex.Extension.ActionBuiltin
 
             // The per-action input wins; the global default connection string is the fallback when
             // the input is not set.
-            var connString = properties.GetInputValue<string>(m_AttributeConnOverride, m_SettingsElementDefaultConn);
+            var connString = properties.GetInputValue<string>(m_AttributeConnOverride, m_SettingsElementDefaultConn, string.Empty);
             if (string.IsNullOrEmpty(connString))
             {
                 throw new ApplicationException("No SQL Server connection string. Set a default in Manage or check action properties in Design.");
@@ -134,7 +137,7 @@ namespace Cybevex.Extension.ActionBuiltin
                    isWorkflow,
                    workflowState,
                    answerFile,
-                   SchemaType.AllResults);
+                   SchemaType.Json);
 
                 // Earlier rows of this run are removed only when a task list state came before or
                 // all states are the same parallel set, so a run that is saved more than once
@@ -161,14 +164,14 @@ namespace Cybevex.Extension.ActionBuiltin
 
 
 
-                result.Result = ActionResultType.FinishAndExit;
+                result.Result = ActionResultType.Success;
             }
             catch (Exception ex)
             {
                 properties.AddMessage(ex.Message, ERRORTITLE);
                 EventLogController.LogException(ERRORTITLE, ex);
 
-                result.Result = ActionResultType.cCommandActionErrorExit;
+                result.Result = ActionResultType.Fail;
             }
             finally
             {
@@ -320,7 +323,7 @@ namespace Cybevex.Extension.ActionBuiltin
             // The parent table comes first, so index 0 below is always the parent schema.
             tableSchemas.Add(table);
             resultFragmentList.Add(new ProjectResults.ResultFragment(null, project.Name));
-            await ProjectResults.GetProjectResultsSchemaRecursive(project, null, null, table, tableSchemas, resultFragmentList, SchemaType.AllResults, tenantKey);
+            await ProjectResults.GetProjectResultsSchemaRecursive(project, null, null, table, tableSchemas, resultFragmentList, SchemaType.Json, tenantKey);
 
             foreach (var schema in tableSchemas)
             {

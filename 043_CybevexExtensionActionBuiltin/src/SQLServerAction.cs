@@ -1,5 +1,4 @@
 using Cybevex.Extension.Action;
-using Cybevex.Extension.AdminSettings;
 using Cybevex.QAWizard;
 using System;
 using System.Collections.Generic;
@@ -27,7 +26,7 @@ namespace Cybevex.Extension.ActionBuiltin
             {
                 Id = new Guid("A2A5A7BF-D138-462A-B3BC-1E1378B5FAD3"),
                 Name = "Save to SQL Server Database",
-                UsesDocuments = DocumentUsage.None
+                UsesDocuments = DocumentUsage.Never
             };
 
         public override GlobalSettingIdentity GlobalSettingIdentity { get; protected set; } = new GlobalSettingIdentity()
@@ -123,7 +122,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 // Failures never propagate out of the action; the message is recorded on the
                 // properties and the result is marked Error with no outputs.
                 properties.AddMessage(ex.Message, "SQL Server Action Error");
-                sqlServerRoutingResult.Result = QAWizard.Design.ActionResultType.Error;
+                sqlServerRoutingResult.Result = QAWizard.Design.ActionResultType.Fail;
             }
 
             return sqlServerRoutingResult;
@@ -153,12 +152,12 @@ namespace Cybevex.Extension.ActionBuiltin
                         if (!key.StartsWith("@", StringComparison.Ordinal)) key = "@" + key;
 
                         // The placeholder token, matched case-insensitively, is replaced by the
-                        // whole answer file in ProcList format rather than passed literally.
+                        // whole answer file in Standard format rather than passed literally.
                         if (spParam.Value.Equals("[cybevexanswerfile]",
                         StringComparison.OrdinalIgnoreCase))
                         {
                             var answerFile = wizard.WizardToString(
-                                QAWizard.AnswerFileFormat.ProcList);
+                                QAWizard.AnswerFileFormat.Standard);
                             cmd.Parameters.AddWithValue(key, answerFile);
                         }
                         else

@@ -1,7 +1,6 @@
 using Aspose.Words;
 using Aspose.Words.Fields;
 using Cybevex.Extension.Action;
-using Cybevex.Extension.AdminSettings;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design.Summary;
@@ -12,6 +11,8 @@ using System.Drawing;
 using System.IO;
 using System.Text;
 using System.Threading.Tasks;
+using ActionDocument = Cybevex.QAWizard.ActionDocument;
+using ValueTypes = Cybevex.Extension.Action.ValueTypes;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -35,7 +36,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 Id = new Guid("4280DE2E-BE04-4ED4-9C42-285C258396E2"),
                 Name = "Form Summary",
                 ModuleId = "4723",
-                UsesDocuments = DocumentUsage.None
+                UsesDocuments = DocumentUsage.Never
             };
 
         public override List<AvailableInput> GetAvailableInputs()
@@ -116,7 +117,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 var formSummarizer = new FormSummarizer(
                     properties.Context.Wizard, summarySettings, null);
                 string output = formSummarizer.GenerateSummary(
-                    FormSummarizer.SummaryType.Html);
+                    FormSummarizer.SummaryType.Print);
 
                 // The filename defaults to the form's model name; the extension is added
                 // separately below.
@@ -196,10 +197,10 @@ namespace Cybevex.Extension.ActionBuiltin
             }
             catch (Exception ex)
             {
-                // Errors are written to the wizard's messages as Critical and no document is
+                // Errors are written to the wizard's messages as Error and no document is
                 // added.
                 LogError(ex, properties.Context.Wizard);
-                result.Result = QAWizard.Design.ActionResultType.Error;
+                result.Result = QAWizard.Design.ActionResultType.Fail;
             }
 
             return Task.FromResult(result);
@@ -230,7 +231,7 @@ namespace Cybevex.Extension.ActionBuiltin
 
         private void LogError(Exception ex, WizardSession wizard)
         {
-            LogMessage(ex.Message, wizard, MessageLevel.Critical);
+            LogMessage(ex.Message, wizard, MessageLevel.Error);
         }
 
         public override bool SupportsRun()

@@ -9,6 +9,9 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Security.Cryptography;
 using System.Threading.Tasks;
+using ValueTypes = Cybevex.Extension.Action.ValueTypes;
+using AvailableOutput = Cybevex.Extension.Action.AvailableOutput;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
 
 namespace Cybevex.Extension.ActionBuiltin
 {
@@ -41,13 +44,13 @@ namespace Cybevex.Extension.ActionBuiltin
                 new AvailableInput {
                     Id=m_ActionAttributeInfo,
                     Name=DESCRIPTION_INPUT_INFO,
-                    ValueType=ValueTypes.BooleanValue
+                    ValueType=ValueTypes.Boolean
                 },
                 new AvailableInput {
                     Id=m_ActionAttributeUpdateExistingUser,
                     Name=DESCRIPTION_INPUT_UPDATE_EXISTING_USER,
                     Required=true,
-                    ValueType=ValueTypes.BooleanValue
+                    ValueType=ValueTypes.Boolean
                 },
                 new AvailableInput {
                     Id=m_ActionAttributeUsername,
@@ -77,7 +80,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 new AvailableInput {
                     Id=m_ActionAttributeResetPassword,
                     Name=DESCRIPTION_INPUT_RESET_PASSWORD,
-                    ValueType=ValueTypes.BooleanValue
+                    ValueType=ValueTypes.Boolean
                 },
                 new AvailableInput {
                     Id=m_ActionAttributeGroups,
@@ -154,7 +157,7 @@ namespace Cybevex.Extension.ActionBuiltin
                 new AvailableInput {
                     Id=m_ActionAttributeResetPasswordOnNextLogin,
                     Name=DESCRIPTION_RESET_PASSWORD_NEXT_LOGIN,
-                    ValueType=ValueTypes.BooleanValue
+                    ValueType=ValueTypes.Boolean
                 }
             };
         }
@@ -270,7 +273,7 @@ namespace Cybevex.Extension.ActionBuiltin
                             if (g == null)
                             {
                                 properties.AddMessage(String.Format("No groups with name '{0}'. User will not be added to this group. Check groups in Manage.", groupName), ERROR_MESSAGE_NAME);
-                                result.Result = ActionResultType.Failed;
+                                result.Result = ActionResultType.Fail;
                                 // Unknown groups skip the admin check, because there is no group
                                 // to load.
                                 continue;
@@ -287,7 +290,7 @@ namespace Cybevex.Extension.ActionBuiltin
                                 if (!hasSecurityManagementPermission)
                                 {
                                     properties.AddMessage(String.Format("Adding admin group '{0}' requires 'Manage Users' security permission. User will not be added to this group.", groupName), ERROR_MESSAGE_NAME);
-                                    result.Result = ActionResultType.Failed;
+                                    result.Result = ActionResultType.Fail;
                                 }
                             }
                         }
@@ -301,7 +304,7 @@ namespace Cybevex.Extension.ActionBuiltin
                             // again keeps the fallback explicit.
                             updateExistingUser = false;
                             properties.AddMessage(String.Format("Invalid value ({0}) for {1} input attribute. Should be 'True' or 'False'. Check action properties in Design.", strUpdateExistingUser, DESCRIPTION_INPUT_UPDATE_EXISTING_USER), ERROR_MESSAGE_NAME);
-                            result.Result = ActionResultType.Failed;
+                            result.Result = ActionResultType.Fail;
                         }
                         else
                         {
@@ -315,7 +318,7 @@ namespace Cybevex.Extension.ActionBuiltin
                         {
                             autoResetPassword = false;
                             properties.AddMessage(String.Format("Invalid value ({0}) for {1} input attribute. Should be 'True' or 'False'. Check action properties in Design.", strResetPassword, DESCRIPTION_INPUT_RESET_PASSWORD), ERROR_MESSAGE_NAME);
-                            result.Result = ActionResultType.Failed;
+                            result.Result = ActionResultType.Fail;
                         }
                         else
                         {
@@ -334,7 +337,7 @@ namespace Cybevex.Extension.ActionBuiltin
                             if (customFieldDefs.FirstOrDefault(x => x.Title.EqualsIgnoreCase(fieldName)) == null)
                             {
                                 properties.AddMessage(String.Format("'{0}' is not a recognised custom field for location User. Check custom field configuration in Manage.", fieldName), ERROR_MESSAGE_NAME);
-                                result.Result = ActionResultType.Failed;
+                                result.Result = ActionResultType.Fail;
                             }
                         }
                     }
@@ -448,7 +451,7 @@ namespace Cybevex.Extension.ActionBuiltin
                         if (!Boolean.TryParse(strResetPasswordOnNextLogin, out resetPasswordOnNextLoginValue))
                         {
                             properties.AddMessage(String.Format("Invalid value ({0}) for {1} input attribute. Should be 'True' or 'False'. Check action properties in Design.", strResetPasswordOnNextLogin, DESCRIPTION_RESET_PASSWORD_NEXT_LOGIN), ERROR_MESSAGE_NAME);
-                            result.Result = ActionResultType.Failed;
+                            result.Result = ActionResultType.Fail;
                         }
                         else
                         {
@@ -470,12 +473,12 @@ namespace Cybevex.Extension.ActionBuiltin
                 if (String.IsNullOrEmpty(strUsername))
                 {
                     properties.AddMessage(String.Format("Mandatory attribute {0} not specified. Check action properties in Design.", DESCRIPTION_INPUT_USERNAME), ERROR_MESSAGE_NAME);
-                    result.Result = ActionResultType.Failed;
+                    result.Result = ActionResultType.Fail;
                 }
 
                 // Every check above only records Failed, so this single test decides whether any
                 // data is written.
-                if (result.Result != ActionResultType.Failed)
+                if (result.Result != ActionResultType.Fail)
                 {
                     string produceUrl = GlobalOptionsController.GetProduceUrl(properties.Context.BusinessUnitGuid, false, false);
                     Guid businessUnitGuidContainment = Guid.Empty;
@@ -498,12 +501,12 @@ namespace Cybevex.Extension.ActionBuiltin
                         if (existingUserUpdated)
                         {
                             InfoMessage(properties, String.Format("Updating existing user: {0}", strUsername));
-                            user.Load(existingUser.UserId, Cybevex.DataObjects.DataMemberBase.IDTypeEnum.EncodedId);
+                            user.Load(existingUser.UserId, Cybevex.DataObjects.DataMemberBase.IDTypeEnum.typeUserID);
                         }
                         else
                         {
                             properties.AddMessage(String.Format("No existing user found - username:{0}", strUsername), ERROR_MESSAGE_NAME);
-                            result.Result = ActionResultType.Failed;
+                            result.Result = ActionResultType.Fail;
                         }
                     }
                     else
@@ -523,7 +526,7 @@ namespace Cybevex.Extension.ActionBuiltin
                         result.Outputs = CreateOutputs(false, strUsername, user.ID, user.UserGuid, password);
                     }
 
-                    if (result.Result != ActionResultType.Failed)
+                    if (result.Result != ActionResultType.Fail)
                     {
                         // Password precedence: an explicit input first, then a fresh password when
                         // reset is requested, then the one generated at creation. An updated user
@@ -565,12 +568,12 @@ namespace Cybevex.Extension.ActionBuiltin
                                     catch (Exception)
                                     {
                                         properties.AddMessage(String.Format("Unable to add user to group '{0}'. Check groups and licencing in Manage.", groupName), ERROR_MESSAGE_NAME);
-                                        result.Result = ActionResultType.Failed;
+                                        result.Result = ActionResultType.Fail;
                                     }
                                     continue;
                                 }
                                 properties.AddMessage(String.Format("No groups with name '{0}'. User will not be added to this group. Check groups in Manage.", groupName), ERROR_MESSAGE_NAME);
-                                result.Result = ActionResultType.Failed;
+                                result.Result = ActionResultType.Fail;
                             }
                         }
 
@@ -717,7 +720,7 @@ namespace Cybevex.Extension.ActionBuiltin
                                 else
                                 {
                                     properties.AddMessage(String.Format("'{0}' is not a recognised custom field for location User. Check custom field configuration in Manage.", fieldName), ERROR_MESSAGE_NAME);
-                                    result.Result = ActionResultType.Failed;
+                                    result.Result = ActionResultType.Fail;
                                 }
                             }
                         }
@@ -729,7 +732,7 @@ namespace Cybevex.Extension.ActionBuiltin
                         user.AddressId = ab.AddressId;
                         Boolean licenceLimitReached = false;
                         user.Update(ref licenceLimitReached);
-                        result.Result = ActionResultType.Finished;
+                        result.Result = ActionResultType.Success;
                         result.Outputs = CreateOutputs(existingUserUpdated, user.Username, user.ID, user.UserGuid, password);
                         InfoMessage(properties, String.Format("End {0} Action", ACTION_DESCRIPTION));
                     }
@@ -738,7 +741,7 @@ namespace Cybevex.Extension.ActionBuiltin
             catch (Exception ex)
             {
                 properties.AddMessage(ex.Message, ERROR_MESSAGE_NAME);
-                result.Result = ActionResultType.Failed;
+                result.Result = ActionResultType.Fail;
             }
 
             return Task.FromResult(result);
@@ -1078,7 +1081,7 @@ namespace Cybevex.Extension.ActionBuiltin
         private Boolean CurrentUserHasSecurityPermission(Guid userGuid)
         {
             Cybevex.DataObjects.User userDataObject = new Cybevex.DataObjects.User(string.Empty, string.Empty);
-            userDataObject.Load(UserController.GuidToId(userGuid), Cybevex.DataObjects.User.IDTypeEnum.EncodedId);
+            userDataObject.Load(UserController.GuidToId(userGuid), Cybevex.DataObjects.User.IDTypeEnum.typeUserID);
             foreach (var r in userDataObject.Roles())
             {
                 if (((DataObjects.Role)r).CanManageUsers)
@@ -1203,7 +1206,7 @@ namespace Cybevex.Extension.ActionBuiltin
         {
             Id = new Guid("085D87A5-14F1-4F78-BC79-54D06B924F8D"),
             Name = "Talrarix User",
-            UsesDocuments = DocumentUsage.None
+            UsesDocuments = DocumentUsage.Never
         };
     }
 }

@@ -12,6 +12,9 @@ using Cybevex.Extension.Action;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
 using Cybevex.DataObjects;
+using ValueTypes = Cybevex.Extension.Action.ValueTypes;
+using AvailableOutput = Cybevex.Extension.Action.AvailableOutput;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
 
 
 namespace Cybevex.Extension.ActionBuiltin

@@ -25,7 +25,7 @@ namespace Cybevex.AdminApiControllers
         [Route("", Name = "GetConnectorSettingsTypesElements")]
         public JObject Get()
         {
-            if (!UserSettings.HasAccess(Model.Permissions.ConnectorSettings))
+            if (!UserSettings.HasAccess(Model.Permissions.Settings))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -57,7 +57,7 @@ namespace Cybevex.AdminApiControllers
         [Route("{id}", Name = "GetAdminConnectorSettingsTypeElementById")]
         public JObject Get(Guid id)
         {
-            if (!UserSettings.HasAccess(Model.Permissions.ConnectorSettings))
+            if (!UserSettings.HasAccess(Model.Permissions.Settings))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -97,7 +97,7 @@ namespace Cybevex.AdminApiControllers
         [Route("{id}")]
         public IHttpActionResult Patch(Guid id, [FromBody] JObject patchRequest)
         {
-            if (!UserSettings.HasAccess(Model.Permissions.ConnectorSettings))
+            if (!UserSettings.HasAccess(Model.Permissions.Settings))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }

@@ -24,7 +24,7 @@ namespace Cybevex.AdminApiControllers
         {
             // Listing needs either the publish or the manage-users permission; the tree is built
             // for the calling user.
-            if (!UserSettings.HasAccess(Permissions.ConfigDCPublish) && !UserSettings.HasAccess(Permissions.ConfigDCManageUsers))
+            if (!UserSettings.HasAccess(Permissions.Publish) && !UserSettings.HasAccess(Permissions.User))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -36,7 +36,7 @@ namespace Cybevex.AdminApiControllers
         [Route("{id}", Name = "GetAdminContentFolderById")]
         public JObject Get(Guid id)
         {
-            if (!UserSettings.HasAccess(Permissions.ConfigDCPublish) && !UserSettings.HasAccess(Permissions.ConfigDCManageUsers))
+            if (!UserSettings.HasAccess(Permissions.Publish) && !UserSettings.HasAccess(Permissions.User))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -320,7 +320,7 @@ namespace Cybevex.AdminApiControllers
         {
             // Folder changes also accept the design permission, which the GET endpoints do not.
             // Folders outside the caller's business unit, or null, give 404.
-            if (!UserSettings.HasAccess(Permissions.ConfigDCPublish) && !UserSettings.HasAccess(Permissions.ConfigDCManageUsers) && !UserSettings.HasAccess(Permissions.ConfigDCDesign))
+            if (!UserSettings.HasAccess(Permissions.Publish) && !UserSettings.HasAccess(Permissions.User) && !UserSettings.HasAccess(Permissions.Design))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }

@@ -67,9 +67,9 @@ namespace Cybevex.AdminApiControllers
             switch (content.ContentTypeId)
             {
                 case ContentType.Image:
-                case ContentType.Odt:
-                case ContentType.Document:
-                case ContentType.Data:
+                case ContentType.Attachment:
+                case ContentType.DocumentFragment:
+                case ContentType.Audio:
 
                     if (LibraryService.IsLink(content.ProviderName))
                     {
@@ -84,7 +84,7 @@ namespace Cybevex.AdminApiControllers
                         result["extension"] = content.Extension;
                     }
                     break;
-                case ContentType.Text:
+                case ContentType.UnformattedText:
                     {
                         // Text items are returned as base64 of UTF-8 bytes. PostPatchApply decodes
                         // "binary" the same way, so an exported text can be posted back unchanged.
@@ -279,7 +279,7 @@ namespace Cybevex.AdminApiControllers
 
             // Text items and an empty location always mean the "Cybevex" provider. On edit, the
             // existing provider is left as it is.
-            if (type == ContentType.Text || string.IsNullOrEmpty((string)postContent["location"]))
+            if (type == ContentType.UnformattedText || string.IsNullOrEmpty((string)postContent["location"]))
             {
                 if (permission == Access.Write)
                 {
@@ -362,7 +362,7 @@ namespace Cybevex.AdminApiControllers
             bool commitVersion = false;
             string comment = (string)postContent["comment"] ?? "";
 
-            if (content.ContentTypeId == ContentType.Text)
+            if (content.ContentTypeId == ContentType.UnformattedText)
             {
                 if (postContent["binary"]?.Type == JTokenType.String)
                 {
@@ -387,7 +387,7 @@ namespace Cybevex.AdminApiControllers
                         // Extensions are checked against fixed lists for Image and Document,
                         // case-insensitively. Odt and Data accept any extension.
                         if ((content.ContentTypeId == ContentType.Image && !(new string[] { ".bmp", ".emf", ".gif", ".jpeg", ".jpg", ".png", ".rle", ".tiff", ".wmf" }.Contains(ext, StringComparer.OrdinalIgnoreCase))) ||
-                            (content.ContentTypeId == ContentType.Document && !(new string[] { ".doc", ".docx" }.Contains(ext, StringComparer.OrdinalIgnoreCase))))
+                            (content.ContentTypeId == ContentType.DocumentFragment && !(new string[] { ".doc", ".docx" }.Contains(ext, StringComparer.OrdinalIgnoreCase))))
                         {
                             return ErrorHelper.CreateBadArgument(this, "Invalid value", "extension");
                         }
@@ -419,7 +419,7 @@ namespace Cybevex.AdminApiControllers
             // request supplied it.
             ContentItemController.Update(content);
 
-            if (content.ContentTypeId == ContentType.Text)
+            if (content.ContentTypeId == ContentType.UnformattedText)
             {
                 if (binary != null)
                 {
@@ -485,7 +485,7 @@ namespace Cybevex.AdminApiControllers
         /// </summary>
         private static void CheckAccess(Access permission, ContentItem content)
         {
-            if (!UserSettings.HasAccess(Permissions.ContentManagement))
+            if (!UserSettings.HasAccess(Permissions.ContentLibrary))
             {
                 throw new System.Web.Http.HttpResponseException(new System.Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.Forbidden));
             }
@@ -530,7 +530,7 @@ namespace Cybevex.AdminApiControllers
             CheckAccess(Access.Read, content);
 
             var result = new HttpResponseMessage(HttpStatusCode.OK);
-            if (content.ContentTypeId == ContentType.Text)
+            if (content.ContentTypeId == ContentType.UnformattedText)
             {
                 var txt = LibraryService.GetText(content.ProviderName, id.ToString(), version);
                 result.Content = new ByteArrayContent(System.Text.Encoding.UTF8.GetBytes(txt));

@@ -19,7 +19,7 @@ namespace Cybevex.AdminApiControllers
         [Route("", Name = "GetCustomFields")]
 		public JObject Get()
 		{
-			if (!UserSettings.HasAccess(Permissions.ManageEnvironment))
+			if (!UserSettings.HasAccess(Permissions.Design))
 				throw new HttpResponseException(new HttpResponseMessage(System.Net.HttpStatusCode.Forbidden));
 
 			var jarray = new JArray();
@@ -28,10 +28,10 @@ namespace Cybevex.AdminApiControllers
 
 			foreach (var rfield in responseMetadataFields)
 			{
-				jarray.Add(CreateCustomField(rfield.Name, ValidationType.None, Model.CustomFieldLocation.ResponseMetadata, rfield.ResponseMetadataFieldGuid));
+				jarray.Add(CreateCustomField(rfield.Name, ValidationType.Text, Model.CustomFieldLocation.ResponseMetadata, rfield.ResponseMetadataFieldGuid));
 			}
 
-			var customFields = CustomFieldController.GetCustomFields(CustomFieldLocation.Document, UserSettings.BusinessUnit);
+			var customFields = CustomFieldController.GetCustomFields(CustomFieldLocation.All, UserSettings.BusinessUnit);
 
 			foreach (var field in customFields)
 			{
@@ -47,7 +47,7 @@ namespace Cybevex.AdminApiControllers
         [Route("{id}", Name = "GetAdminCustomFieldById")]
         public JObject Get(string id)
         {
-            if (!UserSettings.HasAccess(Permissions.ManageEnvironment))
+            if (!UserSettings.HasAccess(Permissions.Design))
                 throw new HttpResponseException(new HttpResponseMessage(System.Net.HttpStatusCode.Forbidden));
 
             Guid mid;
@@ -55,7 +55,7 @@ namespace Cybevex.AdminApiControllers
             {
                 var field = ResponseMetadataController.GetResponseMetadataField(mid);
                 if (field != null)
-                    return CreateCustomField(field.Name, ValidationType.None, Model.CustomFieldLocation.ResponseMetadata, field.ResponseMetadataFieldGuid);
+                    return CreateCustomField(field.Name, ValidationType.Text, Model.CustomFieldLocation.ResponseMetadata, field.ResponseMetadataFieldGuid);
             }
             else
             {
@@ -173,7 +173,7 @@ namespace Cybevex.AdminApiControllers
         [Route("{id}")]
         public IHttpActionResult Delete(string id)
         {
-            if (!UserSettings.HasAccess(Permissions.ManageEnvironment))
+            if (!UserSettings.HasAccess(Permissions.Design))
                 throw new HttpResponseException(new HttpResponseMessage(System.Net.HttpStatusCode.Forbidden));
 
             Guid mid;
@@ -210,7 +210,7 @@ namespace Cybevex.AdminApiControllers
 
         private (Model.CustomFieldLocation location, string name, Model.ValidationType validationType) PostPatchChecks(JObject request)
         {
-            if (!UserSettings.HasAccess(Permissions.ManageEnvironment))
+            if (!UserSettings.HasAccess(Permissions.Design))
                 throw new HttpResponseException(new HttpResponseMessage(System.Net.HttpStatusCode.Forbidden));
 
             string name = (string)request["name"];
@@ -230,11 +230,11 @@ namespace Cybevex.AdminApiControllers
                 throw ErrorHelper.CreateBadArgumentException(this, "Invalid Value", "location");
             }
 
-            Model.ValidationType validationType = ValidationType.None;
+            Model.ValidationType validationType = ValidationType.Text;
             string validationTypeString = (string)request["validationType"];
             if ((!string.IsNullOrEmpty(validationTypeString) && !Enum.TryParse(validationTypeString, out validationType))
-                || (location == Model.CustomFieldLocation.ResponseMetadata && validationType != ValidationType.None)
-                || (validationType != ValidationType.None && validationType != ValidationType.Date && validationType != ValidationType.Numeric))
+                || (location == Model.CustomFieldLocation.ResponseMetadata && validationType != ValidationType.Text)
+                || (validationType != ValidationType.Text && validationType != ValidationType.DateType && validationType != ValidationType.Numeric))
             {
                 throw ErrorHelper.CreateBadArgumentException(this, "Invalid Value", "validationType");
             }
@@ -257,7 +257,7 @@ namespace Cybevex.AdminApiControllers
                     string validationTypeString = (string)request["validationType"];
                     if (validationTypeString == null)
                     {
-                        cField.ValidationType = ValidationType.None;
+                        cField.ValidationType = ValidationType.Text;
                     }
                     else
                     {

@@ -25,7 +25,7 @@ namespace Cybevex.AdminApiControllers
         [Route("")]
         public Newtonsoft.Json.Linq.JObject Get(Guid datasourceId)
         {
-            if (!UserSettings.HasAccess(Permissions.Develop))
+            if (!UserSettings.HasAccess(Permissions.Design))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -523,7 +523,7 @@ namespace Cybevex.AdminApiControllers
 
         private static void CheckAccess(Access permission, Guid datasourceId, DataObject dataObject)
         {
-            if (!UserSettings.HasAccess(Permissions.Develop))
+            if (!UserSettings.HasAccess(Permissions.Design))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }

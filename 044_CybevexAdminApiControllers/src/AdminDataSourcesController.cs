@@ -21,7 +21,7 @@ namespace Cybevex.AdminApiControllers
         [Route("")]
         public JObject Get()
         {
-            if (!UserSettings.HasAccess(Permissions.ConfigManageDCMaintanance))
+            if (!UserSettings.HasAccess(Permissions.Datasources))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -67,7 +67,7 @@ namespace Cybevex.AdminApiControllers
             // and nothing sensitive is added.
             if (datasource.AllowConnectionExport && !IsTalrarixDatasource(datasource.ProviderName))
             {
-                if (datasource.CredentialMethod == CredentialMethodType.UsernamePassword)
+                if (datasource.CredentialMethod == CredentialMethodType.Provided)
                 {
                     credentials["userName"] = datasource.Username;
                     credentials["password"] = datasource.Password;
@@ -164,7 +164,7 @@ namespace Cybevex.AdminApiControllers
         /// </summary>
         private static void CheckAccess(Access permission, DataService datasource)
         {
-            if (!UserSettings.HasAccess(Permissions.ConfigManageDCMaintanance))
+            if (!UserSettings.HasAccess(Permissions.Datasources))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }

@@ -18,7 +18,7 @@ namespace Cybevex.AdminApiControllers
         [Route("", Name = "GetLicense")]
 		public JObject Get()
 		{
-			if (!UserSettings.HasAccess(Permissions.Admin))
+			if (!UserSettings.HasAccess(Permissions.Licensing))
 				throw new HttpResponseException(new HttpResponseMessage(System.Net.HttpStatusCode.Forbidden));
 
 			var license = LicenseController.GetLicense(UserSettings.BusinessUnit);
@@ -42,7 +42,7 @@ namespace Cybevex.AdminApiControllers
         [Route("")]
         public IHttpActionResult Post([FromBody] JObject postLicense)
         {
-            if (!UserSettings.HasAccess(Permissions.Admin))
+            if (!UserSettings.HasAccess(Permissions.Licensing))
                 throw new HttpResponseException(new HttpResponseMessage(System.Net.HttpStatusCode.Forbidden));
 
             if (postLicense == null)
@@ -56,10 +56,10 @@ namespace Cybevex.AdminApiControllers
                 JObject errorObj = ErrorHelper.Create("ImportFailed", "License import failed", null);
                 switch (importLicense.Type)
                 {
-                    case Model.LicenseType.NewSiteWithData:
+                    case Model.LicenseType.InvalidNewSiteOnly:
                         errorObj["innererror"] = ErrorHelper.CreateInner("LicenseInvalid", "License can only be used on a new site");
                         break;
-                    case Model.LicenseType.InvalidTenancyKey:
+                    case Model.LicenseType.TenancyKeyInvalid:
                         errorObj["innererror"] = ErrorHelper.CreateInner("LicenseInvalid", "Invalid Tenancy Key");
                         break;
                     case Model.LicenseType.Expired:
@@ -82,7 +82,7 @@ namespace Cybevex.AdminApiControllers
         [Route("tenancyKey", Name = "GetTenancyKey")]
         public JObject GetTenancyKey()
         {
-            if (!UserSettings.HasAccess(Permissions.Admin))
+            if (!UserSettings.HasAccess(Permissions.Licensing))
                 throw new HttpResponseException(new HttpResponseMessage(System.Net.HttpStatusCode.Forbidden));
 
             string key = LicenseController.GetTenancyKey(UserSettings.BusinessUnit);
@@ -96,7 +96,7 @@ namespace Cybevex.AdminApiControllers
             {
                 case Model.LicenseType.Standard:
                     return "Standard";
-                case Model.LicenseType.AnnualTransaction:
+                case Model.LicenseType.Transactional:
                     return "Transactional";
                 case Model.LicenseType.Demo:
                     return "Demo";

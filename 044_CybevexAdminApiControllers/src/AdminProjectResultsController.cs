@@ -22,7 +22,7 @@ namespace Cybevex.AdminApiControllers
         public async Task<JObject> Get(Guid id, ODataQueryOptions<JObject> queryOptions, DateTime? startdate = null, DateTime? finishdate = null, string status = "", string state = "")
         {
             // Both the publish and the reporting permission are required.
-            if (!UserSettings.HasAccess(Permissions.ConfigDCPublish) || !UserSettings.HasAccess(Permissions.ConfigDCReporting))
+            if (!UserSettings.HasAccess(Permissions.Publish) || !UserSettings.HasAccess(Permissions.Design))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -34,7 +34,7 @@ namespace Cybevex.AdminApiControllers
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.NotFound));
             }
 
-            var allSubmissions = await ProjectResults.GetSubmissions(project, startdate, finishdate, status, state, SchemaType.Legacy);
+            var allSubmissions = await ProjectResults.GetSubmissions(project, startdate, finishdate, status, state, Controller.SchemaType.Manage);
 
             DataTable page = allSubmissions;
             int skip = 0;

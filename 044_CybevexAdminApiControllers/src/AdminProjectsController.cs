@@ -170,7 +170,7 @@ namespace Cybevex.AdminApiControllers {
         /// </summary>
         [Route("sync/import", Name = "ProjectSyncImport")]
         public async Task<IHttpActionResult> SyncImportPost([FromBody] JObject syncPack) {
-            if (!UserSettings.HasAccess(Permissions.CanUpdateProjectResources)) {
+            if (!UserSettings.HasAccess(Permissions.Design)) {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
 
@@ -810,7 +810,7 @@ namespace Cybevex.AdminApiControllers {
         /// </summary>
         [Route("sync/export", Name = "ProjectSyncExport")]
         public async Task<JObject> Post([FromBody] JObject syncList) {
-            if (!UserSettings.HasAccess(Permissions.CanUpdateProjectResources)) {
+            if (!UserSettings.HasAccess(Permissions.Design)) {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
 
@@ -873,7 +873,7 @@ namespace Cybevex.AdminApiControllers {
         private async Task<JObject> CreateSyncPack(ProjectSyncExportProperties projectSyncProperties) {
             JObject result = new JObject();
             DateTime timeStamp = DateTime.UtcNow;
-            User requestUser = UserController.GetUser(UserSettings.UserGuid);
+            Model.User requestUser = UserController.GetUser(UserSettings.UserGuid);
             AddressBookItem requestUserAddress = AddressController.GetAddress(requestUser.AddressId);
             GlobalOptionsController.GetManageUrl(UserSettings.BusinessUnit, true, true);
             JArray projects = new JArray();
@@ -1027,10 +1027,10 @@ namespace Cybevex.AdminApiControllers {
         private Tuple<JArray, JArray> GetPublish(ProjectSyncExportProperties projectSyncProperties) {
             AdminPublishFoldersController publishFoldersController = new AdminPublishFoldersController();
             AdminPublishedProjectsController publishedController = new AdminPublishedProjectsController();
-            var allPublishFolders = (JArray)publishedController.Get()["folders"];
+            var allPublishFolders = (JArray)publishedController.Get(null)["folders"];
             List<Guid> processedPublishFolders = new List<Guid>();
             AdminGroupsController groupsController = new AdminGroupsController();
-            var allGroups = (JArray)groupsController.Get()["value"];
+            var allGroups = (JArray)groupsController.Get(null)["value"];
 
             JArray publishFolders = new JArray();
             JArray publishedProjects = new JArray();
@@ -1081,8 +1081,8 @@ namespace Cybevex.AdminApiControllers {
             AdminUsersController usersController = new AdminUsersController();
             AdminRolesController rolesController = new AdminRolesController();
             AdminGroupsController groupsController = new AdminGroupsController();
-            var allRoles = projectSyncProperties.IncludeRoles ? (JArray)rolesController.Get()["value"] : null;
-            var allGroups = projectSyncProperties.IncludeGroups ? (JArray)groupsController.Get()["value"] : null;
+            var allRoles = projectSyncProperties.IncludeRoles ? (JArray)rolesController.Get(null)["value"] : null;
+            var allGroups = projectSyncProperties.IncludeGroups ? (JArray)groupsController.Get(null)["value"] : null;
 
             // The loop covers only the groups collected before this call. Groups added while users
             // are processed below are exported, but their members are not pulled in.
@@ -1136,7 +1136,7 @@ namespace Cybevex.AdminApiControllers {
             AdminGroupsController groupsController = new AdminGroupsController();
             JArray allRoles = null;
             if (projectSyncProperties.IncludeRoles) {
-                allRoles = (JArray)rolesController.Get()["value"];
+                allRoles = (JArray)rolesController.Get(null)["value"];
             }
             foreach (var groupGuid in projectSyncProperties.Groups) {
                 JObject groupJO = groupsController.Get(groupGuid);
@@ -1170,7 +1170,7 @@ namespace Cybevex.AdminApiControllers {
         private JArray GetContentFolders(ProjectSyncExportProperties projectSyncProperties) {
             AdminContentFoldersController controller = new AdminContentFoldersController();
             AdminGroupsController groupController = new AdminGroupsController();
-            JToken allGroups = groupController.Get()["value"];
+            JToken allGroups = groupController.Get(null)["value"];
             Dictionary<Guid, JObject> allContentFolders = new Dictionary<Guid, JObject>();
             // The loop uses an index and a live Count because parent folders are appended to the
             // list while it runs. Example: with [C] where C's parent is B and B's parent is A, the
@@ -1363,8 +1363,8 @@ namespace Cybevex.AdminApiControllers {
                     JArray usersArray = new JArray();
                     JArray groupsArray = new JArray();
                     foreach (var state in wizard.Workflow.States) {
-                        foreach (var transition in state.Transitions.Where(t => t.SendToType == StateTransitionSendToType.SendToAfterValidation)) {
-                            if (transition.SendTo == StateTransitionSendTo.SendToUser && transition.SendToUser != Guid.Empty) {
+                        foreach (var transition in state.Transitions.Where(t => t.SendToType == StateTransitionSendToType.Specified)) {
+                            if (transition.SendTo == StateTransitionSendTo.User && transition.SendToUser != Guid.Empty) {
                                 if (!projectSyncProperties.Users.Contains(transition.SendToUser)) {
                                     projectSyncProperties.Users.Add(transition.SendToUser);
                                 }
@@ -1373,7 +1373,7 @@ namespace Cybevex.AdminApiControllers {
                                 // id lists stay unique.
                                 usersArray.Add(UserController.GetUser(transition.SendToUser).Username);
                             }
-                            else if (transition.SendTo == StateTransitionSendTo.SendToGroup && transition.SendToGroup != Guid.Empty) {
+                            else if (transition.SendTo == StateTransitionSendTo.Group && transition.SendToGroup != Guid.Empty) {
                                 if (!projectSyncProperties.Groups.Contains(transition.SendToGroup)) {
                                     projectSyncProperties.Groups.Add(transition.SendToGroup);
                                 }
@@ -1501,7 +1501,7 @@ namespace Cybevex.AdminApiControllers {
 
         [Route("")]
         public IHttpActionResult Post(ImportProjectDetail model) {
-            if (!UserSettings.HasAccess(Permissions.CanUpdateProjectResources)) {
+            if (!UserSettings.HasAccess(Permissions.Design)) {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
 
@@ -1604,23 +1604,23 @@ namespace Cybevex.AdminApiControllers {
 
             JObject error = ErrorHelper.Create("ImportFailed", "Project import failed", "ixpkg");
             switch (result.FailureType) {
-                case ImportFailure.BadFile:
+                case ImportFailure.InvalidFile:
                     error["innererror"] = ErrorHelper.CreateInner(result.FailureType.ToString(), "Invalid project file (XTF)");
                     break;
-                case ImportFailure.VersionNotSupported:
+                case ImportFailure.InvalidVersion:
                     error["innererror"] = ErrorHelper.CreateInner(result.FailureType.ToString(), "Invalid project file - XTF was created in a later version");
                     break;
-                case ImportFailure.LicenceLimit:
+                case ImportFailure.TooManyDataSourcesForBasicLicence:
                     error["innererror"] = ErrorHelper.CreateInner(result.FailureType.ToString(), "Can't import project. Too many data sources - Basic licence may only have one data source defined.");
                     break;
                 default:
                     // Here FailureMsgParameters[0] is "True" for a fragment, [1] is the name and
-                    // [2] is the user holding the lock. Failure types other than NameDuplicate and
-                    // Locked leave no inner error.
+                    // [2] is the user holding the lock. Failure types other than ProjectAlreadyExists and
+                    // ProjectLockedByAnotherUser leave no inner error.
                     string reason = result.FailureMsgParameters[0] == "True" ? "Fragment '" : "Project '";
-                    if (result.FailureType == ImportFailure.NameDuplicate)
+                    if (result.FailureType == ImportFailure.ProjectAlreadyExists)
                         error["innererror"] = ErrorHelper.CreateInner(result.FailureType.ToString(), reason + result.FailureMsgParameters[1] + "' already exists");
-                    else if (result.FailureType == ImportFailure.Locked)
+                    else if (result.FailureType == ImportFailure.ProjectLockedByAnotherUser)
                         error["innererror"] = ErrorHelper.CreateInner(result.FailureType.ToString(), reason + result.FailureMsgParameters[1] + "' locked by user: " + result.FailureMsgParameters[2]);
                     break;
             }
@@ -1720,7 +1720,7 @@ namespace Cybevex.AdminApiControllers {
         /// in another business unit, gets 404.
         /// </summary>
         private static void CheckAccess(Access permission, Project project) {
-            if (!UserSettings.HasAccess(Permissions.CanUpdateProjectResources)) {
+            if (!UserSettings.HasAccess(Permissions.Design)) {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
 

@@ -273,7 +273,7 @@ namespace Cybevex.AdminApiControllers
 
         private static void CheckAccess(Access permission, Folder folder)
         {
-            if (!UserSettings.HasAccess(Permissions.Management_Publish))
+            if (!UserSettings.HasAccess(Permissions.Publish))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }

@@ -14,7 +14,7 @@ namespace Cybevex.AdminApiControllers
     using System.Web.OData.Query;
 
     /// <summary>
-    /// Every action needs a bearer token. The actions themselves also require the ManageStatistics
+    /// Every action needs a bearer token. The actions themselves also require the Publish
     /// permission.
     /// </summary>
     [BearerTokenAuthorize]
@@ -36,7 +36,7 @@ namespace Cybevex.AdminApiControllers
         {
             // This check throws directly, without calling CheckAccess, because a list has no
             // single group whose folder could be checked.
-            if (!UserSettings.HasAccess(Permissions.ManageStatistics))
+            if (!UserSettings.HasAccess(Permissions.Publish))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -110,7 +110,7 @@ namespace Cybevex.AdminApiControllers
                             { "lock", item.Lock },
                         });
                         break;
-                    case OutputType.Docx2007:
+                    case OutputType.Docx:
                     case OutputType.Docx2010:
                         documentResult.Add(new JObject
                         {
@@ -120,11 +120,11 @@ namespace Cybevex.AdminApiControllers
                         });
                         break;
                     case OutputType.Pdf:
-                    case OutputType.PdfA1B:
+                    case OutputType.PdfA:
                         documentResult.Add(new JObject
                         {
                             { "extension", "pdf" },
-                            { "version", item.OutputType == OutputType.PdfA1B ? "PDF/A-1b" : "PDF1.5" },
+                            { "version", item.OutputType == OutputType.PdfA ? "PDF/A-1b" : "PDF1.5" },
                             { "lock", item.Lock },
                             { "embedFullFonts", item.EmbedFullFonts },
                             { "createOutline", item.CreateOutline },
@@ -155,9 +155,9 @@ namespace Cybevex.AdminApiControllers
                             { "extension", "mht" }
                         });
                         break;
-                    // Plaintext is reported as "ps", and PostPatchApply maps "ps" back to
-                    // Plaintext, so the round trip stays consistent.
-                    case OutputType.Plaintext:
+                    // Ps is reported as "ps", and PostPatchApply maps "ps" back to
+                    // Ps, so the round trip stays consistent.
+                    case OutputType.Ps:
                         documentResult.Add(new JObject
                         {
                             { "extension", "ps" }
@@ -170,16 +170,16 @@ namespace Cybevex.AdminApiControllers
                             { "lock", item.Lock },
                         });
                         break;
-                    case OutputType.PresentationPdf:
-                    case OutputType.PresentationPdfA1B:
+                    case OutputType.PresPdf:
+                    case OutputType.PresPdfA:
                         presentationResult.Add(new JObject
                         {
                             { "extension", "pdf" },
-                            { "version", item.OutputType == OutputType.PresentationPdfA1B ? "PDF/A-1b" : "PDF1.5" },
+                            { "version", item.OutputType == OutputType.PresPdfA ? "PDF/A-1b" : "PDF1.5" },
                             { "lock", item.Lock },
                         });
                         break;
-                    case OutputType.PresentationXps:
+                    case OutputType.PresXps:
                         presentationResult.Add(new JObject
                         {
                             { "extension", "xps" },
@@ -206,16 +206,16 @@ namespace Cybevex.AdminApiControllers
                             { "lock", item.Lock },
                         });
                         break;
-                    case OutputType.SpreadsheetPdf:
-                    case OutputType.SpreadsheetPdfA1B:
+                    case OutputType.SpreadPdf:
+                    case OutputType.SpreadPdfA:
                         spreadsheetResult.Add(new JObject
                         {
                             { "extension", "pdf" },
-                            { "version", item.OutputType == OutputType.SpreadsheetPdfA1B ? "PDF/A-1b" : "PDF1.5" },
+                            { "version", item.OutputType == OutputType.SpreadPdfA ? "PDF/A-1b" : "PDF1.5" },
                             { "lock", item.Lock },
                         });
                         break;
-                    case OutputType.SpreadsheetXps:
+                    case OutputType.SpreadXps:
                         spreadsheetResult.Add(new JObject
                         {
                             { "extension", "xps" },
@@ -326,7 +326,7 @@ namespace Cybevex.AdminApiControllers
         {
             return new JObject  
             {
-                { "canPublish", UserSettings.HasAccess(Permissions.ManageStatistics) }
+                { "canPublish", UserSettings.HasAccess(Permissions.Publish) }
             };
         }
 
@@ -574,10 +574,10 @@ namespace Cybevex.AdminApiControllers
                     case LicenseCheckError.LicenseExpired:
                         errorMessageSuffix = "Product License Key has expired or is no longer valid.";
                         break;
-                    case LicenseCheckError.AnonymousProjectLimit:
+                    case LicenseCheckError.AnonymousProjectLicensesExceedsLimit:
                         errorMessageSuffix = "Anonymous project license count exceeds the maximum number of available licenses.";
                         break;
-                    case LicenseCheckError.AuthenticatedProjectLimit:
+                    case LicenseCheckError.InternalProjectLicensesExceedsLimit:
                         errorMessageSuffix = "Authenticated User project license count exceeds the maximum number of available licenses.";
                         break;
                     default:
@@ -825,12 +825,12 @@ namespace Cybevex.AdminApiControllers
                                 // With no version given, docx follows the business unit's global
                                 // docx setting. 2007 is used unless that setting equals
                                 // Docx2010FormatOption.
-                                groupOutput.OutputType = OutputType.Docx2007;
+                                groupOutput.OutputType = OutputType.Docx;
                                 if (docFormat["version"]?.Type == JTokenType.String)
                                 {
                                     if ((string)docFormat["version"] == "2007")
                                     {
-                                        groupOutput.OutputType = OutputType.Docx2007;
+                                        groupOutput.OutputType = OutputType.Docx;
                                     }
                                     else if ((string)docFormat["version"] == "2010")
                                     {
@@ -861,7 +861,7 @@ namespace Cybevex.AdminApiControllers
                                 {
                                     if ((string)docFormat["version"] == "PDF/A-1b")
                                     {
-                                        groupOutput.OutputType = OutputType.PdfA1B;
+                                        groupOutput.OutputType = OutputType.PdfA;
                                     }
                                     else if ((string)docFormat["version"] == "PDF1.5")
                                     {
@@ -874,7 +874,7 @@ namespace Cybevex.AdminApiControllers
                                 }
                                 else if (Controller.GlobalOptionsController.GetPdfFormat(UserSettings.BusinessUnit, false) == PdfA1BFormatOption)
                                 {
-                                    groupOutput.OutputType = OutputType.PdfA1B;
+                                    groupOutput.OutputType = OutputType.PdfA;
                                 }
                                 
                                 if (docFormat["lock"]?.Type == JTokenType.Boolean)
@@ -915,7 +915,7 @@ namespace Cybevex.AdminApiControllers
                                 groupOutputList.Add(groupOutput);
                                 break;
                             case "ps":
-                                groupOutput.OutputType = OutputType.Plaintext;
+                                groupOutput.OutputType = OutputType.Ps;
                                 groupOutputList.Add(groupOutput);
                                 break;
                             case "mht":
@@ -955,16 +955,16 @@ namespace Cybevex.AdminApiControllers
                                 groupOutputList.Add(groupOutput);
                                 break;
                             case "pdf":
-                                groupOutput.OutputType = OutputType.PresentationPdf;
+                                groupOutput.OutputType = OutputType.PresPdf;
                                 if (docFormat["version"]?.Type == JTokenType.String)
                                 {
                                     if ((string)docFormat["version"] == "PDF/A-1b")
                                     {
-                                        groupOutput.OutputType = OutputType.PresentationPdfA1B;
+                                        groupOutput.OutputType = OutputType.PresPdfA;
                                     }
                                     else if ((string)docFormat["version"] == "PDF1.5")
                                     {
-                                        groupOutput.OutputType = OutputType.PresentationPdf;
+                                        groupOutput.OutputType = OutputType.PresPdf;
                                     }
                                     else
                                     {
@@ -973,7 +973,7 @@ namespace Cybevex.AdminApiControllers
                                 }
                                 else if (Controller.GlobalOptionsController.GetPdfFormat(UserSettings.BusinessUnit, false) == PdfA1BFormatOption)
                                 {
-                                    groupOutput.OutputType = OutputType.PresentationPdfA1B;
+                                    groupOutput.OutputType = OutputType.PresPdfA;
                                 }
 
                                 if (docFormat["lock"]?.Type == JTokenType.Boolean)
@@ -983,7 +983,7 @@ namespace Cybevex.AdminApiControllers
                                 groupOutputList.Add(groupOutput);
                                 break;
                             case "xps":
-                                groupOutput.OutputType = OutputType.PresentationXps;
+                                groupOutput.OutputType = OutputType.PresXps;
                                 groupOutputList.Add(groupOutput);
                                 break;
                             case "odp":
@@ -1031,16 +1031,16 @@ namespace Cybevex.AdminApiControllers
                                 groupOutputList.Add(groupOutput);
                                 break;
                             case "pdf":
-                                groupOutput.OutputType = OutputType.SpreadsheetPdf;
+                                groupOutput.OutputType = OutputType.SpreadPdf;
                                 if (docFormat["version"]?.Type == JTokenType.String)
                                 {
                                     if ((string)docFormat["version"] == "PDF/A-1b")
                                     {
-                                        groupOutput.OutputType = OutputType.SpreadsheetPdfA1B;
+                                        groupOutput.OutputType = OutputType.SpreadPdfA;
                                     }
                                     else if ((string)docFormat["version"] == "PDF1.5")
                                     {
-                                        groupOutput.OutputType = OutputType.SpreadsheetPdf;
+                                        groupOutput.OutputType = OutputType.SpreadPdf;
                                     }
                                     else
                                     {
@@ -1049,7 +1049,7 @@ namespace Cybevex.AdminApiControllers
                                 }
                                 else if (Controller.GlobalOptionsController.GetPdfFormat(UserSettings.BusinessUnit, false) == PdfA1BFormatOption)
                                 {
-                                    groupOutput.OutputType = OutputType.SpreadsheetPdfA1B;
+                                    groupOutput.OutputType = OutputType.SpreadPdfA;
                                 }
 
                                 if (docFormat["lock"]?.Type == JTokenType.Boolean)
@@ -1059,7 +1059,7 @@ namespace Cybevex.AdminApiControllers
                                 groupOutputList.Add(groupOutput);
                                 break;
                             case "xps":
-                                groupOutput.OutputType = OutputType.SpreadsheetXps;
+                                groupOutput.OutputType = OutputType.SpreadXps;
                                 groupOutputList.Add(groupOutput);
                                 break;
                             case "ods":
@@ -1088,7 +1088,7 @@ namespace Cybevex.AdminApiControllers
                     groupOutputList.Add(new GroupOutput()
                     {
                         GroupGuid = group.ProjectGroupGuid,
-                        OutputType = Controller.GlobalOptionsController.GetDocxFormat(UserSettings.BusinessUnit, false) == Docx2010FormatOption ? OutputType.Docx2010 : OutputType.Docx2007
+                        OutputType = Controller.GlobalOptionsController.GetDocxFormat(UserSettings.BusinessUnit, false) == Docx2010FormatOption ? OutputType.Docx2010 : OutputType.Docx
                     });
                 }
 
@@ -1164,7 +1164,7 @@ namespace Cybevex.AdminApiControllers
 
         private static void CheckAccess(Access permission, ProjectGroup projectGroup)
         {
-            var hasAccess = UserSettings.HasAccess(Permissions.ManageStatistics);
+            var hasAccess = UserSettings.HasAccess(Permissions.Publish);
 
             if (!hasAccess)
             {

@@ -29,7 +29,7 @@ namespace Cybevex.AdminApiControllers
         {
             // The global admin permission is checked before any data is read, so a caller without
             // it gets 403 even for an empty list.
-            if (!UserSettings.HasAccess(Permissions.CanAdminGlobal))
+            if (!UserSettings.HasAccess(Permissions.User))
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
 
             int skip = 0;
@@ -90,7 +90,7 @@ namespace Cybevex.AdminApiControllers
             if (UserController.TryGuidToId(id, ref userId))
             {
                 user = new DataObjects.User(String.Empty, String.Empty);
-                user.Load(userId, DataObjects.User.IDTypeEnum.intId);
+                user.Load(userId, DataObjects.User.IDTypeEnum.typeUserID);
             }
 
             // CheckAccess turns a null user (unknown id) into 404, so the lines after it can
@@ -99,7 +99,7 @@ namespace Cybevex.AdminApiControllers
             CheckAccess(Access.Read, user);
             // Groups are loaded explicitly because the join with the business unit's group list
             // below reads user.UserGroups.
-            user.UserGroups.Load(Guid.Empty, DataMemberBase.IDTypeEnum.intId, userId);
+            user.UserGroups.Load(Guid.Empty, DataMemberBase.IDTypeEnum.typeUserID, userId);
 
 
             var useraddress = AddressController.GetUserAddress(userId);
@@ -124,7 +124,7 @@ namespace Cybevex.AdminApiControllers
             };
 
             JObject customFields = new JObject();
-            var fields = CustomFieldController.GetCustomFields(CustomFieldLocation.Users, user.BusinessUnitGuid);
+            var fields = CustomFieldController.GetCustomFields(CustomFieldLocation.User, user.BusinessUnitGuid);
 
             var library = new CybevexLibraryProvider();
             var connectionString = ServiceLocator.Current.GetInstance<IConfigurationRoot>().GetConnectionString("DefaultConnection");
@@ -133,7 +133,7 @@ namespace Cybevex.AdminApiControllers
             {
                 string val = useraddress.CustomFields.Where(cf => cf.CustomFieldId == field.Id).Select(cf => cf.Value).FirstOrDefault();
 
-                if (field.ValidationType == ValidationType.File)
+                if (field.ValidationType == ValidationType.Image)
                 {
                     // File fields hold the key of a stored binary; an empty key or the all-zero
                     // Guid both mean no attachment and are reported as null.
@@ -251,7 +251,7 @@ namespace Cybevex.AdminApiControllers
             if (UserController.TryGuidToId(id, ref userId))
             {
                 user = new DataObjects.User(String.Empty, String.Empty);
-                user.Load(userId, DataObjects.User.IDTypeEnum.intId);
+                user.Load(userId, DataObjects.User.IDTypeEnum.typeUserID);
             }
             else
             {
@@ -268,7 +268,7 @@ namespace Cybevex.AdminApiControllers
             CheckAccess(permission, user);
             // For a new user userId is still 0 here, so these loads return whatever the stores
             // give for id 0 and act as the blank starting state.
-            user.UserGroups.Load(Guid.Empty, DataMemberBase.IDTypeEnum.intId, userId);
+            user.UserGroups.Load(Guid.Empty, DataMemberBase.IDTypeEnum.typeUserID, userId);
             var userAddress = AddressController.GetUserAddress(userId); 
             return PostPatchApply(permission, user, userAddress, patchUser);
         }
@@ -350,7 +350,7 @@ namespace Cybevex.AdminApiControllers
                             return ErrorHelper.CreateBadArgument(this, "Invalid password", "password", "PasswordHistory", string.Format("Password cannot match the last {0} passwords.", GlobalOptionsController.GetPasswordHistoryCount(UserSettings.BusinessUnit, false)));
                         case PasswordValidationError.MinimumLength:
                             return ErrorHelper.CreateBadArgument(this, "Invalid password", "password", "MinimumLength", string.Format("Password must be at least {0} characters long.", GlobalOptionsController.GetMinimumPasswordLength(UserSettings.BusinessUnit, false)));
-                        case PasswordValidationError.PasswordComplexity:
+                        case PasswordValidationError.ComplexPassword:
                             return ErrorHelper.CreateBadArgument(this, "Invalid password", "password", "PasswordComplexity", "Password does not meet complexity requirements. Must contain an upper case, lower case, digit and special character. Must not contain the username.");
                         default:
                             return ErrorHelper.CreateBadArgument(this, "Invalid password", "password");
@@ -479,7 +479,7 @@ namespace Cybevex.AdminApiControllers
             if (postUser["customFields"] is JObject)
             {
                 var cfs = (JObject)postUser["customFields"];
-                var fields = CustomFieldController.GetCustomFields(CustomFieldLocation.Users, user.BusinessUnitGuid);
+                var fields = CustomFieldController.GetCustomFields(CustomFieldLocation.User, user.BusinessUnitGuid);
                 var library = new CybevexLibraryProvider();
                 var connectionString = ServiceLocator.Current.GetInstance<IConfigurationRoot>().GetConnectionString("DefaultConnection");
                 // Unsaved custom-field rows get ids -1, -2, … so they stay distinct from one
@@ -504,7 +504,7 @@ namespace Cybevex.AdminApiControllers
                             newCustomFieldId--;
                         }
 
-                        if (field.ValidationType == ValidationType.File)
+                        if (field.ValidationType == ValidationType.Image)
                         {
                             // Casting a non-string token such as a number succeeds as its text; an
                             // invalid base64 string makes FromBase64String throw, which is not
@@ -534,7 +534,7 @@ namespace Cybevex.AdminApiControllers
                                 library.UpdateDataBinary(connectionString, fieldKey, toByteArray, "");
                             }
                         }
-                        else if (field.ValidationType == ValidationType.Date)
+                        else if (field.ValidationType == ValidationType.DateType)
                         {
                             string dateVal = (string)postCustomField.Value;
                             if(!string.IsNullOrWhiteSpace(dateVal))
@@ -719,7 +719,7 @@ namespace Cybevex.AdminApiControllers
             // Groups removal
             if (groupSearch && permission == Access.Create)
             {
-                user.UserGroups.Load(Guid.Empty, DataMemberBase.IDTypeEnum.intId, user.ID);
+                user.UserGroups.Load(Guid.Empty, DataMemberBase.IDTypeEnum.typeUserID, user.ID);
                 foreach( DataObjects.UserGroup userGroup in user.UserGroups)
                 {
                     user.UnsubscribeUserGroup(userGroup.ID);
@@ -823,7 +823,7 @@ namespace Cybevex.AdminApiControllers
         /// </summary>
         private static void CheckAccess(Access permission, DataObjects.User user)
         {
-            if (!UserSettings.HasAccess(Permissions.CanAdminGlobal))
+            if (!UserSettings.HasAccess(Permissions.User))
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
 
             if (user == null)
@@ -834,7 +834,7 @@ namespace Cybevex.AdminApiControllers
 
         private static void CheckAccess(Access permission, Model.User user)
         {
-            if (!UserSettings.HasAccess(Permissions.CanAdminGlobal))
+            if (!UserSettings.HasAccess(Permissions.User))
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
 
             if (user == null)

@@ -139,7 +139,7 @@ namespace Cybevex.AdminApiControllers
 
         private static void CheckAccess(Access permission)
         {
-            if (!UserSettings.HasAccess(Permissions.ViewWorkflows | Permissions.EditWorkflows))
+            if (!UserSettings.HasAccess(Permissions.Workflow))
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
         }
     }

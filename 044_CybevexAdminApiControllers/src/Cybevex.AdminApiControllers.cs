@@ -27,7 +27,7 @@ namespace Cybevex.AdminApiControllers
         [Route("", Name = "GetAdminGroups")]
         public JObject Get(ODataQueryOptions<JObject> queryOptions)
         {
-            if (!UserSettings.HasAccess(Permissions.ManageUsers))
+            if (!UserSettings.HasAccess(Permissions.User))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -91,9 +91,9 @@ namespace Cybevex.AdminApiControllers
         [Route("{id}/Users", Name = "GetAdminGroupUsersById")]
         public JObject GetGroupUsers(Guid id)
         {
-            // This route needs ManageSecurity, and CheckAccess then also requires ManageUsers, so
+            // This route needs Security, and CheckAccess then also requires User, so
             // the caller must have both.
-            if (!UserSettings.HasAccess(Permissions.ManageSecurity))
+            if (!UserSettings.HasAccess(Permissions.Security))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -201,7 +201,7 @@ namespace Cybevex.AdminApiControllers
         /// <param name="group">Group Model</param>
         private static void CheckAccess(Access permission, Group group)
         {
-            if (!UserSettings.HasAccess(Permissions.ManageUsers))
+            if (!UserSettings.HasAccess(Permissions.User))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -240,7 +240,7 @@ namespace Cybevex.AdminApiControllers
         [Route("", Name = "GetAdminRoles")]
         public JObject Get(ODataQueryOptions<JObject> queryOptions)
         {
-            if (!UserSettings.HasAccess(Permissions.ManageRoles))
+            if (!UserSettings.HasAccess(Permissions.Security))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
@@ -510,7 +510,7 @@ namespace Cybevex.AdminApiControllers
         /// <param name="role">Role Model</param>
         private static void CheckAccess(Access permission, Role role)
         {
-            if (!UserSettings.HasAccess(Permissions.ManageRoles))
+            if (!UserSettings.HasAccess(Permissions.Security))
             {
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }

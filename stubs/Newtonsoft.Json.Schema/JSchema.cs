@@ -15,6 +15,8 @@ namespace Newtonsoft.Json.Schema
         private readonly NSchema m_Schema;
         private readonly Dictionary<NSchema, JSchema> m_Known;
 
+        internal NSchema Inner { get { return m_Schema; } }
+
         /// <summary>The JSON the schema was parsed from (root schemas only).</summary>
         internal JToken Source { get; private set; }
 

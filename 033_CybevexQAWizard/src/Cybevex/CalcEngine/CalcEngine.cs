@@ -126,7 +126,7 @@ namespace Cybevex.CalcEngine
                     if (!CheckFunction(ref calculateFormula, startNumber, parameterString))
                     {
                         result = Evaluate(parameterString, false);
-                        calculateFormula = calculateFormula.Left(startNumber)
+                        calculateFormula = Functions.Left(calculateFormula, startNumber)
                                             + ReplaceFirst(calculateFormula,
                                                             "(" + parameterString + ")",
                                                             result.ToString(),
@@ -205,7 +205,7 @@ namespace Cybevex.CalcEngine
                         // Splices the result token over "start..end" inclusive. The Left prefix is
                         // kept so that an identical substring earlier in the text is not the one
                         // replaced.
-                        calculateFormula = calculateFormula.Left(startNumber)
+                        calculateFormula = Functions.Left(calculateFormula, startNumber)
                                             + ReplaceFirst(calculateFormula, calculateFormula.Substring(startNumber, endNumber - startNumber + 1), AddVariable(resultValue), startNumber);
 
                         if (lastFormula == calculateFormula)
@@ -261,7 +261,7 @@ namespace Cybevex.CalcEngine
                             resultValue = startValue / endValue;
                         }
 
-                        calculateFormula = calculateFormula.Left(startNumber)
+                        calculateFormula = Functions.Left(calculateFormula, startNumber)
                                             + ReplaceFirst(calculateFormula, calculateFormula.Substring(startNumber, endNumber - startNumber + 1), AddVariable(resultValue), startNumber);
                         if (lastFormula == calculateFormula)
                         {
@@ -308,7 +308,7 @@ namespace Cybevex.CalcEngine
                             resultValue = startValue - endValue;
                         }
 
-                        calculateFormula = calculateFormula.Left(startNumber)
+                        calculateFormula = Functions.Left(calculateFormula, startNumber)
                                             + ReplaceFirst(calculateFormula, calculateFormula.Substring(startNumber, endNumber - startNumber + 1), AddVariable(resultValue), startNumber);
 
                         if (lastFormula == calculateFormula)
@@ -713,7 +713,7 @@ namespace Cybevex.CalcEngine
                 // The first ')' after the bracket closes this call, which holds because the
                 // innermost group contains no nested brackets.
                 functionEnd = formula.IndexOf(')', bracketIndex);
-                formula = formula.Left(functionStart) + functionResult.ToString() + formula.Substring(functionEnd + 1);
+                formula = Functions.Left(formula, functionStart) + functionResult.ToString() + formula.Substring(functionEnd + 1);
             } else if (!string.IsNullOrEmpty(functionString))
             {
                 // Letters before a bracket that are not a function name are rejected instead of
@@ -2859,7 +2859,7 @@ namespace Cybevex.CalcEngine
             try
             {
                 // Strip out the {s and } and convert to an integer
-                return m_VariableStack[stackIndex.FastStringToInt(2, stackIndex.Length - 3)];
+                return m_VariableStack[Functions.FastStringToInt(stackIndex, 2, stackIndex.Length - 3)];
             }
             catch
             {

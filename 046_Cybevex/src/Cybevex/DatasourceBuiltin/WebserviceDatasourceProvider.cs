@@ -19,6 +19,7 @@ using Cybevex.Controller;
 using Cybevex.Datasource;
 using Cybevex.Model;
 using Microsoft.VisualBasic;
+using Message = System.Web.Services.Description.Message;
 
 namespace Cybevex.DatasourceBuiltin
 {
@@ -712,14 +713,14 @@ namespace Cybevex.DatasourceBuiltin
         /// <remarks></remarks>
         private void CreateParamNodesRecursive(DataFilter criteria, XmlDocument @params, List<string> multiValuefields, XmlNamespaceManager ns, List<string> extraKeyFields)
         {
-            if ((criteria.DataFilterType == ClauseType.WhereGroup || criteria.DataFilterType == ClauseType.Group))
+            if ((criteria.DataFilterType == ClauseType.AllOf || criteria.DataFilterType == ClauseType.AnyOf))
             {
                 foreach (DataFilter subFilter in criteria.SubFilters)
                 {
                     CreateParamNodesRecursive(subFilter, @params, multiValuefields, ns, extraKeyFields);
                 }
             }
-            else if ((criteria.DataFilterType == ClauseType.WhereClause))
+            else if ((criteria.DataFilterType == ClauseType.Comparison))
             {
                 string element = criteria.FieldName;
 
@@ -1350,9 +1351,9 @@ namespace Cybevex.DatasourceBuiltin
                 ComparisonType.Equals,
                 ComparisonType.GreaterThan,
                 ComparisonType.LessThan,
-                ComparisonType.GreaterThanOrEqualTo,
-                ComparisonType.LessThanOrEqualTo,
-                ComparisonType.InArray
+                ComparisonType.GreaterThanOrEquals,
+                ComparisonType.LessThanOrEquals,
+                ComparisonType.ContainedIn
             };
         }
 

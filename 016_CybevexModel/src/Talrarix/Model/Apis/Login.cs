@@ -7,5 +7,9 @@ namespace Talrarix.Model.Apis
     {
         public string UserName { get; set; }
         public string Password { get; set; }
+        /// <summary>
+        /// Hours until the session token expires (optional).
+        /// </summary>
+        public int? TokenExpiryHours { get; set; }
     }
 }

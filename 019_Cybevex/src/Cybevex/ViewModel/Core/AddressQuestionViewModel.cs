@@ -29,7 +29,7 @@ namespace Cybevex.ViewModel.Core
 
             var businessUnitGuid = model.WizardFragment.WizardSession.BusinessUnitGuid;
             CustomFields = ServiceLocator.Current.GetInstance<IDataService>()
-                .GetCustomFields(CustomFieldLocation.Address, businessUnitGuid)
+                .GetCustomFields(CustomFieldLocation.AddressBook, businessUnitGuid)
                 .Cast<CustomField>()
                 .Select(cf => new CustomFieldViewModel(model, cf, businessUnitGuid, fieldId))
                 .ToList();

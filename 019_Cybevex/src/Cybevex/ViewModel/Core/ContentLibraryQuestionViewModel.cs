@@ -6,6 +6,8 @@ using Cybevex.ViewModel.Core.Resources;
 using Cybevex.QAWizard;
 using Microsoft.Practices.ServiceLocation;
 using Cybevex.QAWizard.Design;
+using ContentLibraryQuestion = Cybevex.QAWizard.ContentLibraryQuestion;
+using Question = Cybevex.QAWizard.Question;
 
 namespace Cybevex.ViewModel.Core
 {
@@ -22,6 +24,11 @@ namespace Cybevex.ViewModel.Core
         public bool IsAudio { get; set; }
 
         public List<ContentItemViewModel> SearchResults { get; set; }
+
+        private Cybevex.QAWizard.Design.ContentLibraryQuestion ContentLibraryQuestionModel
+        {
+            get { return (Cybevex.QAWizard.Design.ContentLibraryQuestion)Question.QuestionModel; }
+        }
 
         #region UI Display Properties
         private bool m_HasSearchResults;
@@ -438,23 +445,23 @@ namespace Cybevex.ViewModel.Core
             ShowAudioPlay = false;
             ContentName = null;
             ContentText = null;
-            AllowAddToContentLibrary = Question.QuestionModel.AllowAddToContentLibrary;
+            AllowAddToContentLibrary = ContentLibraryQuestionModel.AllowAddToContentLibrary;
             ShowImage = false;
             ShowContentText = false;
-            IsAudio = Question.QuestionModel.ContentTypeRestriction == ContentType.Audio;
+            IsAudio = ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.Audio;
             SearchResults = new List<ContentItemViewModel>();
 
             // With a selection made, the clear, play and preview controls apply; without one, the
             // entry controls do.
             if (IsSelectionMade(q))
             {
-                if (q.QuestionModel.DisplayType != QuestionDisplayType.ReadOnly)
+                if (q.QuestionModel.DisplayType != QuestionDisplayType.ExistingContentItem)
                 {
                     ShowClear = true;
 
                     // Playback is offered only for audio data stored under a file name ending in
                     // .wav, compared without regard to case.
-                    if (Question.QuestionModel.ContentTypeRestriction == ContentType.Audio && q.ContentData != null && q.UploadedFileName != null
+                    if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.Audio && q.ContentData != null && q.UploadedFileName != null
                         && q.UploadedFileName.EndsWith(".wav", StringComparison.OrdinalIgnoreCase))
                     {
                         ShowAudioPlay = true;
@@ -463,7 +470,7 @@ namespace Cybevex.ViewModel.Core
                 else
                 {
                     ShowPreview = true;
-                    if (q.QuestionModel.ContentTypeRestriction == ContentType.Text)
+                    if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.UnformattedText)
                     {
                         // The default text is loaded on first use only; the value is taken from it
                         // only while no text is set.
@@ -487,7 +494,7 @@ namespace Cybevex.ViewModel.Core
                         // Names are wrapped as " (name)" so they can follow a label directly.
                         ContentName = " (" + q.UploadedFileName + ")";
                         ShowDownload = true;
-                        if (Question.QuestionModel.ContentTypeRestriction == ContentType.Image)
+                        if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.Image)
                         {
                             var dataService = ServiceLocator.Current.GetInstance<IDataService>();
                             // A photo counts as shown if either its asset can be reached or its
@@ -507,7 +514,7 @@ namespace Cybevex.ViewModel.Core
                     {
                         // Read-only questions show no item name, which also avoids the library
                         // lookup.
-                        if (((Question)q).QuestionModel.DisplayType == QuestionDisplayType.ReadOnly)
+                        if (((Question)q).QuestionModel.DisplayType == QuestionDisplayType.ExistingContentItem)
                         {
                             ContentName = "";
                         }
@@ -535,7 +542,7 @@ namespace Cybevex.ViewModel.Core
                         }
                     }
 
-                    if (q.QuestionModel.ContentTypeRestriction == ContentType.Text && q.QuestionModel.AllowEdit)
+                    if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.UnformattedText && ContentLibraryQuestionModel.AllowEdit)
                     {
                         ShowPreview = true;
                         ShowContentText = true;
@@ -547,7 +554,7 @@ namespace Cybevex.ViewModel.Core
 
                 // Offered only for uploads. When the user opted in, the entered name is shown;
                 // otherwise the name defaults to the current content name.
-                if (q.QuestionModel.AllowAddToContentLibrary && q.UploadedFileName != null)
+                if (ContentLibraryQuestionModel.AllowAddToContentLibrary && q.UploadedFileName != null)
                 {
                     ShowAddToContentLibrary = true;
                     if (q.AddToContentLibrary)
@@ -563,43 +570,43 @@ namespace Cybevex.ViewModel.Core
             }
             else
             {
-                // SearchOrUploadOnly falls into both this branch and the search branch below,
+                // UploadOrSearch falls into both this branch and the search branch below,
                 // turning on both sets of controls.
-                if (q.QuestionModel.DisplayType == QuestionDisplayType.UploadOnly ||
-                    q.QuestionModel.DisplayType == QuestionDisplayType.SearchOrUploadOnly)
+                if (q.QuestionModel.DisplayType == QuestionDisplayType.Upload ||
+                    q.QuestionModel.DisplayType == QuestionDisplayType.UploadOrSearch)
                 {
                     ShowUpload = true;
-                    if (q.QuestionModel.ContentTypeRestriction == ContentType.Attachment || q.QuestionModel.ContentTypeRestriction == ContentType.Image)
+                    if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.Attachment || ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.Image)
                     {
                         ShowTakePhoto = true;
                     }
-                    if (q.QuestionModel.ContentTypeRestriction == ContentType.Audio)
+                    if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.Audio)
                     {
                         ShowAudioRecord = true;
                     }
                 }
 
-                if (q.QuestionModel.DisplayType == QuestionDisplayType.SearchOnly ||
-                     q.QuestionModel.DisplayType == QuestionDisplayType.SearchOrUploadOnly)
+                if (q.QuestionModel.DisplayType == QuestionDisplayType.Search ||
+                     q.QuestionModel.DisplayType == QuestionDisplayType.UploadOrSearch)
                 {
                     ShowSearch = true;
                 }
 
-                if (q.QuestionModel.DisplayType == QuestionDisplayType.ReadOnly)
+                if (q.QuestionModel.DisplayType == QuestionDisplayType.ExistingContentItem)
                 {
                     ShowPreview = true;
 
-                    if (q.QuestionModel.ContentTypeRestriction == ContentType.Image)
+                    if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.Image)
                     {
                         // Read-only image and attachment questions are bound to the item fixed in
                         // the question design rather than to anything the user chose.
-                        Question.ContentItemGuid = Question.QuestionModel.ExistingContentItemGuid;
+                        Question.ContentItemGuid = ContentLibraryQuestionModel.ExistingContentItemGuid;
 
                         ShowImage = true;
                     }
-                    else if (q.QuestionModel.ContentTypeRestriction == ContentType.Attachment)
+                    else if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.Attachment)
                     {
-                        Question.ContentItemGuid = Question.QuestionModel.ExistingContentItemGuid;
+                        Question.ContentItemGuid = ContentLibraryQuestionModel.ExistingContentItemGuid;
                         ShowAttachment = true;
                         var contentItem = ServiceLocator.Current.GetInstance<IDataService>().GetContentItem(Question.ContentItemGuid);
 
@@ -650,19 +657,19 @@ namespace Cybevex.ViewModel.Core
         {
             switch (q.QuestionModel.DisplayType)
             {
-                case QuestionDisplayType.ReadOnly:
-                    if (q.QuestionModel.ContentTypeRestriction == ContentType.Text && q.QuestionModel.AllowEdit)
+                case QuestionDisplayType.ExistingContentItem:
+                    if (ContentLibraryQuestionModel.ContentTypeRestriction == ContentType.UnformattedText && ContentLibraryQuestionModel.AllowEdit)
                     {
                         // Editable text counts as selected even when empty, since only null is
                         // checked here; other read-only questions need a non-empty string.
                         return q.Value != null;
                     }
                     return !string.IsNullOrEmpty((q as Question).Value as string);
-                case QuestionDisplayType.SearchOnly:
+                case QuestionDisplayType.Search:
                     return q.ContentItemGuid != new Guid();
-                case QuestionDisplayType.UploadOnly:
+                case QuestionDisplayType.Upload:
                     return !string.IsNullOrEmpty(q.UploadedFileName);
-                case QuestionDisplayType.SearchOrUploadOnly:
+                case QuestionDisplayType.UploadOrSearch:
                     return q.ContentItemGuid != new Guid() || q.HasContentData();
             }
 

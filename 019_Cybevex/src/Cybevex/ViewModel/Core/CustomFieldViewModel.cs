@@ -41,7 +41,7 @@ namespace Cybevex.ViewModel.Core
             {
                 if (cf.Id == cfValue.CustomFieldId)
                 {
-                    if (ValidationType == ValidationType.Date)
+                    if (ValidationType == ValidationType.DateType)
                     {
                         if (string.IsNullOrEmpty(cfValue.Value))
                         {

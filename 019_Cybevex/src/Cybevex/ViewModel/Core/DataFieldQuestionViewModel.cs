@@ -68,12 +68,12 @@ namespace Cybevex.ViewModel.Core
                         }
                         else
                         {
-                            foreach (KeyField field in GetRequiredKeyFields())
+                            foreach (KeyField @field in GetRequiredKeyFields())
                             {
                                 string valueForKey = "";
                                 if (Question.UserFilters != null)
                                 {
-                                    KeyField currentKeyField = field;
+                                    KeyField currentKeyField = @field;
                                     // Outside a popup the stored filters on the question supply
                                     // the values; a key field with no stored filter gets an empty
                                     // value.
@@ -84,7 +84,7 @@ namespace Cybevex.ViewModel.Core
                                     }
                                 }
 
-                                m_Filters.Add(new KeyFieldViewModel { Title = field.DisplayName, Id = field.KeyFieldId, Value = valueForKey });
+                                m_Filters.Add(new KeyFieldViewModel { Title = @field.DisplayName, Id = @field.KeyFieldId, Value = valueForKey });
                             }
                         }
                     }
@@ -137,7 +137,7 @@ namespace Cybevex.ViewModel.Core
         /// </summary>
         public bool Editable
         {
-            get { return IsEditable() && Question.DatasourceQuestionModel.SelectionType != SelectionType.SingleSelectLookup; }
+            get { return IsEditable() && Question.DatasourceQuestionModel.SelectionType != SelectionType.None; }
         }
         public DataFieldQuestionViewModel(Cybevex.QAWizard.DatasourceQuestion model)
             : base(model)
@@ -145,7 +145,7 @@ namespace Cybevex.ViewModel.Core
             ShowQuestionTemplate = true;
             model.CheckFilters(false);
 
-            IsMultipleSelect = model.DatasourceQuestionModel.SelectionType == SelectionType.MultipleSelect;
+            IsMultipleSelect = model.DatasourceQuestionModel.SelectionType == SelectionType.Multiple;
         }
 
         /// <summary>
@@ -170,7 +170,7 @@ namespace Cybevex.ViewModel.Core
                 ShowClear = true;
             }
 
-            if (question.QuestionModel.SelectionType == SelectionType.SingleSelect)
+            if (question.QuestionModel.SelectionType == SelectionType.Single)
             {
                 SelectedIndex = question.SelectedIndex.ToString();
             }
@@ -184,7 +184,7 @@ namespace Cybevex.ViewModel.Core
 
         public bool IsInPopupWindow()
         {
-            return Question.QuestionModel.DisplayType == QuestionDisplayType.PopupWindow;
+            return Question.QuestionModel.DisplayType == QuestionDisplayType.Popup;
         }
 
         protected virtual string GetSelectedIndex()

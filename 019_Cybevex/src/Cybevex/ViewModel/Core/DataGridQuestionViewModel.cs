@@ -94,7 +94,7 @@ namespace Cybevex.ViewModel.Core
             // Filters are checked before the data is read so the grid reflects them.
             Question.CheckFilters(true);
 
-            IsMultipleSelect = Question.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Multi;
+            IsMultipleSelect = Question.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Multiple;
 
             try
             {
@@ -208,7 +208,7 @@ namespace Cybevex.ViewModel.Core
                     // For task lists of the listed data object types, Data gets a separate copy
                     // keeping only the hidden key columns each type needs; Results is filtered
                     // separately below.
-                    if(Question.WizardFragment.WizardSession.WizardModel.TypeId == ProjectType.TaskListWizard)
+                    if(Question.WizardFragment.WizardSession.WizardModel.TypeId == ProjectType.Dashboard)
                     {
                         switch (dataObjectType)
                         {
@@ -332,7 +332,7 @@ namespace Cybevex.ViewModel.Core
                 SelectedIndices = new List<string>();
                 // Multi-select reuses the question's own list, not a copy, so changes here affect
                 // the question.
-                if (Question.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Multi)
+                if (Question.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Multiple)
                 {
                     SelectedIndices = Question.SelectedIndices;
                 }
@@ -356,7 +356,7 @@ namespace Cybevex.ViewModel.Core
                     if(Results.Count - 1 >= Convert.ToInt32(currentSelectedIndex))
                         SelectedIndices.Add(currentSelectedIndex);
                 }
-                else if (Question.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Multi)
+                else if (Question.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Multiple)
                 {
                     SetChkAllBox(SelectedIndices);
                 }

@@ -185,10 +185,10 @@ namespace Cybevex.ViewModel.Core
 
             ShowClear = false;
             ShowUpload = false;
-            IsSingleSelectDropdown = question.DatasourceQuestionModel.SelectionType == SelectionType.SingleSelect;
-            IsMultipleSelectList = question.DatasourceQuestionModel.SelectionType == SelectionType.MultipleSelect &&
+            IsSingleSelectDropdown = question.DatasourceQuestionModel.SelectionType == SelectionType.Single;
+            IsMultipleSelectList = question.DatasourceQuestionModel.SelectionType == SelectionType.Multiple &&
                 question.DatasourceQuestionModel.DisplayType == QuestionDisplayType.List;
-            IsMultipleSelectDropdown = question.DatasourceQuestionModel.DisplayType == QuestionDisplayType.MultipleSelectDropDown;
+            IsMultipleSelectDropdown = question.DatasourceQuestionModel.DisplayType == QuestionDisplayType.MultiSelectDropdown;
 
             if (string.IsNullOrEmpty(question.DatasourceQuestionModel.DisplayField))
             {
@@ -234,7 +234,7 @@ namespace Cybevex.ViewModel.Core
 
                 // Single select gets a leading blank item with Value "-1", which shifts every row
                 // one place down; question index n sits at position n + 1.
-                if (question.DatasourceQuestionModel.SelectionType == SelectionType.SingleSelect)
+                if (question.DatasourceQuestionModel.SelectionType == SelectionType.Single)
                 {
                     dataItems.Add(new ListItem { Text = "", Value = "-1" });
                 }
@@ -252,7 +252,7 @@ namespace Cybevex.ViewModel.Core
                     {
                     }
 
-                    if (question.DatasourceQuestionModel.SelectionType == SelectionType.SingleSelect)
+                    if (question.DatasourceQuestionModel.SelectionType == SelectionType.Single)
                     {
                         // A hidden single-select question always selects the first real row, which
                         // requires at least one row.

@@ -90,7 +90,7 @@ namespace Cybevex.ViewModel.Core
             try
             {
                 question.CheckFilters(true);
-                if (question.DatasourceQuestionModel.SelectionType == SelectionType.SingleSelect)
+                if (question.DatasourceQuestionModel.SelectionType == SelectionType.Single)
                 {
                     SelectedIndex = question.SelectedIndex.ToString();
                 }
@@ -122,7 +122,7 @@ namespace Cybevex.ViewModel.Core
             Cybevex.QAWizard.DatasourceQuestion question = Question;
 
             // An empty or "-1" index means no row is selected, and DisplayText is left unchanged.
-            if (question.DatasourceQuestionModel.SelectionType == SelectionType.SingleSelect && currentIndex != "" && currentIndex != "-1")
+            if (question.DatasourceQuestionModel.SelectionType == SelectionType.Single && currentIndex != "" && currentIndex != "-1")
             {
                 if (question.DatasourceQuestionModel.DisplayField != "")
                 {
@@ -149,7 +149,7 @@ namespace Cybevex.ViewModel.Core
                     DisplayText = string.Format(Resources.Strings.NumberSelected, "1 ");
                 }
             }
-            else if (question.DatasourceQuestionModel.SelectionType == SelectionType.MultipleSelect)
+            else if (question.DatasourceQuestionModel.SelectionType == SelectionType.Multiple)
             {
                 try
                 {

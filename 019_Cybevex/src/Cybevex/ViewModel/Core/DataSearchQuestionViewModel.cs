@@ -8,6 +8,7 @@ using Microsoft.Practices.ServiceLocation;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using DatasourceQuestion = Cybevex.QAWizard.DatasourceQuestion;
 
 namespace Cybevex.ViewModel.Core
 {
@@ -135,7 +136,7 @@ namespace Cybevex.ViewModel.Core
                 }
             }
 
-            IsMultipleSelect = (Question.QuestionModel.SelectionType == SelectionType.MultiSelect);
+            IsMultipleSelect = (Question.QuestionModel.SelectionType == SelectionType.Multiple);
 
 
             try
@@ -247,14 +248,14 @@ namespace Cybevex.ViewModel.Core
                 SelectedIndices = new List<string>();
                 // After a key change the earlier multi-selection is dropped in favour of the
                 // question's own indices.
-                if (Question.QuestionModel.SelectionType == SelectionType.MultiSelect && !keyFieldChanged)
+                if (Question.QuestionModel.SelectionType == SelectionType.Multiple && !keyFieldChanged)
                 {
                     if (!string.IsNullOrEmpty(valueToUse))
                     {
                         SelectedIndices = valueToUse.Split(',').ToList();
                     }
                 }
-                else if (Question.QuestionModel.SelectionType == SelectionType.MultiSelect)
+                else if (Question.QuestionModel.SelectionType == SelectionType.Multiple)
                 {
                     SelectedIndices = Question.SelectedIndices;
                 }
@@ -270,7 +271,7 @@ namespace Cybevex.ViewModel.Core
 
             if (results.Count > 0)
             {
-                if (Question.QuestionModel.SelectionType == SelectionType.SingleSelect)
+                if (Question.QuestionModel.SelectionType == SelectionType.Single)
                 {
                     if (keyFieldChanged)
                     {
@@ -294,7 +295,7 @@ namespace Cybevex.ViewModel.Core
                         ResetSelectionValue = string.Join(",", SelectedIndices);
                     }
                 }
-                else if (Question.QuestionModel.SelectionType == SelectionType.MultiSelect)
+                else if (Question.QuestionModel.SelectionType == SelectionType.Multiple)
                 {
                     SetChkAllBox(SelectedIndices);
                 }
@@ -313,13 +314,13 @@ namespace Cybevex.ViewModel.Core
                 // After a key change the default value is applied again, and the reset value is
                 // set from it.
                 Question.CheckAndSetDefaultValue(true);
-                if (Question.QuestionModel.SelectionType == SelectionType.MultiSelect && results.Count > 0)
+                if (Question.QuestionModel.SelectionType == SelectionType.Multiple && results.Count > 0)
                 {
                     SetChkAllBox(Question.SelectedIndices);
                 }
 
                 IsResettingSelection = true;
-                if (Question.QuestionModel.SelectionType == SelectionType.SingleSelect)
+                if (Question.QuestionModel.SelectionType == SelectionType.Single)
                 {
                     ResetSelectionValue = Question.SelectedIndex.ToString();
                 }

@@ -2,6 +2,10 @@ using System;
 using System.Collections.Generic;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
+using Answer = Cybevex.QAWizard.Answer;
+using Question = Cybevex.QAWizard.Question;
+using Section = Cybevex.QAWizard.Section;
+using TabGroup = Cybevex.QAWizard.TabGroup;
 
 namespace Cybevex.ViewModel.Core
 {

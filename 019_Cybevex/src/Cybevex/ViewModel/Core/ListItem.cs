@@ -21,7 +21,7 @@ namespace Cybevex.ViewModel.Core
                     m_Selected = value;
                     // Only multiple-select items linked to a question write their state back to
                     // it; other items just keep the flag.
-                    if (Question != null && Question.QuestionModel.SelectionType == Cybevex.Model.SelectionType.MultipleSelect)
+                    if (Question != null && Question.QuestionModel.SelectionType == Cybevex.Model.SelectionType.Multiple)
                     {
                         if (m_Selected == false)
                         {

@@ -175,13 +175,13 @@ namespace Cybevex.ViewModel.Core
         }
 
         /// <summary>
-        /// Next and Generate are always hidden for QABuilder projects, whatever was set.
+        /// Next and Generate are always hidden for Dashboard projects, whatever was set.
         /// </summary>
         public bool ShowNext
         {
             get 
             {
-                return (m_ShowNext && Wizard.WizardModel.TypeId != Model.ProjectType.QABuilder);
+                return (m_ShowNext && Wizard.WizardModel.TypeId != Model.ProjectType.Dashboard);
             }
             set
             {
@@ -223,7 +223,7 @@ namespace Cybevex.ViewModel.Core
         {
             get 
             {
-                return (m_ShowGenerate &&  Wizard.WizardModel.TypeId != Model.ProjectType.QABuilder); 
+                return (m_ShowGenerate &&  Wizard.WizardModel.TypeId != Model.ProjectType.Dashboard); 
             }
             set
             {
@@ -240,7 +240,7 @@ namespace Cybevex.ViewModel.Core
         {
             get 
             {
-                return (m_ShowGenerateTop && Wizard.WizardModel.TypeId != Model.ProjectType.QABuilder); 
+                return (m_ShowGenerateTop && Wizard.WizardModel.TypeId != Model.ProjectType.Dashboard); 
             }
             set 
             {
@@ -299,8 +299,8 @@ namespace Cybevex.ViewModel.Core
                 {
                     IsFinishOrWorkflowPage = true;
                     PageName = QAWizard.AnswerExpressionBuilder.EvaluateValidReferences(wizard.WizardModel.FinishTitle, wizard, null, defaultFinishText, false);
-                    ShowGenerate = (wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.BottomOfPage || wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.TopAndBottom);
-                    ShowGenerateTop = (wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.TopAndBottom || wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.TopOfPage);
+                    ShowGenerate = (wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.BottomMiddle_Default || wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.Both);
+                    ShowGenerateTop = (wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.Both || wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.TopRight);
                     ShowNext = false;
                     ShowPreview = false;
                     ShowSave = false;
@@ -518,9 +518,9 @@ namespace Cybevex.ViewModel.Core
                     }
                     else
                     {
-                        ShowGenerate = (Wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.BottomOfPage || Wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.TopAndBottom);
-                        ShowGenerateTop = (Wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.TopAndBottom
-                            || Wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.TopOfPage);
+                        ShowGenerate = (Wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.BottomMiddle_Default || Wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.Both);
+                        ShowGenerateTop = (Wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.Both
+                            || Wizard.WizardModel.GenerateButtonLocation == GenerateButtonLocation.TopRight);
                     }
                 }
 

@@ -6,6 +6,8 @@ using System.Collections.Generic;
 using System.Globalization;
 using System;
 using Cybevex.QAWizard.Design.Extensions;
+using RichTextQuestion = Cybevex.QAWizard.RichTextQuestion;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
 
 namespace Cybevex.ViewModel.Core
 {

@@ -25,7 +25,7 @@ namespace Cybevex.ViewModel.Core
                 root = root.LayoutParent.FindPage();
             }
             FormSummarizer summarizer = new FormSummarizer(Question.WizardFragment.WizardSession, settings, root);
-            return summarizer.GenerateSummary(Cybevex.QAWizard.Summary.FormSummarizer.SummaryType.Question);
+            return summarizer.GenerateSummary(Cybevex.QAWizard.Summary.FormSummarizer.SummaryType.Screen);
         }
     }
 }

@@ -4,6 +4,7 @@ using System.ComponentModel;
 using Cybevex.Model;
 using Cybevex.Common;
 using Cybevex.QAWizard.Design;
+using TabGroup = Cybevex.QAWizard.TabGroup;
 
 namespace Cybevex.ViewModel.Core
 {

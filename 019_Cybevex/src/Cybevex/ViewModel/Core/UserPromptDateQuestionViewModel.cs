@@ -4,6 +4,7 @@ using Cybevex.QAWizard;
 using Cybevex.Model;
 using Cybevex.QAWizard.Design;
 using Cybevex.Common;
+using UserPromptQuestion = Cybevex.QAWizard.UserPromptQuestion;
 
 namespace Cybevex.ViewModel.Core
 {
@@ -99,9 +100,9 @@ namespace Cybevex.ViewModel.Core
             {
                 foreach (Cybevex.QAWizard.Design.ValidationRule rule in Question.QuestionModel.Validations)
                 {
-                    // The first After or AfterOrEqual rule whose expression parses as a date sets
+                    // The first GreaterThan or GreaterThanOrEquals rule whose expression parses as a date sets
                     // the minimum; later rules are ignored.
-                    if (rule.ComparisonType == ComparisonType.After || rule.ComparisonType == ComparisonType.AfterOrEqual)
+                    if (rule.ComparisonType == ComparisonType.GreaterThan || rule.ComparisonType == ComparisonType.GreaterThanOrEquals)
                     {
                         DateTime datevalue = DateTime.MinValue;
                         string ruleValue = Cybevex.QAWizard.AnswerExpressionBuilder.EvaluateValidReferences(rule.Expression, Question.WizardFragment, Question.LayoutRepeatParent);
@@ -110,7 +111,7 @@ namespace Cybevex.ViewModel.Core
                         {
                             // A strict After rule excludes the rule's own day. For example, after
                             // 10 March gives a minimum of 11 March.
-                            if (rule.ComparisonType == ComparisonType.After)
+                            if (rule.ComparisonType == ComparisonType.GreaterThan)
                                 datevalue = datevalue.AddDays(1);
 
                             return datevalue;
@@ -128,7 +129,7 @@ namespace Cybevex.ViewModel.Core
             {
                 foreach (Cybevex.QAWizard.Design.ValidationRule rule in Question.QuestionModel.Validations)
                 {
-                    if (rule.ComparisonType == ComparisonType.Before || rule.ComparisonType == ComparisonType.BeforeOrEqual)
+                    if (rule.ComparisonType == ComparisonType.LessThan || rule.ComparisonType == ComparisonType.LessThanOrEquals)
                     {
                         DateTime datevalue = DateTime.MinValue;
                         string ruleValue = Cybevex.QAWizard.AnswerExpressionBuilder.EvaluateValidReferences(rule.Expression, Question.WizardFragment, Question.LayoutRepeatParent);
@@ -137,7 +138,7 @@ namespace Cybevex.ViewModel.Core
                         {
                             // A strict Before rule excludes the rule's own day. For example,
                             // before 10 March gives a maximum of 9 March.
-                            if (rule.ComparisonType == ComparisonType.Before)
+                            if (rule.ComparisonType == ComparisonType.LessThan)
                                 datevalue = datevalue.AddDays(-1);
 
                             return datevalue;

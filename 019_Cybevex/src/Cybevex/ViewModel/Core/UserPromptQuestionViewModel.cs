@@ -6,6 +6,7 @@ using Cybevex.Model;
 using Cybevex.QAWizard.Design;
 using Cybevex.Common;
 using System.Globalization;
+using UserPromptQuestion = Cybevex.QAWizard.UserPromptQuestion;
 
 namespace Cybevex.ViewModel.Core
 {
@@ -141,7 +142,7 @@ namespace Cybevex.ViewModel.Core
                 // culture and returned as HH:mm text.
                 foreach (Cybevex.QAWizard.Design.ValidationRule rule in Question.QuestionModel.Validations)
                 {
-                    if (rule.ComparisonType == ComparisonType.After || rule.ComparisonType == ComparisonType.AfterOrEqual)
+                    if (rule.ComparisonType == ComparisonType.GreaterThan || rule.ComparisonType == ComparisonType.GreaterThanOrEquals)
                     {
                         DateTime datevalue = DateTime.MinValue;
                         string ruleValue = Cybevex.QAWizard.AnswerExpressionBuilder.EvaluateValidReferences(rule.Expression, Question.WizardFragment, Question.LayoutRepeatParent);
@@ -150,7 +151,7 @@ namespace Cybevex.ViewModel.Core
                         {
                             // A strict After rule moves the limit one minute later. For example,
                             // after 09:00 gives a minimum of 09:01.
-                            if (rule.ComparisonType == ComparisonType.After)
+                            if (rule.ComparisonType == ComparisonType.GreaterThan)
                                 datevalue = datevalue.AddMinutes(1);
 
                             return datevalue.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture);
@@ -168,7 +169,7 @@ namespace Cybevex.ViewModel.Core
             {
                 foreach (Cybevex.QAWizard.Design.ValidationRule rule in Question.QuestionModel.Validations)
                 {
-                    if (rule.ComparisonType == ComparisonType.Before || rule.ComparisonType == ComparisonType.BeforeOrEqual)
+                    if (rule.ComparisonType == ComparisonType.LessThan || rule.ComparisonType == ComparisonType.LessThanOrEquals)
                     {
                         DateTime datevalue = DateTime.MinValue;
                         string ruleValue = Cybevex.QAWizard.AnswerExpressionBuilder.EvaluateValidReferences(rule.Expression, Question.WizardFragment, Question.LayoutRepeatParent);
@@ -177,7 +178,7 @@ namespace Cybevex.ViewModel.Core
                         {
                             // A strict Before rule moves the limit one minute earlier. For
                             // example, before 17:00 gives a maximum of 16:59.
-                            if (rule.ComparisonType == ComparisonType.Before)
+                            if (rule.ComparisonType == ComparisonType.LessThan)
                                 datevalue = datevalue.AddMinutes(-1);
 
                             return datevalue.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture);

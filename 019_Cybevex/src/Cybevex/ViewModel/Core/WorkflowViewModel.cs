@@ -7,6 +7,8 @@ using Cybevex.Model;
 using Cybevex.QAWizard.Design;
 using System.Collections.Generic;
 using Cybevex.Common;
+using StateTransition = Cybevex.QAWizard.StateTransition;
+using WorkflowState = Cybevex.QAWizard.WorkflowState;
 
 namespace Cybevex.ViewModel.Core
 {
@@ -300,7 +302,7 @@ namespace Cybevex.ViewModel.Core
                     Wizard.Workflow.DefaultComment = Cybevex.QAWizard.AnswerExpressionBuilder.EvaluateValidReferences(m_NextStateTransition.StateTransitionModel.DefaultComment, Wizard);
                     RaisePropertyChanged("Comments");
 
-                    if (m_NextStateTransition.StateTransitionModel.SendToType == Cybevex.QAWizard.Design.StateTransitionSendToType.Static)
+                    if (m_NextStateTransition.StateTransitionModel.SendToType == Cybevex.QAWizard.Design.StateTransitionSendToType.Specified)
                     {
                         SendToIsSearch = false;
                         HasSearched = false;
@@ -310,7 +312,7 @@ namespace Cybevex.ViewModel.Core
                             case StateTransitionSendTo.Creator:
                                 SendToDisplayText = Resources.Strings.Creator;
                                 break;
-                            case StateTransitionSendTo.PreviousUserOrGroup:
+                            case StateTransitionSendTo.Previous:
                                 SendToDisplayText = Resources.Strings.PreviousUserOrGroup;
                                 break;
                             case StateTransitionSendTo.User:
@@ -339,7 +341,7 @@ namespace Cybevex.ViewModel.Core
 
                         SendToSearchRestrictGroup = m_NextStateTransition.StateTransitionModel.SendToRestrictGroup;
                     }
-                    else if (m_NextStateTransition.StateTransitionModel.SendToType == Cybevex.QAWizard.Design.StateTransitionSendToType.FromDataQuestion)
+                    else if (m_NextStateTransition.StateTransitionModel.SendToType == Cybevex.QAWizard.Design.StateTransitionSendToType.QuestionReference)
                     {
                         SendToIsSearch = false;
                         HasSearched = false;
@@ -347,10 +349,10 @@ namespace Cybevex.ViewModel.Core
 
                         // The recipient comes from an answer in the form. If there is no answer,
                         // the previous display text is kept.
-                        object value = Wizard.GetWorkflowQuestionReferenceValue(m_NextStateTransition.StateTransitionModel.QuestionGuid, m_NextStateTransition.StateTransitionModel.AnswerGuid);
-                        if (value != null)
+                        object answerValue = Wizard.GetWorkflowQuestionReferenceValue(m_NextStateTransition.StateTransitionModel.QuestionGuid, m_NextStateTransition.StateTransitionModel.AnswerGuid);
+                        if (answerValue != null)
                         {
-                            SendToDisplayText = value.ToString();
+                            SendToDisplayText = answerValue.ToString();
                         }
                     }
 

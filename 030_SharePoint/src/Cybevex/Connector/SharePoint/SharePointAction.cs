@@ -8,6 +8,7 @@ using Cybevex.Extension;
 using Cybevex.Extension.Action;
 using Microsoft.Security.Application;
 using Cybevex.QAWizard.Design;
+using AvailableInput = Cybevex.Extension.Action.AvailableInput;
 
 namespace Cybevex.Connector.SharePoint
 {
@@ -26,6 +27,22 @@ namespace Cybevex.Connector.SharePoint
         private string m_Password;
         private string m_Domain;
         private char[] m_InvalidChars;
+
+        public SharePointAction()
+        {
+            ExtensionIdentity = new ExtensionIdentity { Id = new Guid("C9C7602B-D31D-4B68-AD07-CAF1B4F57922"), Name = "SharePoint" };
+            GlobalSettingIdentity = new GlobalSettingIdentity { Id = ExtensionIdentity.Id, Name = ExtensionIdentity.Name };
+            m_SettingsRootUrl = new Guid("E031CFCF-9255-4842-A160-4F248515CF50");
+            m_SettingsUsername = new Guid("51BEAF57-8099-4C6E-9351-B0AC6A3ED7EE");
+            m_SettingsPassword = new Guid("B3D68970-BA8D-4FA8-B24E-7D9B48B459B5");
+            m_SettingsDomain = new Guid("E32A3D03-DA17-4D8F-8B4A-983992A1C02D");
+            m_InputRootUrl = new Guid("F6E59A85-25EC-4F28-81BD-8CE2976D940D");
+            m_InputFolder = new Guid("C61C2E0A-8527-4842-A081-4E33825E4831");
+            m_InputUsername = new Guid("381B11BA-DE3A-47C5-A044-425FB7D1DB49");
+            m_InputPassword = new Guid("0A583FFA-801A-4C90-B4EC-DB1AAEB2C04F");
+            m_InputDomain = new Guid("E37A4117-B445-4940-8301-57E21CB40C53");
+            m_InvalidChars = System.IO.Path.GetInvalidFileNameChars();
+        }
 
         public override GlobalSettingIdentity GlobalSettingIdentity { get; protected set;}
 
@@ -147,7 +164,7 @@ namespace Cybevex.Connector.SharePoint
                         //local copies cannot be made
                         if (remoteFileURL.StartsWith("file", System.StringComparison.OrdinalIgnoreCase))
                         {
-                            result.Result = ActionResultType.Failed;
+                            result.Result = ActionResultType.Fail;
                             break;
                         }
 
@@ -179,13 +196,13 @@ namespace Cybevex.Connector.SharePoint
                             }
                             catch
                             {
-                                result.Result = ActionResultType.Failed;
+                                result.Result = ActionResultType.Fail;
                             }
                         }
                     }
                     catch
                     {
-                        result.Result = ActionResultType.Failed;
+                        result.Result = ActionResultType.Fail;
                     }
                 }
             }

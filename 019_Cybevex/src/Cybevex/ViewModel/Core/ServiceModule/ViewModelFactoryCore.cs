@@ -4,6 +4,8 @@ using Talrarix.ViewModel;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
 using Cybevex.ViewModel.Core.ServiceModule;
+using DatasourceQuestion = Cybevex.QAWizard.DatasourceQuestion;
+using InkQuestion = Cybevex.QAWizard.InkQuestion;
 
 namespace Cybevex.ViewModel.Core.ServiceModule
 {

@@ -1,0 +1,74 @@
+using System;
+using System.IO;
+using System.Security.Claims;
+using System.Threading;
+using System.Web;
+using Cybevex.Common.Web;
+using Cybevex.Model;
+using Cybevex.QAWizard;
+using Cybevex.QAWizard.Design;
+using Xunit;
+using Mode = Cybevex.Extension.Datasource.AuthenticationMode;
+
+namespace CybevexCommonWeb.Tests
+{
+    public class CommonWebTests
+    {
+        [Fact]
+        public void ServiceModuleBindsThePlatformServices()
+        {
+            var locator = new BasicIocLocator(new ServiceModule());
+
+            Assert.IsType<TalrarixDataService>(locator.GetInstance<IDataService>());
+            Assert.IsType<TalrarixDataSource>(locator.GetInstance<IDataSource>());
+            Assert.IsType<TalrarixCustomQuestionService>(locator.GetInstance<ICustomQuestionService>());
+            Assert.IsType<PlatformIO>(locator.GetInstance<IPlatformIO>());
+            Assert.IsType<Talrarix.XmlHandling.XmlTransform>(locator.GetInstance<IXmlTransform>());
+            Assert.IsType<Talrarix.Encryption.SecurityDataProtect>(locator.GetInstance<IDataProtect>());
+        }
+
+        [Fact]
+        public void StoredCredentialsGoWithUserNameAndPasswordOnly()
+        {
+            var data = new DataService { CredentialMethod = CredentialMethodType.Provided, Username = "u", Password = "p" };
+            var auth = DataHelper.CreateAuthObject(data);
+            Assert.Equal(Mode.UserNameAndPassword, auth.Mode);
+            Assert.Equal("u", auth.Username);
+            Assert.Equal("p", auth.Password);
+
+            data.CredentialMethod = CredentialMethodType.Windows;
+            auth = DataHelper.CreateAuthObject(data);
+            Assert.Equal(Mode.Windows, auth.Mode);
+            Assert.Null(auth.Username);
+        }
+
+        [Fact]
+        public void AccessTokenComesFromTheSignedInUser()
+        {
+            Thread.CurrentPrincipal = new ClaimsPrincipal(new ClaimsIdentity(new[] { new Claim("AccessToken", "tok") }));
+            var auth = DataHelper.CreateAuthObject(new DataService { CredentialMethod = CredentialMethodType.AccessToken });
+            Assert.Equal(Mode.AccessToken, auth.Mode);
+            Assert.Equal("tok", auth.Token);
+        }
+
+        [Fact]
+        public void BusinessUnitCookieIsReadBeforeTheQueryString()
+        {
+            // A cookie that is not a number fails even though the query string holds a valid id,
+            // so the cookie is the one used.
+            SetRequest("buIdentifier=5", "IxBUIdentifier", "x");
+            Assert.Throws<FormatException>(() => BusinessUnitLogic.RequestedBusinessUnit());
+
+            // An empty cookie falls back to the query string.
+            SetRequest("buIdentifier=y", "IxBUIdentifier", "");
+            Assert.Throws<FormatException>(() => BusinessUnitLogic.RequestedBusinessUnit());
+        }
+
+        private static void SetRequest(string query, string cookie, string value)
+        {
+            var request = new HttpRequest("", "http://bu.example/", query);
+            request.Cookies.Add(new HttpCookie(cookie, value));
+            HttpContext.Current = new HttpContext(request, new HttpResponse(new StringWriter()));
+        }
+    }
+}

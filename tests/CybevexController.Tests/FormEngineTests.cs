@@ -1,0 +1,100 @@
+using System.Linq;
+using System.Xml.Linq;
+using Cybevex.QAWizard;
+using Cybevex.QAWizard.Summary;
+using Xunit;
+
+namespace Cybevex.Controller.Tests
+{
+    public class FormEngineTests
+    {
+        [Fact]
+        public void LoadsFormDesign()
+        {
+            var design = FormEngine.LoadDesign();
+
+            Assert.Equal("Order form", design.Name);
+            Assert.Equal(3, design.Pages.Count);
+            Assert.Equal(6, design.Questions.Count);
+        }
+
+        [Fact]
+        public void MovesThroughPagesSkippingHiddenOne()
+        {
+            var session = FormEngine.Start();
+
+            Assert.Equal(2, session.NextPage(0));
+            FormEngine.Question(session, 4).Value = "yes";
+            Assert.Equal(1, session.NextPage(0));
+            Assert.Equal(0, session.PreviousPage(1));
+        }
+
+        [Fact]
+        public void AnswersAndCalculates()
+        {
+            var session = FormEngine.Start();
+
+            FormEngine.Question(session, 1).Value = "Ada";
+            FormEngine.Question(session, 2).Value = "4";
+
+            Assert.Equal("Ada", FormEngine.Question(session, 1).Value);
+            Assert.Equal("20", FormEngine.Question(session, 3).Answers[0].OutputValue(false).ToString());
+        }
+
+        [Fact]
+        public void RequiredAnswerLeftEmptyFailsValidation()
+        {
+            var session = FormEngine.Start();
+
+            Assert.False(session.Pages[0].Validate());
+            Assert.False(string.IsNullOrEmpty(FormEngine.Question(session, 1).LastValidationMessage));
+
+            FormEngine.Question(session, 1).Value = "Ada";
+            Assert.True(session.Pages[0].Validate());
+        }
+
+        [Fact]
+        public void RepeatsSection()
+        {
+            var session = FormEngine.Start();
+            var section = session.Pages[2].Children.OfType<Section>().Single();
+
+            section.AddRepeatedInstance(1);
+
+            Assert.Equal(2, section.Rows.Count);
+        }
+
+        [Fact]
+        public void BuildsAnswerFile()
+        {
+            var session = FormEngine.Start();
+            FormEngine.Question(session, 1).Value = "Ada";
+
+            var answers = XDocument.Parse(session.WizardToString());
+
+            Assert.Contains(answers.Descendants(), e => (string)e.Attribute("v") == "Ada");
+        }
+
+        [Fact]
+        public void BuildsSummary()
+        {
+            var session = FormEngine.Start();
+            FormEngine.Question(session, 1).Value = "Ada";
+
+            string html = new FormSummarizer(session, new Cybevex.QAWizard.Design.Summary.FormSummarySettings(), null).GenerateSummary();
+
+            Assert.Contains("Ada", html);
+            Assert.Contains("Name", html);
+        }
+
+        [Fact]
+        public void UpgradesOlderDesignOnLoad()
+        {
+            var design = FormEngine.LoadDesign(FormEngine.Xtf("OldForm.xtf"));
+
+            var inputs = design.Actions.Single().ActionInputs;
+            Assert.Equal(new[] { "@name", "@qty" }, inputs.Select(i => i.Key).ToArray());
+            Assert.Equal(new[] { "[1]", "3" }, inputs.Select(i => i.FixedValue).ToArray());
+        }
+    }
+}

@@ -1,0 +1,98 @@
+using System.IO;
+using System.Linq;
+using System.Text;
+using Cybevex.Model;
+using DocumentFormat.OpenXml;
+using DocumentFormat.OpenXml.Packaging;
+using Xunit;
+using S = DocumentFormat.OpenXml.Spreadsheet;
+using W = DocumentFormat.OpenXml.Wordprocessing;
+using D = DocumentFormat.OpenXml.Drawing;
+using P = DocumentFormat.OpenXml.Presentation;
+
+namespace Cybevex.Generation.Tests
+{
+    public class GenerationTests
+    {
+        [Fact]
+        public void FillsTextTemplate()
+        {
+            var session = Run.Start(TemplateFormatType.Txt, "{{Name}}", PlaceholderType.Mustache);
+            Run.Question(session, 1).Value = "Ada";
+            var template = new TextDocument(new MemoryStream(Encoding.UTF8.GetBytes("Dear {{Name}},")));
+            template.IsolatePlaceholders();
+
+            var file = Run.Generate(new TextGeneration(), session, template, OutputType.Txt).Single();
+
+            Assert.Equal("Dear Ada,", File.ReadAllText(file.FileName));
+        }
+
+        [Fact]
+        public void LeavesPlaceholderTheAnswersDoNotHold()
+        {
+            var session = Run.Start(TemplateFormatType.Txt, "{{Name}}", PlaceholderType.Mustache);
+            Run.Question(session, 1).Value = "Ada";
+            var template = new TextDocument(new MemoryStream(Encoding.UTF8.GetBytes("{{Name}} {{Unknown}}")));
+            template.IsolatePlaceholders();
+
+            var file = Run.Generate(new TextGeneration(), session, template, OutputType.Txt).Single();
+
+            Assert.Equal("Ada {{Unknown}}", File.ReadAllText(file.FileName));
+        }
+
+        [Fact]
+        public void FillsSpreadsheetNamedRange()
+        {
+            var session = Run.Start(TemplateFormatType.ExcelXlsx, "Customer", PlaceholderType.NamedRange);
+            Run.Question(session, 1).Value = "Ada";
+            var template = new Aspose.Cells.Workbook(Templates.Xlsx());
+
+            var file = Run.Generate(new SpreadsheetGeneration(), session, template, OutputType.Xlsx).Single();
+
+            using (var xlsx = SpreadsheetDocument.Open(file.FileName, false))
+            {
+                var cell = xlsx.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<S.Cell>().Single(c => c.CellReference == "B2");
+                string text = cell.DataType?.Value == S.CellValues.SharedString
+                    ? xlsx.WorkbookPart.SharedStringTablePart.SharedStringTable.Elements<S.SharedStringItem>().ElementAt(int.Parse(cell.InnerText)).InnerText
+                    : cell.InnerText;
+                Assert.Equal("Ada", text);
+            }
+        }
+
+        [Fact]
+        public void FillsPresentationText()
+        {
+            var session = Run.Start(TemplateFormatType.PowerPointPptx, "{{Name}}", PlaceholderType.Mustache);
+            Run.Question(session, 1).Value = "Ada";
+            var template = new Aspose.Slides.Presentation(Templates.Pptx("Dear {{Name}}"));
+
+            var file = Run.Generate(new PresentationGeneration(), session, template, OutputType.Pptx).Single();
+
+            using (var pptx = PresentationDocument.Open(file.FileName, false))
+            {
+                var texts = pptx.PresentationPart.SlideParts.SelectMany(s => s.Slide.Descendants<D.Paragraph>()).Select(p => p.InnerText);
+                Assert.Contains("Dear Ada", texts);
+            }
+        }
+
+        [Fact]
+        public void FillsWordPlaceholderAndRepeatsTableRow()
+        {
+            var session = Run.Start(TemplateFormatType.WordDocx, "{{Name}}", PlaceholderType.Mustache);
+            Run.Question(session, 1).Value = "Ada";
+            session.Pages[0].Children.OfType<Cybevex.QAWizard.Section>().Single().AddRepeatedInstance(1);
+            Run.Question(session, 2, 0).Value = "Pen";
+            Run.Question(session, 2, 1).Value = "Ink";
+            var template = new Aspose.Words.Document(Templates.Docx());
+
+            var file = Run.Generate(new DocGeneration(), session, template, OutputType.Docx).Single();
+
+            using (var docx = WordprocessingDocument.Open(file.FileName, false))
+            {
+                var body = docx.MainDocumentPart.Document.Body;
+                Assert.Equal("Dear Ada", body.Elements<W.Paragraph>().First().InnerText);
+                Assert.Equal(new[] { "Pen", "Ink" }, body.Descendants<W.TableRow>().Select(r => r.InnerText).ToArray());
+            }
+        }
+    }
+}
