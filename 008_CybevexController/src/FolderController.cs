@@ -5,6 +5,8 @@ using Cybevex.Model;
 
 namespace Cybevex.Controller
 {
+    using License = Cybevex.Model.License;
+
     public class FolderController
     {
         public static Folder GetFolder(System.Guid folderGuid)

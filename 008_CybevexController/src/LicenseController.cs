@@ -11,6 +11,8 @@ using Newtonsoft.Json.Linq;
 
 namespace Cybevex.Controller
 {
+    using License = Cybevex.Model.License;
+
     public class LicenseController
     {
         public const string LICENSE_HOLDER_EMPTY = "License Holder Empty";

@@ -13,6 +13,8 @@ using Cybevex.Model;
 
 namespace Cybevex.Controller
 {
+    using License = Cybevex.Model.License;
+
     /// <summary>
     /// Thrown when a basic licence is exceeded by too many data sources; it carries no message or
     /// data of its own.

@@ -72,7 +72,7 @@ namespace Cybevex.DocumentInfo
                     {
                         var placeholder = new PlaceholderReference();
                         placeholder.Name = item.Name;
-                        placeholder.Type = PlaceholderType.JsonData;
+                        placeholder.Type = PlaceholderType.Json;
 
                         result.Add(placeholder);
                     }
@@ -128,7 +128,7 @@ namespace Cybevex.DocumentInfo
                     // Remove the systematic bookmarks that are created for items such as TOC and Headings.
                     if (!placeholder.StartsWith("_", StringComparison.Ordinal))
                     {
-                        result.Add(new PlaceholderReference() { Name = placeholder, Type = PlaceholderType.Text });
+                        result.Add(new PlaceholderReference() { Name = placeholder, Type = PlaceholderType.Bookmark });
                     }
                 }
 
@@ -211,7 +211,7 @@ namespace Cybevex.DocumentInfo
                         result.Add(new PlaceholderReference()
                         {
                             Name = item.Name,
-                            Type = PlaceholderType.Slides
+                            Type = PlaceholderType.Slide
                         });
                     }
                 }
@@ -242,7 +242,7 @@ namespace Cybevex.DocumentInfo
                 result.Add(new PlaceholderReference()
                 {
                     Name = item.Name,
-                    Type = PlaceholderType.ExcelWorksheet
+                    Type = PlaceholderType.Worksheet
                 });
             }
 
@@ -255,7 +255,7 @@ namespace Cybevex.DocumentInfo
                     result.Add(new PlaceholderReference()
                     {
                         Name = ranges[i].Name,
-                        Type = PlaceholderType.ExcelTable
+                        Type = PlaceholderType.NamedRange
                     });
                 }
             }
@@ -269,6 +269,20 @@ namespace Cybevex.DocumentInfo
             {
                 return GetPdfPlaceholderList(new Aspose.Pdf.Document(docStream));
             }
+        }
+
+        /// <summary>
+        /// Each form field of the PDF, by its full name.
+        /// </summary>
+        public List<PlaceholderReference> GetPdfPlaceholderList(Aspose.Pdf.Document pdf)
+        {
+            var result = new List<PlaceholderReference>();
+            foreach (var field in pdf.Form.Fields)
+            {
+                result.Add(new PlaceholderReference() { Name = field.FullName, Type = PlaceholderType.PdfField });
+            }
+
+            return result;
         }
 
         public List<PlaceholderReference> GetXsdPlaceholderList(
@@ -352,14 +366,14 @@ namespace Cybevex.DocumentInfo
                 {
                     var placeholder = new PlaceholderReference();
                     placeholder.Name = item.Name;
-                    placeholder.Type = PlaceholderType.XsdNode;
+                    placeholder.Type = PlaceholderType.Xml;
                     placeholder.SchemaNamespace = schema.TargetNamespace;
 
                     // Repeating fields are reported as XsdRepeat instead of XsdNode; both carry
                     // the target namespace.
                     if (item.IsRepeated)
                     {
-                        placeholder.Type = PlaceholderType.XsdRepeat;
+                        placeholder.Type = PlaceholderType.XmlRepeat;
                     }
 
                     result.Add(placeholder);
@@ -413,7 +427,7 @@ namespace Cybevex.DocumentInfo
                             if (!foundTags.Contains(lowerInputString))
                             {
                                 foundTags.Add(lowerInputString);
-                                tagList.Add(new PlaceholderReference() { Name = placeholder, Type = PlaceholderType.TextListView });
+                                tagList.Add(new PlaceholderReference() { Name = placeholder, Type = PlaceholderType.Mustache });
                             }
                         }
                         else
@@ -424,11 +438,11 @@ namespace Cybevex.DocumentInfo
                             // entry is turned into an error instead of adding a second one.
                             if (existing == null)
                             {
-                                tagList.Add(new PlaceholderReference() { Name = placeholder, Type = PlaceholderType.OrphanedTagError });
+                                tagList.Add(new PlaceholderReference() { Name = placeholder, Type = PlaceholderType.Broken });
                             }
                             else
                             {
-                                existing.Type = PlaceholderType.OrphanedTagError;
+                                existing.Type = PlaceholderType.Broken;
                             }
                         }
 
@@ -441,7 +455,7 @@ namespace Cybevex.DocumentInfo
                         {
                             foundTags.Add(lowerInputString);
 
-                            tagList.Add(new PlaceholderReference() { Name = placeholder, Type = PlaceholderType.TextListView });
+                            tagList.Add(new PlaceholderReference() { Name = placeholder, Type = PlaceholderType.Mustache });
                         }
 
                         break;
@@ -457,11 +471,11 @@ namespace Cybevex.DocumentInfo
                 var existing = tagList.FirstOrDefault(tag => tag.Name.Equals(orphanedTag, StringComparison.OrdinalIgnoreCase));
                 if (existing == null)
                 {
-                    tagList.Add(new PlaceholderReference() { Name = orphanedTag, Type = PlaceholderType.OrphanedTagError });
+                    tagList.Add(new PlaceholderReference() { Name = orphanedTag, Type = PlaceholderType.Broken });
                 }
                 else
                 {
-                    existing.Type = PlaceholderType.OrphanedTagError;
+                    existing.Type = PlaceholderType.Broken;
                 }
             }
 

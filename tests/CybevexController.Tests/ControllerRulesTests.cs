@@ -19,7 +19,7 @@ namespace Cybevex.Controller.Tests
         [Fact]
         public void LicenceFileWithoutTokenIsInvalid()
         {
-            License license = LicenseController.ImportLicenseFile("{\"type\":\"Standard\",\"tenancyKey\":\"k\"}", Guid.NewGuid());
+            var license = LicenseController.ImportLicenseFile("{\"type\":\"Standard\",\"tenancyKey\":\"k\"}", Guid.NewGuid());
 
             Assert.Equal(LicenseType.Invalid, license.Type);
             Assert.False(license.IsValid);
@@ -30,7 +30,7 @@ namespace Cybevex.Controller.Tests
         {
             string file = "{\"token\":\"forged\",\"tenancyKey\":\"k\",\"type\":\"Standard\",\"expiryUTC\":\"2999-01-01\"}";
 
-            License license = LicenseController.ImportLicenseFile(file, Guid.NewGuid());
+            var license = LicenseController.ImportLicenseFile(file, Guid.NewGuid());
 
             Assert.Equal(LicenseType.NotAuthorised, license.Type);
             Assert.False(license.IsValid);

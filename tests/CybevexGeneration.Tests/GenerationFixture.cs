@@ -78,7 +78,7 @@ namespace Cybevex.Generation.Tests
       </Question>
       <Layout>
         <Control Guid=""c0000000-0000-0000-0000-000000000001"" />
-        <Section Guid=""e0000000-0000-0000-0000-000000000001"" Title=""Lines"" IsRepeated=""True"" Maximum=""5"">
+        <Section Guid=""e0000000-0000-0000-0000-000000000001"" Title=""Lines"" Repeated=""True"" Maximum=""5"">
           <RepeatPlaceholder Name=""{{{{#Items}}}}"" TypeId=""1"" />
           <Column Guid=""f0000000-0000-0000-0000-000000000001"" Title=""Item""><Layout><Control Guid=""c0000000-0000-0000-0000-000000000002"" /></Layout></Column>
         </Section>
