@@ -250,6 +250,16 @@ namespace Cybevex.Controller
             return DataService.Instance().IsLockedOut(DbUtils.Conn(), username);
         }
 
+        public static void SetLockedOutUtc(Guid userGuid, DateTime lockTimeUtc)
+        {
+            SetLockedOutUtc(GetUser(userGuid).Username, lockTimeUtc);
+        }
+
+        public static bool IsLockedOut(Guid userGuid)
+        {
+            return IsLockedOut(GetUser(userGuid).Username);
+        }
+
         public static bool HasPasswordExpired(Guid userGuid, Guid businessUnitGuid)
         {
             int maxPwdAge = GlobalOptionsController.GetMaximumPasswordAge(businessUnitGuid, false);
@@ -487,6 +497,17 @@ namespace Cybevex.Controller
         public static bool ConfirmUniqueUsername(string userName, int id)
         {
             return DataService.Instance().ConfirmUniqueUsername(DbUtils.Conn(), userName, id);
+        }
+
+        /// <summary>
+        /// True when no other user of the business unit has this user name.
+        /// </summary>
+        public static bool ConfirmUniqueUsername(Guid businessUnitGuid, string userName, Guid userGuid)
+        {
+            using (DbDataReader dr = (DbDataReader)DataService.Instance().FindUserByUsername(DbUtils.Conn(), businessUnitGuid, userName))
+            {
+                return !dr.Read() || DbUtils.ToGuid(dr["User_Guid"]) == userGuid;
+            }
         }
 
         public static void RegisterDeviceToken(Guid userGuid, string token, DeviceType deviceType, DeviceEnvironment deviceEnvironment)

@@ -755,7 +755,7 @@ namespace Cybevex.DataObjects
 
         private static bool IsProjectLicenseAvailable(Guid businessUnitGuid, Guid userGuid, Guid groupGuid, string groupName, ref string displayMessageTemporary, ref string displayMessageInternal)
         {
-            License license = LicenseController.GetLicense(businessUnitGuid);
+            Model.License license = LicenseController.GetLicense(businessUnitGuid);
             Model.User user = UserController.GetUser(userGuid);
             // Guest users count against the anonymous project allowance, and all other users,
             // including an unknown GUID, count against the internal allowance. Each failure

@@ -16,7 +16,7 @@ Partial Public Class ContentFolderEdit
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents btnDelete As Global.Talrarix.MvcControllers.DeleteButton
+    Protected WithEvents btnDelete As Global.Cybevex.Manage.DeleteButton
 
     '''<summary>
     '''btnBack control.

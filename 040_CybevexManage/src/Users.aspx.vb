@@ -135,11 +135,11 @@ Partial Public Class Users
         Response.Redirect("UserEdit.aspx")
     End Sub
 
-    Public Function DisplayRoles(ByVal user As User) As String
+    Public Function DisplayRoles(ByVal user As Cybevex.Model.User) As String
         Return Encoder.HtmlEncode(Cybevex.DataObjects.UserRoles.CombineDisplayText(user.UserGuid))
     End Function
 
-    Public Function DisplayUserName(ByVal user As User) As String
+    Public Function DisplayUserName(ByVal user As Cybevex.Model.User) As String
         Dim userName As String
         If user.IsDisabled Then
             ' A disabled user is struck through even when temporary. Only the span markup is left
@@ -158,7 +158,7 @@ Partial Public Class Users
         Return userName
     End Function
 
-    Public Function DisplayFirstName(ByVal user As User) As String
+    Public Function DisplayFirstName(ByVal user As Cybevex.Model.User) As String
         Dim displayFullName As String
         If user.IsTemporaryUser Then
             displayFullName = Encoder.HtmlEncode(user.AddressDetails.FullName)

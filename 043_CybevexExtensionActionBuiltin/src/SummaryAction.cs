@@ -13,6 +13,7 @@ using System.Text;
 using System.Threading.Tasks;
 using ActionDocument = Cybevex.QAWizard.ActionDocument;
 using ValueTypes = Cybevex.Extension.Action.ValueTypes;
+using Document = Aspose.Words.Document;
 
 namespace Cybevex.Extension.ActionBuiltin
 {

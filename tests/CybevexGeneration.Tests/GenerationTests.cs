@@ -76,6 +76,20 @@ namespace Cybevex.Generation.Tests
         }
 
         [Fact]
+        public void FillsXmlFromSchema()
+        {
+            var session = Run.Start(TemplateFormatType.Xsd, @"Order\Customer", PlaceholderType.Xml);
+            Run.Question(session, 1).Value = "Ada";
+            var schema = System.Xml.Schema.XmlSchema.Read(new StringReader(
+                "<xs:schema xmlns:xs='http://www.w3.org/2001/XMLSchema'><xs:element name='Order'><xs:complexType><xs:sequence>" +
+                "<xs:element name='Customer' type='xs:string'/><xs:element name='Note' type='xs:string'/></xs:sequence></xs:complexType></xs:element></xs:schema>"), null);
+
+            var file = Run.Generate(new XmlGeneration(), session, schema, OutputType.Xml).Single();
+
+            Assert.Equal("<Order><Customer>Ada</Customer><Note></Note></Order>", System.Xml.Linq.XDocument.Load(file.FileName).Root.ToString(System.Xml.Linq.SaveOptions.DisableFormatting));
+        }
+
+        [Fact]
         public void FillsWordPlaceholderAndRepeatsTableRow()
         {
             var session = Run.Start(TemplateFormatType.WordDocx, "{{Name}}", PlaceholderType.Mustache);

@@ -28,7 +28,7 @@ Namespace Cybevex.DatasourceBuiltin
             End Get
         End Property
 
-        Public Function QueryData(ByVal connectionString As String, ByVal data As String, ByVal query As String, ByVal criteria As Cybevex.Model.DataFilter) As System.Data.DataTable Implements IQueryProvidedData.QueryData
+        Public Function QueryData(ByVal connectionString As String, ByVal data As String, ByVal query As String, ByVal objectType As Guid, ByVal criteria As Cybevex.Model.DataFilter) As System.Data.DataTable Implements IQueryProvidedData.QueryData
             Dim hasHeaderRow As Boolean
             Dim skipHeaderRows As Integer
             Dim skipFooterRows As Integer
@@ -157,7 +157,7 @@ Namespace Cybevex.DatasourceBuiltin
         ''' Returns True only when the first record after the skipped rows has as many fields as the
         ''' schema has names. Empty data gives False.
         ''' </summary>
-        Public Function SchemaMatches(connectionString As String, data As String, dataObject As String) As Boolean
+        Public Function SchemaMatches(connectionString As String, data As String, dataObject As String) As Boolean Implements IQueryProvidedData.SchemaMatches
             Dim availableFields As List(Of String) = New List(Of String)
 
             Try
@@ -296,7 +296,7 @@ Namespace Cybevex.DatasourceBuiltin
 
             Try
 
-                If criteria.DataFilterType = Cybevex.Model.ClauseType.AND_CLAUSE Or criteria.DataFilterType = Cybevex.Model.ClauseType.OR_CLAUSE Then
+                If criteria.DataFilterType = Cybevex.Model.ClauseType.AllOf Or criteria.DataFilterType = Cybevex.Model.ClauseType.AnyOf Then
                     Dim mainClause As String = ""
                     For Each subCriteria As Cybevex.Model.DataFilter In criteria.SubFilters
                         transform = ApplyCriteriaRecursive(subCriteria)
@@ -304,7 +304,7 @@ Namespace Cybevex.DatasourceBuiltin
                         ' Sub-filters that yield no clause are left out. If none yield one, this
                         ' group returns an empty string and its parent skips it in turn.
                         If Not String.IsNullOrEmpty(transform) Then
-                            If criteria.DataFilterType = Cybevex.Model.ClauseType.AND_CLAUSE Then
+                            If criteria.DataFilterType = Cybevex.Model.ClauseType.AllOf Then
                                 mainClause &= transform & " AND "
                             Else
                                 mainClause &= transform & "  OR "
@@ -318,7 +318,7 @@ Namespace Cybevex.DatasourceBuiltin
                         ' make it five as well.
                         clause = "(" & mainClause.Substring(0, mainClause.Length - 5) & ")"
                     End If
-                ElseIf criteria.DataFilterType = Cybevex.Model.ClauseType.FILTER_CLAUSE Then
+                ElseIf criteria.DataFilterType = Cybevex.Model.ClauseType.Comparison Then
                     If criteria.FieldValue IsNot Nothing Then
                         ' A value that contains % is matched with like as given, and CompareType
                         ' is not consulted.
@@ -343,15 +343,15 @@ Namespace Cybevex.DatasourceBuiltin
             Dim myExpr As String
             Select Case multiAnswer.CompareType
 
-                Case Cybevex.Model.ComparisonType.StartsWith
+                Case Cybevex.Model.ComparisonType.BeginsWith
                     If quoteSign = "" Then quoteSign = "'"
                     myExpr = " like " & quoteSign & EscapeText(multiAnswer.FieldValue) & wildcardSign & quoteSign
 
-                Case Cybevex.Model.ComparisonType.IsInMiddle
+                Case Cybevex.Model.ComparisonType.Contains
                     If quoteSign = "" Then quoteSign = "'"
                     myExpr = " like " & quoteSign & wildcardSign & EscapeText(multiAnswer.FieldValue) & wildcardSign & quoteSign
 
-                Case Cybevex.Model.ComparisonType.IsNotInMiddle
+                Case Cybevex.Model.ComparisonType.NotContain
                     If quoteSign = "" Then quoteSign = "'"
                     myExpr = " not like " & quoteSign & wildcardSign & EscapeText(multiAnswer.FieldValue) & wildcardSign & quoteSign
 
@@ -368,13 +368,13 @@ Namespace Cybevex.DatasourceBuiltin
                         myExpr = " > " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
 
-                Case Cybevex.Model.ComparisonType.GreaterThanOrEqualTo
+                Case Cybevex.Model.ComparisonType.GreaterThanOrEquals
                     myExpr = " >= " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
 
                 Case Cybevex.Model.ComparisonType.LessThan
                     myExpr = " < " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
 
-                Case Cybevex.Model.ComparisonType.LessThanOrEqualTo
+                Case Cybevex.Model.ComparisonType.LessThanOrEquals
 
                     ' A date value for less-than-or-equal includes the whole given day by using
                     ' midnight of the following day as the bound.
@@ -460,7 +460,7 @@ Namespace Cybevex.DatasourceBuiltin
             End If
         End Sub
 
-        Public Function SupportedFileTypes() As String
+        Public Function SupportedFileTypes() As String Implements IQueryProvidedData.SupportedFileTypes
             Return "csv,txt"
         End Function
     End Class

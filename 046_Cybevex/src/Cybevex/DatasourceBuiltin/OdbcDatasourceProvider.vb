@@ -182,7 +182,7 @@ Namespace Cybevex.DatasourceBuiltin
         Private Function ApplyWhereClauseRecursive(ByVal criteria As Cybevex.Model.DataFilter) As String
             Dim filter As String = ""
             Try
-                If criteria.DataFilterType = Model.ClauseType.And Or criteria.DataFilterType = Model.ClauseType.Or Then
+                If criteria.DataFilterType = Model.ClauseType.AllOf Or criteria.DataFilterType = Model.ClauseType.AnyOf Then
                     Dim subFilter As String = ""
 
                     For Each child In criteria.SubFilters
@@ -190,7 +190,7 @@ Namespace Cybevex.DatasourceBuiltin
 
                         If Not String.IsNullOrEmpty(childFilter) Then
                             ' Apply AND or OR depending on clause type
-                            If criteria.DataFilterType = Model.ClauseType.And Then
+                            If criteria.DataFilterType = Model.ClauseType.AllOf Then
                                 subFilter = subFilter & childFilter & " AND "
                             Else
                                 subFilter = subFilter & childFilter & "  OR "
@@ -203,7 +203,7 @@ Namespace Cybevex.DatasourceBuiltin
                     If subFilter.Length > 0 Then
                         filter = "(" & subFilter.Substring(0, subFilter.Length - 5) & ")"
                     End If
-                ElseIf criteria.DataFilterType = Model.ClauseType.Filter Then
+                ElseIf criteria.DataFilterType = Model.ClauseType.Comparison Then
                     'Only apply condition if a filter value has been supplied
                     If criteria.FieldValue IsNot Nothing Then
                         If IsNumeric(criteria.FieldValue) Then
@@ -230,35 +230,35 @@ Namespace Cybevex.DatasourceBuiltin
             Dim result As String = ""
 
             Select Case multiAnswer.CompareType
-                Case ComparisonType.StartsWith
+                Case ComparisonType.BeginsWith
                     If quoteSign = "" Then quoteSign = "'"
                     result = " like " & quoteSign & EscapeText(multiAnswer.FieldValue) & wildcardSign & quoteSign
                 Case ComparisonType.Contains
                     If quoteSign = "" Then quoteSign = "'"
                     result = " like " & quoteSign & wildcardSign & EscapeText(multiAnswer.FieldValue) & wildcardSign & quoteSign
-                Case ComparisonType.DoesNotContain
+                Case ComparisonType.NotContain
                     If quoteSign = "" Then quoteSign = "'"
                     result = " not like " & quoteSign & wildcardSign & EscapeText(multiAnswer.FieldValue) & wildcardSign & quoteSign
                 Case ComparisonType.EndsWith
                     If quoteSign = "" Then quoteSign = "'"
                     result = " like " & quoteSign & wildcardSign & EscapeText(multiAnswer.FieldValue) & quoteSign
-                Case ComparisonType.After
+                Case ComparisonType.GreaterThan
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
                         result = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else
                         result = " > " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
-                Case ComparisonType.AfterEqual
+                Case ComparisonType.GreaterThanOrEquals
                     result = " >= " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
-                Case ComparisonType.Before
+                Case ComparisonType.LessThan
                     result = " < " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
-                Case ComparisonType.BeforeEqual
+                Case ComparisonType.LessThanOrEquals
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
                         result = " <= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else
                         result = " <= " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
-                Case ComparisonType.NotEqual
+                Case ComparisonType.NotEqualTo
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
                         result = " not between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else

@@ -216,13 +216,13 @@ Namespace Cybevex.DatasourceBuiltin
             Dim result As String = ""
 
             Try
-                If criteria.DataFilterType = ClauseType.And Or criteria.DataFilterType = ClauseType.Or Then
+                If criteria.DataFilterType = ClauseType.AllOf Or criteria.DataFilterType = ClauseType.AnyOf Then
                     Dim innerResult As String = ""
 
                     For Each filter As DataFilter In criteria.SubFilters
                         Dim nextClause As String = ApplyWhereClauseRecursive(filter, fields)
                         If Not String.IsNullOrEmpty(nextClause) Then
-                            If criteria.DataFilterType = ClauseType.And Then
+                            If criteria.DataFilterType = ClauseType.AllOf Then
                                 innerResult = innerResult & nextClause & " AND "
                             Else
                                 innerResult = innerResult & nextClause & "  OR "
@@ -233,7 +233,7 @@ Namespace Cybevex.DatasourceBuiltin
                     If innerResult.Length > 0 Then
                         result = "(" & innerResult.Substring(0, innerResult.Length - 5) & ")"
                     End If
-                ElseIf criteria.DataFilterType = ClauseType.Leaf Then
+                ElseIf criteria.DataFilterType = ClauseType.Comparison Then
                     If Not criteria.FieldValue Is Nothing Then
                         If fields.Columns.Contains(criteria.FieldName) Then
                             Dim column As DataColumn = fields.Columns(criteria.FieldName)
@@ -310,7 +310,7 @@ Namespace Cybevex.DatasourceBuiltin
                         quoteSign = "'"
                     End If
                     Return " like " & quoteSign & wildcardSign & EscapeText(multiAnswer.FieldValue) & wildcardSign & quoteSign
-                Case ComparisonType.NotLike
+                Case ComparisonType.NotContain
                     If quoteSign = "" Then
                         quoteSign = "'"
                     End If
@@ -326,17 +326,17 @@ Namespace Cybevex.DatasourceBuiltin
                     Else
                         Return " > " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
                     End If
-                Case ComparisonType.GreaterThanEqualTo
+                Case ComparisonType.GreaterThanOrEquals
                     Return " >= " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
                 Case ComparisonType.LessThan
                     Return " < " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
-                Case ComparisonType.LessThanEqualTo
+                Case ComparisonType.LessThanOrEquals
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
                         Return " <= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else
                         Return " <= " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
                     End If
-                Case ComparisonType.NotEquals
+                Case ComparisonType.NotEqualTo
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
                         Return " (not between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else
@@ -558,7 +558,7 @@ Namespace Cybevex.DatasourceBuiltin
             If objectType.ToString.ToLower <> TABLE_GUID.ToLower Then
                 Dim result As New List(Of Cybevex.Model.ComparisonType)
 
-                result.Add(ComparisonType.EqualTo)
+                result.Add(ComparisonType.Equals)
                 Return result
             Else
                 Return MyBase.SuppportedFilterComparisions(objectType)

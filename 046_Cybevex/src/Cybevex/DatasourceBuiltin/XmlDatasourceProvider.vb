@@ -30,7 +30,7 @@ Public Class XmlDatasourceProvider
         End Get
     End Property
 
-    Public Function QueryData(connectionString As String, data As String, query As String, criteria As DataFilter) As DataTable Implements IQueryProvidedData.QueryData
+    Public Function QueryData(connectionString As String, data As String, query As String, objectType As Guid, criteria As DataFilter) As DataTable Implements IQueryProvidedData.QueryData
         Dim doc As XmlDocument = New XmlDocument()
         Dim namespaces As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Dim nodes As XmlNodeList
@@ -103,7 +103,7 @@ Public Class XmlDatasourceProvider
     End Function
 
     Private Function GetSchemaInternal(connectionString As String, query As String, namespaces As Dictionary(Of String, String)) As DataTable
-        Dim availableFields As List(Of XmlField) = New List(Of XmlField)
+        Dim availableFields As List(Of Talrarix.XmlHandling.XmlField) = New List(Of Talrarix.XmlHandling.XmlField)
 
         Try
             GetXmlSchema(connectionString, query, availableFields, New List(Of String), New List(Of String), namespaces)
@@ -116,7 +116,7 @@ Public Class XmlDatasourceProvider
     End Function
 
     Public Overrides Function GetAvailableKeyFields(connectionString As String, query As String, objectType As Guid, criteria As DataFilter, username As String, password As String, windowsAuthentication As Boolean) As System.Data.DataTable
-        Dim availableFields As List(Of XmlField) = New List(Of XmlField)
+        Dim availableFields As List(Of Talrarix.XmlHandling.XmlField) = New List(Of Talrarix.XmlHandling.XmlField)
 
         Try
             GetXmlSchema(connectionString, query, availableFields, New List(Of String), New List(Of String), New Dictionary(Of String, String))
@@ -136,7 +136,7 @@ Public Class XmlDatasourceProvider
     ''' Fills availableFields with paths relative to query, and fills namespaces with URI-to-prefix
     ''' pairs.
     ''' </summary>
-    Private Sub GetXmlSchema(connectionString As String, query As String, availableFields As List(Of XmlField), multiValueFields As List(Of String), _
+    Private Sub GetXmlSchema(connectionString As String, query As String, availableFields As List(Of Talrarix.XmlHandling.XmlField), multiValueFields As List(Of String), _
                                   optionalFields As List(Of String), ByVal namespaces As Dictionary(Of String, String))
         
         Dim inference As XmlSchemaInference = New XmlSchemaInference
@@ -218,10 +218,10 @@ Public Class XmlDatasourceProvider
         Next
     End Sub
 
-    Private Function ListToTable(fields As List(Of XmlField)) As DataTable
+    Private Function ListToTable(fields As List(Of Talrarix.XmlHandling.XmlField)) As DataTable
         Dim schema As DataTable = New DataTable
 
-        Dim node As XmlField
+        Dim node As Talrarix.XmlHandling.XmlField
 
         For Each node In fields
             ' When a name repeats, the first field's type decides the column type.
@@ -334,7 +334,7 @@ Public Class XmlDatasourceProvider
     End Function
 
     Public Overrides Function TestConnection(connectionString As String, userName As String, password As String, windowsAuthentication As Boolean) As Boolean
-        Dim availableFields As List(Of XmlField) = New List(Of XmlField)
+        Dim availableFields As List(Of Talrarix.XmlHandling.XmlField) = New List(Of Talrarix.XmlHandling.XmlField)
 
         Try
             'Loading the whole schema may not be the best test
@@ -354,7 +354,7 @@ Public Class XmlDatasourceProvider
     End Function
 
     Public Overrides Function ObjectList(connectionString As String, objectType As System.Guid, username As String, password As String, windowsAuthentication As Boolean, prefixText As String) As String()
-        Dim availableFields As List(Of XmlField) = New List(Of XmlField)
+        Dim availableFields As List(Of Talrarix.XmlHandling.XmlField) = New List(Of Talrarix.XmlHandling.XmlField)
         Dim query As String = "\\"
 
         Try
@@ -400,13 +400,13 @@ Public Class XmlDatasourceProvider
     Public Overrides Function SuppportedFilterComparisions(objectType As Guid) As System.Collections.Generic.List(Of ComparisonType)
         Dim comparisonTypes As List(Of ComparisonType) = New List(Of ComparisonType)
         comparisonTypes.Add(ComparisonType.Contains)
-        comparisonTypes.Add(ComparisonType.NotContains)
+        comparisonTypes.Add(ComparisonType.NotContain)
         comparisonTypes.Add(ComparisonType.Equals)
-        comparisonTypes.Add(ComparisonType.NotEquals)
+        comparisonTypes.Add(ComparisonType.NotEqualTo)
         comparisonTypes.Add(ComparisonType.GreaterThan)
-        comparisonTypes.Add(ComparisonType.GreaterThanEqualTo)
+        comparisonTypes.Add(ComparisonType.GreaterThanOrEquals)
         comparisonTypes.Add(ComparisonType.LessThan)
-        comparisonTypes.Add(ComparisonType.LessThanEqualTo)
+        comparisonTypes.Add(ComparisonType.LessThanOrEquals)
         Return comparisonTypes
     End Function
 

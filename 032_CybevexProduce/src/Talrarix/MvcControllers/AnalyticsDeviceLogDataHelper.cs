@@ -1,0 +1,26 @@
+using System;
+using System.Globalization;
+using System.Security.Claims;
+using System.Web;
+using Cybevex.Common.Web;
+
+namespace Talrarix.MvcControllers
+{
+    public static class AnalyticsDeviceLogDataHelper
+    {
+        /// <summary>
+        /// The signed-in user's location for the usage logs (latitude, longitude; null when location
+        /// tracking is off or unknown) and, in loginTimeUtc, the sign-in time ("Timestamp" claim).
+        /// </summary>
+        public static (decimal?, decimal?) GetAnalyticsDeviceLogData(ref DateTime? loginTimeUtc)
+        {
+            string timestamp = ((HttpContext.Current?.User as ClaimsPrincipal) ?? ClaimsPrincipal.Current)?.FindFirst("Timestamp")?.Value;
+            if (DateTime.TryParse(timestamp, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal, out DateTime login))
+            {
+                loginTimeUtc = login;
+            }
+
+            return AnalyticsHelper.GetLocation(HttpContext.Current, UserSettings.BusinessUnit, ApplicationSettings.LocationApiUrl);
+        }
+    }
+}

@@ -1,0 +1,94 @@
+using System;
+using System.Data;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Text;
+using System.Threading.Tasks;
+using Cybevex.Extension.Datasource;
+using Cybevex.Model;
+using Cybevex.QAWizard;
+using Cybevex.Extension.BuiltinTests;
+using Xunit;
+
+namespace Cybevex.Extension.DatasourceBuiltin.Tests
+{
+    public class DatasourceTests
+    {
+        static DatasourceTests()
+        {
+            TestSetup.LoadProduceExtensions("Cybevex.Extension.DatasourceBuiltin");
+        }
+
+        private static Task<DataTable> QueryAsync(string name, string connectionString, string query, DataFilter criteria = null, Guid objectType = default(Guid))
+        {
+            var datasource = ExtensionService.ExtensionService.GetDatasource(name, Guid.Empty);
+            return datasource.GetDataAsync(connectionString, new Query { DataObjectQuery = query, ObjectType = objectType }, criteria,
+                new Authentication(), new DatasourceProperties(Guid.Empty, Guid.Empty, Guid.Empty, null));
+        }
+
+        private static DataFilter Where(string field, ComparisonType compare, string value)
+        {
+            return new DataFilter { DataFilterType = ClauseType.Comparison, FieldName = field, CompareType = compare, FieldValue = value };
+        }
+
+        [Fact]
+        public async Task CsvRowsAreFilteredByTheCriteria()
+        {
+            var file = Path.Combine(TestSetup.TempFolder(), "people.csv");
+            File.WriteAllText(file, "Name,City\nAnn,Oslo\nBob,Bergen\nBea,Oslo\n");
+
+            var table = await QueryAsync("CSV", "csv=" + file + ";hdr=1", "", Where("Name", ComparisonType.BeginsWith, "B"));
+
+            Assert.Equal(new[] { "Bob", "Bea" }, table.Rows.Cast<DataRow>().Select(r => (string)r["Name"]));
+        }
+
+        [Fact]
+        public async Task CsvWithoutItsFileSettingFailsAsAQueryError()
+        {
+            var error = await Assert.ThrowsAsync<DatasourceException>(() => QueryAsync("CSV", "hdr=1", ""));
+            Assert.Equal("Error querying CSV", error.Message);
+        }
+
+        [Fact]
+        public async Task XmlElementsAreReadThroughTheirSchema()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xsd"),
+                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
+                "<xs:element name=\"age\" type=\"xs:int\"/></xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
+            File.WriteAllText(Path.Combine(folder, "people.xml"),
+                "<people><person><name>Ann</name><age>30</age></person><person><name>Bob</name><age>41</age></person></people>");
+
+            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+                "\\people\\person", Where("age", ComparisonType.GreaterThan, "35"), new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
+
+            var row = Assert.Single(table.Rows.Cast<DataRow>());
+            Assert.Equal("Bob", row["name"]);
+            Assert.Equal(41, row["age"]);
+        }
+
+        [Fact]
+        public async Task RssItemsAreReadFromTheFeed()
+        {
+            string url;
+            using (var listener = TestSetup.Listen(out url))
+            {
+                var serving = Task.Run(() =>
+                {
+                    var context = listener.GetContext();
+                    var body = Encoding.UTF8.GetBytes("<?xml version=\"1.0\"?><rss version=\"2.0\"><channel><title>News</title>" +
+                        "<item><title>First</title><link>http://example.org/1</link></item>" +
+                        "<item><title>Second</title><link>http://example.org/2</link></item></channel></rss>");
+                    context.Response.OutputStream.Write(body, 0, body.Length);
+                    context.Response.Close();
+                });
+
+                var table = await QueryAsync("RSS Feed", url + "feed", "feed");
+                await serving;
+                Assert.Equal(new[] { "First", "Second" }, table.Rows.Cast<DataRow>().Select(r => r["title"].ToString()));
+            }
+        }
+    }
+}
