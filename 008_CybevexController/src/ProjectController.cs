@@ -8,6 +8,7 @@ using Cybevex.Model;
 using CardEngine = Cybevex.Library.LibraryService;
 using DataService = Cybevex.Dal.DataService;
 using ContentItem = Cybevex.Model.ContentItem;
+using ResponseMetadataField = Cybevex.Model.ResponseMetadataField;
 using static Cybevex.Model.ImportSettings;
 using Cybevex.Common;
 using Talrarix.Encryption;
