@@ -103,13 +103,13 @@ namespace Cybevex.Dal
 
         public abstract DbDataReader GetRoutingType(string connectionString, Guid routingTypeId);
 
-        public abstract void RegisterRoutingType(string connectionString, Guid id, string description, int providerType, bool runForAllProjects, bool supportsRun, bool supportsUI, bool supportsRecurring, string moduleId);
+        public abstract void RegisterRoutingType(string connectionString, Guid id, string description, int providerType, bool runForAllProjects, bool supportsRun, bool supportsUI, bool supportsRecurring, string moduleId, int usesDocuments = 0);
 
         public abstract DbDataReader GetRoutingElementTypes(string connectionString, Guid routingTypeId);
 
         public abstract DbDataReader GetRoutingElementType(string connectionString, Guid routingElementTypeId);
 
-        public abstract void RegisterRoutingTypeAttribute(string connectionString, Guid routingTypeId, Guid id, string description, int elementLimit, bool required, bool allowTranslation, bool isKeyValue);
+        public abstract void RegisterRoutingTypeAttribute(string connectionString, Guid routingTypeId, Guid id, string description, int elementLimit, bool required, bool allowTranslation, bool isKeyValue, Guid parentRoutingElementTypeId = default(Guid), int valueType = 0, string enumValues = null);
 
         /// <summary>
         /// Escalation properties are keyed by escalation, type and language, so one type can carry
@@ -1340,7 +1340,7 @@ namespace Cybevex.Dal
         #endregion
 
         #region PendingWorkflowTransitionAnswer Methods
-        public abstract void UpdatePendingWorkflow(string connectionString, Guid pendingWorkflowTransitionId, Guid taskListStateId, Guid businessUnitGuid, Guid stateId, bool allowCommenting);
+        public abstract void UpdatePendingWorkflow(string connectionString, Guid pendingWorkflowTransitionId, Guid taskListStateId, Guid businessUnitGuid, Guid stateId, bool allowCommenting, Guid userGuid);
 
         /// <summary>
         /// Each call records one answer reference and value for the transition, so a set of answers

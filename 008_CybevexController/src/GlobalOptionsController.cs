@@ -143,9 +143,10 @@ namespace Cybevex.Controller
             UpdateOption("FORM_INTERACTION_LOG", value.ToString(), businessUnitGuid);
         }
 
-        public static string GetProduceUrl(Guid businessUnitGuid, bool bypassCache = false)
+        public static string GetProduceUrl(Guid businessUnitGuid, bool bypassCache = false, bool ssl = false)
         {
             string producerUrl = GetOption("PRODUCER_URL", businessUnitGuid, bypassCache);
+            if (ssl) producerUrl = ToHttps(producerUrl);
 
             //Guarantee ending slash
             if (!string.IsNullOrEmpty(producerUrl) && !producerUrl.EndsWith("/"))
@@ -156,7 +157,7 @@ namespace Cybevex.Controller
             return producerUrl;
         }
 
-        public static void UpdateProduceUrl(string value, Guid businessUnitGuid)
+        public static void UpdateProduceUrl(string value, Guid businessUnitGuid = default(Guid))
         {
             UpdateOption("PRODUCER_URL", value, businessUnitGuid);
         }
@@ -164,9 +165,10 @@ namespace Cybevex.Controller
         /// <summary>
         /// Adds a trailing slash in the same way as GetProduceUrl.
         /// </summary>
-        public static string GetManageUrl(Guid businessUnitGuid, bool bypassCache = false)
+        public static string GetManageUrl(Guid businessUnitGuid, bool bypassCache = false, bool ssl = false)
         {
             string directorUrl = GetOption("DIRECTOR_URL", businessUnitGuid, bypassCache);
+            if (ssl) directorUrl = ToHttps(directorUrl);
 
             //Guarantee ending slash
             if (!string.IsNullOrEmpty(directorUrl) && !directorUrl.EndsWith("/"))
@@ -177,7 +179,15 @@ namespace Cybevex.Controller
             return directorUrl;
         }
 
-        public static void UpdateManageUrl(string value, Guid businessUnitGuid)
+        /// <summary>
+        /// The address with its "http://" scheme turned into "https://" (links handed out over SSL).
+        /// </summary>
+        private static string ToHttps(string url)
+        {
+            return url != null && url.StartsWith("http://", StringComparison.OrdinalIgnoreCase) ? "https://" + url.Substring(7) : url;
+        }
+
+        public static void UpdateManageUrl(string value, Guid businessUnitGuid = default(Guid))
         {
             UpdateOption("DIRECTOR_URL", value, businessUnitGuid);
         }

@@ -78,9 +78,22 @@ namespace Cybevex.Controller
 
         public static GroupCollection GetWindowsGroups()
         {
+            return ReadGroups(Cybevex.Dal.DataService.Instance().GetWindowsGroups(DbUtils.Conn()));
+        }
+
+        /// <summary>
+        /// The business unit's Windows groups.
+        /// </summary>
+        public static GroupCollection GetWindowsGroups(Guid businessUnitGuid)
+        {
+            return ReadGroups(Cybevex.Dal.DataService.Instance().GetWindowsGroups(DbUtils.Conn(), businessUnitGuid));
+        }
+
+        private static GroupCollection ReadGroups(System.Data.Common.DbDataReader reader)
+        {
             GroupCollection list = new GroupCollection();
 
-            using (System.Data.Common.DbDataReader dr = Cybevex.Dal.DataService.Instance().GetWindowsGroups(DbUtils.Conn()))
+            using (System.Data.Common.DbDataReader dr = reader)
             {
                 while (dr.Read())
                 {

@@ -54,7 +54,7 @@ namespace Cybevex.Controller
 
         public static void Update(PendingWorkflow model)
         {
-            DataService.Instance().UpdatePendingWorkflow(DbUtils.Conn(), model.PendingWorkflowTransitionId, model.TaskListStateId, model.BusinessUnitGuid, model.StateId, model.AllowCommenting);
+            DataService.Instance().UpdatePendingWorkflow(DbUtils.Conn(), model.PendingWorkflowTransitionId, model.TaskListStateId, model.BusinessUnitGuid, model.StateId, model.AllowCommenting, model.UserGuid);
 
             // Each answer pair is saved in its own data call after the transition row, so a
             // failure part way leaves the earlier pairs saved.

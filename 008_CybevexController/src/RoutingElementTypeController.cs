@@ -52,6 +52,15 @@ namespace Cybevex.Controller
             Dal.DataService.Instance().RegisterRoutingTypeAttribute(DbUtils.Conn(), routingTypeId, id, description, elementLimit, required, allowTranslation, isKeyValue);
         }
 
+        /// <summary>
+        /// Registers an attribute under a parent attribute (Guid.Empty at the top), with its value
+        /// type and allowed values, which are stored joined with "|".
+        /// </summary>
+        public static void RegisterTypeAttribute(Guid routingTypeId, Guid parentRoutingElementTypeId, Guid id, string description, int elementLimit, bool required, bool allowTranslation, bool isKeyValue, int valueType, string[] enumValues)
+        {
+            Dal.DataService.Instance().RegisterRoutingTypeAttribute(DbUtils.Conn(), routingTypeId, id, description, elementLimit, required, allowTranslation, isKeyValue, parentRoutingElementTypeId, valueType, enumValues == null ? null : string.Join("|", enumValues));
+        }
+
         public static void InsertEscalationProperty(Guid escalationId, Guid escalationTypeId, string escalationInputValue, string language)
         {
             Dal.DataService.Instance().InsertEscalationProperty(DbUtils.Conn(), escalationId, escalationTypeId, escalationInputValue, language);

@@ -52,9 +52,9 @@ namespace Cybevex.Controller
             RegisterType(id, description, providerType, false, false, false, false, null);
         }
 
-        public static void RegisterType(Guid id, string description, ProviderType providerType, bool runForAllProjects, bool supportsRun, bool supportsUI, bool supportsRecurring, string moduleId)
+        public static void RegisterType(Guid id, string description, ProviderType providerType, bool runForAllProjects, bool supportsRun, bool supportsUI, bool supportsRecurring, string moduleId, int usesDocuments = 0)
         {
-            Dal.DataService.Instance().RegisterRoutingType(DbUtils.Conn(), id, description, (int)providerType, runForAllProjects, supportsRun, supportsUI, supportsRecurring, moduleId);
+            Dal.DataService.Instance().RegisterRoutingType(DbUtils.Conn(), id, description, (int)providerType, runForAllProjects, supportsRun, supportsUI, supportsRecurring, moduleId, usesDocuments);
         }
 
         public static RoutingType GetRoutingTypeDetails(Guid routingTypeId)

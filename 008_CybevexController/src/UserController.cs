@@ -208,8 +208,21 @@ namespace Cybevex.Controller
 
         public static User FindUserByUsername(string username)
         {
+            return FindUser((DbDataReader)DataService.Instance().FindUserByUsername(DbUtils.Conn(), username));
+        }
+
+        /// <summary>
+        /// The user of that name in the business unit, or null.
+        /// </summary>
+        public static User FindUserByUsername(Guid businessUnitGuid, string username)
+        {
+            return FindUser((DbDataReader)DataService.Instance().FindUserByUsername(DbUtils.Conn(), businessUnitGuid, username));
+        }
+
+        private static User FindUser(DbDataReader reader)
+        {
             User user = null;
-            using (DbDataReader dr = (DbDataReader)DataService.Instance().FindUserByUsername(DbUtils.Conn(), username))
+            using (DbDataReader dr = reader)
             {
                 if (dr.Read())
                 {

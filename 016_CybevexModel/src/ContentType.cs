@@ -13,6 +13,7 @@ namespace Cybevex.Model
         UnformattedText = 2,
         DocumentFragment = 3,
         Attachment = 4,
-        Audio = 5
+        Audio = 5,
+        TableOfContents = 6
     }
 }

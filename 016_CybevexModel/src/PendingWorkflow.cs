@@ -15,6 +15,10 @@ namespace Cybevex.Model
         public Guid BusinessUnitGuid { get; set; }
         public Guid StateId { get; set; }
         public bool AllowCommenting { get; set; }
+        /// <summary>
+        /// The group member this link was e-mailed to; Guid.Empty when it went to one assignee.
+        /// </summary>
+        public Guid UserGuid { get; set; }
         public List<KeyValuePair<string, string>> AnswersToUpdate { get; set; } = new List<KeyValuePair<string, string>>();
     }
 }

@@ -19,7 +19,11 @@ namespace Cybevex.QAWizard.Design
         /// <summary>
         /// NotRun
         /// </summary>
-        NotRun = 0
+        NotRun = 0,
+        /// <summary>
+        /// Warning: ran, with something to report short of failing
+        /// </summary>
+        Warning = 2
     }
 
     /// <summary>

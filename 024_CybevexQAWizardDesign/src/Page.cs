@@ -82,6 +82,7 @@ namespace Cybevex.QAWizard.Design
 			result.DatasourceQuestionDefaultGuid = DatasourceQuestionDefaultGuid;
 			result.IsEditableDrivenRepeat = IsEditableDrivenRepeat;
             result.ShowFillDownButton = ShowFillDownButton;
+            result.AllowSorting = AllowSorting;
 			result.RepeatName = RepeatName;
             result.CssStyle = CssStyle;
 
@@ -159,6 +160,11 @@ namespace Cybevex.QAWizard.Design
 		public int ID { get; set; }
 
         public bool ShowFillDownButton { get; set; }
+
+        /// <summary>
+        /// Whether the user may reorder the repeats.
+        /// </summary>
+        public bool AllowSorting { get; set; }
 
         public string RepeatName { get; set; }
 

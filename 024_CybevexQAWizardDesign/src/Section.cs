@@ -92,6 +92,10 @@ namespace Cybevex.QAWizard.Design
         /// <returns>Boolean</returns>
         public bool ShowFillDownButton { get; set; }
         /// <summary>
+        /// Whether the user may reorder the repeats
+        /// </summary>
+        public bool AllowSorting { get; set; }
+        /// <summary>
         /// Repeat placeholders used
         /// </summary>
         /// <value></value>
@@ -225,6 +229,7 @@ namespace Cybevex.QAWizard.Design
             sectionClone.MaximumRepeats = MaximumRepeats;
             sectionClone.MinimumRepeats = MinimumRepeats;
             sectionClone.ShowFillDownButton = ShowFillDownButton;
+            sectionClone.AllowSorting = AllowSorting;
             sectionClone.CreateMinimumRepeats = CreateMinimumRepeats;
 
             sectionClone.DatasourceQuestionDefaultGuid = DatasourceQuestionDefaultGuid;

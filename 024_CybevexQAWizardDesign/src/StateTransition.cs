@@ -49,6 +49,10 @@ namespace Cybevex.QAWizard.Design
         public Guid TemporaryRecipientNameQuestion { get; set; }
         public Guid TemporaryRecipientNameAnswer { get; set; }
         public string DownloadableDocuments { get; set; }
+        /// <summary>
+        /// The page the next state opens on; Guid.Empty for the first page.
+        /// </summary>
+        public Guid StartPageGuid { get; set; }
 
         private string m_EmailText;
         /// <summary>

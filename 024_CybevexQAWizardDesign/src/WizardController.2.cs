@@ -2396,6 +2396,13 @@ namespace Cybevex.QAWizard.Design
                         }
                         break;
 
+                    case "StartPageGuid":
+                        if (projectObject is StateTransition)
+                        {
+                            ((StateTransition)projectObject).StartPageGuid = new System.Guid(attribute.Value);
+                        }
+                        break;
+
                     case "ResponsesSubmittedText":
                         if (projectObject is StateTransition)
                         {
@@ -2550,6 +2557,18 @@ namespace Cybevex.QAWizard.Design
                         if (projectObject is Page)
                         {
                             ((Page)projectObject).DatasourceQuestionDefaultGuid = new System.Guid(attribute.Value);
+                        }
+                        break;
+
+                    case "AllowSorting":
+                        if (projectObject is Section)
+                        {
+                            ((Section)projectObject).AllowSorting = GeneralFunctions.ToBool(attribute.Value);
+                        }
+                        else
+                        if (projectObject is Page)
+                        {
+                            ((Page)projectObject).AllowSorting = GeneralFunctions.ToBool(attribute.Value);
                         }
                         break;
 

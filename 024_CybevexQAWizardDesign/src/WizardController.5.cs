@@ -1419,6 +1419,10 @@ namespace Cybevex.QAWizard.Design
                         {
                             page.Add(new XAttribute("CreateMinimum", "True"));
                         }
+                        if (pg.AllowSorting)
+                        {
+                            page.Add(new XAttribute("AllowSorting", "True"));
+                        }
                         // A repeat driven by a datasource question leaves out ShowFillDown, and
                         // IsEditableDrivenRepeat is written only when false.
                         if (pg.DatasourceQuestionDefaultGuid != Guid.Empty)

@@ -564,6 +564,10 @@ namespace Cybevex.QAWizard.Design
                     {
                         xmlNode.Add(new XAttribute("CreateMinimum", "True"));
                     }
+                    if (((Section)node).AllowSorting)
+                    {
+                        xmlNode.Add(new XAttribute("AllowSorting", "True"));
+                    }
                     // A section driven by a datasource always gets ShowFillDown="False", whatever
                     // ShowFillDownButton says. IsEditableDrivenRepeat is written only when it is
                     // false, so a missing attribute means true.

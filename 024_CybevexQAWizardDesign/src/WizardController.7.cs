@@ -557,6 +557,11 @@ namespace Cybevex.QAWizard.Design
                         transitionElement.Add(new XAttribute("AnonymousRecipientNameA", transition.TemporaryRecipientNameAnswer));
                     }
 
+                    if (transition.StartPageGuid != Guid.Empty)
+                    {
+                        transitionElement.Add(new XAttribute("StartPageGuid", transition.StartPageGuid));
+                    }
+
                     if (!string.IsNullOrEmpty(transition.DownloadableDocuments))
                     {
                         transitionElement.Add(new XAttribute("DownloadableDocuments", transition.DownloadableDocuments));

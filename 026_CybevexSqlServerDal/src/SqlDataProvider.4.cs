@@ -20,9 +20,10 @@ namespace Cybevex.SqlServerDal
         /// <param name="supportsUI">If true the actions within this routing type can execute when a User Interface is presented to users.</param>
         /// <param name="supportsRecurring">If true the actions within this routing type can execute as a part of a Job.</param>
         /// <param name="moduleId">The ID of the optional module the type is a dependency of.</param>
+        /// <param name="usesDocuments">Whether the type's actions use documents (0 never, 1 sometimes, 2 always).</param>
         public override void RegisterRoutingType(string connectionString, Guid id,
             string description, int providerType, bool runForAllProjects, bool supportsRun, bool supportsUI, 
-            bool supportsRecurring, string moduleId)
+            bool supportsRecurring, string moduleId, int usesDocuments = 0)
 		{
             // A null moduleId is stored as NULL, which registers the type without a module
             // dependency.
@@ -36,7 +37,8 @@ namespace Cybevex.SqlServerDal
                         new SqlParameter("@SupportsRun", supportsRun),
                         new SqlParameter("@SupportsUI", supportsUI),
                         new SqlParameter("@SupportsRecurring", supportsRecurring),
-                        new SqlParameter("@ModuleId", (moduleId ?? (object)DBNull.Value))
+                        new SqlParameter("@ModuleId", (moduleId ?? (object)DBNull.Value)),
+                        new SqlParameter("@UsesDocuments", usesDocuments)
                     });
 		}
 
@@ -49,8 +51,12 @@ namespace Cybevex.SqlServerDal
         /// <param name="required">If true, properties with a empty value will not be saved.</param>
         /// <param name="allowTranslation">Whether the attribute allows translation.</param>
         /// <param name="isKeyValue">Whether the attribute is a key value.</param>
+        /// <param name="parentRoutingElementTypeId">The attribute this one is a child of, or Guid.Empty (stored as NULL) at the top.</param>
+        /// <param name="valueType">The kind of value the attribute takes.</param>
+        /// <param name="enumValues">The allowed values joined with "|", or null.</param>
         public override void RegisterRoutingTypeAttribute(string connectionString, Guid routingTypeId,
-            Guid id, string description, int elementLimit, bool required, bool allowTranslation, bool isKeyValue)
+            Guid id, string description, int elementLimit, bool required, bool allowTranslation, bool isKeyValue,
+            Guid parentRoutingElementTypeId = default(Guid), int valueType = 0, string enumValues = null)
 		{
             // This parameter name has no "@" prefix. SqlClient accepts it as written, unlike the
             // other names here.
@@ -63,7 +69,10 @@ namespace Cybevex.SqlServerDal
                         new SqlParameter("@ElementLimit", elementLimit),
                         new SqlParameter("@Required", required),
                         new SqlParameter("@AllowTranslation", allowTranslation),
-                        new SqlParameter("IsKeyValue", isKeyValue)                        
+                        new SqlParameter("IsKeyValue", isKeyValue),
+                        new SqlParameter("@ParentRoutingElementTypeId", DBUtils.FromGuid(parentRoutingElementTypeId)),
+                        new SqlParameter("@ValueType", valueType),
+                        new SqlParameter("@EnumValues", (object)enumValues ?? DBNull.Value)
                     });
 		}
 

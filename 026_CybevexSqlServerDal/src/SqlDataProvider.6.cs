@@ -497,14 +497,18 @@ namespace Cybevex.SqlServerDal
       SqlHelper.ExecuteNonQuery(connectionString, "spWorkflow_RemovePending", new SqlParameter("@ActionListStateId", actionListStateId));
     }
 
-    public override void UpdatePendingWorkflow(string connectionString, Guid pendingWorkflowTransitionId, Guid taskListStateId, Guid businessUnitGuid, Guid stateId, bool allowCommenting)
+    /// <summary>
+    /// userGuid is the group member the link was e-mailed to, Guid.Empty (stored as NULL) for none.
+    /// </summary>
+    public override void UpdatePendingWorkflow(string connectionString, Guid pendingWorkflowTransitionId, Guid taskListStateId, Guid businessUnitGuid, Guid stateId, bool allowCommenting, Guid userGuid)
     {
       SqlHelper.ExecuteNonQuery(connectionString, "spWorkflow_UpdatePending",
         new SqlParameter("@PendingWorkflowTransitionId", pendingWorkflowTransitionId),
         new SqlParameter("@ActionListStateId", taskListStateId),
         new SqlParameter("@BusinessUnitGuid", businessUnitGuid),
         new SqlParameter("@StateId", stateId),
-        new SqlParameter("@AllowCommenting", allowCommenting));
+        new SqlParameter("@AllowCommenting", allowCommenting),
+        new SqlParameter("@UserGuid", DBUtils.FromGuid(userGuid)));
     }
 
     /// <summary>

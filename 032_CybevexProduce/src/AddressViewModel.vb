@@ -1,4 +1,5 @@
 Imports System.Web.Mvc
+Imports SelectListItem = System.Web.Mvc.SelectListItem
 Imports Talrarix.MvcControllers
 Imports Cybevex.QAWizard
 Imports Cybevex.ViewModel.Core

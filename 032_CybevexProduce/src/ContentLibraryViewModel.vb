@@ -31,4 +31,22 @@ Public Class ContentLibraryViewModel
 
     Public Property BusinessUnit As Guid
     Public Property SearchResults As List(Of ContentItemViewModel)
+
+    ''' <summary>
+    ''' The library items matching SearchTerm within the question's type and folder restrictions.
+    ''' </summary>
+    Protected Overrides Function GetSearchResults() As List(Of ContentItemViewModel)
+        Dim libraryQuestion = CType(Question.QuestionModel, QAWizard.Design.ContentLibraryQuestion)
+        Return Controller.ContentItemController.GetContentItemsSearch(BusinessUnit, SearchTerm, libraryQuestion.ContentTypeRestriction, libraryQuestion.ContentFolderRestriction).
+            Select(Function(item) New ContentItemViewModel() With {.Id = item.ContentItemGuid, .Name = item.Name, .Description = item.Description, .TypeId = item.ContentTypeId}).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Content library questions here show no inline image data.
+    ''' </summary>
+    Public Overrides ReadOnly Property ImageDataUri As String
+        Get
+            Throw New NotSupportedException()
+        End Get
+    End Property
 End Class

@@ -1,5 +1,6 @@
 Imports System.Text
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports Cybevex.Common.Extensions.StringExtensions
 Imports Cybevex.Model
 Imports Cybevex.QAWizard
@@ -11,10 +12,11 @@ Imports Newtonsoft.Json.Linq
 Imports System.Web
 Imports Microsoft.Security.Application
 Imports Cybevex.Common
+Imports Encoder = Microsoft.Security.Application.Encoder
 
 <Authorize>
 Public Class DataController
-    Inherits Controller
+    Inherits System.Web.Mvc.Controller
 
     <HttpGet>
     Function Search(fragmentGuid As Guid, questionGuid As Guid) As ActionResult

@@ -1,5 +1,6 @@
 Imports Cybevex.QAWizard
 Imports System.Web.Mvc
+Imports SelectListItem = System.Web.Mvc.SelectListItem
 Imports Cybevex.ViewModel.Core
 Imports System.Linq
 

@@ -9,7 +9,7 @@ Imports System.Web
 <Authorize>
 <ValidateInput(False)>
 Public Class FormController
-    Inherits Controller
+    Inherits System.Web.Mvc.Controller
 
     Public Async Function Index(folder As String, form As String, Optional flag As String = "") As Task(Of ActionResult)
         Select Case flag.ToLower

@@ -56,12 +56,12 @@ Public Class GenerateController
         Dim logGuid = Guid.NewGuid()
 
         Try
-            Dim projectGroupGuid = AnswerFileController.GetIdFromAnswerFile(xmlString)
+            Dim projectGroupGuid = Controller.AnswerFileController.GetIdFromAnswerFile(xmlString)
 
-            Dim firstLaunchTimeUtc = AnswerFileController.GetFirstLaunchTimeFromAnswerFile(xmlString)
+            Dim firstLaunchTimeUtc = Controller.AnswerFileController.GetFirstLaunchTimeFromAnswerFile(xmlString)
 
-            Dim taskListStateGuid = AnswerFileController.GetTaskListStateGuidFromAnswerFile(xmlString)
-            Dim workflowStateGuid = AnswerFileController.GetWorkflowStateGuidFromAnswerFile(xmlString)
+            Dim taskListStateGuid = Controller.AnswerFileController.GetTaskListStateGuidFromAnswerFile(xmlString)
+            Dim workflowStateGuid = Controller.AnswerFileController.GetWorkflowStateGuidFromAnswerFile(xmlString)
 
             Dim userObj = UserController.GetUser(user)
             Dim tenantKey = BusinessUnitController.GetTenantKey(userObj.BusinessUnitGuid)

@@ -41,7 +41,7 @@ Public Class GenerateDoc
 
         ' The form is taken from the answer file itself, so access is checked against the form the
         ' answers belong to.
-        Dim projectGroupGuid As Guid = AnswerFileController.GetIdFromAnswerFile(answerXml)
+        Dim projectGroupGuid As Guid = Controller.AnswerFileController.GetIdFromAnswerFile(answerXml)
         If Not ProjectGroupController.HasAccess(projectGroupGuid, user.UserGuid) Then
             Throw New ApplicationException("Form access denied")
         End If
@@ -70,7 +70,7 @@ Public Class GenerateDoc
         worker.RunProviders = False
         AsyncHelper.RunSync(Function() worker.RunTaskImmediate(analyticsData))
 
-        Dim outputDocs = DocumentController.GetDocumentsByJobId(jobGuid, user.UserGuid)
+        Dim outputDocs = Controller.DocumentController.GetDocumentsByJobId(jobGuid, user.UserGuid)
         If outputDocs IsNot Nothing AndAlso outputDocs.Count > 0 Then
             ' Naming the file after the job keeps concurrent requests from sharing a path.
             Dim zipPath = GeneralFunctions.GetTempFolder() & jobGuid.ToString() & ".zip"
@@ -86,7 +86,7 @@ Public Class GenerateDoc
                         Dim zipEntry As New ZipEntry(fileName)
 
                         Dim fileSize As Integer
-                        Using docStream = DocumentController.GetStream(user.UserGuid, doc.DocumentId, doc.Extension, jobGuid, fileSize)
+                        Using docStream = Controller.DocumentController.GetStream(user.UserGuid, doc.DocumentId, doc.Extension, jobGuid, fileSize)
                             ' SharpZipLib checks the declared entry size when the entry is closed,
                             ' so fileSize must equal the number of bytes copied below.
                             zipEntry.Size = fileSize
@@ -194,7 +194,7 @@ Public Class GenerateDoc
         End If
 
         'Build provided data into XML
-        Dim answerXml = AnswerFileController.GetBlankAnswerFile(user.UserGuid, projectGroupGuid)
+        Dim answerXml = Controller.AnswerFileController.GetBlankAnswerFile(user.UserGuid, projectGroupGuid)
         ' This throws if the blank answer file is not well-formed XML.
         Dim dataDoc As XDocument = XDocument.Parse(answerXml)
         Dim rootData = New XElement("ProvidedData")
@@ -277,7 +277,7 @@ Public Class GenerateDoc
 
         Await worker.RunTaskImmediate(analyticsData)
 
-        Dim outputDocs = DocumentController.GetDocumentsByJobId(jobGuid, user.UserGuid)
+        Dim outputDocs = Controller.DocumentController.GetDocumentsByJobId(jobGuid, user.UserGuid)
         ' A Nothing document list or a severe error returns a single failure entry carrying the
         ' wizard messages.
         If outputDocs IsNot Nothing AndAlso Not wizard.HasSevereError() Then
@@ -289,7 +289,7 @@ Public Class GenerateDoc
                 For Each doc In outputDocs
                     Dim resultDoc = New GeneratedDocument()
                     Dim fileSize As Integer
-                    Using docStream = DocumentController.GetStream(user.UserGuid, doc.DocumentId,
+                    Using docStream = Controller.DocumentController.GetStream(user.UserGuid, doc.DocumentId,
                                                                    doc.Extension, jobGuid, fileSize)
                         ' The array is sized from the reported fileSize, and a MemoryStream over a
                         ' fixed array cannot grow. The stream must therefore hold exactly fileSize

@@ -19,6 +19,8 @@ Imports Cybevex.License
 Imports Microsoft.Practices.ServiceLocation
 Imports Microsoft.Extensions.Configuration
 Imports System.Runtime.CompilerServices
+Imports ConfigurationBuilder = Microsoft.Extensions.Configuration.ConfigurationBuilder
+Imports ConfigurationManager = System.Configuration.ConfigurationManager
 Public Class Global_asax
   Inherits System.Web.HttpApplication
 

@@ -20,7 +20,7 @@ Imports System.Web.Mvc
 
 <Authorize()>
 Public Class HomeController
-    Inherits Controller
+    Inherits System.Web.Mvc.Controller
 
 #Region "Form Hosting"
     <HttpPostOrRedirect()>
@@ -234,7 +234,7 @@ Public Class HomeController
         Dim db As New CybevexCatalog
         Dim tlsService = New TaskListStateService
         Dim canCancel As TaskListResult
-        Dim assignedState As TaskListState
+        Dim assignedState As Model.TaskListState
 
         ' Cancellation is tried in three tiers. First, tasks in the user's own list. Next,
         ' group tasks not locked by someone else. Last, anything at all for holders of the
@@ -288,7 +288,7 @@ Public Class HomeController
         ' belongs to someone else deletes nothing.
         Dim file = DataBinding.BindInProgressList(UserSettings.UserGuid, "").FirstOrDefault(Function(af) af.AnswerFileId = id)
         If Not file Is Nothing Then
-            AnswerFileController.Delete(file.AnswerFileGuid)
+            Controller.AnswerFileController.Delete(file.AnswerFileGuid)
         End If
         If IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty Then
             Return RedirectToAction("Index")

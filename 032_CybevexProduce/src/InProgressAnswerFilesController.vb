@@ -15,7 +15,7 @@ Public Class InProgressAnswerFilesController
     Inherits ApiController
     ' Get: api/InProgressAnswerFiles
     Function [Get]() As IQueryable(Of Talrarix.Model.Apis.AnswerFile)
-        Dim answerCollection = AnswerFileController.GetInProgressAnswerFiles(System.Web.HttpContext.Current.User.UserGuid())
+        Dim answerCollection = Controller.AnswerFileController.GetInProgressAnswerFiles(System.Web.HttpContext.Current.User.UserGuid())
 
         Dim results =
             From userAnswerFile As Model.AnswerFile In answerCollection
@@ -35,7 +35,7 @@ Public Class InProgressAnswerFilesController
 
     ' GET: api/InProgressAnswerFiles/5
     Function [Get](id As Guid) As Talrarix.Model.Apis.AnswerFile
-        Dim answerFile = AnswerFileController.GetAnswerFileNoXml(id)
+        Dim answerFile = Controller.AnswerFileController.GetAnswerFileNoXml(id)
         If answerFile Is Nothing Then
             Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.NotFound))
         ElseIf answerFile.UserGuid <> System.Web.HttpContext.Current.User.UserGuid() Then
@@ -52,7 +52,7 @@ Public Class InProgressAnswerFilesController
     End Function
 
     Function Post(data As Talrarix.Model.Apis.AnswerFile) As HttpResponseMessage
-        Dim existingAnswerFile = AnswerFileController.GetAnswerFileNoXml(data.AnswerFileGuid)
+        Dim existingAnswerFile = Controller.AnswerFileController.GetAnswerFileNoXml(data.AnswerFileGuid)
         ' Post both creates and overwrites. A file owned by another user gets 403, and an
         ' unknown id is created for the caller.
         If existingAnswerFile IsNot Nothing AndAlso existingAnswerFile.UserGuid <> System.Web.HttpContext.Current.User.UserGuid() Then
@@ -83,14 +83,14 @@ Public Class InProgressAnswerFilesController
         answerFile.Latitude = analyticsDeviceLogData.Item1
         answerFile.Longitude = analyticsDeviceLogData.Item2
 
-        AnswerFileController.Update(answerFile, GetTenantKey())
+        Controller.AnswerFileController.Update(answerFile, GetTenantKey())
 
         Return New HttpResponseMessage(HttpStatusCode.Created)
     End Function
 
     ' DELETE: api/InProgressAnswerFiles/5
     Function Delete(id As Guid) As HttpResponseMessage
-        Dim answerFile = AnswerFileController.GetAnswerFileNoXml(id)
+        Dim answerFile = Controller.AnswerFileController.GetAnswerFileNoXml(id)
         If answerFile Is Nothing Then
             ' A missing file returns the same 204 as a real delete, so repeating a delete
             ' gives the same response.
@@ -98,7 +98,7 @@ Public Class InProgressAnswerFilesController
         ElseIf answerFile.UserGuid <> System.Web.HttpContext.Current.User.UserGuid() Then
             Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden))
         Else
-            AnswerFileController.Delete(id)
+            Controller.AnswerFileController.Delete(id)
             Return New HttpResponseMessage(HttpStatusCode.NoContent)
         End If
     End Function
@@ -107,7 +107,7 @@ Public Class InProgressAnswerFilesController
     Public Function Xml(id As Guid) As String
         ' Only this read loads the xml, using the tenant key. The other lookups use
         ' GetAnswerFileNoXml.
-        Dim answerFile = AnswerFileController.GetAnswerFile(id, GetTenantKey)
+        Dim answerFile = Controller.AnswerFileController.GetAnswerFile(id, GetTenantKey)
         If answerFile Is Nothing Then
             Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.NotFound))
         ElseIf answerFile.UserGuid <> System.Web.HttpContext.Current.User.UserGuid() Then
@@ -121,7 +121,7 @@ Public Class InProgressAnswerFilesController
     Public Function Xml(id As Guid, <FromBody()> data As String) As HttpResponseMessage
         Dim key = GetTenantKey()
 
-        Dim answerFile = AnswerFileController.GetAnswerFileNoXml(id)
+        Dim answerFile = Controller.AnswerFileController.GetAnswerFileNoXml(id)
         ' Saving xml needs a record created first by Post; an unknown id gets 404 here.
         If answerFile Is Nothing Then
             Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.NotFound))
@@ -129,7 +129,7 @@ Public Class InProgressAnswerFilesController
             Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden))
         Else
             answerFile.AnswerString = data
-            AnswerFileController.Update(answerFile, key)
+            Controller.AnswerFileController.Update(answerFile, key)
             Return New HttpResponseMessage(HttpStatusCode.Created)
         End If
     End Function

@@ -1,5 +1,6 @@
 Imports Cybevex.ViewModel.Core
 Imports System.Web.Mvc
+Imports SelectListItem = System.Web.Mvc.SelectListItem
 Imports Cybevex.Model
 Imports System.Linq
 Imports Cybevex.QAWizard

@@ -1,5 +1,6 @@
 Imports System.Web
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports Cybevex.Model
 Imports Cybevex.QAWizard
 Imports Talrarix.MvcControllers

@@ -150,7 +150,7 @@ Public Class LoginController
             ' Only these three Requester values can pass. A missing header or any other value
             ' returns False, so every login path answers 403 to such requests.
             If headerValue = "WinApp" Or headerValue = "iPadApp" Or headerValue = "AndroidApp" Then
-                Dim mobileGroup = GroupController.GetGroups(businessUnitGuid).FirstOrDefault(
+                Dim mobileGroup = Controller.GroupController.GetGroups(businessUnitGuid).FirstOrDefault(
                             Function(g) g.IsSystemGroup AndAlso g.Name.Equals("Mobile App Users", StringComparison.Ordinal))
 
                 If mobileGroup Is Nothing Then Return False

@@ -6,7 +6,7 @@ Namespace Extensions
         ''' Renders the controller's view of that name as a style sheet (text/css) with the model; a view
         ''' that does not exist gives 404.
         ''' </summary>
-        Public Function CssFromView(controller As Controller, viewName As String, model As Object) As ActionResult
+        Public Function CssFromView(controller As System.Web.Mvc.Controller, viewName As String, model As Object) As ActionResult
             Dim found = ViewEngines.Engines.FindPartialView(controller.ControllerContext, viewName)
             If found.View Is Nothing Then Return New HttpNotFoundResult()
 

@@ -1,5 +1,6 @@
 Imports System.Threading
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports Talrarix.MvcControllers
 Imports Cybevex.Common.Web
 Imports Cybevex.Controller
@@ -29,7 +30,7 @@ Public Class PendingWorkflowController
         Dim tenantKey = BusinessUnitController.GetTenantKey(pendingWorkflow.BusinessUnitGuid)
 
         Dim tlsService As TaskListStateService = New TaskListStateService()
-        Dim curState As TaskListState = tlsService.GetTaskListState(pendingWorkflow.TaskListStateId, tenantKey)
+        Dim curState As Model.TaskListState = tlsService.GetTaskListState(pendingWorkflow.TaskListStateId, tenantKey)
         If curState Is Nothing Then
             ViewBag.Message = Resources.Strings.MsgInvalidPendingWorkflow
             Return View()
@@ -54,7 +55,7 @@ Public Class PendingWorkflowController
         Return View()
     End Function
 
-    Private Async Function GenerateWorkflow(currentState As TaskListState, tenantKey As Byte(), pendingWorkflow As PendingWorkflow, comment As String) As Threading.Tasks.Task
+    Private Async Function GenerateWorkflow(currentState As Model.TaskListState, tenantKey As Byte(), pendingWorkflow As PendingWorkflow, comment As String) As Threading.Tasks.Task
         Dim ts As TaskListService = New TaskListService()
         Dim tls As TaskListStateService = New TaskListStateService()
         ' First throws if no task list has this id.

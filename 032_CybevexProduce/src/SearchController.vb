@@ -5,7 +5,7 @@ Imports Microsoft.Security.Application
 
 <Authorize>
 Public Class SearchController
-    Inherits Controller
+    Inherits System.Web.Mvc.Controller
 
     <ValidateInput(False)>
     <HttpPostOrRedirect>

@@ -9,6 +9,7 @@ Imports Microsoft.Owin.Security
 Imports Microsoft.Owin.Security.Cookies
 Imports Microsoft.Owin.Security.OpenIdConnect
 Imports Owin
+Imports ConfigurationManager = System.Configuration.ConfigurationManager
 
 Public Class Startup
 

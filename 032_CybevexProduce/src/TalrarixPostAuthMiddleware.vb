@@ -36,13 +36,13 @@ Public Class TalrarixPostAuthMiddleware
     ''' </summary>
     Private Sub Redirect(ByVal listenerContext As HttpContextWrapper, ByVal answerFileId As Integer, sessionInfo As UserSession)
         If answerFileId > 0 Then
-            Dim answerFile = AnswerFileController.GetAnswerFileNoXml(answerFileId)
+            Dim answerFile = Controller.AnswerFileController.GetAnswerFileNoXml(answerFileId)
             ' False leaves AnswerFileID and AnswerFileGuid out of the copied query, since
             ' AnswerFileID is already added here.
             listenerContext.Response.Redirect("~/wizard/" & HttpUtility.UrlPathEncode(answerFile.ProjectGroupGuid.ToString) & "/?InProgress=1&AnswerFileID=" & HttpUtility.UrlEncode(answerFileId.ToString) & "&" & GetQueryString(listenerContext.Request, False))
         ElseIf listenerContext.Request.QueryString("AnswerFileGuid") <> "" Then
             'Detect AnswerFileGuid
-            Dim answerFile = AnswerFileController.GetAnswerFile(New Guid(listenerContext.Request.QueryString("AnswerFileGuid")), BusinessUnitController.GetBusinessUnit(sessionInfo.BusinessUnitGuid).TenantKey)
+            Dim answerFile = Controller.AnswerFileController.GetAnswerFile(New Guid(listenerContext.Request.QueryString("AnswerFileGuid")), BusinessUnitController.GetBusinessUnit(sessionInfo.BusinessUnitGuid).TenantKey)
             listenerContext.Response.Redirect("~/wizard/" & HttpUtility.UrlPathEncode(answerFile.ProjectGroupGuid.ToString) & "/?InProgress=1&" & GetQueryString(listenerContext.Request))
         ElseIf sessionInfo.LogGuid <> Guid.Empty Then
             'Detect LogGid
@@ -117,7 +117,7 @@ Public Class TalrarixPostAuthMiddleware
                 If Not String.IsNullOrEmpty(listenerContext.Request.QueryString("AnswerFileID")) AndAlso IsNumeric(listenerContext.Request.QueryString("AnswerFileId")) Then
                     Dim requestedAnswerFileId As Integer
                     If Integer.TryParse(listenerContext.Request.QueryString("AnswerFileId"), requestedAnswerFileId) AndAlso requestedAnswerFileId > 0 Then
-                        Dim answerOwner = AnswerFileController.GetUserFromAnswer(requestedAnswerFileId)
+                        Dim answerOwner = Controller.AnswerFileController.GetUserFromAnswer(requestedAnswerFileId)
                         ' A requested AnswerFileID replaces the session's own only when that
                         ' answer file belongs to the session's user; otherwise the session's
                         ' answer file is kept.
@@ -178,7 +178,7 @@ Public Class TalrarixPostAuthMiddleware
                         If listenerContext.Request.QueryString IsNot Nothing Then
                             If listenerContext.Request.QueryString("AnswerFileId") <> "" Then
                                 'Determine if valid BU for the logged on user
-                                Dim setBU = AnswerFileController.GetUserFromAnswer(Integer.Parse(listenerContext.Request.QueryString("AnswerFileId")))
+                                Dim setBU = Controller.AnswerFileController.GetUserFromAnswer(Integer.Parse(listenerContext.Request.QueryString("AnswerFileId")))
                                 Dim user = UserController.GetUser(setBU.Item1)
                                 ' A temporary owner gets the cookie switched to the owner's
                                 ' tenant and is sent back to the same address, which still
@@ -284,7 +284,7 @@ Public Class TalrarixPostAuthMiddleware
                     redirectUrl = redirectUrl & "?" & listenerContext.Request.QueryString.ToString
                     If listenerContext.Request.QueryString("AnswerFileId") <> "" Then
                         'Check AnswerFileId for BU ownership.
-                        Dim tempUser = UserController.GetUser(AnswerFileController.GetUserFromAnswer(Integer.Parse(listenerContext.Request.QueryString("AnswerFileId"))).Item1)
+                        Dim tempUser = UserController.GetUser(Controller.AnswerFileController.GetUserFromAnswer(Integer.Parse(listenerContext.Request.QueryString("AnswerFileId"))).Item1)
                         ' An answer file owned by a temporary user sends the request to that
                         ' user's tenant for a temporary login, replacing any earlier target.
                         If tempUser IsNot Nothing AndAlso tempUser.IsTemporaryUser Then

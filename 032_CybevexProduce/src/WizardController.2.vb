@@ -1,5 +1,6 @@
 Imports System.Diagnostics
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports System.Web.SessionState
 Imports Talrarix.MvcControllers
 Imports Cybevex.Common
@@ -10,6 +11,10 @@ Imports Cybevex.QAWizard
 Imports Cybevex.QAWizard.Design
 Imports Cybevex.Worker
 Imports Newtonsoft.Json
+Imports Question = Cybevex.QAWizard.Question
+Imports DatasourceQuestion = Cybevex.QAWizard.DatasourceQuestion
+Imports AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder
+Imports Section = Cybevex.QAWizard.Section
 
 Partial Public Class WizardController
     Inherits System.Web.Mvc.Controller
@@ -319,7 +324,7 @@ Partial Public Class WizardController
         ' The saved in-progress answer file is deleted after the job starts, so it can no
         ' longer be resumed once the form is submitted.
         If wizard.InProgressAnswerFileGuid <> Guid.Empty Then
-            AnswerFileController.Delete(wizard.InProgressAnswerFileGuid)
+            Controller.AnswerFileController.Delete(wizard.InProgressAnswerFileGuid)
         End If
 
         Dim processInProgress As Boolean = False
@@ -345,7 +350,7 @@ Partial Public Class WizardController
         End If
     End Function
 
-    Private Function HasTaskCompleted(taskListState As TaskListState, taskListStateGuid As Guid) As Boolean
+    Private Function HasTaskCompleted(taskListState As Model.TaskListState, taskListStateGuid As Guid) As Boolean
         If taskListState IsNot Nothing AndAlso Not taskListState.IsComplete Then Return False
         ' With no stored state, the task counts as complete only when a Guid is present and
         ' the project log reports it complete. A stored state counts as complete only when
@@ -354,7 +359,7 @@ Partial Public Class WizardController
         Return True
     End Function
 
-    Private Function HasTaskAborted(taskListState As TaskListState) As Boolean
+    Private Function HasTaskAborted(taskListState As Model.TaskListState) As Boolean
         If taskListState IsNot Nothing AndAlso taskListState.IsAborted Then
             Return True
         End If

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Web
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports System.Xml
 Imports Talrarix.MvcControllers
 Imports Cybevex.Common

@@ -8,6 +8,7 @@ Imports Cybevex.Produce.Resources
 Imports Cybevex.QAWizard
 Imports Microsoft.Security.Application
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports System.Web.UI
 Imports System.Security.Claims
 Imports Cybevex.Model
@@ -144,7 +145,7 @@ Partial Public Class WizardController
         End If
 
         m.JobGuid = New Guid(Request.QueryString("JobGuid"))
-        m.CreatedDocuments = DocumentController.GetDocumentsByJobId(m.JobGuid, UserSettings.UserGuid, True)
+        m.CreatedDocuments = Controller.DocumentController.GetDocumentsByJobId(m.JobGuid, UserSettings.UserGuid, True)
 
         Dim projectGroup As ProjectGroup = ProjectGroupController.GetProjectGroup(New Guid(Request.QueryString("GroupID")), False, Nothing)
         Dim projectLink As ProjectLink = Nothing
@@ -503,7 +504,7 @@ Partial Public Class WizardController
         Task.Run(Async Function()
                      Await Task.Run(
                         Sub()
-                            AnswerFileController.InsertAnswerFile(answerXml, projectLog, pageGuid, taskListStateGuid, tenantKey, latitude, longitude)
+                            Controller.AnswerFileController.InsertAnswerFile(answerXml, projectLog, pageGuid, taskListStateGuid, tenantKey, latitude, longitude)
                         End Sub)
                  End Function)
     End Sub

@@ -5,11 +5,12 @@ Imports Cybevex.Model
 Imports Cybevex.Produce.Resources
 Imports Cybevex.QAWizard
 Imports Cybevex.QAWizard.Design
+Imports Encoder = Microsoft.Security.Application.Encoder
 
 Partial Public Class WizardController
     Inherits System.Web.Mvc.Controller
 
-    Private Sub AppendActionResult(runAction As Action, actionResults As StringBuilder, wizardMessages As List(Of Message))
+    Private Sub AppendActionResult(runAction As QAWizard.Action, actionResults As StringBuilder, wizardMessages As List(Of Message))
 
         ' An action without a result adds no paragraph.
         If runAction.Result Is Nothing Then

@@ -1,4 +1,5 @@
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports System.Web.Security
 Imports System.Threading.Tasks
 Imports Talrarix.MvcControllers
@@ -71,9 +72,9 @@ Partial Public Class WizardController
             ElseIf answerFileId IsNot Nothing OrElse answerFileGuid IsNot Nothing Then
                 Dim answerFile As AnswerFile
                 If answerFileId IsNot Nothing Then
-                    answerFile = AnswerFileController.GetAnswerFile(answerFileId.Value, UserSettings.TenantKey)
+                    answerFile = Controller.AnswerFileController.GetAnswerFile(answerFileId.Value, UserSettings.TenantKey)
                 Else
-                    answerFile = AnswerFileController.GetAnswerFile(answerFileGuid.Value, UserSettings.TenantKey)
+                    answerFile = Controller.AnswerFileController.GetAnswerFile(answerFileGuid.Value, UserSettings.TenantKey)
                 End If
 
                 ' Access is denied when the answer file is missing, belongs to another user,
@@ -260,7 +261,7 @@ Partial Public Class WizardController
                 Dim taskList As New TaskListService
                 Dim TaskListStateService As New TaskListStateService
                 Dim currentTaskList As New TaskList
-                Dim currentTaskListState As New TaskListState
+                Dim currentTaskListState As New Model.TaskListState
                 Dim doFail = False
                 ' A missing state or task list sets doFail instead of throwing. Every later
                 ' check then has to treat the state objects as unusable.

@@ -7,6 +7,7 @@ Imports System.Net.Http.Headers
 Imports System.Web
 Imports System.Web.Http
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports AntiXssLibrary
 Imports Talrarix.MvcControllers
 Imports Cybevex.Common
@@ -22,6 +23,7 @@ Imports Cybevex.QAWizard
 Imports Cybevex.QAWizard.Design
 Imports Cybevex.Upgrade.Packaging
 Imports Cybevex.ViewModel.Produce
+Imports AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder
 
 Partial Public Class WizardController
     Inherits System.Web.Mvc.Controller
@@ -124,7 +126,7 @@ Partial Public Class WizardController
                     End If
                 End If
 
-                Dim newTask = New TaskListState() With {
+                Dim newTask = New Model.TaskListState() With {
                     .TaskListId = taskList.TaskListId,
                     .AssignedGuid = If(isReassigningTaskToEmail, wizard.UserGuid, userGuid),
                     .AssignedByGuid = If(isReassigningTaskToEmail, wizard.UserGuid, userGuid),
@@ -242,7 +244,7 @@ Partial Public Class WizardController
                 Dim analyticsDeviceLogData = AnalyticsDeviceLogDataHelper.GetAnalyticsDeviceLogData(loginTimeUtc, latitude, longitude)
 
                 If hidSavedInProgress.HasValue AndAlso hidSavedInProgress.Value <> Guid.Empty Then
-                    answerFile = AnswerFileController.GetAnswerFileNoXml(hidSavedInProgress.Value)
+                    answerFile = Controller.AnswerFileController.GetAnswerFileNoXml(hidSavedInProgress.Value)
                 Else
                     answerFile = New AnswerFile() With {
                         .AnswerFileGuid = Guid.NewGuid(),
@@ -268,20 +270,20 @@ Partial Public Class WizardController
                     .Longitude = analyticsDeviceLogData.Item2
                 End With
 
-                AnswerFileController.Update(answerFile, UserSettings.TenantKey)
+                Controller.AnswerFileController.Update(answerFile, UserSettings.TenantKey)
 
                 Dim oldAnswerFileGuid = wizard.InProgressAnswerFileGuid
                 wizard.InProgressAnswerFileGuid = answerFile.AnswerFileGuid
                 NotifyStateProvidersOfSave(wizard, answerXml)
 
                 If isReassigningTask Then
-                    answerFile = AnswerFileController.GetAnswerFileNoXml(answerFile.AnswerFileGuid)
+                    answerFile = Controller.AnswerFileController.GetAnswerFileNoXml(answerFile.AnswerFileGuid)
 
                     If Not String.IsNullOrEmpty(wizard.TemporaryUserSave.AccessCode) Then
                         If Not String.IsNullOrEmpty(newestEmailAddress) Then
                             If SendSaveEmail(wizard, newestEmailAddress, Nothing, String.Empty, answerFile.AnswerFileId, answerFile.Description, newestName) Then
                                 If isReassigningTaskToEmail Then
-                                    AnswerFileController.Delete(oldAnswerFileGuid)
+                                    Controller.AnswerFileController.Delete(oldAnswerFileGuid)
                                 End If
                             Else
                                 UserController.Delete(userGuid)

@@ -4,6 +4,7 @@ Imports System.Security.Claims
 Imports System.Web
 Imports System.Web.Helpers
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports System.Web.Script.Serialization
 Imports Talrarix.MvcControllers
 Imports Cybevex.Common
@@ -93,9 +94,9 @@ Partial Public Class WizardController
                 Dim af As AnswerFile
 
                 If Request.QueryString("AnswerFileId") <> "" Then
-                    af = AnswerFileController.GetAnswerFileNoXml(Integer.Parse(Request.QueryString("AnswerFileId")))
+                    af = Controller.AnswerFileController.GetAnswerFileNoXml(Integer.Parse(Request.QueryString("AnswerFileId")))
                 Else
-                    af = AnswerFileController.GetAnswerFileNoXml(New Guid(Request.QueryString("AnswerFileGuid")))
+                    af = Controller.AnswerFileController.GetAnswerFileNoXml(New Guid(Request.QueryString("AnswerFileGuid")))
                 End If
 
                 ' If the answer file belongs to someone else, the current session is left. A
@@ -118,7 +119,7 @@ Partial Public Class WizardController
                 ' This only applies to guests. When the user behind the task-list state is a
                 ' temporary user, they must sign in as that user to work the task.
                 If Request.QueryString("WorkflowId") <> "" AndAlso UserSettings.IsGuest Then
-                    tUser = UserController.GetUser(WorkflowController.WorkflowUserByTaskListStateGuid(Guid.Parse(Request.QueryString("WorkflowId"))))
+                    tUser = UserController.GetUser(Controller.WorkflowController.WorkflowUserByTaskListStateGuid(Guid.Parse(Request.QueryString("WorkflowId"))))
                     If tUser IsNot Nothing AndAlso tUser.IsTemporaryUser Then
                         ' Temp user should be assigned to a task 
                         Return ApplicationSettings.RedirectScript(Url.Content("~/Account/TempLogin?ReturnURL=" + Server.UrlEncode(Request.RawUrl)), "")
@@ -152,7 +153,7 @@ Partial Public Class WizardController
         If UserSettings.IsGuest Then
             vm.AnswerFiles = New List(Of AnswerFileViewModel)
         Else
-            vm.AnswerFiles = (From af In AnswerFileController.GetAnswerFiles(UserSettings.UserGuid, id)
+            vm.AnswerFiles = (From af In Controller.AnswerFileController.GetAnswerFiles(UserSettings.UserGuid, id)
                              Select New AnswerFileViewModel With {
                                  .Id = af.AnswerFileId,
                                  .InProgress = af.InProgress,
@@ -171,7 +172,7 @@ Partial Public Class WizardController
             ' bu was read before LogOffUser, and the redirects below build their URLs from it.
             LogOffUser()
 
-            Dim af As AnswerFile = AnswerFileController.GetAnswerFileNoXml(Integer.Parse(Request.QueryString("AnswerFileId")))
+            Dim af As AnswerFile = Controller.AnswerFileController.GetAnswerFileNoXml(Integer.Parse(Request.QueryString("AnswerFileId")))
             Dim buId As Integer = BusinessUnitController.GetBusinessUnit(bu).IdentifyBusinessUnit
 
             If af IsNot Nothing Then
@@ -374,7 +375,7 @@ Partial Public Class WizardController
                                     End If
                                 Case Design.StateTransitionSendTo.AssignByGroup
                                     If transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.AssignByGroup Then
-                                        Dim currentGroup = GroupController.GetGroup(transition.StateTransitionModel.SendToGroup, wizard.BusinessUnitGuid)
+                                        Dim currentGroup = Controller.GroupController.GetGroup(transition.StateTransitionModel.SendToGroup, wizard.BusinessUnitGuid)
                                         If currentGroup IsNot Nothing Then
                                             vm.WorkflowViewModel.SendToDisplayText = currentGroup.Name
                                         Else

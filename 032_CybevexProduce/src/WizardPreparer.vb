@@ -32,7 +32,7 @@ Public Class WizardPreparer
         End If
 
         'Create blank answer file
-        Dim answerFileXml As XDocument = XDocument.Parse(AnswerFileController.GetBlankAnswerFile(UserSettings.UserGuid, projectGroupGuid))
+        Dim answerFileXml As XDocument = XDocument.Parse(Controller.AnswerFileController.GetBlankAnswerFile(UserSettings.UserGuid, projectGroupGuid))
         Dim answerLabels As XElement = New XElement("AnswerLabels")
         answerFileXml.Root.Add(answerLabels)
 

@@ -1,5 +1,6 @@
 Imports Cybevex.Common.HtmlParsing.ObjectModel
 Imports System.Web.Mvc
+Imports ActionResult = System.Web.Mvc.ActionResult
 Imports Talrarix.MvcControllers
 Imports Cybevex.Model
 Imports Cybevex.QAWizard
@@ -15,6 +16,8 @@ Imports System.Configuration
 Imports System.Globalization
 Imports System.Web
 Imports System.Web.SessionState
+Imports AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder
+Imports ContentItem = Cybevex.Model.ContentItem
 
 ''' <summary>
 ''' Request validation is off for every action, so posted HTML reaches the actions as is. All

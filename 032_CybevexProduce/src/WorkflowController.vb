@@ -71,7 +71,7 @@ Public Class WorkflowController
     <HttpGet>
     Public Function AnswerFileList(id As Guid) As List(Of String)
         Dim tenantKey As Byte() = GetTenantKey()
-        Dim taskListState As TaskListState = taskListStateDb.GetTaskListState(id, tenantKey)
+        Dim taskListState As Model.TaskListState = taskListStateDb.GetTaskListState(id, tenantKey)
 
         If Not TaskUserAuthenticationCheck(taskListState.TaskListStateId) Then
             Return New List(Of String)
@@ -83,7 +83,7 @@ Public Class WorkflowController
 
     Public Function Post(ByVal data As WorkflowTask) As HttpResponseMessage
         Dim tenantKey As Byte() = GetTenantKey()
-        Dim taskListState As TaskListState = taskListStateDb.GetTaskListState(data.TaskListStateId, tenantKey)
+        Dim taskListState As Model.TaskListState = taskListStateDb.GetTaskListState(data.TaskListStateId, tenantKey)
 
         If Not TaskUserAuthenticationCheck(data.TaskListStateId) Then
             Return New HttpResponseMessage(HttpStatusCode.Forbidden)
@@ -186,7 +186,7 @@ Public Class WorkflowController
         If data.CurrentStateGuid = StartWorkflowState.FixedId AndAlso data.PreviousTaskListStateGuid = Guid.Empty Then
             taskListId = CreateNewTaskList(UserGuid(HttpContext.Current.User), data.ProjectGroupGuid).TaskListId
         ElseIf data.PreviousTaskListStateGuid <> Guid.Empty Then
-            Dim previousTaskListState As TaskListState = taskListStateDb.All().Where(Function(x) x.TaskListStateId = data.PreviousTaskListStateGuid).FirstOrDefault()
+            Dim previousTaskListState As Model.TaskListState = taskListStateDb.All().Where(Function(x) x.TaskListStateId = data.PreviousTaskListStateGuid).FirstOrDefault()
             If previousTaskListState Is Nothing OrElse previousTaskListState.IsComplete Then
                 Return New HttpResponseMessage(HttpStatusCode.Conflict)
             End If
@@ -224,7 +224,7 @@ Public Class WorkflowController
             Return New HttpResponseMessage(HttpStatusCode.Forbidden)
         End If
 
-        Dim taskListState As TaskListState = taskListStateDb.GetTaskListState(id, tenantKey)
+        Dim taskListState As Model.TaskListState = taskListStateDb.GetTaskListState(id, tenantKey)
         taskListState.AnswerFileXml = data
         taskListStateDb.Update(taskListState, tenantKey)
 
@@ -255,7 +255,7 @@ Public Class WorkflowController
     End Function
 
     <HttpGet()>
-    Public Function GetGroup(groupname As String) As ProjectGroup
+    Public Function GetGroup(groupname As String) As Talrarix.Model.Apis.ProjectGroup
         Return GroupController.GroupByGroupName(groupname)
     End Function
 

@@ -293,7 +293,7 @@ Public Class platform
 			Next
 
 			For Each g As Guid In groups
-                   Dim group = GroupController.GetGroup(g)
+                   Dim group = Controller.GroupController.GetGroup(g)
                    If group IsNot Nothing AndAlso Not IsAdminGroup(group, userInfo.BusinessUnitGuid) Then
                        dtoUpdateUser.SubscribeUserGroup(group.GroupId(), False)
                    End If
@@ -323,18 +323,18 @@ Public Class platform
 
        <WebMethod(), SoapHeader("SessionHeader")> _
 	Public Function GetAnswerFiles() As List(Of AnswerFile)
-		Return AnswerFileController.GetAnswerFiles(GetSessionInfo().UserGuid).ToList()
+		Return Controller.AnswerFileController.GetAnswerFiles(GetSessionInfo().UserGuid).ToList()
 	End Function
 
 	<WebMethod(), SoapHeader("SessionHeader")> _
 	Public Function GetInProgressAnswerFiles() As List(Of AnswerFile)
-		Return AnswerFileController.GetInProgressAnswerFiles(GetSessionInfo().UserGuid).ToList()
+		Return Controller.AnswerFileController.GetInProgressAnswerFiles(GetSessionInfo().UserGuid).ToList()
 	End Function
 
 	<WebMethod(), SoapHeader("SessionHeader")> _
 	Public Function GetUserAnswerFile(answerFileId As Integer) As AnswerFile
 		Dim sessionUser = GetSessionInfo()
-		Dim answerFile = AnswerFileController.GetAnswerFile(answerFileId, BusinessUnitController.GetTenantKey(sessionUser.BusinessUnitGuid))
+		Dim answerFile = Controller.AnswerFileController.GetAnswerFile(answerFileId, BusinessUnitController.GetTenantKey(sessionUser.BusinessUnitGuid))
 
 		If answerFile Is Nothing Then
 			Return Nothing

@@ -24,6 +24,14 @@ namespace Cybevex.QAWizard
         public Guid CurrentStateGuid { get; set; }
         public Guid ProjectGuid { get; set; }
         public Guid EscalationId { get; set; }
+
+        /// <summary>
+        /// Writes an escalation extension's error to the event log.
+        /// </summary>
+        public void LogExtensionError(string message)
+        {
+            Cybevex.Controller.EventLogController.Log(message, Cybevex.Model.EventLevel.Errored);
+        }
     }
 
     public class DatasourceProperties : GlobalSettingPropertiesBase

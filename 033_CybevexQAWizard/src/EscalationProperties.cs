@@ -3,6 +3,9 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Globalization;
 using System.Linq;
+using System.Threading.Tasks;
+using Cybevex.Common;
+using Cybevex.Controller;
 
 using Cybevex.Model;
 using Cybevex.QAWizard.Design;
@@ -55,6 +58,64 @@ namespace Cybevex.QAWizard
             // Context is get-only and created here, so it is never null and the obsolete wrapper
             // properties always have a target.
             Context = new EscalationContext() { EscalationId = escalationId };
+        }
+
+        /// <summary>
+        /// The "Send Email" escalation's reply-to and BCC inputs (its other input ids are in
+        /// ConstantValues).
+        /// </summary>
+        private static readonly Guid EmailReplyToGuid = new Guid("CD0E7C2C-784B-4213-9487-BAD95FAF12D6");
+        private static readonly Guid EmailBccGuid = new Guid("F3586687-9F77-45C3-B581-6D498B60033D");
+
+        /// <summary>
+        /// Sends the e-mail the escalation inputs describe (subject, body, CC, BCC, reply-to), to
+        /// the current state's assignee when "Send To Assignee" is on, from the business unit's
+        /// from address. With no To address the CC addresses take its place.
+        /// </summary>
+        public async Task SendEmailAsync()
+        {
+            var toAddresses = new List<string>();
+            if (GetInputValue(new Guid(ConstantValues.SEND_TO_ASSIGNEE_GUID), false))
+            {
+                toAddresses.AddRange(GetAssigneeEmailAddresses());
+            }
+
+            await EmailHelper.SendEmailAsync("Escalation", Context.EscalationId,
+                GetInputValue(new Guid(ConstantValues.EMAIL_SUBJECT_GUID), string.Empty),
+                toAddresses.ToArray(), GetEmailAddresses(new Guid(ConstantValues.EMAIL_CC_GUID)), GetEmailAddresses(EmailBccGuid),
+                GlobalOptionsController.GetFromEmailAddress(Context.BusinessUnitGuid), GlobalOptionsController.GetSystemName(Context.BusinessUnitGuid),
+                GetInputValue(new Guid(ConstantValues.EMAIL_BODY_GUID), string.Empty), GetInputValue<string>(EmailReplyToGuid, null),
+                null, null, Context.BusinessUnitGuid, Context.ProjectGuid);
+        }
+
+        /// <summary>
+        /// Every address of an input that may hold several, each value split on ',' or ';'.
+        /// </summary>
+        private string[] GetEmailAddresses(Guid id)
+        {
+            return GetInputValueList<string>(id).Where(v => !string.IsNullOrEmpty(v))
+                .SelectMany(v => v.Replace(',', ';').Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)).ToArray();
+        }
+
+        /// <summary>
+        /// The assigned group's address (or its members' addresses when it e-mails them one by
+        /// one), else the assigned user's address.
+        /// </summary>
+        private IEnumerable<string> GetAssigneeEmailAddresses()
+        {
+            Group group = GroupController.GetGroup(WorkflowController.WorkflowAssignedGuidByTaskListStateGuid(Context.CurrentStateGuid, TaskListStateAssignedType.Group));
+            if (group != null)
+            {
+                AddressBookItem groupAddress = AddressController.GetAddress(group.AddressId);
+                if (groupAddress == null || groupAddress.EmailIndividualMembers)
+                {
+                    return GroupController.GetGroupEmailAddressList(group.GroupGuid).Select(e => e.Item2);
+                }
+                return new[] { groupAddress.EmailAddress };
+            }
+
+            User user = UserController.GetUser(WorkflowController.WorkflowAssignedGuidByTaskListStateGuid(Context.CurrentStateGuid, TaskListStateAssignedType.User));
+            return user == null ? new string[0] : new[] { user.AddressDetails.Email };
         }
 
         /// <summary>

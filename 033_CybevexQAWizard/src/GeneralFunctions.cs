@@ -38,5 +38,20 @@ namespace Cybevex.QAWizard
         {
             return DateAndTime.DateDiff((DateInterval)interval, date1, date2);
         }
+
+        /// <summary>
+        /// The folder generated files are written to (the platform's product temp folder), created
+        /// when missing, with a trailing separator so a file name can be appended.
+        /// </summary>
+        public static string GetTempFolder()
+        {
+            var io = Microsoft.Practices.ServiceLocation.ServiceLocator.Current.GetInstance<Cybevex.Model.IPlatformIO>();
+            string folder = io.GetProductTempPath();
+            if (!io.DirectoryExists(folder))
+            {
+                io.CreateDirectory(folder);
+            }
+            return folder.TrimEnd(System.IO.Path.DirectorySeparatorChar) + System.IO.Path.DirectorySeparatorChar;
+        }
     }
 }

@@ -6,7 +6,7 @@ Public Class Categories
     Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.ManageNavigation)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Design)
         CType(Master, ManageMaster).SetPageContext(PageContexts.Categories, "")
 
         grdCategories.Columns(0).HeaderText = Resources.Strings.Name

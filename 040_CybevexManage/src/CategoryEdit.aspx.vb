@@ -8,7 +8,7 @@ Public Class CategoryEdit
     Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.ManageNavigation)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Design)
         CType(Master, ManageMaster).SetPageContext(PageContexts.CategoryEdit, "")
         msg.Visible = False
 

@@ -21,7 +21,7 @@ Public Class ConnectorSettings
     Const ELEMENT_TYPE_ID As String = "data-elementTypeId"
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.CanAccessExtensions)
+        CType(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.Settings)
         CType(Master, ManageMaster).SetPageContext(PageContexts.ConnectorSettings, "")
 
         If Not IsPostBack Then

@@ -8,7 +8,7 @@ Partial Public Class ContentApproval
     Inherits BasePage
 
     Private Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.ManageLibrary)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.ContentLibrary)
         CType(Master, ManageMaster).SetPageContext(PageContexts.ContentApproval, "")
     End Sub
 

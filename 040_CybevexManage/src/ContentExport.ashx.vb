@@ -9,7 +9,7 @@ Public Class ContentExport
     Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
         Dim contentItemID As String = context.Request.QueryString("id").ToString()
         Dim item As ContentItem = ContentItemController.GetContentItem(New Guid(contentItemID), False)
-        If Not UserSettings.HasAccess(Permissions.ManageLibrary) OrElse item.BusinessUnitGuid <> UserSettings.BusinessUnit Then
+        If Not UserSettings.HasAccess(Permissions.ContentLibrary) OrElse item.BusinessUnitGuid <> UserSettings.BusinessUnit Then
             context.Response.Redirect("~/AccesssDenied.aspx")
         End If
 

@@ -12,7 +12,7 @@ Public Class ContentFolderEdit
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         ' Every use of this page, including edit and delete, requires the folder-create
         ' permission.
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.FolderCreate)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.ContentLibrary)
         CType(Master, ManageMaster).SetPageContext(PageContexts.ContentFolderEdit, "")
 
         msg.Visible = False

@@ -14,7 +14,7 @@ Public Class ContentItemEdit
     Dim m_Height As Integer
 
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.AdminContent)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.ContentLibrary)
 
         If Request.QueryString("ID") <> "" Then
             m_Content = Cybevex.Controller.ContentItemController.GetContentItem(New Guid(Request.QueryString("ID")), UserSettings.UserGuid)

@@ -22,7 +22,7 @@ Public Class ContentLibrary
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.ViewContentLibrary)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.ContentLibrary)
         CType(Master, ManageMaster).SetPageContext(PageContexts.ContentLibrary, "")
 
         Form.DefaultButton = btnSearch.UniqueID
@@ -65,7 +65,7 @@ Public Class ContentLibrary
                 txtFullText.Visible = False
             End If
 
-            If UserSettings.HasAccess(Permissions.ContentFolders) Then
+            If UserSettings.HasAccess(Permissions.ContentLibrary) Then
                 Dim enableContentFolder As Boolean = Not m_IsSearch AndAlso m_SelectedFolder.FolderGuid <> Guid.Empty
                 btnEditFolder.Enabled = enableContentFolder
                 btnDeleteFolder.Enabled = enableContentFolder

@@ -12,7 +12,7 @@ Public Class ContentVersionController
     Inherits System.Web.Mvc.Controller
 
     <HttpGet()> _
-    <PermissionCheck(Area:=Permissions.Projects)> _
+    <PermissionCheck(Area:=Permissions.Design)> _
     Public Function Compare(ByVal Id As Guid, version1 As String, version2 As String) As ActionResult
         LicenseOptions.SetLicense()
 

@@ -16,7 +16,7 @@ Partial Public Class ContentVersions
 
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
         ' Access is checked on every request, including postbacks, before any content is loaded.
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.ManageExports)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.ContentLibrary)
         CType(Master, ManageMaster).SetPageContext(PageContexts.ContentVersions, "")
 
         msg.Visible = False
@@ -26,7 +26,7 @@ Partial Public Class ContentVersions
         ' count=0; after each refresh.
         ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ResetCount", "count=0;", True)
 
-        If UserSettings.HasAccess(Permissions.ApproveContent) Then
+        If UserSettings.HasAccess(Permissions.Approver) Then
             m_CanApprove = True
         End If
 

@@ -22,7 +22,7 @@ Public Class CustomFieldEdit
     End Sub
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.ManageCustomFields)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.Design)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.CustomFieldEdit, "")
 
         msg.Visible = False

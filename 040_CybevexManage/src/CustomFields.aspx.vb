@@ -7,7 +7,7 @@ Public Class CustomFields
     Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.ManageCustomFields)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Design)
         CType(Master, ManageMaster).SetPageContext(PageContexts.CustomFields, "")
 
         'Set language

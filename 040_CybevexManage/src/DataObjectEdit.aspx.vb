@@ -34,7 +34,7 @@ Public Class DataObjectEdit
   End Sub
 
   Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-    DirectCast(Me.Master, ManageMaster).ConfirmAccess(Permissions.ConfigureDatabases)
+    DirectCast(Me.Master, ManageMaster).ConfirmAccess(Permissions.Datasources)
     DirectCast(Me.Master, ManageMaster).SetPageContext(PageContexts.DataObjectEdit, "")
     msg.Visible = False
 

@@ -13,7 +13,7 @@ Partial Public Class DataObjectsPage
 #End Region
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.DesignFlows)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.Datasources)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.DataObjects, "")
         grdDataobjects.Columns(0).HeaderText = Resources.Strings.DisplayName
         grdDataobjects.Columns(1).HeaderText = Resources.Strings.ObjectType

@@ -25,7 +25,7 @@ Public Class DatasourceEdit
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.EditDataSource)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.Datasources)
 
         If Request.QueryString("ID") = "" Then
             DirectCast(Master, ManageMaster).SetPageContext(PageContexts.DataSourceEdit, Strings.NewDataSource)

@@ -10,7 +10,7 @@ Public Class Datasources
     ''' Access is checked on every request, postbacks included, before the grid is filled.
     ''' </summary>
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Model.Permissions.Manage)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Model.Permissions.Datasources)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.Datasources, "")
 
         grdDatasources.Columns(0).HeaderText = Resources.Strings.Name

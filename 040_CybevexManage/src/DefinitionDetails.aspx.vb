@@ -10,7 +10,7 @@ Public Class DefinitionDetails
     Inherits BasePage
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.JobDefinitions)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.Publish)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.DefinitionDetails, "")
 
         ' Hidden on every request, so a message shows only when DisplayMessage runs in that

@@ -7,7 +7,7 @@ Public Class Definitions
     Inherits BasePage
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.JobDefinitions)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.Publish)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.Definitions, "")
 
         ' Pressing Enter anywhere in the form runs the search.

@@ -16,7 +16,7 @@ Public Class DesignPermissionsAttribute
             Exit Sub
         End If
 
-        If Not Talrarix.MvcControllers.UserSettings.HasAccess(HttpContext.Current.User.UserGuid, Model.Permissions.DesignerAccess) Then
+        If Not Talrarix.MvcControllers.UserSettings.HasAccess(HttpContext.Current.User.UserGuid, Model.Permissions.Design) Then
             actionContext.Response = New System.Net.Http.HttpResponseMessage(Net.HttpStatusCode.Forbidden) With
                 {
                     .Content = New StringContent("Unauthorized User")

@@ -7,7 +7,7 @@ Partial Public Class FolderEdit
     Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.PublishProjects)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.Publish)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.FolderEdit, String.Empty)
         msg.Visible = False
         valName.ErrorMessage = String.Format(Resources.Strings.RequiredField, Resources.Strings.Name)

@@ -10,7 +10,7 @@ Partial Public Class Folders
     Private m_ProjectCache As ProjectCollection
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.PublishProjects)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.Publish)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.PublishFolders, String.Empty)
         BindFolders()
 

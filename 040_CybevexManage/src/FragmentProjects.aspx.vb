@@ -9,7 +9,7 @@ Public Class FragmentProjects
     Private m_Folders As ContentFolderCollection
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.Library)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.ContentLibrary)
         CType(Master, ManageMaster).SetPageContext(PageContexts.FragmentProjects, "")
 
         If Not Page.IsPostBack Then

@@ -13,7 +13,7 @@ Public Class GetFragment
 
         Dim dciItem As ContentItem = ContentItemController.GetContentItem(New Guid(ctlItemGuid), False)
 
-        If UserSettings.HasAccess(Permissions.BrowseLibrary) = False OrElse dciItem.BusinessUnitGuid <> UserSettings.BusinessUnit Then
+        If UserSettings.HasAccess(Permissions.ContentLibrary) = False OrElse dciItem.BusinessUnitGuid <> UserSettings.BusinessUnit Then
             AuditLogger.LogAccessDeniedEvent()
             context.Response.Redirect("~/AccessDenied.aspx")
         End If

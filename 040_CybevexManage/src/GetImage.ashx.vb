@@ -20,7 +20,7 @@ Public Class GetImage
         Dim strImageGuid As String = context.Request.QueryString("DataGuid")
 
         If Not String.IsNullOrEmpty(strImageItemGuid) Then
-            If UserSettings.HasAccess(Permissions.BrowseLibrary) Then
+            If UserSettings.HasAccess(Permissions.ContentLibrary) Then
                 Dim item As ContentItem = ContentItemController.GetContentItem(New Guid(strImageItemGuid), True)
                 If item IsNot Nothing Then
                     If item.BusinessUnitGuid <> UserSettings.BusinessUnit Then
@@ -31,7 +31,7 @@ Public Class GetImage
                 End If
             End If
         ElseIf Not String.IsNullOrEmpty(strImageGuid) Then
-            If UserSettings.HasAccess(Permissions.ProjectBuild) Then
+            If UserSettings.HasAccess(Permissions.Design) Then
                 Dim provider As New CybevexLibraryProvider
                 bImageContent = provider.GetBinary(ApplicationSettings.Conn, New Guid(strImageGuid))
             End If

@@ -14,7 +14,7 @@ Public Class GetSchema
         Dim datasource = DataServiceController.GetDataService(New Guid(context.Request.QueryString("Guid")), UserSettings.TenantKey)
         ' Holding the view permission is not enough: the data service must also belong to the
         ' user's business unit.
-        If Not UserSettings.HasAccess(Permissions.DataServicesView) OrElse datasource.BusinessUnitGuid <> UserSettings.BusinessUnit Then
+        If Not UserSettings.HasAccess(Permissions.Datasources) OrElse datasource.BusinessUnitGuid <> UserSettings.BusinessUnit Then
             AuditLogger.LogAccessDeniedEvent()
             ' Redirect with no second argument ends the response, so nothing below runs for a
             ' denied request.

@@ -8,7 +8,7 @@ Public Class GroupEdit
     ''' console access.
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.AccessManagementConsole)
+        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.Console)
         CType(Master, ManageMaster).SetPageContext(PageContexts.GroupEdit, "")
 
         ' Hidden on every request; it shows only when this request calls DisplayMessage.

@@ -5,7 +5,7 @@ Public Class Groups
     Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.AccessManagementConsole)
+        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.Console)
         CType(Master, ManageMaster).SetPageContext(PageContexts.Groups, "")
 
         ' Columns are addressed by position, 0 for name and 1 for type. RowCreated also uses cell

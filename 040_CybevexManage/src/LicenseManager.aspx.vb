@@ -8,7 +8,7 @@ Public Class LicenseManager
     Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Not UserSettings.HasAccess(Permissions.Administrator) Then
+        If Not UserSettings.HasAccess(Permissions.Licensing) Then
             CType(Me.Master, ManageMaster).AccessDenied()
         End If
 

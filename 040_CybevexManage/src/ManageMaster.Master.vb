@@ -95,67 +95,67 @@ Public Class ManageMaster
 
             ' The access-denied page is excluded so that a user with no permissions is not
             ' redirected to it in a loop.
-            If Not UserSettings.HasAccess(Permissions.ManageContent) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageDatasources) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageProjects) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageGroups) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManagePublishing) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageRoles) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageUsers) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageSettings) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageConsole) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageLicense) _
-                    AndAlso Not UserSettings.HasAccess(Permissions.ManageWorkflow) _
+            If Not UserSettings.HasAccess(Permissions.ContentLibrary) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Datasources) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Design) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Groups) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Publish) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Security) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.User) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Settings) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Console) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Licensing) _
+                    AndAlso Not UserSettings.HasAccess(Permissions.Workflow) _
                     AndAlso Not Request.Path.EndsWith("accessdenied.aspx", StringComparison.OrdinalIgnoreCase) Then
                 'Don't allow the user to navigate the site if they have no access
                 AccessDenied()
             End If
 
-            ' ManageProjects alone controls four links, including reports.
-            If UserSettings.HasAccess(Permissions.ManageProjects) Then
+            ' Design alone controls four links, including reports.
+            If UserSettings.HasAccess(Permissions.Design) Then
                 ProjectsLink.Visible = True
                 CustomFieldLink.Visible = True
                 CategoryLink.Visible = True
                 ReportLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageDatasources) Then
+            If UserSettings.HasAccess(Permissions.Datasources) Then
                 DatasourcesLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageGroups) Then
+            If UserSettings.HasAccess(Permissions.Groups) Then
                 GroupsLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageContent) Then
+            If UserSettings.HasAccess(Permissions.ContentLibrary) Then
                 ContentLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageRoles) Then
+            If UserSettings.HasAccess(Permissions.Security) Then
                 RolesLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageUsers) Then
+            If UserSettings.HasAccess(Permissions.User) Then
                 UsersLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManagePublishing) Then
+            If UserSettings.HasAccess(Permissions.Publish) Then
                 FoldersLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageSettings) Then
+            If UserSettings.HasAccess(Permissions.Settings) Then
                 SettingsLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageLicense) Then
+            If UserSettings.HasAccess(Permissions.Licensing) Then
                 LicenseLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageConsole) Then
+            If UserSettings.HasAccess(Permissions.Console) Then
                 ConsoleLink.Visible = True
             End If
 
-            If UserSettings.HasAccess(Permissions.ManageWorkflow) Then
+            If UserSettings.HasAccess(Permissions.Workflow) Then
                 WorkflowLink.Visible = True
             End If
 
@@ -169,7 +169,7 @@ Public Class ManageMaster
                 ProduceLink.NavigateUrl = produceUrl
             End If
 
-            WebDesignMenu.Visible = UserSettings.HasAccess(Permissions.ManageProjects)
+            WebDesignMenu.Visible = UserSettings.HasAccess(Permissions.Design)
 
             ' The case order is the landing priority: the first visible link wins. If none is
             ' visible, the default page is shown as is.

@@ -28,7 +28,7 @@ Public Class ManagementConsole
     End Sub
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, Manage.ManageMaster).ConfirmAccess(Model.Permissions.AccessManagementConsole)
+        CType(Master, Manage.ManageMaster).ConfirmAccess(Model.Permissions.Console)
         CType(Master, ManageMaster).SetPageContext(PageContexts.ManagementConsole, "")
 
         ' Indexes follow the column order in the markup; reordering columns there needs the same

@@ -39,7 +39,7 @@ Public Class ProjectEdit
     Private m_FolderGuid As Guid?
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        DirectCast(Master, Cybevex.Manage.ManageMaster).ConfirmAccess(Model.Permissions.ProjectEditor)
+        DirectCast(Master, Cybevex.Manage.ManageMaster).ConfirmAccess(Model.Permissions.Design)
         DirectCast(Master, Cybevex.Manage.ManageMaster).SetPageContext(PageContexts.ProjectEdit, "")
 
         msg.Visible = False

@@ -15,7 +15,7 @@ Public Class ProjectExport : Implements System.Web.IHttpHandler, System.Web.Sess
 
             ' Requires both the permission and that the project belongs to the caller's business
             ' unit.
-            If Not UserSettings.HasAccess(Permissions.ConfigureProjects) OrElse myProject.BusinessUnitGuid <> UserSettings.BusinessUnit Then
+            If Not UserSettings.HasAccess(Permissions.Design) OrElse myProject.BusinessUnitGuid <> UserSettings.BusinessUnit Then
                 ' Redirect ends the response, so the export below never runs when access is
                 ' refused.
                 AuditLogger.LogAccessDeniedEvent

@@ -3,7 +3,7 @@ Imports System.Web.UI
 Public Class ProjectFolders : Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.ConfigureProjects)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.Design)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.ProjectPublishFolders, "")
 
         ' Bound only on first load, and the data source handles paging on postbacks.

@@ -7,7 +7,7 @@ Imports System.Web.UI.HtmlControls
 Public Class ProjectImport : Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        DirectCast(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.ConfigureProjects)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.Design)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.ProjectImport, "")
 
         ' Filled from resources on every load, postbacks included.

@@ -17,7 +17,7 @@ Partial Public Class ProjectImportDetail
     Private m_EditProjectGuid As Guid
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.ProjectImport)
+        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.Design)
         CType(Master, ManageMaster).SetPageContext(PageContexts.ProjectImport, "")
 
         litComment.Text = Resources.Strings.VersionComment

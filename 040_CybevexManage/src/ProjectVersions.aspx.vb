@@ -16,7 +16,7 @@ Public Class ProjectVersions
     Inherits BasePage
 
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.CanAccessVersions)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Design)
         CType(Master, ManageMaster).SetPageContext(PageContexts.ProjectVersions, "")
         msg.Visible = False
         If Not Page.IsPostBack Then

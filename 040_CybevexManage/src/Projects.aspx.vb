@@ -24,7 +24,7 @@ Partial Public Class Projects
 
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
 
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.Projects_View)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Design)
         CType(Master, ManageMaster).SetPageContext(PageContexts.Projects, "")
         grdProjects.Columns(0).HeaderText = Resources.Strings.ProjectName
         grdProjects.Columns(1).HeaderText = Resources.Strings.Type
@@ -52,7 +52,7 @@ Partial Public Class Projects
                 txtFullText.Visible = False
             End If
 
-            If UserSettings.HasAccess(Permissions.Projects_Edit) Then
+            If UserSettings.HasAccess(Permissions.Design) Then
                 Dim _canEdit = Not m_IsSearch AndAlso Not m_SelectedFolder.FolderGuid = System.Guid.Empty
                 btnEditFolder.Enabled = _canEdit
                 btnDeleteFolder.Enabled = _canEdit

@@ -135,7 +135,7 @@ Public Class PublishProject
 
         Dim busId = UserSettings.BusinessUnit
 
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.PublishProject)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Publish)
         CType(Master, ManageMaster).SetPageContext(PageContexts.PublishProject, "")
 
         valFolderRequired.ErrorMessage = String.Format(Cybevex.Manage.Resources.Strings.RequiredField, Cybevex.Manage.Resources.Strings.Folder)
@@ -276,7 +276,7 @@ Public Class PublishProject
                 FillVersionDropdown(lstProjectVersion, New Guid(Request.QueryString("ProjectID")))
             End If
             If Request.QueryString("FromProjectFolders") = "1" Then
-                CType(Master, ManageMaster).ConfirmAccess(Permissions.DesignProject)
+                CType(Master, ManageMaster).ConfirmAccess(Permissions.Design)
             End If
 
             If Request.QueryString("ID") <> "" Then

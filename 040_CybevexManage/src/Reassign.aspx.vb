@@ -18,7 +18,7 @@ Public Class Reassign
     Private m_IsTemporaryUser As Boolean
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.Tasks)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Workflow)
 
         CType(Master, ManageMaster).SetPageContext(PageContexts.ReassignTask, "")
 

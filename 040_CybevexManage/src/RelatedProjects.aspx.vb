@@ -20,7 +20,7 @@ Public Class RelatedProjects
     Private Const m_ColModifiedBy As Integer = 3
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.Projects_View)
+        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.Design)
         CType(Master, ManageMaster).SetPageContext(PageContexts.RelatedProjects, "")
 
         ' Headers are set on every request, before the first-load binding below.

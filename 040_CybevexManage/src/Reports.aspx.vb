@@ -24,7 +24,7 @@ Public Class Reports
     Protected WithEvents ReportViewer1 As Global.Microsoft.Reporting.WebForms.ReportViewer
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.Reports)
+        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.Design)
         CType(Master, ManageMaster).SetPageContext(PageContexts.Reports, "")
 
         If Not IsPostBack Then

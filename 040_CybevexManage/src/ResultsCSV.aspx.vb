@@ -11,7 +11,7 @@ Public Class ResultsCSV
         Dim provider As IFormatProvider = System.Threading.Thread.CurrentThread.CurrentCulture
         Dim escapeExcelFormula As Boolean = GlobalOptionsController.GetEscapeExcelFormula(Talrarix.MvcControllers.UserSettings.BusinessUnit, False)
 
-        If Not Talrarix.MvcControllers.UserSettings.HasAccess(Permissions.ViewResults) Then
+        If Not Talrarix.MvcControllers.UserSettings.HasAccess(Permissions.Design) Then
             Response.Redirect("~/AccessDenied.aspx")
         End If
 

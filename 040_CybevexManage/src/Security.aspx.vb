@@ -6,7 +6,7 @@ Public Class Security
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         ' The access check runs before any role data is loaded.
-        CType(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.SystemSettingsManage)
+        CType(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.Security)
         CType(Master, ManageMaster).SetPageContext(PageContexts.SecurityPage, "")
 
         grdRoles.Columns(0).HeaderText = Resources.Strings.Name

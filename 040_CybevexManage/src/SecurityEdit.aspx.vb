@@ -12,7 +12,7 @@ Public Class SecurityEdit
     Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.SystemSettingsManage)
+        CType(Master, ManageMaster).ConfirmAccess(Cybevex.Model.Permissions.Security)
         CType(Master, ManageMaster).SetPageContext(PageContexts.SecurityPageEdit, "")
 
         msg.Visible = False

@@ -30,7 +30,7 @@ Partial Public Class Settings
         ' startup script near the end reads those to reopen the same tab.
         businessUnitSkin.RedirectUrl = "Settings.aspx?tab=tabSkinSettings&page=pageSkinSettings"
 
-        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.GlobalOptions)
+        DirectCast(Master, ManageMaster).ConfirmAccess(Permissions.Settings)
         DirectCast(Master, ManageMaster).SetPageContext(PageContexts.Settings, "")
 
         chkSaml.Attributes.Add("onclick", "chkSaml_OnClick()")

@@ -15,7 +15,7 @@ Partial Public Class TaskHistory
 #Region "Page Methods"
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.Tasks)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Workflow)
         CType(Master, ManageMaster).SetPageContext(PageContexts.TaskHistory, "")
 
         ' A missing ID is allowed. Only an ID that is present but not a valid Guid sends the user

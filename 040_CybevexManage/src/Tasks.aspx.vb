@@ -24,7 +24,7 @@ Partial Public Class Tasks
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
         ' Access is checked before anything else, because the unlock and abort actions below run
         ' on a plain request and must not be reached without permission.
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.ManageProfiles)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Workflow)
         CType(Master, ManageMaster).SetPageContext(PageContexts.Tasks, "")
         ' Pressing Enter runs the search.
         Form.DefaultButton = btnSearch.UniqueID

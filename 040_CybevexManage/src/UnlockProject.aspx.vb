@@ -15,10 +15,10 @@ Partial Public Class UnlockProject
         ' Only "Unlock" selects unlock mode. Any other Type, or none, means save mode, which needs
         ' import permission.
         If Request.QueryString("Type") = "Unlock" Then
-            CType(Master, ManageMaster).ConfirmAccess(Permissions.ProjectUnlock)
+            CType(Master, ManageMaster).ConfirmAccess(Permissions.Design)
             CType(Master, ManageMaster).SetPageContext(PageContexts.UnlockProject, "")
         Else
-            CType(Master, ManageMaster).ConfirmAccess(Permissions.ProjectImport)
+            CType(Master, ManageMaster).ConfirmAccess(Permissions.Design)
             CType(Master, ManageMaster).SetPageContext(PageContexts.SaveProject, "")
         End If
 

@@ -25,7 +25,7 @@ Public Class UserEdit
     End Sub
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.None)
+        CType(Master, ManageMaster).ConfirmAccess(Model.Permissions.User)
 
         If Request.QueryString("ID") = "" Then
             CType(Master, ManageMaster).SetPageContext(PageContexts.UserEdit, Resources.Strings.NewUser)

@@ -16,7 +16,7 @@ Public Class UserExport
         'Begin processing
 
         'Verify rights
-        If Not UserSettings.HasAccess(Permissions.CanViewUsers) Then
+        If Not UserSettings.HasAccess(Permissions.User) Then
             AuditLogger.LogAccessDeniedEvent()
             context.Response.Redirect("~/AccessDenied.aspx")
             Exit Sub

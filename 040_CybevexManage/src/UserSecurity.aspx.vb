@@ -13,7 +13,7 @@ Partial Public Class UserSecurity
     Private m_DefaultGroup As DataObjects.UserGroup
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.None)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.User)
         CType(Master, ManageMaster).SetPageContext(PageContexts.UserSecurity, "")
         msg.Visible = False
 

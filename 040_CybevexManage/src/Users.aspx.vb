@@ -13,7 +13,7 @@ Partial Public Class Users
     ''' time, but the lists and the grid are bound only on the first load.
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.CanViewUsers)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.User)
         CType(Master, ManageMaster).SetPageContext(PageContexts.Users, "")
         Dim usernameText As String = General.GetUsernameText()
 

@@ -62,7 +62,7 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
                 "<people><person><name>Ann</name><age>30</age></person><person><name>Bob</name><age>41</age></person></people>");
 
             var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
-                "\\people\\person", Where("age", ComparisonType.GreaterThan, "35"), new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
+                "people\\person", Where("age", ComparisonType.GreaterThan, "35"), new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
 
             var row = Assert.Single(table.Rows.Cast<DataRow>());
             Assert.Equal("Bob", row["name"]);

@@ -6,6 +6,7 @@ using System.Net;
 using System.Net.Sockets;
 using System.Threading;
 using Microsoft.Extensions.Configuration;
+using Cybevex.QAWizard.Design;
 using Microsoft.Practices.ServiceLocation;
 using Xunit;
 
@@ -16,14 +17,11 @@ namespace Cybevex.Extension.BuiltinTests
     /// <summary>
     /// Shared by the built-in extensions' tests. Loads the extensions the way Produce does: the Extensions entries of Produce's own
     /// appsettings.json (those of the assembly under test) in an IConfigurationRoot from the
-    /// service locator, with the database connection on the SQL Server stand-in run in-process.
+    /// service locator the programs build (021's ServiceModule), with the database connection on the
+    /// SQL Server stand-in run in-process.
     /// </summary>
     internal static class TestSetup
     {
-        private static IConfigurationRoot m_Configuration;
-
-        /// <summary>More services the locator hands out (the programs bind them at start).</summary>
-        public static readonly Dictionary<Type, object> Services = new Dictionary<Type, object>();
 
         public static void LoadProduceExtensions(string assemblyName)
         {
@@ -40,10 +38,13 @@ namespace Cybevex.Extension.BuiltinTests
             File.WriteAllText(Path.Combine(folder, "appsettings.json"),
                 "{ \"ConnectionStrings\": { \"DefaultConnection\": \"Server=127.0.0.1," + port + ";Database=Cybevex;User Id=sa;Password=x;\" },\n" +
                 "  \"Extensions\": { " + string.Join(", ", entries) + " } }");
-            m_Configuration = new ConfigurationBuilder().SetBasePath(folder).AddJsonFile("appsettings.json").Build();
-            ServiceLocator.SetLocatorProvider(() => new ConfigLocator());
+            var module = new Cybevex.Common.Web.ServiceModule();
+            module.BindSingleton(typeof(IConfigurationRoot), new ConfigurationBuilder().SetBasePath(folder).AddJsonFile("appsettings.json").Build());
+            var locator = new BasicIocLocator(module);
+            ServiceLocator.SetLocatorProvider(() => locator);
             ExtensionService.ExtensionService.ClearExtensions();
             ExtensionService.ExtensionService.LoadExtensions();
+            ExtensionService.ExtensionService.RegisterExtensions();
         }
 
         /// <summary>An HTTP listener on a free loopback port; url is its root, ending in "/".</summary>
@@ -70,21 +71,6 @@ namespace Cybevex.Extension.BuiltinTests
             var folder = Path.Combine(Path.GetTempPath(), "BuiltinTests" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(folder);
             return folder;
-        }
-
-        private class ConfigLocator : ServiceLocatorImplBase
-        {
-            protected override object DoGetInstance(Type serviceType, string key)
-            {
-                if (serviceType == typeof(IConfigurationRoot)) return m_Configuration;
-                if (Services.ContainsKey(serviceType)) return Services[serviceType];
-                throw new InvalidOperationException(serviceType.FullName);
-            }
-
-            protected override IEnumerable<object> DoGetAllInstances(Type serviceType)
-            {
-                yield return DoGetInstance(serviceType, null);
-            }
         }
     }
 }

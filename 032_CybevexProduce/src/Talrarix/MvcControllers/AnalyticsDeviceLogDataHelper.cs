@@ -14,10 +14,23 @@ namespace Talrarix.MvcControllers
         /// </summary>
         public static (decimal?, decimal?) GetAnalyticsDeviceLogData(ref DateTime? loginTimeUtc)
         {
+            return GetAnalyticsDeviceLogData(ref loginTimeUtc, null, null);
+        }
+
+        /// <summary>
+        /// As above, but a location the browser reported (latitude and longitude both given) is used as it is.
+        /// </summary>
+        public static (decimal?, decimal?) GetAnalyticsDeviceLogData(ref DateTime? loginTimeUtc, decimal? latitude, decimal? longitude)
+        {
             string timestamp = ((HttpContext.Current?.User as ClaimsPrincipal) ?? ClaimsPrincipal.Current)?.FindFirst("Timestamp")?.Value;
             if (DateTime.TryParse(timestamp, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal, out DateTime login))
             {
                 loginTimeUtc = login;
+            }
+
+            if (latitude.HasValue && longitude.HasValue)
+            {
+                return (latitude, longitude);
             }
 
             return AnalyticsHelper.GetLocation(HttpContext.Current, UserSettings.BusinessUnit, ApplicationSettings.LocationApiUrl);

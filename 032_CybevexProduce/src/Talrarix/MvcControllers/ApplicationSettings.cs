@@ -126,9 +126,10 @@ namespace Talrarix.MvcControllers
             return new ContentResult { Content = script, ContentType = "text/html" };
         }
 
-        public static ActionResult HomePageResultScript(string url)
+        /// <summary>Back to the home page, after showing the message when there is one.</summary>
+        public static ActionResult HomePageResultScript(string url, string message = "")
         {
-            return RedirectScript(url, string.Empty);
+            return RedirectScript(url, message);
         }
 
         /// <summary>Shows the message, then logs the user off.</summary>
