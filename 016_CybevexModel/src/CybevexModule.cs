@@ -45,6 +45,8 @@ namespace Cybevex.Model
         PublicLinks = 3604,
         UsageTrackingLocation = 3605,
         Standard = 3606,
-        WorkflowTaskManagement = 3607
+        WorkflowTaskManagement = 3607,
+        ProduceDelegation = 3608,
+        TemporaryUsers = 3609
     }
 }

@@ -17,6 +17,7 @@ namespace Cybevex.Model
         WorkflowSpecifiedStart = 256,
         Fragments = 512,
         Summary = 1024,
-        RunActionButton = 2048
+        RunActionButton = 2048,
+        Styles = 32
     }
 }

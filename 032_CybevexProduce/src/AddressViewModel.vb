@@ -28,7 +28,7 @@ Public Class AddressViewModel
         'Custom fields
         Dim customFieldContName = ControlHtmlHelper.IdFor(questionModel, Nothing)
         Dim businessUnit = UserSettings.BusinessUnit
-        Dim cfs = Controller.CustomFieldController.GetCustomFields(Model.CustomFieldLocation.CustomQuestions, businessUnit)
+        Dim cfs = Controller.CustomFieldController.GetCustomFields(Model.CustomFieldLocation.AddressBook, businessUnit)
         ' The custom fields come from the user's business unit and share the question's control id
         ' as their container name.
         CustomFields = cfs.Select(Function(cf) New CustomFieldViewModel(questionModel, cf, businessUnit, customFieldContName)).ToList

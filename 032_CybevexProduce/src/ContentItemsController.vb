@@ -10,7 +10,7 @@ Public Class ContentItemsController
 
     Public Function [Get]() As IQueryable(Of Talrarix.Model.Apis.ContentItem)
         Dim user = UserController.GetUser(System.Web.HttpContext.Current.User.UserGuid())
-        Dim contentItems = ContentItemController.GetContentItems(user.BusinessUnitGuid, Model.ApprovalState.Published)
+        Dim contentItems = ContentItemController.GetContentItems(user.BusinessUnitGuid, Model.ApprovalState.Approved)
         Return contentItems.[Select](Function(item) New Talrarix.Model.Apis.ContentItem() With {
         .ContentItemGuid = item.ContentItemGuid,
         .Name = item.Name,

@@ -28,33 +28,33 @@ Public Module ControlHtmlHelper
                 Case 2, 4, 5, 9, 10, 12, 13, 16, 17, 18
                 Case 14
                     ' A troubleshooting-only question renders only as a plain data field, and
-                    ' only when the session's TroubleshootingType is not None. Other questions
+                    ' only when the session has troubleshooting on. Other questions
                     ' pick a partial by DisplayType, and display types not listed render
                     ' nothing.
                     If Not wizardQuestion.OnlyVisibleForTroubleshooting Then
-                        If wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.DatalistLookup Then
+                        If wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.Search Then
                             helper.RenderPartial("~/Views/Wizard/DataField.cshtml", New DataFieldViewModel(CType(wizardNode, DatasourceQuestion)))
-                        ElseIf wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.DatalistList OrElse wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.CheckboxList Then
+                        ElseIf wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.Dropdown OrElse wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.List Then
                             helper.RenderPartial("~/Views/Wizard/DataList.cshtml", New DataListViewModel(CType(wizardNode, DatasourceQuestion)))
-                        ElseIf wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.Grid Then
+                        ElseIf wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.DataGrid Then
                             helper.RenderPartial("~/Views/Wizard/DataGrid.cshtml", New DataGridViewModel(CType(wizardNode, DatasourceQuestion)))
-                        ElseIf wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.DatalistPopup Then
+                        ElseIf wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.Popup Then
                             helper.RenderPartial("~/Views/Wizard/DataPopup.cshtml", New DataPopupViewModel(CType(wizardNode, DatasourceQuestion)))
-                        ElseIf wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.Autocomplete Then
+                        ElseIf wizardQuestion.QuestionModel.DisplayType = Model.QuestionDisplayType.AutoComplete Then
                             helper.RenderPartial("~/Views/Wizard/DataAutoComplete.cshtml", New DataAutoCompleteViewModel(CType(wizardNode, DatasourceQuestion)))
                         End If
-                    ElseIf wizardQuestion.WizardFragment.WizardSession.TroubleshootingType <> Model.TroubleshootingType.None Then
+                    ElseIf wizardQuestion.WizardFragment.WizardSession.Troubleshooting.HasTroubleshooting Then
                         helper.RenderPartial("~/Views/Wizard/DataField.cshtml", New DataFieldViewModel(CType(wizardNode, DatasourceQuestion)))
                     End If
                 Case 3
                     ' DropDown, Likert and both toggle styles have their own partials. Any
                     ' other display type falls back to GroupLogic.cshtml.
                     Select Case wizardQuestion.QuestionModel.DisplayType
-                        Case Model.QuestionDisplayType.DropDown
+                        Case Model.QuestionDisplayType.Dropdown
                             helper.RenderPartial("~/Views/Wizard/GroupLogicDropDown.cshtml", New ViewModel.Core.QuestionViewModel(Of GroupLogicQuestion)(CType(wizardNode, GroupLogicQuestion)))
-                        Case Model.QuestionDisplayType.Likert
+                        Case Model.QuestionDisplayType.LikertScale
                             helper.RenderPartial("~/Views/Wizard/GroupLogicLikert.cshtml", New ViewModel.Core.QuestionViewModel(Of GroupLogicQuestion)(CType(wizardNode, GroupLogicQuestion)))
-                        Case Model.QuestionDisplayType.ToggleButton, Model.QuestionDisplayType.ToggleSwitch
+                        Case Model.QuestionDisplayType.MultiChoiceToggleButton, Model.QuestionDisplayType.MultiSelectToggleButton
                             helper.RenderPartial("~/Views/Wizard/GroupLogicToggleButton.cshtml", New ViewModel.Core.QuestionViewModel(Of GroupLogicQuestion)(CType(wizardNode, GroupLogicQuestion)))
                         Case Else
                             helper.RenderPartial("~/Views/Wizard/GroupLogic.cshtml", New ViewModel.Core.QuestionViewModel(Of GroupLogicQuestion)(CType(wizardNode, GroupLogicQuestion)))
@@ -63,7 +63,7 @@ Public Module ControlHtmlHelper
                     helper.RenderPartial("~/Views/Wizard/SimpleLogic.cshtml", New ViewModel.Core.QuestionViewModel(Of SimpleLogicQuestion)(CType(wizardNode, SimpleLogicQuestion)))
                 Case 7
                     ' Date-validated prompts get a separate partial and view model.
-                    If CType(wizardNode, UserPromptQuestion).UserPromptQuestionModel.ValidationType = Model.ValidationType.Datevalidation Then
+                    If CType(wizardNode, UserPromptQuestion).UserPromptQuestionModel.ValidationType = Model.ValidationType.DateType Then
                         helper.RenderPartial("~/Views/Wizard/UserPromptDate.cshtml", New UserPromptDateViewModel(CType(wizardNode, UserPromptQuestion)))
                     Else
                         helper.RenderPartial("~/Views/Wizard/UserPrompt.cshtml", New UserPromptViewModel(CType(wizardNode, UserPromptQuestion)))
@@ -307,7 +307,7 @@ Public Module ControlHtmlHelper
         ' The width unit follows WidthType: pixels give "px" and anything else gives "%". For
         ' example, 30 as a percentage gives "width: 30%". A width of 0 adds no style.
         If column.Width > 0 Then
-            result &= " style=""width: " & column.Width.ToString() & If(column.WidthType = QAWizard.Design.WidthType.Pixels, "px", "%") & """>"
+            result &= " style=""width: " & column.Width.ToString() & If(column.WidthType = QAWizard.Design.WidthType.Pixel, "px", "%") & """>"
         Else
             result &= ">"
         End If
@@ -343,7 +343,7 @@ Public Module ControlHtmlHelper
         Dim result As String
         result = "<td class=""lccell"""
         If column.Width > 0 Then
-            result &= " style=""width:" & column.Width.ToString() & If(column.WidthType = QAWizard.Design.WidthType.Pixels, "px", "%") & """>"
+            result &= " style=""width:" & column.Width.ToString() & If(column.WidthType = QAWizard.Design.WidthType.Pixel, "px", "%") & """>"
         Else
             result &= ">"
         End If

@@ -24,7 +24,7 @@ Public Class CustomFieldViewModel
         ' Nothing.
         For Each addrCf In questionModel.SelectedAddress.CustomFields
             If cf.Id = addrCf.CustomFieldId Then
-                If ValidationType = CustomFieldType.DateTime Then
+                If ValidationType = Model.ValidationType.DateType Then
                     If String.IsNullOrEmpty(addrCf.Value) Then
                         Value = ""
                         Return

@@ -274,7 +274,7 @@ Public Class DataController
 
                                 Select Case cols(j).Link
 
-                                    Case LinkType.FirstToAcceptFormInNew
+                                    Case LinkType.LaunchGroupTask
                                         If linkCols("LockedByUser").ToString <> "00000000-0000-0000-0000-000000000000" AndAlso linkCols("LockedByUser").ToString <> userGuid Then
                                             ' This opens a span that is closed only after the
                                             ' cell text is appended, so the lock image and text
@@ -297,7 +297,7 @@ Public Class DataController
                                             End If
                                         End If
 
-                                    Case LinkType.FirstToAcceptFormInMy
+                                    Case LinkType.LaunchTask
                                         ' Locked by another user shows the lock marker with no
                                         ' link; otherwise the workflow link is built.
                                         If linkCols("LockedByUser").ToString <> "00000000-0000-0000-0000-000000000000" AndAlso linkCols("LockedByUser").ToString <> userGuid Then
@@ -307,23 +307,23 @@ Public Class DataController
                                         End If
 
 
-                                    Case LinkType.FormLauncher
+                                    Case LinkType.LaunchNewProject
                                         linkText = String.Format("wizard/{0}/", linkCols("ProjectGroupGuid"))
 
-                                    Case LinkType.FormActivityHistory
+                                    Case LinkType.LaunchHistory
                                         'Forms started by user and awaiting submission
                                         If linkCols("AssignedGuid").ToString = userGuid OrElse linkCols("LockedByUser").ToString = userGuid OrElse (linkCols("AssignedType").ToString.ToUpper = "GROUP" AndAlso linkCols("LockedByUser").ToString = "00000000-0000-0000-0000-000000000000") Then
                                             linkText = String.Format("wizard/{0}/?WorkflowId={1}", linkCols("ProjectGroupGuid"), linkCols("TaskListStateId"))
                                         End If
 
-                                    Case LinkType.CompletedSubmission
+                                    Case LinkType.LaunchSavedAnswer
                                         linkText = String.Format("wizard/{0}/?AnswerFileID={1}", linkCols("ProjectGroupGuid"), linkCols("AnswerFileID"))
 
-                                    Case LinkType.FormHistory
+                                    Case LinkType.LaunchHistoryProject
                                         'Completed work flow form
                                         linkText = String.Format("FormActivity/ShowHistory/{0}?projectGroupId={1}", linkCols("TaskListId"), projectGroupGuid)
 
-                                    Case LinkType.Document
+                                    Case LinkType.DownloadDocument
                                         ' The extension fills both the file-name part of the
                                         ' path and the Extension query value; the display name
                                         ' is made a valid file name and URL-encoded.

@@ -109,7 +109,7 @@ Public Class DataQueryController
                     .SelectedSchemaFields = Controller.SchemaFieldController.GetSchemaFields(dataObject.DataObjectGuid)
                 }, request.Criteria,
                 New QAWizard.DatasourceProperties(
-                user.BusinessUnitGuid, user.UserGuid, request.TaskListStateGuid.GetValueOrDefault(Guid.Empty)))
+                user.BusinessUnitGuid, user.UserGuid, request.TaskListStateGuid.GetValueOrDefault(Guid.Empty), Controller.DataServiceController.GetDataServiceSchema(dataService, False)))
             Else
                 Dim authObject = Common.Web.DataHelper.CreateAuthObject(dataService)
                 data = Await ExtensionService.ExtensionService.GetDatasource(dataService.ProviderName, user.BusinessUnitGuid).GetDataAsync(dataService.ConnectionString,
@@ -119,7 +119,7 @@ Public Class DataQueryController
                     .SelectedSchemaFields = Controller.SchemaFieldController.GetSchemaFields(dataObject.DataObjectGuid)
                 }, request.Criteria, authObject,
                 New QAWizard.DatasourceProperties(
-                user.BusinessUnitGuid, user.UserGuid, request.TaskListStateGuid.GetValueOrDefault(Guid.Empty)))
+                user.BusinessUnitGuid, user.UserGuid, request.TaskListStateGuid.GetValueOrDefault(Guid.Empty), Controller.DataServiceController.GetDataServiceSchema(dataService, False)))
             End If
 
             Dim columns As Collections.Generic.List(Of Talrarix.Model.Apis.DataColumn) = NestDataTable(data)

@@ -110,7 +110,7 @@ Public Class FormActivityTaskListResult
     ''' </summary>
     Public ReadOnly Property AssignedToDisplayName As String
         Get
-            If AssignedType = TaskListStateAssignedType.Individual Then
+            If AssignedType = TaskListStateAssignedType.User Then
                 Return Common.Functions.FormatDisplayName(AssignedToName, AssignedToUserName, False)
             Else
                 Return Common.Functions.FormatGroupUserName(AssignedToGroupName, LockedByName, LockedByUserName, False)

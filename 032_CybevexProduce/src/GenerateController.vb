@@ -104,7 +104,7 @@ Public Class GenerateController
             Dim analyticsDeviceLogData = AnalyticsDeviceLogDataHelper.GetAnalyticsDeviceLogData(loginTimeUtc)
             Await ProjectLogController.InsertAsync(New Model.ProjectLog() With {
                                     .UserGuid = user,
-                                    .AnswerFile = sess.WizardToString(QAWizard.AnswerFileFormat.ProjectXml),
+                                    .AnswerFile = sess.WizardToString(QAWizard.AnswerFileFormat.Full),
                                     .LogGuid = logGuid,
                                     .StartTimeUtc = DateTime.UtcNow,
                                     .ProjectGroupGuid = sess.ProjectGroupGuid,

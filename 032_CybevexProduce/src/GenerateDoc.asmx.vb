@@ -269,7 +269,6 @@ Public Class GenerateDoc
         End If
 
         worker.LogGuid = logGuid
-        worker.UserGuid = user.UserGuid
         worker.JobGuid = jobGuid
         worker.Wizard = wizard
         worker.RunProviders = options Is Nothing OrElse options.RunProviders

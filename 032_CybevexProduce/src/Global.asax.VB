@@ -107,7 +107,7 @@ Public Class Global_asax
         End If
       End If
 
-      EventLogController.Log("Provider Error :" & vbNewLine & vbNewLine & innerEx.Message, EventLevel.Fatal)
+      EventLogController.Log("Provider Error :" & vbNewLine & vbNewLine & innerEx.Message, EventLevel.Errored)
 
       Throw innerEx
     End Try

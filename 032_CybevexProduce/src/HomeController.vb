@@ -64,7 +64,7 @@ Public Class HomeController
         ' Only the current assignee may reassign, and only if the state allows it. Holders of
         ' the Delegation permission may always reassign. The POST actions repeat this check,
         ' so keep all three in step.
-        If (assignedState.AssignedGuid <> UserSettings.UserGuid OrElse Not assignedState.AllowReassign) AndAlso Not ConfirmAccess(Permissions.Delegation) Then
+        If (assignedState.AssignedGuid <> UserSettings.UserGuid OrElse Not assignedState.AllowReassign) AndAlso Not ConfirmAccess(Permissions.Workflow) Then
             If IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty Then
                 Return RedirectToAction("Index")
             End If
@@ -140,7 +140,7 @@ Public Class HomeController
 
         ' Repeats the GET check, because the task may have been reassigned or locked since the
         ' form was shown.
-        If (assignedState.AssignedGuid <> UserSettings.UserGuid OrElse Not assignedState.AllowReassign) AndAlso Not ConfirmAccess(Permissions.Delegation) Then
+        If (assignedState.AssignedGuid <> UserSettings.UserGuid OrElse Not assignedState.AllowReassign) AndAlso Not ConfirmAccess(Permissions.Workflow) Then
             If IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty Then
                 Return RedirectToAction("Index")
             End If
@@ -178,7 +178,7 @@ Public Class HomeController
         Dim assignedState = tlsService.GetTaskListState(id, UserSettings.TenantKey)
 
         ' Same access rule as Reassign, checked before any temporary user is created.
-        If (assignedState.AssignedGuid <> UserSettings.UserGuid OrElse Not assignedState.AllowReassign) AndAlso Not ConfirmAccess(Permissions.Delegation) Then
+        If (assignedState.AssignedGuid <> UserSettings.UserGuid OrElse Not assignedState.AllowReassign) AndAlso Not ConfirmAccess(Permissions.Workflow) Then
             If IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty Then
                 Return RedirectToAction("Index")
             End If
@@ -245,7 +245,7 @@ Public Class HomeController
             tlsService.AbortTask(id, UserSettings.TenantKey)
             ' Recurrences are cleared after every abort so the cancelled task does not come
             ' back.
-            WorkflowEscalationService.ClearWorkflowRecurrences(id, False, UserSettings.TenantKey)
+            WorkflowEscalationService.ClearWorkflowRecurrences(id, False)
             If IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty Then
                 Return RedirectToAction("Index")
             End If
@@ -257,7 +257,7 @@ Public Class HomeController
             ' A group task is locked to the current user before it is aborted.
             tlsService.LockTask(id, UserSettings.UserGuid, UserSettings.TenantKey)
             tlsService.AbortTask(id, UserSettings.TenantKey)
-            WorkflowEscalationService.ClearWorkflowRecurrences(id, False, UserSettings.TenantKey)
+            WorkflowEscalationService.ClearWorkflowRecurrences(id, False)
             If IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty Then
                 Return RedirectToAction("Index")
             End If
@@ -266,10 +266,10 @@ Public Class HomeController
 
         assignedState = tlsService.GetTaskListState(id, UserSettings.TenantKey)
 
-        If ConfirmAccess(Permissions.Delegation) Then
+        If ConfirmAccess(Permissions.Workflow) Then
             tlsService.LockTask(id, UserSettings.UserGuid, UserSettings.TenantKey)
             tlsService.AbortTask(id, UserSettings.TenantKey)
-            WorkflowEscalationService.ClearWorkflowRecurrences(id, False, UserSettings.TenantKey)
+            WorkflowEscalationService.ClearWorkflowRecurrences(id, False)
         End If
 
         If IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty Then

@@ -25,7 +25,7 @@ Public Class InkViewModel
         Dim background As String = questionModel.BackgroundImage
         ' A background taken from the question is decoded and checked again. Any other source only
         ' fills Background when it is still empty.
-        If DirectCast(DirectCast(questionModel, Question).QuestionModel, QAWizard.Design.InkQuestion).BackgroundSource = Model.BackgroundSource.Question Then
+        If DirectCast(DirectCast(questionModel, Question).QuestionModel, QAWizard.Design.InkQuestion).BackgroundSource = Model.BackgroundSource.QuestionReference Then
             ' Any failure here, whether bad base64 or unreadable image data, blanks the background
             ' instead of throwing.
             Try

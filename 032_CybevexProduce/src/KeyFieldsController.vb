@@ -55,7 +55,7 @@ Public Class CustomFieldsController
 
     Public Function [Get]() As IQueryable(Of Talrarix.Model.Apis.CustomField)
         Dim user = UserController.GetUser(System.Web.HttpContext.Current.User.UserGuid())
-        Dim customFields = CustomFieldController.GetCustomFields(Model.CustomFieldLocation.Unknown, user.BusinessUnitGuid)
+        Dim customFields = CustomFieldController.GetCustomFields(Model.CustomFieldLocation.All, user.BusinessUnitGuid)
 
         Return customFields.[Select](Function([field]) New Talrarix.Model.Apis.CustomField() With {
         .CustomFieldId = [field].Id,

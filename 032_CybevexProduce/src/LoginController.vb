@@ -9,6 +9,7 @@ Imports System.Net
 Imports System.Net.Http
 Imports System.Web.Http
 Imports Talrarix.MvcControllers
+Imports LoginResult = Cybevex.Model.Apis.LoginResult
 
 Public Class LoginController
     Inherits ApiController
@@ -161,12 +162,12 @@ Public Class LoginController
                 ' so with a limit of 5 and 6 members, every app login in that business unit
                 ' fails, existing members included.
                 If mobileUsers <> Integer.MaxValue AndAlso
-                        UserController.GetUsersCount(businessUnitGuid, mobileGroup.GroupId, "", "", "", UserTypeEnum.User) > mobileUsers Then
+                        UserController.GetUsersCount(businessUnitGuid, mobileGroup.GroupId, "", "", "", 1) > mobileUsers Then
                     Return False
                 End If
 
                 Dim userObject As New DataObjects.User("", "")
-                userObject.Load(userId, DataMemberBase.IDTypeEnum.Id)
+                userObject.Load(userId, DataMemberBase.IDTypeEnum.typeUserID)
 
                 ' Membership is matched on the group id as a string.
                 Return userObject.UserGroups.Contains(mobileGroup.GroupId.ToString)

@@ -93,7 +93,7 @@ Public Class PendingWorkflowController
             Dim answerSplit = answer.Key.Split("."c)
             Dim foundQuestion = wizardSession.FindQuestion(answerSplit(0).Substring(1), Nothing, Nothing)
             ' Only QList questions are updated; other keys are skipped silently.
-            If foundQuestion IsNot Nothing AndAlso foundQuestion.QuestionModel.QuestionTypeID = Design.QuestionType.QuestionTypeEnum.QList Then
+            If foundQuestion IsNot Nothing AndAlso foundQuestion.QuestionModel.QuestionTypeID = Design.QuestionType.QuestionTypeEnum.GroupLogic Then
                 Dim foundAnswer = AnswerExpressionBuilder.FindAnswerByRef(answerSplit(1), foundQuestion)
                 If foundAnswer IsNot Nothing Then
                     ' TryParse sets value to False when parsing fails, so only a parseable true
@@ -133,7 +133,7 @@ Public Class PendingWorkflowController
         If wizardSession.Workflow.NextSelectedState Is Nothing Then
             EventLogController.Log(
                     "Unable to determine next state for quick transition. Project: " & wizardSession.WizardModel.Name,
-                    EventLevel.Minor)
+                    EventLevel.Information)
         Else
             If Not String.IsNullOrEmpty(comment) Then
                 wizardSession.Workflow.Comment = comment
@@ -141,7 +141,6 @@ Public Class PendingWorkflowController
             Await New Processing() With {.LogGuid = wizardSession.ProjectLog,
                 .JobGuid = Guid.NewGuid,
                 .Wizard = wizardSession,
-                .UserGuid = UserSettings.UserGuid,
                 .RunProviders = True,
                 .SerializeWizard = False}.RunTaskImmediate(New ValueTuple(Of Decimal?, Decimal?)(Nothing, Nothing))
         End If

@@ -26,7 +26,7 @@ Public Class TabGroupViewModel
     Public ReadOnly Property SelectedTabIndex() As Integer
         Get
             'if displaying as collapsed, don't ever update the active page. Otherwise edits can change the activepage!
-            If Not Tab.TabGroupModel.DisplayType = TabGroupDisplayType.Collapsed OrElse Not Tab.ActivePage = -1 Then
+            If Not Tab.TabGroupModel.DisplayType = TabGroupDisplayType.Accordion OrElse Not Tab.ActivePage = -1 Then
                 Dim lowerPage As Integer = -1
                 Dim higherPage As Integer = -1
                 For Each p In Tab.TabPages

@@ -312,7 +312,7 @@ Public Class WizardBinder
 
         ' Check all custom fields and update.
 
-        For Each field In CustomFieldController.GetCustomFields(CustomFieldLocation.Address, UserSettings.BusinessUnit)
+        For Each field In CustomFieldController.GetCustomFields(CustomFieldLocation.AddressBook, UserSettings.BusinessUnit)
             Dim adrItem As AddressBookItem = item.SelectedAddress
             Dim customFieldId As Integer = 0
             Dim bMatched As Boolean = False
@@ -329,7 +329,7 @@ Public Class WizardBinder
                 If customFieldId = adrCustomField.CustomFieldId Then
                     If field.ValidationType = ValidationType.Text Then
                         adrCustomField.Value = estr
-                    ElseIf field.ValidationType = ValidationType.Date Then
+                    ElseIf field.ValidationType = ValidationType.DateType Then
                         If String.IsNullOrEmpty(estr) Then
                             adrCustomField.Value = String.Empty
                         Else
@@ -358,7 +358,7 @@ Public Class WizardBinder
                 newCustomField.AddressId = adrItem.AddressId
                 If field.ValidationType = ValidationType.Text Then
                     newCustomField.Value = estr
-                ElseIf field.ValidationType = ValidationType.Date Then
+                ElseIf field.ValidationType = ValidationType.DateType Then
                     If String.IsNullOrEmpty(estr) Then
                         newCustomField.Value = String.Empty
                     Else
@@ -438,7 +438,7 @@ Public Class WizardBinder
 
             ' Each typed branch falls back to the raw text when parsing fails. A RegEx answer
             ' posted as exactly "######" leaves the stored value unchanged.
-            If item.UserPromptQuestionModel.ValidationType = ValidationType.Number AndAlso IsNumeric(val) Then
+            If item.UserPromptQuestionModel.ValidationType = ValidationType.Numeric AndAlso IsNumeric(val) Then
                 Try
                     Dim exVal As Decimal = Decimal.Parse(val, NumberStyles.Any, CultureInfo.CurrentCulture)
                     ' Formatting with up to fifteen optional decimals and parsing back drops
@@ -448,7 +448,7 @@ Public Class WizardBinder
                 Catch ex As Exception
                     item.Value = val
                 End Try
-            ElseIf item.UserPromptQuestionModel.ValidationType = ValidationType.Money Then
+            ElseIf item.UserPromptQuestionModel.ValidationType = ValidationType.Currency Then
                 Dim exVal As Decimal
                 If Decimal.TryParse(val, NumberStyles.Currency, item.CurrencyCulture, exVal) Then
                     ' Math.Round on a Decimal rounds half to even: at 2 places, 2.345 gives 2.34
@@ -458,14 +458,14 @@ Public Class WizardBinder
                 Else
                     item.Value = val
                 End If
-            ElseIf item.UserPromptQuestionModel.ValidationType = ValidationType.Date Then
+            ElseIf item.UserPromptQuestionModel.ValidationType = ValidationType.DateType Then
                 Dim tempDt As DateTime
                 If DateHelper.TryParseDate(val, tempDt, UserSettings.GetTimezone(), Thread.CurrentThread.CurrentCulture) Then
                     item.Value = tempDt
                 Else
                     item.Value = val
                 End If
-            ElseIf item.UserPromptQuestionModel.ValidationType = ValidationType.RegEx AndAlso val = "######" Then
+            ElseIf item.UserPromptQuestionModel.ValidationType = ValidationType.Password AndAlso val = "######" Then
                 'Do nothing
             Else
                 item.Value = val
@@ -511,7 +511,7 @@ Public Class WizardBinder
 
         Dim userFiltersChanged As Boolean
 
-        If item.QuestionModel.DisplayType = QuestionDisplayType.DropDown OrElse item.QuestionModel.DisplayType = QuestionDisplayType.DropDownIcon Then
+        If item.QuestionModel.DisplayType = QuestionDisplayType.Dropdown OrElse item.QuestionModel.DisplayType = QuestionDisplayType.MultiSelectDropdown Then
 
             ' Binding happens for non-upload sources, or for upload sources that hold a custom
             ' data set.
@@ -537,7 +537,7 @@ Public Class WizardBinder
 
                 'set the value of the Combo Selected index which is being returned after the page reloads
                 If Not String.IsNullOrEmpty(ControlHtmlHelper.GetString(bindingContext.ValueProvider, questionBindId & "_hidSelectedIndex")) Then
-                    If item.QuestionModel.SelectionType = SelectionType.SingleItem Then
+                    If item.QuestionModel.SelectionType = SelectionType.Single Then
                         Dim currentSelectedIndex As Integer = CInt(ControlHtmlHelper.GetString(bindingContext.ValueProvider, questionBindId & "_hidSelectedIndex"))
                         ' When the index is unchanged but required key fields exist,
                         ' OnValueChanged is raised directly, so the rebuilt filters still signal a
@@ -568,7 +568,7 @@ Public Class WizardBinder
                 End If
             End If
 
-        ElseIf item.QuestionModel.DisplayType = QuestionDisplayType.Listbox OrElse item.QuestionModel.DisplayType = QuestionDisplayType.ListboxIcon Then
+        ElseIf item.QuestionModel.DisplayType = QuestionDisplayType.List OrElse item.QuestionModel.DisplayType = QuestionDisplayType.List Then
 
             Dim currentSelectedIndex As String = ControlHtmlHelper.GetString(bindingContext.ValueProvider, questionBindId)
 
@@ -577,7 +577,7 @@ Public Class WizardBinder
             If Not datasource.AllowUserUpload Or (datasource.AllowUserUpload AndAlso item.IsCustomDataSet AndAlso Not currentSelectedIndex Is Nothing) Then
 
 
-                If item.QuestionModel.SelectionType = SelectionType.SingleItem Then
+                If item.QuestionModel.SelectionType = SelectionType.Single Then
 
                     Dim originalSelectedIndex As String = ControlHtmlHelper.GetString(bindingContext.ValueProvider, questionBindId & "_Original")
 
@@ -628,7 +628,7 @@ Public Class WizardBinder
 
             End If
 
-        ElseIf item.QuestionModel.DisplayType = QuestionDisplayType.Label Then
+        ElseIf item.QuestionModel.DisplayType = QuestionDisplayType.Search Then
             Dim myKeyFields() As String = Nothing
 
             If Not datasource.AllowUserUpload Or (datasource.AllowUserUpload AndAlso item.IsCustomDataSet) Then
@@ -662,7 +662,7 @@ Public Class WizardBinder
                 'set the value of the Combo Selected index which is being returned after the page reloads
 
                 If Not String.IsNullOrEmpty(ControlHtmlHelper.GetString(bindingContext.ValueProvider, questionBindId & "_hidSelectedIndex")) Then
-                    If item.QuestionModel.SelectionType = SelectionType.SingleItem Then
+                    If item.QuestionModel.SelectionType = SelectionType.Single Then
                         If CInt(originalSelectedIndex) = item.SelectedIndex Then item.SelectedIndex = CInt(ControlHtmlHelper.GetString(bindingContext.ValueProvider, questionBindId & "_hidSelectedIndex"))
                     Else
 
@@ -731,7 +731,7 @@ Public Class WizardBinder
             ' If the user clicks one of the Content Library items...
             item.ContentItemGuid = New Guid(action.Substring((("select" & item.WizardFragment.InstanceId.ToString() & item.QuestionGuid.ToString & repeatPath).Length + 1)))
             item.ContentData = Nothing
-            If DirectCast(item.QuestionModel, QAWizard.Design.ContentLibraryQuestion).ContentTypeRestriction = ContentType.Text Then
+            If DirectCast(item.QuestionModel, QAWizard.Design.ContentLibraryQuestion).ContentTypeRestriction = ContentType.UnformattedText Then
 
                 Dim cItem As ContentItem = Controller.ContentItemController.GetContentItem(item.ContentItemGuid)
                 If Not cItem Is Nothing Then

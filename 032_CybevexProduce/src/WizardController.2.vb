@@ -78,7 +78,7 @@ Partial Public Class WizardController
             If pageIndex = wizard.Pages.Count Then pageIndex -= 1
             ' Read-only sessions do not write an answer log.
             If pageIndex >= 0 AndAlso Not wizard.ReadOnly Then
-                Dim answerFile As XDocument = wizard.WizardToXml(False, Guid.Empty, False, False, AnswerFileFormat.IncludeNameGuid)
+                Dim answerFile As XDocument = wizard.WizardToXml(False, Guid.Empty, False, False, AnswerFileFormat.Full)
 
                 Dim locLatitude As Decimal? = Nothing
                 Dim locLongitude As Decimal? = Nothing
@@ -315,7 +315,6 @@ Partial Public Class WizardController
             .LogGuid = wizard.ProjectLog,
             .JobGuid = jobGuid,
             .Wizard = wizard,
-            .UserGuid = UserSettings.UserGuid,
             .RunProviders = True,
             .SerializeWizard = Not (Session.Mode = SessionStateMode.InProc)
         }

@@ -397,7 +397,7 @@ Partial Public Class WizardController
         ' Read-only sessions never write an answer file log.
         If viewedPageIndex >= 0 AndAlso Not wizard.ReadOnly Then
             Dim answerFilePackage As XDocument = wizard.WizardToXml(True, wizard.Pages(viewedPageIndex).PageGuid,
-                False, True, AnswerFileFormat.Default)
+                False, True, AnswerFileFormat.Minimal)
 
             Dim Latitude? As Decimal, Longitude? As Decimal
             GetLatitudeAndLongitudeFromCookies(Latitude, Longitude)

@@ -254,7 +254,7 @@ Partial Public Class WizardController
             Dim displayTransition As StateTransition = Nothing
             If m.ShowWorkflow Then displayTransition = completedWizard.Workflow.CurrentState.Transitions.Find(Function(trans) trans.StateTransitionModel.NextStateId = completedWizard.Workflow.NextSelectedState.Id)
 
-            If completedWizard.TroubleshootingType <> Model.TroubleshootingType.None Then
+            If completedWizard.TroubleshootingType <> Model.TroubleshootingType.NoTroubleshooting Then
                 Dim sb As New StringBuilder()
                 If m.ShowWorkflow Then
                     For Each action As Action In displayTransition.Actions
@@ -326,7 +326,7 @@ Partial Public Class WizardController
                     End Using
                     actionForESign.Add(action)
                 Catch ex As Exception
-                    completedWizard.AddMessage(New Message(action.ActionModel.Name & " Failure: " & ex.Message, MessageLevel.Information))
+                    completedWizard.AddMessage(New Message(action.ActionModel.Name & " Failure: " & ex.Message, MessageLevel.Info))
                 End Try
             Next
 
@@ -348,7 +348,7 @@ Partial Public Class WizardController
                         actionForESign.Add(props.Action)
                     End If
                 Catch ex As Exception
-                    completedWizard.AddMessage(New Message(action.Description & " Failure: " & ex.Message, MessageLevel.Information))
+                    completedWizard.AddMessage(New Message(action.Description & " Failure: " & ex.Message, MessageLevel.Info))
                 End Try
             Next
             m.CustomUIText = customUi.ToString()
@@ -389,7 +389,7 @@ Partial Public Class WizardController
                         m.ErrorOccurredVisible = True
                     ElseIf TypeOf msg Is Model.ExpiredContentMessage Then
                         m.ExpiredContentVisible = True
-                    ElseIf TypeOf msg Is Model.ActionFailedMessage AndAlso msg.Severity <> MessageLevel.Information Then
+                    ElseIf TypeOf msg Is Model.ActionFailedMessage AndAlso msg.Severity <> MessageLevel.Info Then
 
                         m.ActionFailedText = ApplicationSettings.ThemeActionFailed
 

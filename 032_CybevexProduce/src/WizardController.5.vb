@@ -19,7 +19,7 @@ Partial Public Class WizardController
 
         ' Other result types append nothing.
         Select Case runAction.Result.Result
-            Case ActionResultType.Failed
+            Case ActionResultType.Fail
                 'Error failing action
                 actionResults.AppendLine("<p>" & Encoder.HtmlEncode(String.Format(Strings.ActionFailed, runAction.ActionModel.Name)))
                 For Each m As Message In wizardMessages

@@ -31,7 +31,7 @@ Partial Public Class WizardController
         ' business unit. The first unlicensed one sends the user home before any session work
         ' starts.
         For Each providerName In ProjectController.GetProjectDSProviderDependency(id)
-            For Each datasource In ExtensionService.ExtensionService.GetDatasources()
+            For Each datasource As KeyValuePair(Of String, Extension.Datasource.DatasourceConnector) In ExtensionService.ExtensionService.GetDatasources()
                 If String.Equals(datasource.Key, providerName) Then
                     If Not datasource.Value.IsLicensed(UserSettings.BusinessUnit) Then
                         Trace.TraceWarning("Provider Licence missing - " & datasource.Key)
@@ -115,7 +115,7 @@ Partial Public Class WizardController
                 LoadProperties.ReadOnly = [readOnly]
                 LoadProperties.EnableCommentsPurge = GlobalOptionsController.GetEnableCommentsPurge(UserSettings.BusinessUnit, False)
                 LoadProperties.HasAnalyticsLicense = LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Analytics)
-                LoadProperties.TroubleshootingType = ProjectGroupController.TroubleshootingType(id, UserSettings.BusinessUnit)
+                LoadProperties.Troubleshooting = ProjectGroupController.TroubleshootingMode(id, UserSettings.BusinessUnit)
                 wizardSession = New WizardSession(LoadProperties)
 
                 ' An in-progress file is resumed at its saved page. Any other file is only a
@@ -221,7 +221,7 @@ Partial Public Class WizardController
                 LoadProperties.ReadOnly = [readOnly]
                 LoadProperties.EnableCommentsPurge = enableCommentsPurge
                 LoadProperties.HasAnalyticsLicense = LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Analytics)
-                LoadProperties.TroubleshootingType = ProjectGroupController.TroubleshootingType(id, UserSettings.BusinessUnit)
+                LoadProperties.Troubleshooting = ProjectGroupController.TroubleshootingMode(id, UserSettings.BusinessUnit)
                 wizardSession = New WizardSession(LoadProperties)
 
                 If Not [readOnly] Then
@@ -281,10 +281,10 @@ Partial Public Class WizardController
                     ((currentTaskListState.LockedByUserGuid <> Guid.Empty AndAlso
                     currentTaskListState.LockedByUserGuid <> userGuid) OrElse
                     Not LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Workflow) OrElse
-                    (currentTaskListState.AssignedType = AssignmentType.User AndAlso
+                    (currentTaskListState.AssignedType = TaskListStateAssignedType.User AndAlso
                     currentTaskListState.AssignedGuid <> userGuid) OrElse
                     currentTaskListState.IsComplete OrElse currentTaskListState.IsAborted OrElse
-                    (currentTaskListState.AssignedType = AssignmentType.Group AndAlso
+                    (currentTaskListState.AssignedType = TaskListStateAssignedType.Group AndAlso
                     Not UserMemberOfGroup(userGuid, currentTaskListState.AssignedGuid))) Then
 
                     If Not doFail AndAlso LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Workflow) AndAlso CheckReadOnly(workflowId.Value) Then
@@ -350,7 +350,7 @@ Partial Public Class WizardController
                 LoadProperties.ReadOnly = [readOnly]
                 LoadProperties.EnableCommentsPurge = GlobalOptionsController.GetEnableCommentsPurge(UserSettings.BusinessUnit, False)
                 LoadProperties.HasAnalyticsLicense = LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Analytics)
-                LoadProperties.TroubleshootingType = ProjectGroupController.TroubleshootingType(currentTaskList.ProjectGroupGuid, UserSettings.BusinessUnit)
+                LoadProperties.Troubleshooting = ProjectGroupController.TroubleshootingMode(currentTaskList.ProjectGroupGuid, UserSettings.BusinessUnit)
 
                 wizardSession = New WizardSession(LoadProperties)
 
@@ -392,7 +392,7 @@ Partial Public Class WizardController
                         .ReadOnly = False,
                         .EnableCommentsPurge = GlobalOptionsController.GetEnableCommentsPurge(UserSettings.BusinessUnit, False),
                         .HasAnalyticsLicense = LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Analytics),
-                        .TroubleshootingType = ProjectGroupController.TroubleshootingType(id, UserSettings.BusinessUnit)
+                        .Troubleshooting = ProjectGroupController.TroubleshootingMode(id, UserSettings.BusinessUnit)
                     }
 
                 wizardSession = New WizardSession(LoadProperties)

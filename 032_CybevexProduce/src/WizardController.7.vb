@@ -138,7 +138,7 @@ Partial Public Class WizardController
                     .StateGuid = wizard.Workflow.CurrentState.Id,
                     .StateName = GetStateNameFormatted(wizard, messageState.Name),
                     .AllowCancellation = messageState.AllowCancellation,
-                    .AnswerFileXml = wizard.WizardToString(True, pageGuid, answerFileFormat:=AnswerFileFormat.FoundationServices),
+                    .AnswerFileXml = wizard.WizardToString(True, pageGuid, False, True, AnswerFileFormat.Full),
                     .DateDueUtc = nextTaskDueTimeUtc,
                     .RunID = wizard.Variables.RunId
                 }
@@ -153,14 +153,14 @@ Partial Public Class WizardController
 
                 Await ProjectLogController.UpdateAsync(
                     wizard.ProjectLog,
-                    wizard.WizardToXml,
+                    wizard.WizardToXml(AnswerFileFormat.Minimal),
                     wizard.Pages(wizard.CurrentPageIndex).PageGuid,
                     newTask.TaskListStateId,
                     UserSettings.TenantKey,
                     analyticsDeviceLogData.Item1,
                     analyticsDeviceLogData.Item2)
 
-                WorkflowGeneration.CreateEscalations(wizard, newTask, wizard.Workflow.CurrentState, UserSettings.TenantKey)
+                WorkflowGeneration.CreateEscalations(wizard, newTask, wizard.Workflow.CurrentState, UserSettings.TenantKey, Nothing)
                 NotifyStateProvidersOfSave(wizard, Nothing)
 
                 If isReassigningTask Then
@@ -170,7 +170,7 @@ Partial Public Class WizardController
                         wizard.Workflow.TaskListStateGuid = WorkflowEscalationService.ReassignWorkflowState(userGuid, TaskListStateAssignedType.User, UserSettings.UserGuid, newTask.TaskListStateId, newTask.Comment, UserSettings.TenantKey)
                         ' Using a newly created task causes too many variables to be reset, so just change the assigned values back
                         temp = tlss.GetTaskListState(wizard.Workflow.TaskListStateGuid, UserSettings.TenantKey)
-                        temp.AnswerFileXml = wizard.WizardToString(True, pageGuid)
+                        temp.AnswerFileXml = wizard.WizardToString(True, pageGuid, False)
                         temp.DateUpdatedUtc = DateTime.UtcNow.AddMilliseconds(10)
                         Dim comment = hidSaveDescription
                         If comment <> "" Then
@@ -194,13 +194,13 @@ Partial Public Class WizardController
                     Return RenderCurrentPage(wizard, False, False, True, True, False, False, False)
                 End If
 
-                Dim fileFormat As AnswerFileFormat = Cybevex.QAWizard.AnswerFileFormat.Current
+                Dim fileFormat As AnswerFileFormat = Cybevex.QAWizard.AnswerFileFormat.Auto
                 If existingTaskList.StateGuid = StartWorkflowState.FixedId AndAlso
                     tlss.All().Where(Function(als) als.TaskListId = existingTaskList.TaskListId).Select(Function(als) als).Count() = 1 Then
-                    fileFormat = AnswerFileFormat.FoundationServices
+                    fileFormat = AnswerFileFormat.Full
                 End If
 
-                existingTaskList.AnswerFileXml = wizard.WizardToString(True, pageGuid, answerFileFormat:=fileFormat)
+                existingTaskList.AnswerFileXml = wizard.WizardToString(True, pageGuid, False, True, fileFormat)
                 existingTaskList.DateUpdatedUtc = DateTime.UtcNow
                 Dim comment = hidSaveDescription
                 If comment <> "" Then
@@ -215,7 +215,7 @@ Partial Public Class WizardController
                             wizard.Workflow.TaskListStateGuid = WorkflowEscalationService.ReassignWorkflowState(userGuid, TaskListStateAssignedType.User, existingTaskList.AssignedGuid, existingTaskList.TaskListStateId, existingTaskList.Comment, UserSettings.TenantKey)
                             ' Using a newly created task causes too many variables to be reset, so just change the assigned values back
                             existingTaskList = tlss.GetTaskListState(wizard.Workflow.TaskListStateGuid, UserSettings.TenantKey)
-                            existingTaskList.AnswerFileXml = wizard.WizardToString(True, pageGuid)
+                            existingTaskList.AnswerFileXml = wizard.WizardToString(True, pageGuid, False)
                             existingTaskList.DateUpdatedUtc = DateTime.UtcNow.AddMilliseconds(10)
                             If comment <> "" Then
                                 existingTaskList.Comment = comment
@@ -237,7 +237,7 @@ Partial Public Class WizardController
         Else
             If hidSaveDescription <> "" OrElse (hidSavedInProgress.HasValue AndAlso hidSavedInProgress.Value <> Guid.Empty) OrElse isReassigningTask Then
                 Dim pageGuid As Guid = wizard.Pages(wizard.CurrentPageIndex).PageGuid
-                Dim answerXml As String = wizard.WizardToString(True, pageGuid)
+                Dim answerXml As String = wizard.WizardToString(True, pageGuid, False)
                 Dim answerFile As AnswerFile
                 Dim loginTimeUtc As DateTime? = Nothing
 

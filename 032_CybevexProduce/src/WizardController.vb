@@ -348,9 +348,9 @@ Partial Public Class WizardController
                 If wizard.Workflow.WorkflowModel.HasWorkflow AndAlso Not wizard.Workflow.IsNextStateFinish() Then
                     Dim transition = vm.WorkflowViewModel.NextStateTransition
                     If transition IsNot Nothing Then
-                        If transition.StateTransitionModel.SendToType = Design.StateTransitionSendToType.User Then
+                        If transition.StateTransitionModel.SendToType = Design.StateTransitionSendToType.Specified Then
                             Select Case transition.StateTransitionModel.SendTo
-                                Case Design.StateTransitionSendTo.AssignByAnswer
+                                Case Design.StateTransitionSendTo.User
                                     Dim user = UserController.GetUser(transition.StateTransitionModel.SendToUser, wizard.BusinessUnitGuid)
 
                                     If user IsNot Nothing Then
@@ -373,8 +373,8 @@ Partial Public Class WizardController
                                         ' Clear the invalid guid
                                         transition.StateTransitionModel.SendToUser = Guid.Empty
                                     End If
-                                Case Design.StateTransitionSendTo.AssignByGroup
-                                    If transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.AssignByGroup Then
+                                Case Design.StateTransitionSendTo.Group
+                                    If transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.Group Then
                                         Dim currentGroup = Controller.GroupController.GetGroup(transition.StateTransitionModel.SendToGroup, wizard.BusinessUnitGuid)
                                         If currentGroup IsNot Nothing Then
                                             vm.WorkflowViewModel.SendToDisplayText = currentGroup.Name
@@ -385,14 +385,14 @@ Partial Public Class WizardController
                                         End If
                                     End If
                             End Select
-                        ElseIf transition.StateTransitionModel.SendToType = Design.StateTransitionSendToType.Group Then
-                            If transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.AssignByGroup Then
+                        ElseIf transition.StateTransitionModel.SendToType = Design.StateTransitionSendToType.Search Then
+                            If transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.Group Then
                                 ' Offers every non-system group of the signed-in user's
                                 ' business unit, sorted by name.
                                 Dim groups = (New GroupService).GetGroups(UserSettings.BusinessUnit).Where(Function(g) Not g.IsSystemGroup).OrderBy(Function(g) g.Name)
                                 vm.WorkflowViewModel.NextGroups = groups.Select(Function(g) New Model.SearchResults With {.Id = g.GroupGuid, .Name = g.Name}).ToList()
                             End If
-                        ElseIf transition.StateTransitionModel.SendToType = Design.StateTransitionSendToType.Assign Then
+                        ElseIf transition.StateTransitionModel.SendToType = Design.StateTransitionSendToType.QuestionReference Then
                             ' The assignee is read from an answer. A group must match the
                             ' answer exactly by name, while a username matches ignoring case.
                             ' No answer gives an empty string, which falls to the not-found
@@ -403,7 +403,7 @@ Partial Public Class WizardController
                                 If reference IsNot Nothing Then
                                     value = reference.ToString()
                                 End If
-                                If transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.AssignByGroup Then
+                                If transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.Group Then
                                     Dim group = (New GroupService).GetGroups(UserSettings.BusinessUnit).Where(Function(gr) gr.Name = value).Select(Function(gr) gr).FirstOrDefault()
                                     If group IsNot Nothing Then
                                         vm.WorkflowViewModel.AssignedGroup = New Model.SearchResults With {
@@ -416,7 +416,7 @@ Partial Public Class WizardController
                                             .Name = Resources.Strings.GroupNotFound
                                         }
                                     End If
-                                ElseIf transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.AssignByAnswer Then
+                                ElseIf transition.StateTransitionModel.SendTo = Design.StateTransitionSendTo.User Then
                                     Dim user = (New UserService).GetUsers(UserSettings.BusinessUnit).Where(Function(u) String.Compare(u.Username, value, StringComparison.OrdinalIgnoreCase) = 0).Select(Function(u) u).FirstOrDefault()
                                     If user IsNot Nothing Then
                                         vm.WorkflowViewModel.AssignedUser = New Model.SearchResults With {
@@ -466,7 +466,7 @@ Partial Public Class WizardController
         ' On normal pages a guest can save only through temporary-user save, and only when it
         ' is enabled and the business unit is licensed for it.
         vm.ShowSave = Not ApplicationSettings.PortalMode AndAlso
-                                (Not UserSettings.IsGuest OrElse (wizard.WizardModel.TemporaryUserSaveSettings.IsEnabled() AndAlso LicenseController.HasModule(wizard.BusinessUnitGuid, CybevexModule.GuestTemporaryUserSave))) AndAlso
+                                (Not UserSettings.IsGuest OrElse (wizard.WizardModel.TemporaryUserSaveSettings.IsEnabled() AndAlso LicenseController.HasModule(wizard.BusinessUnitGuid, CybevexModule.TemporaryUserSave))) AndAlso
                                 Not wizard.ReadOnly AndAlso
                                 wizard.WizardModel.AllowSave
 

@@ -65,7 +65,7 @@ Public Class WizardPreparer
             .PublishedBy = Date.MaxValue,
             .ShowOptional = GlobalOptionsController.GetShowOptional(UserSettings.BusinessUnit, False),
             .EnableCommentsPurge = GlobalOptionsController.GetEnableCommentsPurge(UserSettings.BusinessUnit, False),
-            .TroubleshootingType = ProjectGroupController.TroubleshootingType(projectGroupGuid, UserSettings.BusinessUnit),
+            .Troubleshooting = ProjectGroupController.TroubleshootingMode(projectGroupGuid, UserSettings.BusinessUnit),
             .HasAnalyticsLicense = LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Analytics)})
     End Function
 

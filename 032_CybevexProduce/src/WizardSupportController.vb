@@ -40,7 +40,7 @@ Public Class WizardSupportController
         Response.AddHeader("content-disposition", "attachment; filename=LineItems.csv")
         ' Spreadsheet tools use the UTF-8 byte order mark to read non-ASCII text. It is written
         ' before the session check, so a missing session yields a CSV holding only the mark.
-        Response.BinaryWrite(Text.Encoding.UTF8.GetPreamble())
+        Response.BinaryWrite(System.Text.Encoding.UTF8.GetPreamble())
 
         wiz = General.GetWizardSession(Session, logGuid)
         If wiz Is Nothing Then Return
@@ -79,7 +79,7 @@ Public Class WizardSupportController
             For Each line In s.Rows
                 For idx As Integer = 0 To questions.Length - 1
                     Dim qAnswer = CType(line.FindChildObjectDeep(fragmentGuid, questions(idx).QuestionGuid), Cybevex.QAWizard.Question)
-                    If questions(idx).QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.Group Then
+                    If questions(idx).QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.GroupLogic Then
                         ' A group column holds the display text of the first selected answer, or
                         ' nothing when none is selected. The separator still follows.
                         For Each answer In qAnswer.Answers
@@ -90,7 +90,7 @@ Public Class WizardSupportController
                                 Exit For
                             End If
                         Next
-                    ElseIf questions(idx).QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.SelectFromList Then
+                    ElseIf questions(idx).QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.Datasource Then
                         ' A list column holds the display field of the data source's current row.
                         sb.Append(CSVString(CType(qAnswer, Cybevex.QAWizard.DatasourceQuestion).DataSource.ColumnValue(CType(qAnswer.QuestionModel, Cybevex.QAWizard.Design.DatasourceQuestion).DisplayField), escapeExcelFormula))
                     Else
@@ -126,7 +126,7 @@ Public Class WizardSupportController
 
             ' Plain-text content is stored as a string and everything else as bytes, so the
             ' restriction decides which cast applies.
-            If CType(q.QuestionModel, Cybevex.QAWizard.Design.ContentLibraryQuestion).ContentTypeRestriction = Model.ContentType.PlainText Then
+            If CType(q.QuestionModel, Cybevex.QAWizard.Design.ContentLibraryQuestion).ContentTypeRestriction = Model.ContentType.UnformattedText Then
                 Return Content(q.ContentData.ToString(), "text/plain")
             Else
                 Return File(CType(q.ContentData, Byte()), "application/octet-stream")
@@ -324,7 +324,7 @@ Public Class WizardSupportController
     <System.Web.Mvc.HttpGet()>
     Public Function SelectFile() As ActionResult
         PrepareFileTypeMessage(ViewData, GetSupportedFileTypes())
-        Dim httpRuntime = CType(ConfigurationManager.GetSection("system.web/httpRuntime"), Web.Configuration.HttpRuntimeSection)
+        Dim httpRuntime = CType(ConfigurationManager.GetSection("system.web/httpRuntime"), System.Web.Configuration.HttpRuntimeSection)
         ' MaxRequestLength is in kilobytes, so 4096 shows as 4 MB.
         ViewData("sizeMsg") = String.Format(Resources.Strings.FileSizeLarge, Math.Round(httpRuntime.MaxRequestLength / 1024, 0, MidpointRounding.AwayFromZero))
         ViewData("MaxRequestLength") = httpRuntime.MaxRequestLength.ToString()
@@ -346,7 +346,7 @@ Public Class WizardSupportController
             ' question is not changed.
             If Request.QueryString("fileTypes") = "1" Then
                 ' Check the file extension is not one expected.
-                For Each extension In supportedFileTypes
+                For Each extension As String In supportedFileTypes
                     ' Text before the first dot is dropped, so "*.docx" matches as ".docx". A bare
                     ' "*" has no dot and accepts any name.
                     Dim characterPosition As Integer
@@ -368,7 +368,7 @@ Public Class WizardSupportController
                 ' Only the first posted file is handled.
                 Dim uploadFile As HttpPostedFileBase = Request.Files(0)
                 ' Check the file extension is not one expected.
-                For Each extension In supportedFileTypes
+                For Each extension As String In supportedFileTypes
                     Dim characterPosition As Integer
                     characterPosition = extension.IndexOf("."c)
                     If characterPosition >= 0 Then
@@ -403,7 +403,7 @@ Public Class WizardSupportController
                         ' Plain text is stored as a string. Images pass through PrepareImage
                         ' without resizing and keep their own format. All other types are stored
                         ' as raw bytes.
-                        If restriction = ContentType.PlainText Then
+                        If restriction = ContentType.UnformattedText Then
                             ' Write to q.ContentData
                             Using streamReader As New StreamReader(uploadFile.InputStream)
                                 CType(q, Cybevex.QAWizard.ContentLibraryQuestion).ContentData = streamReader.ReadToEnd()
@@ -514,13 +514,13 @@ Public Class WizardSupportController
             End Try
         ElseIf Request.QueryString("UploadType") = "content" Then
             Select Case CType(q, Cybevex.QAWizard.Design.ContentLibraryQuestion).ContentTypeRestriction
-                Case ContentType.MicrosoftWord
+                Case ContentType.DocumentFragment
                     fileTypes = New String() {".doc", ".docx"}
                     Return fileTypes
-                Case ContentType.PlainText
+                Case ContentType.UnformattedText
                     fileTypes = New String() {".txt"}
                     Return fileTypes
-                Case ContentType.Image, ContentType.All
+                Case ContentType.Image, ContentType.None
                     ' ValidExtensions, when set, replaces the default list for both Image and All.
                     If String.IsNullOrWhiteSpace(CType(q, Cybevex.QAWizard.Design.ContentLibraryQuestion).ValidExtensions) Then
                         If CType(q, Cybevex.QAWizard.Design.ContentLibraryQuestion).ContentTypeRestriction = ContentType.Image Then
@@ -923,7 +923,7 @@ Public Class WizardSupportController
                         If csvColumnToHeaders(idx) > -1 Then
                             If questions(csvColumnToHeaders(idx)) IsNot Nothing Then
                                 Dim answer As Cybevex.QAWizard.Question = r.FindChildObjectDeep(fragmentGuid, questions(csvColumnToHeaders(idx)).QuestionGuid)
-                                If answer.QuestionModel.QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.Group Then
+                                If answer.QuestionModel.QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.GroupLogic Then
                                     For Each i In answer.Answers
                                         ' This selects the first answer whose display text matches
                                         ' case-insensitively. Answers already selected are not
@@ -933,7 +933,7 @@ Public Class WizardSupportController
                                             Exit For
                                         End If
                                     Next
-                                ElseIf answer.QuestionModel.QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.SelectFromList Then
+                                ElseIf answer.QuestionModel.QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.Datasource Then
                                     Dim selectedRowOriginally As Boolean = False
                                     Dim originalIndex As Integer = CType(answer, Cybevex.QAWizard.DatasourceQuestion).SelectedIndex
                                     ' Each candidate row is made current so its display field can
@@ -949,7 +949,7 @@ Public Class WizardSupportController
                                         CType(answer, Cybevex.QAWizard.DatasourceQuestion).SelectedIndex = originalIndex
                                     End If
                                     ' Loads the float values into the question, taking into consideration the current selected Locale
-                                ElseIf answer.QuestionModel.QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.UserPrompt AndAlso CType(answer, Cybevex.QAWizard.UserPromptQuestion).UserPromptQuestionModel.ValidationType = Model.ValidationType.Float Then
+                                ElseIf answer.QuestionModel.QuestionTypeID = Cybevex.QAWizard.Design.QuestionType.QuestionTypeEnum.UserPrompt AndAlso CType(answer, Cybevex.QAWizard.UserPromptQuestion).UserPromptQuestionModel.ValidationType = Model.ValidationType.Numeric Then
                                     Dim userPromptQuestion = CType(answer, Cybevex.QAWizard.UserPromptQuestion)
                                     Dim decimalValue As Decimal
                                     ' The value is parsed with the question's currency culture,
@@ -1030,8 +1030,7 @@ Public Class WizardSupportController
         Dim worker = New Cybevex.Worker.Processing() With {
                         .JobGuid = jobGuid,
                         .Wizard = wiz,
-                        .UserGuid = UserSettings.UserGuid,
-                        .Preview = True,
+                        .GenType = GenerationType.Preview,
                         .SerializeWizard = Session.Mode <> SessionStateMode.InProc
                     }
         worker.RunTaskParallel(generationDeviceTime)

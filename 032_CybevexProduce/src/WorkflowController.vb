@@ -21,7 +21,7 @@ Public Class WorkflowController
     <HttpGet>
     Public Function TaskList() As IQueryable(Of WorkflowTask)
         ' Get a list of workflow tasks
-        Return taskListDb.GetWorkflowListWithoutPendingJobs(UserGuid(HttpContext.Current.User)).
+        Return taskListDb.GetWorkflowListWithoutPendingJobs(UserGuid(HttpContext.Current.User), Nothing).
             Select(Function(task)
                        Return New WorkflowTask() With {.TaskListStateId = task.TaskListStateId,
                                                        .DateCreatedUtc = task.DateCreatedUtc,
@@ -123,7 +123,7 @@ Public Class WorkflowController
             End If
 
             taskListStateService.AbortTask(id, tenantKey)
-            WorkflowEscalationService.ClearWorkflowRecurrences(id, False, tenantKey)
+            WorkflowEscalationService.ClearWorkflowRecurrences(id, False)
             Return New HttpResponseMessage(HttpStatusCode.NoContent)
         End If
 
@@ -136,7 +136,7 @@ Public Class WorkflowController
 
             taskListStateService.LockTask(id, userId, tenantKey)
             taskListStateService.AbortTask(id, tenantKey)
-            WorkflowEscalationService.ClearWorkflowRecurrences(id, False, tenantKey)
+            WorkflowEscalationService.ClearWorkflowRecurrences(id, False)
             Return New HttpResponseMessage(HttpStatusCode.NoContent)
         End If
 
@@ -184,7 +184,7 @@ Public Class WorkflowController
         End If
 
         If data.CurrentStateGuid = StartWorkflowState.FixedId AndAlso data.PreviousTaskListStateGuid = Guid.Empty Then
-            taskListId = CreateNewTaskList(UserGuid(HttpContext.Current.User), data.ProjectGroupGuid).TaskListId
+            taskListId = WorkflowGeneration.CreateNewTaskList(UserGuid(HttpContext.Current.User), data.ProjectGroupGuid).TaskListId
         ElseIf data.PreviousTaskListStateGuid <> Guid.Empty Then
             Dim previousTaskListState As Model.TaskListState = taskListStateDb.All().Where(Function(x) x.TaskListStateId = data.PreviousTaskListStateGuid).FirstOrDefault()
             If previousTaskListState Is Nothing OrElse previousTaskListState.IsComplete Then
@@ -202,7 +202,7 @@ Public Class WorkflowController
             Return New HttpResponseMessage(HttpStatusCode.BadRequest)
         End If
 
-        CreateStateWithTaskListID(taskListId,
+        WorkflowGeneration.CreateStateWithTaskListID(taskListId,
                                   taskListStateId,
                                   data.PreviousTaskListStateGuid,
                                   UserGuid(HttpContext.Current.User),
@@ -265,9 +265,9 @@ Public Class WorkflowController
         Dim tasklistState = taskListStateService.GetTaskListState(taskGuid, tenantKey)
         Dim assignedTaskListState = taskListStateService.GetTaskListState(tasklistState.TaskListStateId, tenantKey)
 
-        If (tasklistState.AssignedType = AssignedUserType.User AndAlso
+        If (tasklistState.AssignedType = TaskListStateAssignedType.User AndAlso
             tasklistState.AssignedGuid <> UserGuid(HttpContext.Current.User)) OrElse
-           (assignedTaskListState.AssignedType = AssignedUserType.Group AndAlso
+           (assignedTaskListState.AssignedType = TaskListStateAssignedType.Group AndAlso
             Not GroupController.UserMemberOfGroup(UserGuid(HttpContext.Current.User), assignedTaskListState.AssignedGuid)) Then
             Return False
         End If

@@ -206,7 +206,7 @@ Public Class platform
 		Dim address As New AddressBookItem()
 		Dim adminUser As Boolean = False
 
-		dtoNewUser.Load(UserController.GetUser(sessionUser.UserGuid).UserId(), DataObjects.DataMemberBase.IDTypeEnum.ID)
+		dtoNewUser.Load(UserController.GetUser(sessionUser.UserGuid).UserId(), DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
 		For Each r As DataObjects.Role In dtoNewUser.Roles()
 			If r.CanManageUsers Then
 				adminUser = True
@@ -234,7 +234,7 @@ Public Class platform
 
 		If userInfo.UserId <> 0 Then
 			'Update user information
-			dtoUpdateUser.Load(userInfo.UserId, DataObjects.DataMemberBase.IDTypeEnum.ID)
+			dtoUpdateUser.Load(userInfo.UserId, DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
 			address = AddressController.GetUserAddress(userInfo.UserId)
 		End If
 

@@ -44,7 +44,7 @@ namespace Cybevex.ApiControllers.Common.Tests
 
         public static void License(params CybevexModule[] modules)
         {
-            var license = new License { Type = LicenseType.Standard, ExpiryDateUtc = DateTime.UtcNow.AddDays(1) };
+            var license = new Cybevex.Model.License { Type = LicenseType.Standard, ExpiryDateUtc = DateTime.UtcNow.AddDays(1) };
             license.Modules.AddRange(modules);
             MemoryCache.Default.Set(BusinessUnit.ToString() + "LicenseV10", license, DateTimeOffset.UtcNow.AddMinutes(5));
         }

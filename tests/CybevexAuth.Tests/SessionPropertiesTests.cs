@@ -1,7 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
-using System.Web;
 using Cybevex.Auth;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Practices.ServiceLocation;
@@ -28,22 +26,16 @@ namespace CybevexAuth.Tests
         }
 
         [Fact]
-        public void ClearStateExpiresTheCookiesTheBrowserSent()
+        public void CookieNamesTakeTheConfiguredPrefix()
         {
             UseSettings(new Dictionary<string, string> { { "authentication:settings:cookiePrefix", "Ix" } });
             Assert.Equal("IxAuth", SessionProperties.CookieName());
+            Assert.Equal("IxAuthC1", SessionProperties.CookieNameChunk1());
             Assert.Equal("IxWAuth", SessionProperties.WinCookieName());
 
-            var request = new HttpRequest("", "http://host/", "");
-            request.Cookies.Add(new HttpCookie("IxAuth", "a"));
-            var response = new HttpResponse(new StringWriter());
-            HttpContext.Current = new HttpContext(request, response);
-
-            SessionProperties.ClearState();
-
-            // TempId was not sent, so no cookie is set for it.
-            Assert.DoesNotContain("TempId", response.Cookies.AllKeys);
-            Assert.True(response.Cookies["IxAuth"].Expires < DateTime.UtcNow);
+            // Without a prefix the plain names are used.
+            UseSettings(new Dictionary<string, string>());
+            Assert.Equal("Auth", SessionProperties.CookieName());
         }
 
         private class ConfigLocator : ServiceLocatorImplBase

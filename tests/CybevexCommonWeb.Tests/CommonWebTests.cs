@@ -21,7 +21,7 @@ namespace CybevexCommonWeb.Tests
 
             Assert.IsType<TalrarixDataService>(locator.GetInstance<IDataService>());
             Assert.IsType<TalrarixDataSource>(locator.GetInstance<IDataSource>());
-            Assert.IsType<TalrarixCustomQuestionService>(locator.GetInstance<ICustomQuestionService>());
+            Assert.Equal("Cybevex.Common.Web.TalrarixCustomQuestionService", locator.GetInstance<ICustomQuestionService>().GetType().FullName);
             Assert.IsType<PlatformIO>(locator.GetInstance<IPlatformIO>());
             Assert.IsType<Talrarix.XmlHandling.XmlTransform>(locator.GetInstance<IXmlTransform>());
             Assert.IsType<Talrarix.Encryption.SecurityDataProtect>(locator.GetInstance<IDataProtect>());

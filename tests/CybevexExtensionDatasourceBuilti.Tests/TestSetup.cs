@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -15,14 +14,13 @@ using Xunit;
 namespace Cybevex.Extension.BuiltinTests
 {
     /// <summary>
-    /// Shared by the built-in extensions' tests. Loads the extensions the way Produce does: the Extensions entries of Produce's own
-    /// appsettings.json (those of the assembly under test) in an IConfigurationRoot from the
-    /// service locator the programs build (021's ServiceModule), with the database connection on the
-    /// SQL Server stand-in run in-process.
+    /// Shared by the built-in extensions' tests. Loads the extensions the way Produce starts: the
+    /// Extensions entries of Produce's appsettings.json (those of the assembly under test), bound as
+    /// IConfigurationRoot in the locator Produce builds (021's ServiceModule), with the database
+    /// connection on the SQL Server stand-in run in-process.
     /// </summary>
     internal static class TestSetup
     {
-
         public static void LoadProduceExtensions(string assemblyName)
         {
             int port = FreePort();

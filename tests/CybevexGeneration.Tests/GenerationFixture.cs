@@ -27,6 +27,7 @@ namespace Cybevex.Generation.Tests
             BindSingleton(typeof(IDataService), dataService.Object);
             BindSingleton(typeof(IXmlTransform), new Mock<IXmlTransform>().Object);
             BindSingleton(typeof(IConfigurationRoot), new ConfigurationBuilder().Build());
+            Bind(typeof(IPlatformIO), typeof(Cybevex.Common.Web.PlatformIO));
             BindSingleton(typeof(IProjectBinaryStore), Run.Store);
         }
     }
@@ -54,7 +55,7 @@ namespace Cybevex.Generation.Tests
             // The licence and the escape option are read through the controllers' caches; the unit
             // has no licence (the type a missing licence file gives), so no stamp is added.
             var keep = new CacheItemPolicy { AbsoluteExpiration = DateTimeOffset.MaxValue };
-            MemoryCache.Default.Set(Guid.Empty + "LicenseV10", new License(), keep);
+            MemoryCache.Default.Set(Guid.Empty + "LicenseV10", new Cybevex.Model.License(), keep);
             MemoryCache.Default.Set(Guid.Empty + "ESCAPE_EXCEL_FORMULA", "", keep);
         }
 
