@@ -9,7 +9,6 @@ Imports System.Net
 Imports System.Net.Http
 Imports System.Web.Http
 Imports Talrarix.MvcControllers
-Imports LoginResult = Cybevex.Model.Apis.LoginResult
 
 Public Class LoginController
     Inherits ApiController
@@ -22,7 +21,7 @@ Public Class LoginController
     <HttpGet()>
     <HttpPost()>
     <AllowAnonymous()>
-    Public Function AccountLogin() As LoginResult
+    Public Function AccountLogin() As Model.Apis.LoginResult
         If Talrarix.MvcControllers.UserSettings.IsLoggedIn Then
             Dim user = UserController.GetUser(Talrarix.MvcControllers.UserSettings.UserGuid)
             If Not HasAppAccess(Request, user.BusinessUnitGuid, user.UserId) Then
@@ -44,7 +43,7 @@ Public Class LoginController
             session.ModifiedDateUtc = DateTime.UtcNow
             UserSessionController.Update(session)
 
-            Return New LoginResult With {.AuthorizationToken = session.SessionGuid.ToString, .UserGuid = user.UserGuid, .UserName = user.Username, .ProduceVersion = ProduceVersion()}
+            Return New Model.Apis.LoginResult With {.AuthorizationToken = session.SessionGuid.ToString, .UserGuid = user.UserGuid, .UserName = user.Username, .ProduceVersion = ProduceVersion()}
         End If
 
         ' Reached when no MVC sign-in is present.
@@ -62,8 +61,8 @@ Public Class LoginController
     <HttpPost()>
     <TokenAuthorize()>
     <AllowAnonymous()>
-    Public Function TokenLogin() As LoginResult
-        Dim result As New LoginResult
+    Public Function TokenLogin() As Model.Apis.LoginResult
+        Dim result As New Model.Apis.LoginResult
         Dim user = UserController.GetUser(System.Web.HttpContext.Current.User.UserGuid())
 
         ' The token returned is the one the caller sent, and no new session is created.
@@ -120,7 +119,7 @@ Public Class LoginController
     <HttpGet()>
     <HttpPost()>
     <AllowAnonymous()>
-    Public Function CookieToSession() As LoginResult
+    Public Function CookieToSession() As Model.Apis.LoginResult
         Dim userguid = Talrarix.MvcControllers.UserSettings.UserGuid
         ' Guid.Empty means no cookie sign-in arrived, so the response is 401.
         If userguid <> Guid.Empty Then
@@ -135,7 +134,7 @@ Public Class LoginController
             session.UserGuid = userguid
             session.ModifiedDateUtc = DateTime.UtcNow
             UserSessionController.Update(session)
-            Return New LoginResult With {.AuthorizationToken = session.SessionGuid.ToString, .UserGuid = userguid, .UserName = user.Username, .ProduceVersion = ProduceVersion()}
+            Return New Model.Apis.LoginResult With {.AuthorizationToken = session.SessionGuid.ToString, .UserGuid = userguid, .UserName = user.Username, .ProduceVersion = ProduceVersion()}
         Else
             Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Unauthorized))
         End If
@@ -192,7 +191,7 @@ Public Class LoginController
     ''' </summary>
     <HttpPostOrRedirect()>
     <AllowAnonymous()>
-    Public Async Function FormsLogin(login As Talrarix.Model.Apis.Login) As Task(Of LoginResult)
+    Public Async Function FormsLogin(login As Talrarix.Model.Apis.Login) As Task(Of Model.Apis.LoginResult)
         Dim validated = Await ExtensionService.ExtensionService.ActiveFormsIdentityExtension().ValidateUserAsync(login.UserName, login.Password)
         If validated Then
             ' The user is looked up only after the credentials validate. Bad credentials get
@@ -218,7 +217,7 @@ Public Class LoginController
             session.ModifiedDateUtc = DateTime.UtcNow
             UserSessionController.Update(session)
 
-            Return New LoginResult() With {.AuthorizationToken = session.SessionGuid.ToString, .UserGuid = user.UserGuid, .UserName = user.Username, .ProduceVersion = ProduceVersion()}
+            Return New Model.Apis.LoginResult() With {.AuthorizationToken = session.SessionGuid.ToString, .UserGuid = user.UserGuid, .UserName = user.Username, .ProduceVersion = ProduceVersion()}
         Else
             Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Unauthorized))
         End If

@@ -336,7 +336,7 @@ Public Class WizardBinder
                             Dim tempDt As DateTime
                             ' Dates are stored as invariant yyyy-MM-dd text. A non-empty value
                             ' that does not parse leaves the stored value unchanged.
-                            If DateHelper.TryParseDate(estr, tempDt, UserSettings.GetTimezone(), Thread.CurrentThread.CurrentCulture) Then
+                            If Common.DateHelper.TryParseDate(estr, tempDt, UserSettings.GetTimezone(), Thread.CurrentThread.CurrentCulture) Then
                                 adrCustomField.Value = tempDt.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
                             End If
                         End If
@@ -364,7 +364,7 @@ Public Class WizardBinder
                     Else
                         Dim tempDt As DateTime
                         ' A non-empty date that does not parse leaves the new field's Value unset.
-                        If DateHelper.TryParseDate(estr, tempDt, UserSettings.GetTimezone, Thread.CurrentThread.CurrentCulture) Then
+                        If Common.DateHelper.TryParseDate(estr, tempDt, UserSettings.GetTimezone, Thread.CurrentThread.CurrentCulture) Then
                             newCustomField.Value = tempDt.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
                         End If
                     End If
@@ -460,7 +460,7 @@ Public Class WizardBinder
                 End If
             ElseIf item.UserPromptQuestionModel.ValidationType = ValidationType.DateType Then
                 Dim tempDt As DateTime
-                If DateHelper.TryParseDate(val, tempDt, UserSettings.GetTimezone(), Thread.CurrentThread.CurrentCulture) Then
+                If Common.DateHelper.TryParseDate(val, tempDt, UserSettings.GetTimezone(), Thread.CurrentThread.CurrentCulture) Then
                     item.Value = tempDt
                 Else
                     item.Value = val

@@ -532,11 +532,11 @@ Partial Public Class WizardController
                         wizard.Workflow.AvailableNextStates.Contains(wizard.Workflow.NextSelectedState) Then
 
                         nextTrans = wizard.Workflow.CurrentState.Transitions.Find(
-                            Function(x) x.NextState Is wizard.Workflow.NextSelectedState)
+                            Function(x) x.StateId = wizard.Workflow.NextSelectedState.Id)
                     ElseIf wizard.Workflow.AvailableNextStates.Count = 1 Then
                         'Show as only one available
                         nextTrans = wizard.Workflow.CurrentState.Transitions.Find(
-                            Function(x) x.NextState Is wizard.Workflow.AvailableNextStates(0))
+                            Function(x) x.StateId = wizard.Workflow.AvailableNextStates(0).Id)
                     End If
 
                     If nextTrans IsNot Nothing Then

@@ -252,7 +252,7 @@ Partial Public Class WizardController
         If completedWizard IsNot Nothing Then
 
             Dim displayTransition As StateTransition = Nothing
-            If m.ShowWorkflow Then displayTransition = completedWizard.Workflow.CurrentState.Transitions.Find(Function(trans) trans.StateTransitionModel.NextStateId = completedWizard.Workflow.NextSelectedState.Id)
+            If m.ShowWorkflow Then displayTransition = completedWizard.Workflow.CurrentState.Transitions.Find(Function(trans) trans.StateTransitionModel.StateId = completedWizard.Workflow.NextSelectedState.Id)
 
             If completedWizard.TroubleshootingType <> Model.TroubleshootingType.NoTroubleshooting Then
                 Dim sb As New StringBuilder()

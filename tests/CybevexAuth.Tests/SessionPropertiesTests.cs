@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
+using System.Web;
 using Cybevex.Auth;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Practices.ServiceLocation;
@@ -36,6 +38,24 @@ namespace CybevexAuth.Tests
             // Without a prefix the plain names are used.
             UseSettings(new Dictionary<string, string>());
             Assert.Equal("Auth", SessionProperties.CookieName());
+        }
+
+        [Fact]
+        public void ClearStateExpiresOnlyTheCookiesTheBrowserSent()
+        {
+            UseSettings(new Dictionary<string, string> { { "authentication:settings:cookiePrefix", "Ix" } });
+            // Gives System.Web the application path an ASP.NET host would set.
+            AppDomain.CurrentDomain.SetData(".appVPath", "/");
+            AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory);
+            var request = new HttpRequest("", "http://host/", "");
+            request.Cookies.Add(new HttpCookie("IxAuth", "a"));
+            var response = new HttpResponse(new StringWriter());
+            HttpContext.Current = new HttpContext(request, response);
+
+            SessionProperties.ClearState();
+
+            Assert.DoesNotContain("TempId", response.Cookies.AllKeys);
+            Assert.True(response.Cookies["IxAuth"].Expires < DateTime.UtcNow);
         }
 
         private class ConfigLocator : ServiceLocatorImplBase

@@ -66,6 +66,8 @@ namespace CybevexCommonWeb.Tests
 
         private static void SetRequest(string query, string cookie, string value)
         {
+            AppDomain.CurrentDomain.SetData(".appVPath", "/");
+            AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory);
             var request = new HttpRequest("", "http://bu.example/", query);
             request.Cookies.Add(new HttpCookie(cookie, value));
             HttpContext.Current = new HttpContext(request, new HttpResponse(new StringWriter()));
