@@ -9,6 +9,7 @@ using Cybevex.ViewModel.Core.ServiceModule;
 using Talrarix.MvcControllers;
 using Microsoft.Practices.ServiceLocation;
 using Newtonsoft.Json.Linq;
+using ActionResult = System.Web.Mvc.ActionResult;
 
 namespace Cybevex.Produce
 {

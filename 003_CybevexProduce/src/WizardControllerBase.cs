@@ -20,6 +20,7 @@ using Action = Cybevex.QAWizard.Action;
 using IDataService = Cybevex.QAWizard.Design.IDataService;
 using Page = Cybevex.QAWizard.Page;
 using Section = Cybevex.QAWizard.Section;
+using ActionResult = System.Web.Mvc.ActionResult;
 
 namespace Cybevex.Produce
 {
@@ -27,7 +28,7 @@ namespace Cybevex.Produce
     /// Provides common Wizard functions for use by the different
     /// interface methods currently StateTokens and API.
     /// </summary>
-    public abstract class WizardControllerBase : Controller
+    public abstract class WizardControllerBase : System.Web.Mvc.Controller
     {
         #region " Constants "
 

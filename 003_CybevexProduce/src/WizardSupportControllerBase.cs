@@ -10,6 +10,7 @@ using System.Globalization;
 using System.Diagnostics.CodeAnalysis;
 using System.Web.Mvc;
 using Question = Cybevex.QAWizard.Question;
+using ActionResult = System.Web.Mvc.ActionResult;
 
 namespace Cybevex.Produce
 {

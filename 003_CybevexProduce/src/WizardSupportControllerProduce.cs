@@ -12,6 +12,7 @@ using System.Linq;
 using System.Web;
 using System.Web.Mvc;
 using Cybevex.QAWizard.Design;
+using ActionResult = System.Web.Mvc.ActionResult;
 
 namespace Cybevex.Produce
 {

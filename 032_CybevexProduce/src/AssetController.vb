@@ -13,7 +13,7 @@ Public Class AssetController
     <HttpGet>
     Public Function GetAssetBinary(id As Guid) As Byte()
         BusinessUnitController.GetBusinessUnitForUser(HttpContext.Current.User.UserGuid())
-        Using strm As Stream = AssetStorageController.GetAsset(id.ToString())
+        Using strm As Stream = AssetStorageController.GetAsset(id.ToString(), 0)
             Using mem As New MemoryStream()
                 strm.CopyTo(mem)
                 Return mem.ToArray()

@@ -13,7 +13,7 @@ Public Class PageViewModel
     Public Sub New(wizard As WizardSession,
                    pageNumber As Integer,
                    defaultFinishText As String)
-        MyBase.New(wizard, pageNumber, defaultFinishText)
+        MyBase.New(wizard, pageNumber, defaultFinishText, Talrarix.MvcControllers.UserSettings.IsGuest, Talrarix.MvcControllers.UserSettings.IsTemporaryUser)
     End Sub
 
     Public Property ShowProviderSave As Boolean

@@ -504,7 +504,7 @@ Partial Public Class WizardController
         Task.Run(Async Function()
                      Await Task.Run(
                         Sub()
-                            Controller.AnswerFileController.InsertAnswerFile(answerXml, projectLog, pageGuid, taskListStateGuid, tenantKey, latitude, longitude)
+                            Controller.ProjectLogController.UpdateAsync(projectLog, answerXml, pageGuid, taskListStateGuid, tenantKey, latitude, longitude).Wait()
                         End Sub)
                  End Function)
     End Sub

@@ -123,7 +123,7 @@ Partial Public Class WizardController
                 If answerFile.InProgress Then
                     Dim xmlAnswerFile As New XmlDocument
                     wizardSession.InProgressAnswerFileGuid = answerFile.AnswerFileGuid
-                    Using xmlReader = XmlReader.Create(New StringReader(answerFile.AnswerString), XmlSettingsHelper.CreateSecureXmlReaderSettings)
+                    Using xmlReader = System.Xml.XmlReader.Create(New StringReader(answerFile.AnswerString), XmlSettingsHelper.CreateSecureXmlReaderSettings)
                         xmlAnswerFile.Load(xmlReader)
                     End Using
 
@@ -249,7 +249,7 @@ Partial Public Class WizardController
                     Next
                 ElseIf Not String.IsNullOrEmpty(projectLog.AnswerFile) Then
                     Dim xmlProjectLog As New XmlDocument
-                    Using xmlReader = XmlReader.Create(New StringReader(projectLog.AnswerFile), XmlSettingsHelper.CreateSecureXmlReaderSettings)
+                    Using xmlReader = System.Xml.XmlReader.Create(New StringReader(projectLog.AnswerFile), XmlSettingsHelper.CreateSecureXmlReaderSettings)
                         xmlProjectLog.Load(xmlReader)
                     End Using
 
@@ -359,7 +359,7 @@ Partial Public Class WizardController
                 For Each ts In states
                     If ts.TaskListStateId = currentTaskListState.TaskListStateId AndAlso Not String.IsNullOrEmpty(ts.AnswerFileXml) Then
                         Dim xmlAnswerFile As New XmlDocument
-                        Using xmlReader = XmlReader.Create(New StringReader(ts.AnswerFileXml), XmlSettingsHelper.CreateSecureXmlReaderSettings)
+                        Using xmlReader = System.Xml.XmlReader.Create(New StringReader(ts.AnswerFileXml), XmlSettingsHelper.CreateSecureXmlReaderSettings)
                             xmlAnswerFile.Load(xmlReader)
                         End Using
 
