@@ -8,6 +8,9 @@ using Cybevex.ExtensionService;
 using System.IO;
 using System.Xml.XPath;
 using Cybevex.QAWizard.Design;
+using InkQuestion = Cybevex.QAWizard.InkQuestion;
+using ContentLibraryQuestion = Cybevex.QAWizard.ContentLibraryQuestion;
+using RichTextQuestion = Cybevex.QAWizard.RichTextQuestion;
 
 namespace Cybevex.Produce
 {

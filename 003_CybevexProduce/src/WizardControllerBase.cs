@@ -936,7 +936,7 @@ namespace Cybevex.Produce
         private bool ShowGuestSave(WizardSession wizard)
         {
             bool showGuestAccess = wizard.WizardModel.TemporaryUserSaveSettings.IsEnabled()
-                && ServiceLocator.Current.GetInstance<IDataService>().HasModule(wizard.BusinessUnitGuid, CybevexModule.InvitationToAnswerGuestAccess);
+                && ServiceLocator.Current.GetInstance<IDataService>().HasModule(wizard.BusinessUnitGuid, CybevexModule.TemporaryUserSave);
 
             if (showGuestAccess)
             {
@@ -1523,7 +1523,7 @@ namespace Cybevex.Produce
             string displayValue = null;
             // For single select, "-1" or an empty index means nothing was selected. In
             // multi-select, "None" means nothing and an empty value means every row.
-            if (question.QuestionModel.SelectionType == SelectionType.SingleSelect)
+            if (question.QuestionModel.SelectionType == SelectionType.Single)
             {
                 // Non-short-circuit '|' is used here. Both sides are evaluated, and the result is
                 // the same as with '||'.

@@ -11,6 +11,11 @@ using System.Diagnostics.CodeAnalysis;
 using System.Web.Mvc;
 using Question = Cybevex.QAWizard.Question;
 using ActionResult = System.Web.Mvc.ActionResult;
+using AnswerExpressionBuilder = Cybevex.QAWizard.AnswerExpressionBuilder;
+using Column = Cybevex.QAWizard.Column;
+using DatasourceQuestion = Cybevex.QAWizard.Design.DatasourceQuestion;
+using ContentLibraryQuestion = Cybevex.QAWizard.Design.ContentLibraryQuestion;
+using IContainer = Cybevex.QAWizard.IContainer;
 
 namespace Cybevex.Produce
 {
@@ -293,19 +298,19 @@ namespace Cybevex.Produce
                 //Find the file restrictions for this content question
                 switch (contentQuestion.ContentTypeRestriction)
                 {
-                    case ContentType.Document:
+                    case ContentType.DocumentFragment:
                         supportedFileTypes = new string[] { ".doc", ".docx" };
                         break;
-                    case ContentType.PlainText:
+                    case ContentType.UnformattedText:
                         supportedFileTypes = new string[] { ".txt" };
                         break;
-                    case ContentType.ImageAny:
                     case ContentType.Image:
+                    case ContentType.None:
                         if (string.IsNullOrWhiteSpace(contentQuestion.ValidExtensions))
                         {
                             //Find additional valid extensions for this content question
                             //Set image message to generic
-                            if (contentQuestion.ContentTypeRestriction == ContentType.ImageAny)
+                            if (contentQuestion.ContentTypeRestriction == ContentType.Image)
                             {
                                 supportedFileTypes = new string[] { ".bmp", ".gif", ".jpg", ".jpeg", ".png" };
                             }

@@ -57,14 +57,14 @@ namespace Cybevex.Produce
                         // Sizes are compared in points so the limits can be given in any unit,
                         // then converted back to pixels for the new bitmap.
                         var scaled = MeasureConversionHelper.ScaleDimensions(
-                            MeasureConversionHelper.Convert(bp.Width, UnitsOfMeasure.Pixel, UnitsOfMeasure.Pt),
-                            MeasureConversionHelper.Convert(bp.Height, UnitsOfMeasure.Pixel, UnitsOfMeasure.Pt),
+                            MeasureConversionHelper.Convert(bp.Width, UnitsOfMeasure.Pixels, UnitsOfMeasure.Points),
+                            MeasureConversionHelper.Convert(bp.Height, UnitsOfMeasure.Pixels, UnitsOfMeasure.Points),
                             0, 0,
-                            MeasureConversionHelper.Convert(settings.MaxWidth, settings.UnitOfMeasure, UnitsOfMeasure.Pt),
-                            MeasureConversionHelper.Convert(settings.MaxHeight, settings.UnitOfMeasure, UnitsOfMeasure.Pt), settings.StretchToFit);
+                            MeasureConversionHelper.Convert(settings.MaxWidth, settings.UnitOfMeasure, UnitsOfMeasure.Points),
+                            MeasureConversionHelper.Convert(settings.MaxHeight, settings.UnitOfMeasure, UnitsOfMeasure.Points), settings.StretchToFit);
 
-                        scaled.Width = MeasureConversionHelper.Convert(scaled.Width, UnitsOfMeasure.Pt, UnitsOfMeasure.Pixel);
-                        scaled.Height = MeasureConversionHelper.Convert(scaled.Height, UnitsOfMeasure.Pt, UnitsOfMeasure.Pixel);
+                        scaled.Width = MeasureConversionHelper.Convert(scaled.Width, UnitsOfMeasure.Points, UnitsOfMeasure.Pixels);
+                        scaled.Height = MeasureConversionHelper.Convert(scaled.Height, UnitsOfMeasure.Points, UnitsOfMeasure.Pixels);
                         using (Image imgPhoto = new Bitmap(bp, Convert.ToInt32(scaled.Width), Convert.ToInt32(scaled.Height)))
                         {
                             imgPhoto.Save(imageStream, useNativeFormat ? imgPhoto.RawFormat : ImageFormat.Png);
@@ -166,10 +166,10 @@ namespace Cybevex.Produce
                         double MaxWidth = settings.MaxWidth;
                         double MaxHeight = settings.MaxHeight;
 
-                        if (!settings.UnitOfMeasure.Equals(UnitsOfMeasure.Pixel))
+                        if (!settings.UnitOfMeasure.Equals(UnitsOfMeasure.Pixels))
                         {
-                            MaxWidth = Math.Min(MeasureConversionHelper.Convert(MaxWidth, settings.UnitOfMeasure, UnitsOfMeasure.Pixel), double.MaxValue);
-                            MaxHeight = Math.Min(MeasureConversionHelper.Convert(MaxHeight, settings.UnitOfMeasure, UnitsOfMeasure.Pixel), double.MaxValue);
+                            MaxWidth = Math.Min(MeasureConversionHelper.Convert(MaxWidth, settings.UnitOfMeasure, UnitsOfMeasure.Pixels), double.MaxValue);
+                            MaxHeight = Math.Min(MeasureConversionHelper.Convert(MaxHeight, settings.UnitOfMeasure, UnitsOfMeasure.Pixels), double.MaxValue);
                         }
 
                         if (settings.StretchToFit)
@@ -315,7 +315,7 @@ namespace Cybevex.Produce
                 Response.AddHeader("Content-Disposition", "attachment;filename=\"" + question.UploadedFileName.Replace(';', '_').Replace(',', '_') + "\"");
                 // Text content is returned as a string; all other content is treated as a byte
                 // array.
-                if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)question.QuestionModel).ContentTypeRestriction == ContentType.Text)
+                if (((Cybevex.QAWizard.Design.ContentLibraryQuestion)question.QuestionModel).ContentTypeRestriction == ContentType.UnformattedText)
                 {
                     return Content(question.ContentData.ToString(), "text/plain");
                 }

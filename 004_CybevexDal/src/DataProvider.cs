@@ -71,10 +71,6 @@ namespace Cybevex.Dal
         /// from the user alone.
         /// </summary>
         public abstract bool UserHasAccessToDataSource(string connectionString, Guid dataObjectGuid, Guid userGuid, Guid businessUnitGuid);
-        /// <summary>
-        /// The version is passed as a string, as everywhere else in this contract, so version
-        /// values are compared as the implementation formats them, not as numbers.
-        /// </summary>
         public abstract DbDataReader GetCachedDataSourceDependencies(string connectionString, Guid projectGuid);
 
         #endregion
@@ -103,12 +99,20 @@ namespace Cybevex.Dal
 
         public abstract DbDataReader GetRoutingType(string connectionString, Guid routingTypeId);
 
+        /// <summary>
+        /// usesDocuments is an int while the other capability flags are bool, so it can carry more
+        /// than two states.
+        /// </summary>
         public abstract void RegisterRoutingType(string connectionString, Guid id, string description, int providerType, bool runForAllProjects, bool supportsRun, bool supportsUI, bool supportsRecurring, string moduleId, int usesDocuments = 0);
 
         public abstract DbDataReader GetRoutingElementTypes(string connectionString, Guid routingTypeId);
 
         public abstract DbDataReader GetRoutingElementType(string connectionString, Guid routingElementTypeId);
 
+        /// <summary>
+        /// parentRoutingElementTypeId places the attribute inside a parent element type, so element
+        /// types form a tree under one routing type.
+        /// </summary>
         public abstract void RegisterRoutingTypeAttribute(string connectionString, Guid routingTypeId, Guid id, string description, int elementLimit, bool required, bool allowTranslation, bool isKeyValue, Guid parentRoutingElementTypeId = default(Guid), int valueType = 0, string enumValues = null);
 
         /// <summary>

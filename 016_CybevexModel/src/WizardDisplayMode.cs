@@ -8,6 +8,8 @@ namespace Cybevex.Model
         Standard,
         Wizard,
         Portal,
-        PortalSave
+        PortalSave,
+        External = 4,
+        InPageLookup = 5
     }
 }

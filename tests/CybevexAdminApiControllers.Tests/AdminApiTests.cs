@@ -67,7 +67,7 @@ namespace Cybevex.AdminApiControllers.Tests
         public async Task WorkflowNeedsTheWorkflowModule()
         {
             ApiTestHost.SignIn(Permissions.Workflow);
-            ApiTestHost.License(CybevexModule.Analytics);
+            ApiTestHost.Unlicensed();
             var response = await ApiTestHost.Client().DeleteAsync("api/v1/admin/workflow/" + Guid.NewGuid());
             Assert.Equal(HttpStatusCode.Forbidden, response.StatusCode);
             Assert.Equal("Unlicensed Workflow module", await response.Content.ReadAsStringAsync());

@@ -70,7 +70,7 @@ namespace Cybevex.ApiControllers.Tests
         public async Task WorkflowNeedsTheDesktopClientModule()
         {
             ApiTestHost.SignIn();
-            ApiTestHost.License(CybevexModule.Workflow);
+            ApiTestHost.Unlicensed();
             var response = await ApiTestHost.Client().GetAsync("api/v1/client/workflow/" + Guid.NewGuid());
             Assert.Equal(HttpStatusCode.Forbidden, response.StatusCode);
             Assert.StartsWith("Unlicensed", await response.Content.ReadAsStringAsync());
@@ -80,7 +80,7 @@ namespace Cybevex.ApiControllers.Tests
         public async Task LocationLogIsReachedThroughProducesRoutesAndStoresNothingUnlicensed()
         {
             ApiTestHost.SignIn();
-            ApiTestHost.License(CybevexModule.Analytics);
+            ApiTestHost.Unlicensed();
             var client = ApiTestHost.Client(WebApiConfig.Register);
             var response = await client.PostAsync("api/v1/log", Json("{\"loginTimeUtc\":\"2024-01-01 10:00:00\",\"latitude\":\"51.5\",\"longitude\":\"-0.1\"}"));
             Assert.Equal(HttpStatusCode.NoContent, response.StatusCode);

@@ -86,7 +86,7 @@ namespace Cybevex.ApiControllers.Common.Tests
         public async Task LicenseCheckRefusesABusinessUnitWithoutTheModule()
         {
             ApiTestHost.SignIn();
-            ApiTestHost.License(CybevexModule.Analytics);
+            ApiTestHost.Unlicensed();
             var context = new HttpActionContext { ControllerContext = new HttpControllerContext { Request = new HttpRequestMessage() } };
 
             new LicenseCheckAttribute(CybevexModule.Workflow).OnActionExecuting(context);

@@ -42,11 +42,10 @@ namespace Cybevex.ApiControllers.Common.Tests
             Thread.CurrentPrincipal = new ClaimsPrincipal(new ClaimsIdentity());
         }
 
-        public static void License(params CybevexModule[] modules)
+        /// <summary>The business unit holds no valid licence (as LicenseController caches it): every module check refuses.</summary>
+        public static void Unlicensed()
         {
-            var license = new Cybevex.Model.License { Type = LicenseType.Standard, ExpiryDateUtc = DateTime.UtcNow.AddDays(1) };
-            license.Modules.AddRange(modules);
-            MemoryCache.Default.Set(BusinessUnit.ToString() + "LicenseV10", license, DateTimeOffset.UtcNow.AddMinutes(5));
+            MemoryCache.Default.Set(BusinessUnit.ToString() + "LicenseV10", new Cybevex.Model.License(), DateTimeOffset.UtcNow.AddMinutes(5));
         }
     }
 }

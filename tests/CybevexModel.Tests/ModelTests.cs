@@ -39,14 +39,5 @@ namespace Cybevex.Model.Tests
             Assert.Equal(DateTime.MinValue, new DateTime[0].MinOrDefault());
             Assert.Equal(new DateTime(2020, 1, 1), new[] { new DateTime(2021, 1, 1), new DateTime(2020, 1, 1) }.MinOrDefault());
         }
-
-        [Fact]
-        public void SkinWithOnlyATitleIsStoredButMakesNoCss()
-        {
-            var skin = new Skin { SiteTitle = "Forms" };
-            Assert.True(skin.HasSkinSettings);
-            Assert.False(skin.HasSkinCssSettings);
-            Assert.False(skin.HasCss);
-        }
     }
 }

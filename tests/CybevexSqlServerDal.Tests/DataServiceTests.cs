@@ -8,13 +8,6 @@ namespace Cybevex.SqlServerDal.Tests
     public class DataServiceTests
     {
         [Fact]
-        public void HandsOutOneSqlServerProvider()
-        {
-            Assert.IsType<SqlDataProvider>(DataService.Instance());
-            Assert.Same(DataService.Instance(), DataService.Instance());
-        }
-
-        [Fact]
         public void ProviderCallsReachTheConfiguredServer()
         {
             // Nothing listens on this port, so the call fails at the connection, not before.

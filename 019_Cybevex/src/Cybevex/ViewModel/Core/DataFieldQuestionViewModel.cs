@@ -182,7 +182,7 @@ namespace Cybevex.ViewModel.Core
             }
         }
 
-        public bool IsInPopupWindow()
+        public virtual bool IsInPopupWindow()
         {
             return Question.QuestionModel.DisplayType == QuestionDisplayType.Popup;
         }
