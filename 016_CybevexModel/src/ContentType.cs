@@ -14,6 +14,7 @@ namespace Cybevex.Model
         DocumentFragment = 3,
         Attachment = 4,
         Audio = 5,
-        TableOfContents = 6
+        TableOfContents = 6,
+        AllUnapproved = -2
     }
 }

@@ -47,6 +47,7 @@ namespace Cybevex.Model
         Standard = 3606,
         WorkflowTaskManagement = 3607,
         ProduceDelegation = 3608,
-        TemporaryUsers = 3609
+        TemporaryUsers = 3609,
+        ResponseMetadata = 3610
     }
 }

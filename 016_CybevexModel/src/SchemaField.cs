@@ -11,5 +11,7 @@ namespace Cybevex.Model
         public Guid DataObjectGuid { get; set; }
         public string Name { get; set; }
         public string DisplayName { get; set; }
+        public bool IsRepeated { get; set; }
+        public string HierarchyParentName { get; set; }
     }
 }

@@ -15,7 +15,7 @@ Public Class ContentExport
 
         Try
             context.Response.ClearHeaders()
-            If item.ContentTypeId = ContentType.Text Then
+            If item.ContentTypeId = ContentType.UnformattedText Then
                 Dim content As String = Cybevex.Library.LibraryService.GetText(item.ProviderName, contentItemID, context.Request.QueryString("version").ToString)
 
                 context.Response.ContentType = "text/plain;charset=utf-8"

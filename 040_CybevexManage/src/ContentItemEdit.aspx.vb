@@ -53,7 +53,7 @@ Public Class ContentItemEdit
                 trScale.Visible = True
                 Me.txtScale.Attributes.Add("onblur", "resizeImage()")
                 Me.valScale.Enabled = True
-            Case Model.ContentType.TextItem
+            Case Model.ContentType.UnformattedText
                 CType(Master, ManageMaster).SetPageContext(PageContexts.TextItemEdit, "")
                 trLocation.Visible = False
                 trNewBinary.Visible = False
@@ -182,7 +182,7 @@ Public Class ContentItemEdit
                     If Not Library.LibraryService.SupportsVersioning(lstLocation.SelectedValue) Then
                         btnVersions.Visible = False
                     End If
-                Case Model.ContentType.TextItem
+                Case Model.ContentType.UnformattedText
                     txtText.Text = Library.LibraryService.GetText("Cybevex", Request.QueryString("ID"), DateTime.MaxValue)
             End Select
         Else
@@ -212,7 +212,7 @@ Public Class ContentItemEdit
 
             If Request.QueryString("ID") = "" Then
                 ' New non-text items need an uploaded file unless the location is a link.
-                If m_ContentType <> Model.ContentType.TextItem AndAlso (Not fileSelecter.HasFile And Not Library.LibraryService.IsLink(lstLocation.SelectedValue)) Then
+                If m_ContentType <> Model.ContentType.UnformattedText AndAlso (Not fileSelecter.HasFile And Not Library.LibraryService.IsLink(lstLocation.SelectedValue)) Then
                     Select Case m_ContentType
                         Case Model.ContentType.Attachment
                             DisplayMessage(Resources.Strings.MsgNoAttachment, True)
@@ -245,7 +245,7 @@ Public Class ContentItemEdit
                 Exit Sub
             End If
 
-            If m_ContentType = Model.ContentType.TextItem Then
+            If m_ContentType = Model.ContentType.UnformattedText Then
                 contentItem.ProviderName = "Cybevex"
                 contentItem.ReferenceId = ""
             Else
@@ -273,7 +273,7 @@ Public Class ContentItemEdit
             oldName = CStr(IIf(String.IsNullOrEmpty(oldName) OrElse String.Equals(oldName, contentItem.Name), "", " | Old Content Item Name: " & oldName))
 
             Dim wasUpdated As Boolean = False
-            If m_ContentType = Model.ContentType.TextItem Then
+            If m_ContentType = Model.ContentType.UnformattedText Then
                 ' txtText_TextChanged sets this flag during postback processing, before the Save
                 ' click runs. Unchanged text therefore writes no new text version.
                 If hidTextChanged.Value = "1" Then

@@ -19,7 +19,7 @@ Public Class ContentItemsController
                                                     searchOptions.Description,
                                                     searchOptions.CategoryId,
                                                     searchOptions.FullText,
-                                                    ApprovalState.Published,
+                                                    ApprovalState.Approved,
                                                     searchOptions.FolderGuid,
                                                     userGuid,
                                                     searchOptions.NoFolder)

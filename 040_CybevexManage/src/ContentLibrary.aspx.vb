@@ -134,10 +134,10 @@ Public Class ContentLibrary
 
         lstContentType.Items.Add(New ListItem(Resources.Strings.All(), "-1"))
         lstContentType.Items.Add(New ListItem(Resources.Strings.AllUnapproved(), "-2"))
-        lstContentType.Items.Add(New ListItem(Resources.Strings.Image(), ContentType.Image))
-        lstContentType.Items.Add(New ListItem(Resources.Strings.Text(), ContentType.Text))
-        lstContentType.Items.Add(New ListItem(Resources.Strings.DocumentFragment(), ContentType.DocumentFragment))
-        lstContentType.Items.Add(New ListItem(Resources.Strings.Attachment(), ContentType.Attachment))
+        lstContentType.Items.Add(New ListItem(Resources.Strings.Image(), Model.ContentType.Image))
+        lstContentType.Items.Add(New ListItem(Resources.Strings.Text(), Model.ContentType.UnformattedText))
+        lstContentType.Items.Add(New ListItem(Resources.Strings.DocumentFragment(), Model.ContentType.DocumentFragment))
+        lstContentType.Items.Add(New ListItem(Resources.Strings.Attachment(), Model.ContentType.Attachment))
     End Sub
 
     Private Sub BindCategory()
@@ -171,10 +171,10 @@ Public Class ContentLibrary
         odsContentItems.SelectParameters("businessUnitGuid").DefaultValue = UserSettings.BusinessUnit.ToString
         odsContentItems.SelectParameters("userId").DefaultValue = UserSettings.UserGuid.ToString
 
-        odsContentItems.SelectParameters("approval").DefaultValue = IIf(lstContentType.SelectedValue = ContentType.AllUnapproved, ApprovalState.PendingApproval, ApprovalState.All)
+        odsContentItems.SelectParameters("approval").DefaultValue = IIf(lstContentType.SelectedValue = Model.ContentType.AllUnapproved, ApprovalState.Unapproved, ApprovalState.Both)
 
         If folder Is Nothing Then
-            odsContentItems.SelectParameters("contentTypeId").DefaultValue = IIf(lstContentType.SelectedValue = ContentType.AllUnapproved, -1, lstContentType.SelectedValue)
+            odsContentItems.SelectParameters("contentTypeId").DefaultValue = IIf(lstContentType.SelectedValue = Model.ContentType.AllUnapproved, -1, lstContentType.SelectedValue)
             odsContentItems.SelectParameters("name").DefaultValue = txtName.Text
             odsContentItems.SelectParameters("description").DefaultValue = txtDescription.Text
             odsContentItems.SelectParameters("categoryId").DefaultValue = lstCategory.SelectedValue
@@ -278,19 +278,19 @@ Public Class ContentLibrary
             End If
 
             Select Case dataItem.ContentTypeId
-                Case ContentType.Image
+                Case Model.ContentType.Image
                     nameHtml += "<span class=""preview"" onmouseover=""preview(event, '" & dataItem.ContentItemGuid.ToString & "')"" onmouseout=""previewClose()"">[" + Resources.Strings.Preview() + "]</span>"
                     imageIcon.ImageUrl = "Images/content_image.png"
                     imageIcon.AlternateText = Resources.Strings.Image()
-                Case ContentType.Text
+                Case Model.ContentType.UnformattedText
                     imageIcon.ImageUrl = "Images/content_text.png"
                     imageIcon.AlternateText = Resources.Strings.Text()
-                Case ContentType.DocumentFragment
+                Case Model.ContentType.DocumentFragment
                     nameHtml += "<span onclick=""document.location='GetFragment.ashx/" + Microsoft.Security.Application.Encoder.UrlEncode(Functions.MakeValidFileName(
                         dataItem.Name)) + dataItem.Extension + "?Guid=" + dataItem.ContentItemGuid.ToString + "'"" class=""preview"">[" + Resources.Strings.Open() + "]</span>"
                     imageIcon.ImageUrl = "Images/content_fragment.png"
                     imageIcon.AlternateText = Resources.Strings.DocumentFragment()
-                Case ContentType.Attachment
+                Case Model.ContentType.Attachment
                     nameHtml += "<span onclick=""document.location='GetFragment.ashx/" + Microsoft.Security.Application.Encoder.UrlEncode(
                         Functions.MakeValidFileName(dataItem.Name)) + dataItem.Extension +
                         "?Guid=" + dataItem.ContentItemGuid.ToString + "'"" class=""preview"">[" +
@@ -300,9 +300,9 @@ Public Class ContentLibrary
             End Select
 
             If userCanEdit Then
-                If dataItem.Approved = ApprovalState.PendingApproval Then
+                If dataItem.Approved = ApprovalState.Unapproved Then
                     nameHtml += " <span style=""color:red"">" + Resources.Strings.PendingApproval + "</span>"
-                ElseIf dataItem.Approved = ApprovalState.Expired Then
+                ElseIf dataItem.Approved = Library.ApprovedState.NoExpired Then
                     nameHtml += " <span style=""color:red"">" + Resources.Strings.Expired + "</span>"
                 ElseIf dataItem.HasUnapprovedRevisions Then
                     nameHtml += " <span style=""color:red"">" + Resources.Strings.RevisionsPendingApproval + "</span>"

@@ -20,9 +20,9 @@ Public Class ContentVersionController
         Dim latestContentVersion = LibraryService.GetContentVersions(item.ProviderName, id).FirstOrDefault(Function(cv) cv.Version = version2)
         Dim doc1Data = LibraryService.GetData(item.ProviderName, id.ToString, item.ReferenceId, version1)
 
-        Dim doc1 As Document
+        Dim doc1 As Aspose.Words.Document
         Using ms1 As New MemoryStream(doc1Data)
-            doc1 = New Document(ms1)
+            doc1 = New Aspose.Words.Document(ms1)
         End Using
         ' Dropping the byte array lets it be collected before the second version is loaded, so
         ' both raw copies are never held at once.
@@ -30,9 +30,9 @@ Public Class ContentVersionController
 
         Dim doc2Data = LibraryService.GetData(item.ProviderName, id.ToString, item.ReferenceId, version2)
 
-        Dim doc2 As Document
+        Dim doc2 As Aspose.Words.Document
         Using ms2 As New MemoryStream(doc2Data)
-            doc2 = New Document(ms2)
+            doc2 = New Aspose.Words.Document(ms2)
         End Using
         doc2Data = Nothing
 

@@ -35,7 +35,7 @@ Partial Public Class ContentVersions
 
             ' m_Content is set only when BindVersions found an id. Column 0 and Compare are
             ' offered only for document content.
-            If m_Content IsNot Nothing AndAlso m_Content.ContentTypeId <> ContentType.Document Then
+            If m_Content IsNot Nothing AndAlso m_Content.ContentTypeId <> Model.ContentType.DocumentFragment Then
                 btnCompare.Visible = False
                 grdVersions.Columns(0).Visible = False
             End If
@@ -69,7 +69,7 @@ Partial Public Class ContentVersions
         Dim version As ContentVersion = DirectCast(e.Row.DataItem, ContentVersion)
         ' The first row and expired versions lose the Restore link, which is expected in the last
         ' cell.
-        If e.Row.RowIndex = 0 Or version.Approved = ApprovedState.Expired Then
+        If e.Row.RowIndex = 0 Or version.Approved = ApprovedState.NoExpired Then
             e.Row.Cells(e.Row.Cells.Count - 1).Controls.Clear() 'Clear Restore Link
         End If
 
@@ -80,7 +80,7 @@ Partial Public Class ContentVersions
         Dim lnkApprove As LinkButton = DirectCast(e.Row.FindControl("lnkApprove"), LinkButton)
         ' Approve appears only for unapproved or expired versions, and only for users holding
         ' ApproveContent.
-        If (version.Approved = ApprovedState.No Or version.Approved = ApprovedState.Expired) And m_CanApprove Then
+        If (version.Approved = ApprovedState.No Or version.Approved = ApprovedState.NoExpired) And m_CanApprove Then
             lnkApprove.Visible = True
         End If
     End Sub
@@ -98,7 +98,7 @@ Partial Public Class ContentVersions
             AuditLogger.LogEvent("Restore Content Item", "Content Item Guid: " & Request.QueryString("id") & " | Content Item Version: #" & e.CommandArgument)
         ElseIf e.CommandName = "Export" Then
             ' Text content always exports as .txt; other types use their stored extension.
-            Response.Redirect("ContentExport.ashx/" & HttpUtility.UrlPathEncode(Functions.MakeValidFileName(content.Name)) & HttpUtility.UrlEncode(If(content.ContentTypeId = ContentType.Text, ".txt", content.Extension)) & "?id=" & HttpUtility.UrlEncode(Request.QueryString("ID")) & "&version=" & HttpUtility.UrlEncode(e.CommandArgument))
+            Response.Redirect("ContentExport.ashx/" & HttpUtility.UrlPathEncode(Functions.MakeValidFileName(content.Name)) & HttpUtility.UrlEncode(If(content.ContentTypeId = Model.ContentType.UnformattedText, ".txt", content.Extension)) & "?id=" & HttpUtility.UrlEncode(Request.QueryString("ID")) & "&version=" & HttpUtility.UrlEncode(e.CommandArgument))
         ElseIf e.CommandName = "Approve" Then
             Response.Redirect("ContentApproval.aspx?id=" & HttpUtility.UrlEncode(Request.QueryString("ID")) & "&version=" & HttpUtility.UrlEncode(e.CommandArgument))
         End If
@@ -112,7 +112,7 @@ Partial Public Class ContentVersions
             Else
                 Return Resources.Strings.Yes
             End If
-        ElseIf version.Approved = ApprovedState.Expired Then
+        ElseIf version.Approved = ApprovedState.NoExpired Then
             If version.ExpiryDate = DateTime.MaxValue Then
                 Return Resources.Strings.NoExpired
             Else

@@ -51,7 +51,7 @@ Public Class CustomFieldEdit
         ' parsable Guid picks the metadata store.
         If Guid.TryParse(fieldId.Value, fieldGuid) Then
 
-            Dim resp = ResponseMetadataController.GetResponseMetadataField(fieldGuid)
+            Dim resp = Cybevex.Controller.ResponseMetadataController.GetResponseMetadataField(fieldGuid)
             If resp.BusinessUnitGuid <> UserSettings.BusinessUnit Then
                 DirectCast(Master, ManageMaster).AccessDenied()
             End If
@@ -79,7 +79,7 @@ Public Class CustomFieldEdit
                     field.ResponseMetadataFieldGuid = Guid.NewGuid()
                     field.BusinessUnitGuid = UserSettings.BusinessUnit
                 Else
-                    field = ResponseMetadataController.GetResponseMetadataField(New Guid(fieldId.Value))
+                    field = Cybevex.Controller.ResponseMetadataController.GetResponseMetadataField(New Guid(fieldId.Value))
                     If field.BusinessUnitGuid <> UserSettings.BusinessUnit Then
                         DirectCast(Master, ManageMaster).AccessDenied()
                         Exit Sub
@@ -88,14 +88,14 @@ Public Class CustomFieldEdit
 
                 ' The field's own Guid is passed so renaming it to its current name does not count
                 ' as a clash.
-                If Not ResponseMetadataController.ConfirmUniqueTitle(txtTitle.Text.Trim(), field.ResponseMetadataFieldGuid, UserSettings.BusinessUnit) Then
+                If Not Cybevex.Controller.ResponseMetadataController.ConfirmUniqueTitle(txtTitle.Text.Trim(), field.ResponseMetadataFieldGuid, UserSettings.BusinessUnit) Then
                     DisplayMessage(String.Format(Strings.MsgNameInUse, txtTitle.Text.Trim), True)
                     Exit Sub
                 End If
 
                 Dim oldFieldName = field.Name
                 field.Name = txtTitle.Text.Trim()
-                ResponseMetadataController.UpdateField(field)
+                Cybevex.Controller.ResponseMetadataController.UpdateField(field)
                 ' The old title is appended only on a rename. For example, "Phone" renamed to
                 ' "Mobile" adds " | Old Custom Field Title: Phone", while a create or an unchanged
                 ' title adds nothing.
@@ -103,7 +103,7 @@ Public Class CustomFieldEdit
 
                 ' Reloads the saved field by case-insensitive name so the audit entry and redirect
                 ' use the stored record.
-                Dim allFields = ResponseMetadataController.GetResponseMetadataFields(UserSettings.BusinessUnit)
+                Dim allFields = Cybevex.Controller.ResponseMetadataController.GetResponseMetadataFields(UserSettings.BusinessUnit)
                 For Each iter In allFields
                     If String.Equals(iter.Name, field.Name, StringComparison.OrdinalIgnoreCase) Then
                         field = iter
@@ -179,7 +179,7 @@ Public Class CustomFieldEdit
 
     Protected Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click
         If lstLocation.SelectedValue = CustomFieldLocation.ResponseMetadata Then
-            ResponseMetadataController.DeleteField(New Guid(fieldId.Value), UserSettings.BusinessUnit)
+            Cybevex.Controller.ResponseMetadataController.DeleteField(New Guid(fieldId.Value), UserSettings.BusinessUnit)
         Else
             Dim field = CustomFieldController.GetCustomField(CType(fieldId.Value, Integer), UserSettings.BusinessUnit)
             If field.BusinessUnitGuid <> UserSettings.BusinessUnit Then

@@ -21,7 +21,7 @@ Public Class CustomFields
 
         ' The contacts tab is hidden without the module, and BindDatasources repeats the license
         ' check so the hidden grid is never queried.
-        If Not LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.ContactManagement) Then
+        If Not LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Contacts) Then
             tabContact.Visible = False
         Else
             grdContactCustomFields.Columns(0).HeaderText = Strings.Title
@@ -37,17 +37,17 @@ Public Class CustomFields
     Private Sub BindDatasources()
         ' Only response metadata is sorted here, by name. The other grids keep the controller's
         ' order.
-        grdResponseMetadata.DataSource = ResponseMetadataController.GetResponseMetadataFields(UserSettings.BusinessUnit).OrderBy(Function(field) field.Name)
+        grdResponseMetadata.DataSource = Cybevex.Controller.ResponseMetadataController.GetResponseMetadataFields(UserSettings.BusinessUnit).OrderBy(Function(field) field.Name)
         grdResponseMetadata.DataBind()
 
         grdUserCustomFields.DataSource = CustomFieldController.GetCustomFields(CustomFieldLocation.User, UserSettings.BusinessUnit)
         grdUserCustomFields.DataBind()
 
-        grdGroupCustomFields.DataSource = CustomFieldController.GetCustomFields(CustomFieldLocation.Group, UserSettings.BusinessUnit)
+        grdGroupCustomFields.DataSource = CustomFieldController.GetCustomFields(CustomFieldLocation.GroupAddress, UserSettings.BusinessUnit)
         grdGroupCustomFields.DataBind()
 
-        If LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.ContactManagement) Then
-            grdContactCustomFields.DataSource = CustomFieldController.GetCustomFields(CustomFieldLocation.Contact, UserSettings.BusinessUnit)
+        If LicenseController.HasModule(UserSettings.BusinessUnit, CybevexModule.Contacts) Then
+            grdContactCustomFields.DataSource = CustomFieldController.GetCustomFields(CustomFieldLocation.AddressBook, UserSettings.BusinessUnit)
             grdContactCustomFields.DataBind()
         End If
     End Sub

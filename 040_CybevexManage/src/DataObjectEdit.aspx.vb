@@ -171,7 +171,7 @@ Public Class DataObjectEdit
   Private Sub BindAvailableFilterFields()
     Try
       Dim businessService = DataHelper.CreateAuthObject(m_Datasource)
-      Dim dataObjects = AsyncHelper.RunSync(Function() ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).GetAvailableFilterFieldsAsync(m_Datasource.ConnectionString, New Datasource.Query() With {.DataObjectQuery = m_DataObject.Name, .ObjectType = m_DataObject.ObjectType}, businessService, New QAWizard.DatasourceProperties(UserSettings.BusinessUnit, UserSettings.UserGuid, Guid.Empty, DataServiceController.GetDataServiceSchema(m_Datasource, True))))
+      Dim dataObjects = AsyncHelper.RunSync(Function() ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).GetAvailableFilterFieldsAsync(m_Datasource.ConnectionString, New Extension.Datasource.Query() With {.DataObjectQuery = m_DataObject.Name, .ObjectType = m_DataObject.ObjectType}, businessService, New QAWizard.DatasourceProperties(UserSettings.BusinessUnit, UserSettings.UserGuid, Guid.Empty, DataServiceController.GetDataServiceSchema(m_Datasource, True))))
 
       Dim schema = ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).HasChildTableFields
 
@@ -244,7 +244,7 @@ Public Class DataObjectEdit
       ' child-table columns skipped, so only top-level fields remain.
       If ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).HasChildTableFields Then
         Dim businessService = DataHelper.CreateAuthObject(m_Datasource)
-        Dim dataObjects = AsyncHelper.RunSync(Function() ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).GetAvailableFilterFieldsAsync(m_Datasource.ConnectionString, New Datasource.Query() With {.DataObjectQuery = m_DataObject.Name, .ObjectType = m_DataObject.ObjectType}, businessService, properties))
+        Dim dataObjects = AsyncHelper.RunSync(Function() ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).GetAvailableFilterFieldsAsync(m_Datasource.ConnectionString, New Extension.Datasource.Query() With {.DataObjectQuery = m_DataObject.Name, .ObjectType = m_DataObject.ObjectType}, businessService, properties))
 
         availableFields = New DataTable
 
@@ -261,7 +261,7 @@ Public Class DataObjectEdit
         Next
       Else
         Dim businessService = DataHelper.CreateAuthObject(m_Datasource)
-        availableFields = AsyncHelper.RunSync(Function() ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).GetSchemaAsync(m_Datasource.ConnectionString, New Datasource.Query() With {.DataObjectQuery = m_DataObject.Name, .ObjectType = m_DataObject.ObjectType}, Nothing, businessService, properties))
+        availableFields = AsyncHelper.RunSync(Function() ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).GetSchemaAsync(m_Datasource.ConnectionString, New Extension.Datasource.Query() With {.DataObjectQuery = m_DataObject.Name, .ObjectType = m_DataObject.ObjectType}, Nothing, businessService, properties))
 
       End If
 
@@ -556,7 +556,7 @@ Public Class DataObjectEdit
 
   Protected Sub lstObjectType_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lstObjectType.SelectedIndexChanged
     Dim objectTypes = ExtensionService.ExtensionService.GetDatasource(m_Datasource.ProviderName, UserSettings.BusinessUnit).ObjectTypes
-    For Each objectType As Datasource.ObjectType In objectTypes
+    For Each objectType As Extension.Datasource.ObjectType In objectTypes
       ' DataValueField is Id, so both sides use the GUID's default string form. With no match,
       ' visibility stays unchanged.
       If objectType.Id.ToString() = lstObjectType.SelectedValue Then

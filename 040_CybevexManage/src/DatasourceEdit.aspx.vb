@@ -110,13 +110,13 @@ Public Class DatasourceEdit
 
             ' The credential rows are hidden when the connector lists no mode, or only
             ' NoCredentials, because there is nothing to choose.
-            If authModes Is Nothing OrElse authModes.Count = 0 OrElse (authModes.Count = 1 AndAlso authModes(0) = AuthenticationMode.NoCredentials) Then
+            If authModes Is Nothing OrElse authModes.Count = 0 OrElse (authModes.Count = 1 AndAlso authModes(0) = AuthenticationMode.None) Then
                 dseCredentials.Visible = False
                 dseCredentialsOptions.Visible = False
             Else
                 dseCredentials.Visible = True
                 dseCredentialsOptions.Visible = True
-                optNoCredentials.Visible = authModes.Contains(AuthenticationMode.NoCredentials)
+                optNoCredentials.Visible = authModes.Contains(AuthenticationMode.None)
 
                 If authModes.Contains(AuthenticationMode.UsernameAndPassword) Then
                     optConnectWithProvided.Visible = True
@@ -126,7 +126,7 @@ Public Class DatasourceEdit
                     tblUsernameAndPassword.Visible = False
                 End If
 
-                optWindowsAuthentication.Visible = authModes.Contains(AuthenticationMode.IntegratedSecurity)
+                optWindowsAuthentication.Visible = authModes.Contains(AuthenticationMode.Windows)
                 optAccessToken.Visible = authModes.Contains(AuthenticationMode.AccessToken)
             End If
 
@@ -263,14 +263,14 @@ Public Class DatasourceEdit
 
         ' Only the username and password choice re-enables the credential boxes.
         Select Case dataService.CredentialMethod
-            Case CredentialMethodType.NoCredentials
+            Case CredentialMethodType.None
                 optNoCredentials.Checked = True
-            Case CredentialMethodType.UsernameAndPassword
+            Case CredentialMethodType.Provided
                 optConnectWithProvided.Checked = True
 
                 txtUserName.Enabled = True
                 txtPassword.Enabled = True
-            Case CredentialMethodType.WindowsAuthentication
+            Case CredentialMethodType.Windows
                 optWindowsAuthentication.Checked = True
             Case CredentialMethodType.AccessToken
                 optAccessToken.Checked = True
@@ -391,7 +391,7 @@ Public Class DatasourceEdit
         dataSource.ExportDefaultData = If(dataSourceExtension.AllowDefaultData(), chkExportDefaultData.Checked, False)
         dataSource.CredentialMethod = GetCredentialMethodType()
 
-        If dataSource.CredentialMethod = CredentialMethodType.UsernameAndPassword Then
+        If dataSource.CredentialMethod = CredentialMethodType.Provided Then
             dataSource.Username = txtUserName.Text
 
             ' A box still holding the placeholder means unchanged, so the stored password is left
@@ -651,13 +651,13 @@ Public Class DatasourceEdit
     Private Function GetCredentialMethodType() As CredentialMethodType
         Select Case True
             Case optConnectWithProvided.Checked
-                Return CredentialMethodType.UsernameAndPassword
+                Return CredentialMethodType.Provided
             Case optWindowsAuthentication.Checked
-                Return CredentialMethodType.WindowsAuthentication
+                Return CredentialMethodType.Windows
             Case optAccessToken.Checked
                 Return CredentialMethodType.AccessToken
             Case Else
-                Return CredentialMethodType.NoCredentials
+                Return CredentialMethodType.None
         End Select
     End Function
 

@@ -37,10 +37,10 @@ Public Class DbUpgrade
             ' Paths resolve through HttpContext.Current, so this must run inside a request
             ' context.
             Dim blankSql = File.ReadAllText(HttpContext.Current.Server.MapPath("_Database\CreateDB.sql"))
-            Dim err As String = DataService.Instance.ExecuteSQLScript(dbconn, blankSql)
+            Dim err As String = Dal.DataService.Instance.ExecuteSQLScript(dbconn, blankSql)
             If err.Length > 0 Then
                 EventLogController.Log("Database Init Error:" & vbCrLf & vbCrLf & err,
-                                                 EventLevel.Critical)
+                                                 EventLevel.Errored)
             End If
             EventLogController.Log("Database Init Completed",
                                              EventLevel.Information)
@@ -73,12 +73,12 @@ Public Class DbUpgrade
             If currentVerOffset = True And currentVersion <> itm Then
                 If File.Exists(HttpContext.Current.Server.MapPath("_Database\SQLServer\" & itm & ".sql")) Then
                     Dim upgradeSql = File.ReadAllText(HttpContext.Current.Server.MapPath("_Database\SQLServer\" & itm & ".sql"))
-                    Dim err As String = DataService.Instance.ExecuteSQLScript(dbconn, upgradeSql)
+                    Dim err As String = Dal.DataService.Instance.ExecuteSQLScript(dbconn, upgradeSql)
                     ' A failed script is logged, but the run still reports completion, runs its
                     ' post-step and goes on to the next version.
                     If err.Length > 0 Then
                         EventLogController.Log("Database Upgrade Error " & itm & ":" & vbCrLf & vbCrLf & err,
-                                                         EventLevel.Critical)
+                                                         EventLevel.Errored)
                     End If
                     EventLogController.Log("Database Upgrade " & itm & " Completed",
                                                      EventLevel.Information)
@@ -315,7 +315,7 @@ Public Class DbUpgrade
         Catch ex As Exception
             ' Unlike the later post-steps, a failure here is only logged. The upgrade continues
             ' and "Completed" is still logged.
-            EventLogController.Log("Database Upgrade Error Post-8.1.0:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Critical)
+            EventLogController.Log("Database Upgrade Error Post-8.1.0:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Errored)
         End Try
 
         EventLogController.Log("Database Upgrade Post-8.1.0 Completed",
@@ -369,7 +369,7 @@ Public Class DbUpgrade
                 For Each row As DataRow In ds.Tables(0).Rows
                     ' Every business unit gets a fresh key here, including those that already had
                     ' one.
-                    param.Value = Security.AppEncrypt(GeneralFunctions.GenerateCryptoGuid.ToString)
+                    param.Value = Talrarix.Encryption.Security.AppEncrypt(GeneralFunctions.GenerateCryptoGuid.ToString)
                     paramID.Value = If(row("Business_Unit_Guid"), Guid.Empty)
                     cmd.ExecuteNonQuery()
                 Next
@@ -391,7 +391,7 @@ Public Class DbUpgrade
                 ProjectController.EncryptProjectDefinitions()
             End If
         Catch ex As Exception
-            EventLogController.Log("Database Upgrade Error Post-8.5.0.12:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Critical)
+            EventLogController.Log("Database Upgrade Error Post-8.5.0.12:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Errored)
             ' Rethrowing ends DatabaseUpdate, so no later version is applied in this run.
             Throw
         End Try
@@ -435,14 +435,14 @@ Public Class DbUpgrade
                 cmd.Parameters.Add(param_user)
                 cmd.Parameters.Add(paramID)
                 For Each row As DataRow In ds.Tables(0).Rows
-                    Dim tenantKey As String = Security.AppDecrypt(row("TenantKey"))
+                    Dim tenantKey As String = Talrarix.Encryption.Security.AppDecrypt(row("TenantKey"))
 
                     'Connection String
                     If Not row("Connection_String") Is DBNull.Value Then
                         ' Connection string and username are read as plain text and stored as
                         ' base64 of the tenant-key encryption. Running this twice would encrypt
                         ' them twice, so it must run only once.
-                        param_conn.Value = Convert.ToBase64String(Security.Encrypt(row("Connection_String").ToString(), tenantKey))
+                        param_conn.Value = Convert.ToBase64String(Talrarix.Encryption.Security.Encrypt(row("Connection_String").ToString(), tenantKey))
                     Else
                         param_conn.Value = DBNull.Value
                     End If
@@ -453,14 +453,14 @@ Public Class DbUpgrade
                         ' re-encrypted with the tenant key. An empty stored value yields an empty
                         ' password that is still encrypted.
                         Dim plainPassword As String = OldDecrypt(row("PasswordHash").ToString(), passwordKey, initVector)
-                        param_password.Value = Convert.ToBase64String(Security.Encrypt(plainPassword, tenantKey))
+                        param_password.Value = Convert.ToBase64String(Talrarix.Encryption.Security.Encrypt(plainPassword, tenantKey))
                     Else
                         param_password.Value = DBNull.Value
                     End If
 
                     'Username
                     If Not row("Username") Is DBNull.Value Then
-                        param_user.Value = Convert.ToBase64String(Security.Encrypt(row("Username").ToString(), tenantKey))
+                        param_user.Value = Convert.ToBase64String(Talrarix.Encryption.Security.Encrypt(row("Username").ToString(), tenantKey))
                     Else
                         param_user.Value = DBNull.Value
                     End If
@@ -471,7 +471,7 @@ Public Class DbUpgrade
             End Using
 
         Catch ex As Exception
-            EventLogController.Log("Database Upgrade Error Post-8.6.0.4:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Critical)
+            EventLogController.Log("Database Upgrade Error Post-8.6.0.4:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Errored)
             Throw
         End Try
 
@@ -503,7 +503,7 @@ Public Class DbUpgrade
                 cmd.Parameters.Add(param)
                 cmd.Parameters.Add(paramID)
                 For Each row As DataRow In ds.Tables(0).Rows
-                    param.Value = Security.AppEncrypt(GeneralFunctions.GenerateCryptoGuid.ToString)
+                    param.Value = Talrarix.Encryption.Security.AppEncrypt(GeneralFunctions.GenerateCryptoGuid.ToString)
                     paramID.Value = If(row("Business_Unit_Guid"), Guid.Empty)
                     cmd.ExecuteNonQuery()
                 Next
@@ -511,7 +511,7 @@ Public Class DbUpgrade
             End Using
 
         Catch ex As Exception
-            EventLogController.Log("Database Upgrade Error Post-8.6.0.12:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Critical)
+            EventLogController.Log("Database Upgrade Error Post-8.6.0.12:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Errored)
             Throw
         End Try
 
@@ -582,11 +582,11 @@ Public Class DbUpgrade
                 cmd.Parameters.Add(param_conn)
                 cmd.Parameters.Add(paramID)
                 For Each row As DataRow In ds.Tables(0).Rows
-                    Dim tenantKey As String = Security.AppDecrypt(row("TenantKey"))
+                    Dim tenantKey As String = Talrarix.Encryption.Security.AppDecrypt(row("TenantKey"))
 
                     'Connection String
                     If Not row("Connection_String") Is DBNull.Value Then
-                        Dim connStr As String = Security.Decrypt(Convert.FromBase64String(row("Connection_String").ToString()), tenantKey)
+                        Dim connStr As String = Talrarix.Encryption.Security.Decrypt(Convert.FromBase64String(row("Connection_String").ToString()), tenantKey)
                         ' An empty decrypted string gets no attribute but is still re-encrypted.
                         If Not String.IsNullOrEmpty(connStr) Then
                             If Not connStr.EndsWith(";", StringComparison.Ordinal) Then
@@ -598,7 +598,7 @@ Public Class DbUpgrade
                             ' second run would append it again.
                             connStr += "legacyAttributes=1"
                         End If
-                        param_conn.Value = Convert.ToBase64String(Security.Encrypt(connStr, tenantKey))
+                        param_conn.Value = Convert.ToBase64String(Talrarix.Encryption.Security.Encrypt(connStr, tenantKey))
                     Else
                         param_conn.Value = DBNull.Value
                     End If
@@ -610,7 +610,7 @@ Public Class DbUpgrade
             End Using
 
         Catch ex As Exception
-            EventLogController.Log("Database Upgrade Error Post-8.7.1.0:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Critical)
+            EventLogController.Log("Database Upgrade Error Post-8.7.1.0:" & vbCrLf & vbCrLf & ex.ToString(), EventLevel.Errored)
             Throw
         End Try
 

@@ -42,9 +42,9 @@ Public Class DocumentInterfaceController
         For Each binary In binaries
             placeholders.Add(binary.DocumentGuid, GetPlaceholdersFromBinary(binary.FormatType, binary.Document))
 
-            If binary.FormatType = TemplateFormatType.Doc _
-                Or binary.FormatType = TemplateFormatType.DocTemplate _
-                Or binary.FormatType = TemplateFormatType.Docm Then
+            If binary.FormatType = TemplateFormatType.WordBinary _
+                Or binary.FormatType = TemplateFormatType.WordDocx _
+                Or binary.FormatType = TemplateFormatType.WordDocm Then
 
                 wordBinaries.Add(binary)
             End If
@@ -129,17 +129,17 @@ Public Class DocumentInterfaceController
     Private Function GetPlaceholdersFromBinary(formatType As TemplateFormatType, binary As Byte()) As List(Of PlaceholderReference)
         Dim inspector = New DocumentInfo.Inspector()
 
-        If formatType = TemplateFormatType.Ppt Then
+        If formatType = TemplateFormatType.PowerPointPptx Then
             Return inspector.GetPptPlaceholderList(binary)
-        ElseIf formatType = TemplateFormatType.Xlsx OrElse formatType = TemplateFormatType.Xlsm Then
+        ElseIf formatType = TemplateFormatType.ExcelXlsx OrElse formatType = TemplateFormatType.ExcelXlsm Then
             Return inspector.GetExcelPlaceholderList(binary)
         ElseIf formatType = TemplateFormatType.Xsd Then
             Return inspector.GetXsdPlaceholderList(binary)
         ElseIf formatType = TemplateFormatType.Pdf Then
             Return inspector.GetPdfPlaceholderList(binary)
-        ElseIf formatType = TemplateFormatType.Text OrElse formatType = TemplateFormatType.Markdown OrElse formatType = TemplateFormatType.Html Then
+        ElseIf formatType = TemplateFormatType.Txt OrElse formatType = TemplateFormatType.Txt OrElse formatType = TemplateFormatType.Html Then
             Return inspector.GetTextPlaceholderList(binary)
-        ElseIf formatType = TemplateFormatType.JsonTemplate Then
+        ElseIf formatType = TemplateFormatType.Json Then
             Return inspector.GetJsonPlaceholderList(binary)
         End If
 

@@ -11,7 +11,7 @@ Partial Public Class GroupAddressEdit
     Inherits BasePage
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CType(Master, ManageMaster).ConfirmAccess(Permissions.AddEdit)
+        CType(Master, ManageMaster).ConfirmAccess(Permissions.Groups)
         CType(Master, ManageMaster).SetPageContext(PageContexts.GroupAddressEdit, "")
         ' The message stays hidden unless DisplayMessage runs during this request.
         msg.Visible = False
@@ -31,7 +31,7 @@ Partial Public Class GroupAddressEdit
 
     Private Sub BindCustomFields()
         Dim customFields As CustomFieldCollection = _
-              CustomFieldController.GetCustomFields(CustomFieldLocation.Group, _
+              CustomFieldController.GetCustomFields(CustomFieldLocation.GroupAddress, _
                                                     UserSettings.BusinessUnit)
 
         If customFields.Count > 0 Then

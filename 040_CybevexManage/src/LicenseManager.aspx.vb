@@ -35,7 +35,7 @@ Public Class LicenseManager
     ''' </summary>
     Private Sub BindLicense()
         Dim tenancyKey As String
-        Dim license As License
+        Dim license As Model.License
         Dim businessUnit As Guid = UserSettings.BusinessUnit
 
         tenancyKey = LicenseController.GetTenancyKey(businessUnit)
@@ -129,7 +129,7 @@ Public Class LicenseManager
     ''' </summary>
     Protected Sub btnSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSave.Click
         Dim log As String = ""
-        Dim license As License
+        Dim license As Model.License
 
         If Page.IsValid Then
             Dim businessUnit As Guid = UserSettings.BusinessUnit
@@ -162,7 +162,7 @@ Public Class LicenseManager
                             ElseIf license.Type = LicenseType.Expired Then
                                 DisplayMessage(String.Format(Resources.Strings.LicenseExpiredOn, UserSettings.FormatLocalDate(license.ExpiryDateUtc, "", False), "d"), True)
                                 Exit Sub
-                            ElseIf license.Type = LicenseType.InvalidForProduction Then
+                            ElseIf license.Type = LicenseType.InvalidNewSiteOnly Then
                                 DisplayMessage(Resources.Strings.LicenseNewSiteOnly, True)
                                 Exit Sub
                             Else
@@ -231,7 +231,7 @@ Public Class LicenseManager
         Select Case moduleId
             Case CybevexModule.Tibco
                 displayText = Resources.Strings.TIBCO
-            Case CybevexModule.ContentManager
+            Case CybevexModule.TRIM
                 displayText = Resources.Strings.TRIM
             Case CybevexModule.Workflow
                 displayText = Resources.Strings.Workflow
@@ -241,9 +241,9 @@ Public Class LicenseManager
                 displayText = Resources.Strings.ContentLibrary
             Case CybevexModule.Contacts
                 displayText = Resources.Strings.Contacts
-            Case CybevexModule.ImportProjectToTenant
+            Case CybevexModule.CustomImportProjectToTenant
                 displayText = Resources.Strings.ImportProjectToTenant
-            Case CybevexModule.ProvisionTenant
+            Case CybevexModule.CustomProvisionTenant
                 displayText = Resources.Strings.ProvisionTenant
             Case CybevexModule.PushNotification
                 displayText = Resources.Strings.PushNotification
@@ -255,11 +255,11 @@ Public Class LicenseManager
                 displayText = Resources.Strings.TemporaryUserSave
             Case CybevexModule.FormSummaryQuestion
                 displayText = Resources.Strings.FormSummaryQuestion
-            Case CybevexModule.SummaryQuestion
+            Case CybevexModule.Summary
                 displayText = Resources.Strings.Summary
             Case CybevexModule.PDFStitch
                 displayText = Resources.Strings.PdfStitch
-            Case CybevexModule.RunAction
+            Case CybevexModule.RunActionButton
                 displayText = Resources.Strings.RunActionButton
             Case Else
                 Dim moduleName = ExtensionService.ExtensionService.NameByModuleId(moduleId)

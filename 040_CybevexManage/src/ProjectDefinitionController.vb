@@ -74,7 +74,7 @@ Public Class ProjectDefinitionController
 
             Using sr = New StringReader(xtfString)
                 Using xtr = New System.Xml.XmlTextReader(sr)
-                    xtr.DtdProcessing = Xml.DtdProcessing.Ignore
+                    xtr.DtdProcessing = System.Xml.DtdProcessing.Ignore
                     xtr.XmlResolver = Nothing
                     xtr.Normalization = False
                     xmlDoc.Load(xtr)
@@ -94,7 +94,7 @@ Public Class ProjectDefinitionController
             End Using
         Else
             Using sr = New StringReader(xtfString)
-                Using xtr = Xml.XmlReader.Create(sr, XmlSettingsHelper.CreateSecureXmlReaderSettings())
+                Using xtr = System.Xml.XmlReader.Create(sr, XmlSettingsHelper.CreateSecureXmlReaderSettings())
                     xmlDoc.Load(xtr)
                 End Using
             End Using
@@ -126,8 +126,8 @@ Public Class ProjectDefinitionController
             For Each doc In updateRequest.Documents
                 Dim existingDoc = existingDocuments.First(Function(e) e.DocumentGuid = doc.DocumentGuid)
                 updateDocumentStyles = updateDocumentStyles _
-                    Or (existingDoc.FormatType = TemplateFormatType.Document Or existingDoc.FormatType = TemplateFormatType.CardEdit _
-                        Or existingDoc.FormatType = TemplateFormatType.CardReplace)
+                    Or (existingDoc.FormatType = TemplateFormatType.WordBinary Or existingDoc.FormatType = TemplateFormatType.WordDocx _
+                        Or existingDoc.FormatType = TemplateFormatType.WordDocm)
                 Controller.ProjectController.UpdateBinary(projectGuid, existingDoc.DocumentGuid, existingDoc.Document, existingDoc.FormatType)
             Next
         End If
@@ -138,8 +138,8 @@ Public Class ProjectDefinitionController
         For i = 0 To updateRequest.Documents.Length - 1
             If updateRequest.Documents(i).TemplateEditGuid.HasValue Then
                 updateDocumentStyles = updateDocumentStyles _
-                    Or (updateRequest.Documents(i).FormatType = TemplateFormatType.Document Or updateRequest.Documents(i).FormatType = TemplateFormatType.CardEdit _
-                        Or updateRequest.Documents(i).FormatType = TemplateFormatType.CardReplace)
+                    Or (updateRequest.Documents(i).FormatType = TemplateFormatType.WordBinary Or updateRequest.Documents(i).FormatType = TemplateFormatType.WordDocx _
+                        Or updateRequest.Documents(i).FormatType = TemplateFormatType.WordDocm)
 
                 Controller.ProjectController.UpdateBinaryFromEdit(projectGuid,
                     updateRequest.Documents(i).DocumentGuid, updateRequest.Documents(i).TemplateEditGuid.Value, updateRequest.Documents(i).FormatType)

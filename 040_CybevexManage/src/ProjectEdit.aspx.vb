@@ -118,13 +118,13 @@ Public Class ProjectEdit
 
         ' Any other project type leaves the type label empty and keeps every button.
         Select Case project.ProjectTypeId
-            Case Model.Enum_ProjectType.FormProject
+            Case Model.ProjectType.Content
                 txtProjectType.Text = Cybevex.Manage.Resources.Strings.Form
-            Case Model.Enum_ProjectType.LayoutProject
+            Case Model.ProjectType.Layout
                 txtProjectType.Text = Cybevex.Manage.Resources.Strings.Layout
                 btnPublish.Visible = False
 
-            Case Model.Enum_ProjectType.FragmentProject, Enum_ProjectType.AILayoutProject
+            Case Model.ProjectType.FragmentPage, Model.ProjectType.FragmentPortion
                 txtProjectType.Text = Cybevex.Manage.Resources.Strings.Fragment
                 btnPublish.Visible = False
 
@@ -132,7 +132,7 @@ Public Class ProjectEdit
                 btnResponses.Visible = False
 
                 btnProjects.Visible = True
-            Case Model.Enum_ProjectType.DashboardProject
+            Case Model.ProjectType.Dashboard
                 txtProjectType.Text = Cybevex.Manage.Resources.Strings.Dashboard
                 btnResponses.Visible = False
         End Select

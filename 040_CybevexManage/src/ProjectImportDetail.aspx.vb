@@ -129,7 +129,7 @@ Partial Public Class ProjectImportDetail
                 Case ImportFailure.InvalidVersion
                     DisplayMessage(Resources.Strings.MsgProjectInvalidVersion, True)
 
-                Case ImportFailure.TooManyDataSources
+                Case ImportFailure.TooManyDataSourcesForBasicLicence
                     DisplayMessage(Resources.Strings.TooManyDataSourcesForBasicLicence, True)
 
                 Case Else

@@ -110,23 +110,23 @@ Partial Public Class Projects
 
     Private Sub BindProjects(ByVal contentFolder As Cybevex.Model.ContentFolder)
 
-        Dim _TextParameter As New Parameter("searchString", System.Data.DbType.String, txtName.Text)
+        Dim _TextParameter As New System.Web.UI.WebControls.Parameter("searchString", System.Data.DbType.String, txtName.Text)
         _TextParameter.ConvertEmptyStringToNull = False
         odsProjects.SelectParameters.Add(_TextParameter)
 
-        _TextParameter = New Parameter("fullText", System.Data.DbType.String, txtFullText.Text)
+        _TextParameter = New System.Web.UI.WebControls.Parameter("fullText", System.Data.DbType.String, txtFullText.Text)
         _TextParameter.ConvertEmptyStringToNull = False
         odsProjects.SelectParameters.Add(_TextParameter)
 
-        odsProjects.SelectParameters.Add(New Parameter("userGuid", System.Data.DbType.Object, UserSettings.UserGuid.ToString))
-        odsProjects.SelectParameters.Add(New Parameter("nonPurchasedOnly", System.Data.DbType.Boolean, "False"))
-        odsProjects.SelectParameters.Add(New Parameter("projectTypeId", System.Data.DbType.Object, lstType.SelectedValue))
+        odsProjects.SelectParameters.Add(New System.Web.UI.WebControls.Parameter("userGuid", System.Data.DbType.Object, UserSettings.UserGuid.ToString))
+        odsProjects.SelectParameters.Add(New System.Web.UI.WebControls.Parameter("nonPurchasedOnly", System.Data.DbType.Boolean, "False"))
+        odsProjects.SelectParameters.Add(New System.Web.UI.WebControls.Parameter("projectTypeId", System.Data.DbType.Object, lstType.SelectedValue))
 
         If contentFolder Is Nothing Then
             odsProjects.SelectMethod = "GetProjects"
         Else
             odsProjects.SelectMethod = "GetProjectsByFolder"
-            odsProjects.SelectParameters.Add(New Parameter("folderGuid", System.Data.DbType.Object, contentFolder.FolderGuid.ToString))
+            odsProjects.SelectParameters.Add(New System.Web.UI.WebControls.Parameter("folderGuid", System.Data.DbType.Object, contentFolder.FolderGuid.ToString))
         End If
 
         grdProjects.DataBind()
@@ -142,11 +142,11 @@ Partial Public Class Projects
             End If
             e.Row.Cells(2).Text = System.Web.HttpUtility.HtmlEncode(UserSettings.FormatLocalDate(_item.ModifiedDateUtc, "", False))
             Select Case _item.ProjectTypeId
-                Case ProjectType.Form
+                Case ProjectType.Content
                     e.Row.Cells(1).Text = Resources.Strings.Form
                 Case ProjectType.Layout
                     e.Row.Cells(1).Text = Resources.Strings.Layout
-                Case ProjectType.Fragment, ProjectType.Question
+                Case ProjectType.FragmentPage, ProjectType.FragmentPortion
                     e.Row.Cells(1).Text = Resources.Strings.Fragment
                 Case ProjectType.Dashboard
                     e.Row.Cells(1).Text = Resources.Strings.Dashboard

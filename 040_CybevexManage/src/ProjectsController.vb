@@ -10,7 +10,7 @@ Public Class ProjectsController
     Inherits System.Web.Http.ApiController
 
     Public Function [Get](editableOnly As Boolean) As ProjectCollection
-        Dim projects = Controller.ProjectController.GetProjects(UserGuid(HttpContext.Current.User), ProjectType.All, "", True, "")
+        Dim projects = Controller.ProjectController.GetProjects(UserGuid(HttpContext.Current.User), ProjectType.None, "", True, "")
 
         'Only return editable projects
         If editableOnly Then

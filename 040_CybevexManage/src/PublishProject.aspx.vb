@@ -224,7 +224,7 @@ Public Class PublishProject
                 rdoDocx2007.Checked = True
             End If
 
-            chkLogPageTransition.Checked = LicenseController.HasModule(busId, CybevexModule.DetailedLogging) AndAlso GlobalOptionsController.GetLogInteraction(busId, False)
+            chkLogPageTransition.Checked = LicenseController.HasModule(busId, CybevexModule.InteractionLog) AndAlso GlobalOptionsController.GetLogInteraction(busId, False)
 
             If Request.QueryString("Saved") = "1" Then
                 DisplayMessage(Cybevex.Manage.Resources.Strings.MsgSaved, False)
@@ -421,11 +421,11 @@ Public Class PublishProject
             If Not LicenseController.CheckForProjectLicense(UserSettings.BusinessUnit, folderId, projectID, False, 1, licenseError) Then
                 Dim message As String = String.Empty
                 Select Case licenseError
-                    Case LicenseCheckError.Expired
+                    Case LicenseCheckError.LicenseExpired
                         message = Resources.Strings.MsgPublishFailedLicenseExpired
-                    Case LicenseCheckError.AnonymousExceedsLimit
+                    Case LicenseCheckError.AnonymousProjectLicensesExceedsLimit
                         message = Resources.Strings.MsgAnonymousProjectLicensesExceedsLimit
-                    Case LicenseCheckError.InternalExceedsLimit
+                    Case LicenseCheckError.InternalProjectLicensesExceedsLimit
                         message = Resources.Strings.MsgInternalProjectLicensesExceedsLimit
                 End Select
 
@@ -478,7 +478,7 @@ Public Class PublishProject
 
             Dim troubleshootingFlags As TroubleshootingType = Nothing
             If chkTroubleshooting.Checked Then
-                troubleshootingFlags = TroubleshootingType.Enable
+                troubleshootingFlags = TroubleshootingType.FullMessages
                 If Not chkShowVariables.Checked Then
                     troubleshootingFlags = troubleshootingFlags Or TroubleshootingType.HideVariables
                 End If
@@ -507,7 +507,7 @@ Public Class PublishProject
 
             ProjectGroupController.Update(group)
 
-            If selectedProjectType = ProjectType.Template Then
+            If selectedProjectType = ProjectType.Content Then
                 GroupOutputController.Delete(group.ProjectGroupGuid)
                 output.GroupGuid = group.ProjectGroupGuid
 
@@ -569,10 +569,10 @@ Public Class PublishProject
 
                 If chkPresPdf.Checked Then
                     If rdoPresPDFA.Checked Then
-                        output.OutputType = OutputType.PptPDFa
+                        output.OutputType = OutputType.PresPdfA
                         output.Lock = False
                     Else
-                        output.OutputType = OutputType.PptPDF
+                        output.OutputType = OutputType.PresPdf
                         output.Lock = chkLockPresPdf.Checked
                     End If
                     GroupOutputController.Update(output)
@@ -584,7 +584,7 @@ Public Class PublishProject
                 End If
 
                 If chkPresXps.Checked Then
-                    output.OutputType = OutputType.PptXPS
+                    output.OutputType = OutputType.PresXps
                     output.Lock = chkLockPresXps.Checked
                     GroupOutputController.Update(output)
                 End If
@@ -608,10 +608,10 @@ Public Class PublishProject
 
                 If chkSpreadPdf.Checked Then
                     If rdoSpreadPDFA.Checked Then
-                        output.OutputType = OutputType.XlsPdfa
+                        output.OutputType = OutputType.SpreadPdfA
                         output.Lock = False
                     Else
-                        output.OutputType = OutputType.Xlspdf
+                        output.OutputType = OutputType.SpreadPdf
                         output.Lock = chkLockSpreadPdf.Checked
                     End If
                     GroupOutputController.Update(output)
@@ -623,7 +623,7 @@ Public Class PublishProject
                 End If
 
                 If chkSpreadXps.Checked Then
-                    output.OutputType = OutputType.XlsXPS
+                    output.OutputType = OutputType.SpreadXps
                     output.Lock = chkLockSpreadXps.Checked
                     GroupOutputController.Update(output)
                 End If
@@ -694,9 +694,9 @@ Public Class PublishProject
                 Case OutputType.Pptx
                     chkPptx.Checked = True
                     chkLockPptx.Checked = output.Lock
-                Case OutputType.PptPDF, OutputType.PptPDFa
+                Case OutputType.PresPdf, OutputType.PresPdfA
                     chkPresPdf.Checked = True
-                    If output.OutputType = OutputType.PptPDFa Then
+                    If output.OutputType = OutputType.PresPdfA Then
                         rdoPresPDF15.Checked = False
                         rdoPresPDFA.Checked = True
                         chkLockPresPdf.Checked = False
@@ -705,7 +705,7 @@ Public Class PublishProject
                         rdoPresPDFA.Checked = False
                         chkLockPresPdf.Checked = output.Lock
                     End If
-                Case OutputType.PptXPS
+                Case OutputType.PresXps
                     chkPresXps.Checked = True
                     chkLockPresXps.Checked = output.Lock
                 Case OutputType.Ps
@@ -718,9 +718,9 @@ Public Class PublishProject
                 Case OutputType.Xls
                     chkXls.Checked = True
                     chkLockXls.Checked = output.Lock
-                Case OutputType.Xlspdf, OutputType.XlsPdfa
+                Case OutputType.SpreadPdf, OutputType.SpreadPdfA
                     chkSpreadPdf.Checked = True
-                    If output.OutputType = OutputType.XlsPdfa Then
+                    If output.OutputType = OutputType.SpreadPdfA Then
                         rdoSpreadPDF15.Checked = False
                         rdoSpreadPDFA.Checked = True
                         chkLockSpreadPdf.Checked = False
@@ -731,7 +731,7 @@ Public Class PublishProject
                     End If
                 Case OutputType.Ods
                     chkOds.Checked = True
-                Case OutputType.XlsXPS
+                Case OutputType.SpreadXps
                     chkSpreadXps.Checked = True
                     chkLockSpreadXps.Checked = output.Lock
             End Select

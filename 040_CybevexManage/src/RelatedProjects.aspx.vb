@@ -65,9 +65,9 @@ Public Class RelatedProjects
 
             ' TextBlock projects are labelled Layout; any type not listed here leaves the cell
             ' blank.
-            If project.ProjectTypeId = Model.ProjectType.Form Then
+            If project.ProjectTypeId = Model.ProjectType.Content Then
                 e.Row.Cells(m_ColProjectType).Text = Resources.Strings.Form
-            ElseIf project.ProjectTypeId = Model.ProjectType.TextBlock Then
+            ElseIf project.ProjectTypeId = Model.ProjectType.Layout Then
                 e.Row.Cells(m_ColProjectType).Text = Resources.Strings.Layout
             ElseIf project.ProjectTypeId = Model.ProjectType.Dashboard Then
                 e.Row.Cells(m_ColProjectType).Text = Resources.Strings.Dashboard

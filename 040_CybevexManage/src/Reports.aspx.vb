@@ -36,7 +36,7 @@ Public Class Reports
 
 
             ReportViewer1.ShowZoomControl = False
-            ReportViewer1.ExportContentDisposition = ContentDisposition.AlwaysInline
+            ReportViewer1.ExportContentDisposition = Microsoft.Reporting.WebForms.ContentDisposition.AlwaysInline
 
             ' With data encryption on, no report items are added and the list is disabled.
             ' GenerateReport then matches no report text.
@@ -229,7 +229,7 @@ Public Class Reports
         If cboProject.Items.Count = 0 Then
             For Each Project As Model.Project In ProjectController.GetProjects(UserSettings.UserGuid)
                 ' Layout (TextBlock) projects are left out of the list.
-                If Project.ProjectTypeId <> Model.ProjectType.TextBlock Then
+                If Project.ProjectTypeId <> Model.ProjectType.Layout Then
                     cboProject.Items.Add(New ListItem(Project.Name, Project.ProjectId.ToString()))
                 End If
             Next

@@ -51,13 +51,13 @@ Partial Public Class Settings
         ' flags below calls DisplayMessage.
         msg.Visible = False
 
-        trLogInteractionDefault.Visible = LicenseController.HasModule(buGuid, CybevexModule.AuditSelfManaged)
+        trLogInteractionDefault.Visible = LicenseController.HasModule(buGuid, CybevexModule.InteractionLog)
         ' The generated-document stamp is offered only for EndUser and Site licence types.
-        trGenDocStamp.Visible = license.Type = LicenseType.EndUser OrElse license.Type = LicenseType.Site
+        trGenDocStamp.Visible = license.Type = LicenseType.Standard OrElse license.Type = LicenseType.Transactional
 
         Dim _
             reportsAvailable As Boolean =
-                LicenseController.HasModule(buGuid, CybevexModule.AuditSelfManaged)
+                LicenseController.HasModule(buGuid, CybevexModule.InteractionLog)
 
         valFromEmailAddress.ErrorMessage = String.Format(Resources.Strings.RequiredField,
                                                          Resources.Strings.FromEmailAddress)
@@ -141,7 +141,7 @@ Partial Public Class Settings
             Dim produceUrl = GlobalOptionsController.GetProduceUrl(buGuid, True, True)
             businessUnitSkin.ResetUrl = produceUrl
 
-            If LicenseController.HasModule(buGuid, CybevexModule.AuditSelfManaged) Then
+            If LicenseController.HasModule(buGuid, CybevexModule.InteractionLog) Then
                 trStoreLocationData.Visible = True
             End If
 
@@ -247,7 +247,7 @@ Partial Public Class Settings
             txtFieldToTimeZone.Text = If(mapping.Any(Function(m) m.FieldFrom = "TIMEZONE"), mapping.First(Function(m) m.FieldFrom = "TIMEZONE").FieldTo, "")
 
             'Get cust fields for user account
-            Dim collection As CustomFieldCollection = CustomFieldController.GetCustomFields(CustomFieldLocation.UserAccount, UserSettings.BusinessUnit)
+            Dim collection As CustomFieldCollection = CustomFieldController.GetCustomFields(CustomFieldLocation.User, UserSettings.BusinessUnit)
             ' Password-type custom fields are left out of the mapping list. If nothing remains,
             ' the repeater is hidden instead of rendering empty.
             Dim validCollection As IEnumerable(Of CustomField) = collection.Where(Function(f) f.ValidationType <> ValidationType.Password)
@@ -342,8 +342,8 @@ Partial Public Class Settings
                 txtCertThumbprint.Text = bu.SamlCertificate
             ElseIf Not String.IsNullOrEmpty(bu.SamlCertificate) Then
                 Try
-                    Dim cert As Security.Cryptography.X509Certificates.X509Certificate2 _
-                            = New Security.Cryptography.X509Certificates.X509Certificate2(
+                    Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2 _
+                            = New System.Security.Cryptography.X509Certificates.X509Certificate2(
                         Convert.FromBase64String(bu.SamlCertificate))
 
                     litCertDetails.Text = cert.Subject
@@ -358,8 +358,8 @@ Partial Public Class Settings
                 txtSpCertThumbprint.Text = bu.SamlSpCertificate
             ElseIf Not String.IsNullOrEmpty(bu.SamlSpCertificate) Then
                 Try
-                    Dim cert As Security.Cryptography.X509Certificates.X509Certificate2
-                    cert = New Security.Cryptography.X509Certificates.X509Certificate2(
+                    Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2
+                    cert = New System.Security.Cryptography.X509Certificates.X509Certificate2(
                         Convert.FromBase64String(bu.SamlSpCertificate))
 
                     litSpCertDetails.Text = cert.Subject
@@ -377,10 +377,10 @@ Partial Public Class Settings
             Dim applePassword = GlobalOptionsController.GetApplePushCertificatePassword(buGuid, False)
             If Not String.IsNullOrEmpty(appleCert) Then
                 Try
-                    Dim cert As Security.Cryptography.X509Certificates.X509Certificate2
-                    cert = New Security.Cryptography.X509Certificates.X509Certificate2(
+                    Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2
+                    cert = New System.Security.Cryptography.X509Certificates.X509Certificate2(
                         Convert.FromBase64String(appleCert), applePassword,
-                        Security.Cryptography.X509Certificates.X509KeyStorageFlags.MachineKeySet)
+                        System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.MachineKeySet)
 
                     litAppleCertPrintDetails.Text = cert.Subject
                     litAppleCertPrintDetails.Text &= "<br/><br/>" & Resources.Strings.Expiry & ": " &

@@ -122,7 +122,7 @@ Partial Class Settings
         GlobalOptionsController.UpdateShowProfilePage(chkShowProfilePage.Checked, thisBusinessUnitGuid)
 
         ' Without the ContentStudio module the stored location setting is left as it was.
-        If LicenseController.HasModule(thisBusinessUnitGuid, Model.CybevexModule.ContentStudio) Then
+        If LicenseController.HasModule(thisBusinessUnitGuid, Model.CybevexModule.UsageTrackingLocation) Then
             GlobalOptionsController.UpdateStoreLocation(chkStoreLocationData.Checked, thisBusinessUnitGuid)
         End If
 
@@ -153,11 +153,11 @@ Partial Class Settings
                     ' Task.Run is not awaited, so the redirect goes ahead at once and any failure
                     ' in the resubmission is not seen by this request.
                     Task.Run(Async Function()
-                                 Await ExtensionHelper.ResubmitJobs(Utils.GetWorkerServiceData(), "EncDec")
+                                 Await EncryptDatabaseAsync(Nothing, Nothing)
                              End Function)
                 Else
                     Task.Run(Async Function()
-                                 Await ExtensionHelper.ResubmitJobs(Utils.GetWorkerServiceData(), "DecEnc")
+                                 Await DecryptDatabaseAsync(Nothing, Nothing)
                              End Function)
                 End If
             End If
@@ -280,7 +280,7 @@ Partial Class Settings
             bu.SamlCertificateType = CertificateType.Thumbprint
             bu.SamlCertificate = txtCertThumbprint.Text
         Else
-            bu.SamlCertificateType = CertificateType.FingerPrint
+            bu.SamlCertificateType = CertificateType.Thumbprint
             If filCertificate.HasFile Then
                 bu.SamlCertificate = Convert.ToBase64String(filCertificate.FileBytes)
             End If
@@ -290,7 +290,7 @@ Partial Class Settings
             bu.SamlSpCertificateType = CertificateType.Thumbprint
             bu.SamlSpCertificate = txtSpCertThumbprint.Text
         Else
-            bu.SamlSpCertificateType = CertificateType.FingerPrint
+            bu.SamlSpCertificateType = CertificateType.Thumbprint
             If filSpCertificate.HasFile Then
                 bu.SamlSpCertificate = Convert.ToBase64String(filSpCertificate.FileBytes)
             End If

@@ -6,9 +6,9 @@ Imports Cybevex.Common.Web
 Public Class SettingsController
     Inherits System.Web.Http.ApiController
 
-    Public Function [Get]() As Settings
+    Public Function [Get]() As Talrarix.Model.Apis.Settings
         Dim businessUnit = Cybevex.Controller.BusinessUnitController.GetBusinessUnitForUser(UserGuid(HttpContext.Current.User))
-        Return New Settings() With {
+        Return New Talrarix.Model.Apis.Settings() With {
             .EnableCommentsPurge = Cybevex.Controller.GlobalOptionsController.GetEnableCommentsPurge(businessUnit, False)
         }
     End Function

@@ -159,6 +159,64 @@ Partial Public Class Tasks
         End If
     End Function
 
+    ''' <summary>
+    ''' Lists the business unit's workflow tasks created within the chosen days (in the user's time zone),
+    ''' newest first, each with its latest state. The project filter matches part of the project name;
+    ''' the user and name filters match part of the assigned user's names, so they leave out tasks that
+    ''' sit with a group. Terminated tasks are listed only when asked for.
+    ''' </summary>
+    Private Sub BindTaskList()
+        Dim businessUnit As Guid = UserSettings.BusinessUnit
+        Dim fromUtc As Date = UserSettings.ToUniversalTime(dteFrom.Value.Date)
+        Dim toUtc As Date = UserSettings.ToUniversalTime(dteTo.Value.Date.AddDays(1))
+        Dim includeTerminated As Boolean = chkIncludeTerminated.Checked
+        Dim projectText As String = txtProject.Text.Trim()
+
+        Dim tasks = (From tl In m_db.TaskLists
+                     Join pg In m_db.ProjectGroups On tl.ProjectGroupGuid Equals pg.ProjectGroupGuid
+                     Join p In m_db.Projects On pg.ContentGuid Equals p.ProjectGuid
+                     Let s = (From st In m_db.TaskListStates Where st.TaskListId = tl.TaskListId Order By st.DateCreatedUtc Descending).FirstOrDefault()
+                     Where p.BusinessUnitGuid = businessUnit AndAlso tl.DateCreatedUtc >= fromUtc AndAlso tl.DateCreatedUtc < toUtc _
+                         AndAlso s IsNot Nothing AndAlso (includeTerminated OrElse Not s.IsAborted) _
+                         AndAlso (projectText = "" OrElse p.Name.Contains(projectText))
+                     Order By tl.DateCreatedUtc Descending
+                     Select tl.TaskListId, tl.DateCreatedUtc, ProjectName = p.Name, s.TaskListStateId, s.AssignedGuid, s.AssignedType,
+                         s.LockedByUserGuid, s.IsAborted, s.IsComplete).ToList()
+
+        Dim rows As New List(Of Object)
+        For Each t In tasks
+            Dim assignedType = CType(t.AssignedType, TaskListStateAssignedType)
+            Dim assignedGuid = t.AssignedGuid
+            Dim assignedTo As String = Nothing
+            If assignedType = TaskListStateAssignedType.Group Then
+                assignedTo = (From g In m_db.Groups Where g.GroupGuid = assignedGuid Select g.Name).FirstOrDefault()
+            End If
+
+            If txtUser.Text.Trim() <> "" OrElse txtFirstName.Text.Trim() <> "" OrElse txtLastName.Text.Trim() <> "" Then
+                Dim user = If(assignedType = TaskListStateAssignedType.User, m_db.Users.FirstOrDefault(Function(u) u.UserGuid = assignedGuid), Nothing)
+                If user Is Nothing Then Continue For
+                Dim addressId = user.AddressId
+                Dim address = m_db.Address.FirstOrDefault(Function(a) a.AddressId = addressId)
+                If Not Matches(user.Username, txtUser.Text) _
+                    OrElse Not Matches(If(address Is Nothing, Nothing, address.FirstName), txtFirstName.Text) _
+                    OrElse Not Matches(If(address Is Nothing, Nothing, address.LastName), txtLastName.Text) Then
+                    Continue For
+                End If
+            End If
+
+            rows.Add(New With {t.TaskListId, t.TaskListStateId, .DateCreated = UserSettings.FormatLocalDate(t.DateCreatedUtc, "", False),
+                               .AssignedTo = assignedTo, t.AssignedGuid, .AssignedType = assignedType, t.LockedByUserGuid, t.ProjectName,
+                               t.IsAborted, .IsOpen = Not t.IsAborted AndAlso Not t.IsComplete})
+        Next
+
+        grdTaskList.DataSource = rows
+        grdTaskList.DataBind()
+    End Sub
+
+    Private Shared Function Matches(value As String, filter As String) As Boolean
+        Return String.IsNullOrWhiteSpace(filter) OrElse (value IsNot Nothing AndAlso value.IndexOf(filter.Trim(), StringComparison.CurrentCultureIgnoreCase) >= 0)
+    End Function
+
     Private Sub grdTaskList_RowCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles grdTaskList.RowCreated
         If e.Row.RowType = DataControlRowType.DataRow Then
             If CBool(DataBinder.Eval(e.Row.DataItem, "IsAborted")) Then

@@ -36,8 +36,8 @@ Public Class TokenAuthorizeAttribute
         End If
 
         ' The identity name is the user guid, and no roles are attached.
-        Dim principal = New Security.Principal.GenericPrincipal(
-            New Security.Principal.GenericIdentity(session.UserGuid.ToString()),
+        Dim principal = New System.Security.Principal.GenericPrincipal(
+            New System.Security.Principal.GenericIdentity(session.UserGuid.ToString()),
             Nothing)
         HttpContext.Current.User = principal
     End Sub

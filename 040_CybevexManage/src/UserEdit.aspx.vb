@@ -76,7 +76,7 @@ Public Class UserEdit
         Dim customFields As CustomFieldCollection
         Dim userCustomField As ctlCustomField
 
-        customFields = Cybevex.Controller.CustomFieldController.GetCustomFields(CustomFieldLocation.UserScreen, UserSettings.BusinessUnit)
+        customFields = Cybevex.Controller.CustomFieldController.GetCustomFields(CustomFieldLocation.User, UserSettings.BusinessUnit)
 
         If customFields.Count > 0 Then
             trAdditional.Visible = True
@@ -101,13 +101,13 @@ Public Class UserEdit
 
         selUser = New DataObjects.User("", "")
         intID = Request.QueryString("ID")
-        selUser.Load(intID, DataMemberBase.IDTypeEnum.ID)
+        selUser.Load(intID, DataMemberBase.IDTypeEnum.typeUserID)
 
         If selUser.BusinessUnitGuid <> UserSettings.BusinessUnit Then
             CType(Master, ManageMaster).AccessDenied()
         End If
 
-        selUser.UserGroups.Load(Guid.Empty, DataMemberBase.IDTypeEnum.ID, intID)
+        selUser.UserGroups.Load(Guid.Empty, DataMemberBase.IDTypeEnum.typeUserID, intID)
         selectedAddress = AddressController.GetUserAddress(intID)
 
         txtAccountUsername.Text = selUser.Username
@@ -181,7 +181,7 @@ Public Class UserEdit
                 selUser.BusinessUnitGuid = UserSettings.BusinessUnit
             Else
                 intID = Request.QueryString("ID")
-                selUser.Load(intID, DataMemberBase.IDTypeEnum.ID)
+                selUser.Load(intID, DataMemberBase.IDTypeEnum.typeUserID)
                 selectedAddress = AddressController.GetUserAddress(intID)
                 If selUser.BusinessUnitGuid <> UserSettings.BusinessUnit Then
                     CType(Master, ManageMaster).AccessDenied()
@@ -206,13 +206,13 @@ Public Class UserEdit
                     Dim message As String = String.Empty
 
                     Select Case validation
-                        Case PasswordValidationError.InPasswordHistory
+                        Case PasswordValidationError.PasswordHistory
                             message = String.Format(Resources.Strings.PasswordValidation_History, GlobalOptionsController.GetPasswordHistoryCount(UserSettings.BusinessUnit, False))
-                        Case PasswordValidationError.LessThanMinimumLength
+                        Case PasswordValidationError.MinimumLength
                             message = String.Format(Resources.Strings.PasswordValidation_MinimumLength, GlobalOptionsController.GetMinimumPasswordLength(UserSettings.BusinessUnit, False))
-                        Case PasswordValidationError.NotComplexPassword
+                        Case PasswordValidationError.ComplexPassword
                             message = String.Format(Resources.Strings.PasswordValidation_ComplexPassword, General.GetUsernameText())
-                        Case PasswordValidationError.InCommonPasswordList
+                        Case PasswordValidationError.DisallowCommonPwd
                             message = Resources.Strings.PasswordValidation_DisallowCommonPwd
                     End Select
                     DisplayMessage(message, True)

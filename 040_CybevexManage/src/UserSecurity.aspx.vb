@@ -17,7 +17,7 @@ Partial Public Class UserSecurity
         CType(Master, ManageMaster).SetPageContext(PageContexts.UserSecurity, "")
         msg.Visible = False
 
-        m_SelectedUser.Load(CInt(Request.QueryString("ID")), DataObjects.DataMemberBase.IDTypeEnum.UserID)
+        m_SelectedUser.Load(CInt(Request.QueryString("ID")), DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
         If Not Page.IsPostBack Then
             If Request.QueryString("Saved") = "1" Then
                 DisplayMessage(Resources.Strings.MsgSaved, False)
@@ -30,8 +30,8 @@ Partial Public Class UserSecurity
     Private Sub BindUser()
         Dim user As New DataObjects.User("", "")
         Dim id As Integer = CInt(Request.QueryString("ID"))
-        user.Load(id, DataObjects.DataMemberBase.IDTypeEnum.UserID)
-        user.UserGroups.Load(Guid.Empty, DataObjects.DataMemberBase.IDTypeEnum.UserID, id)
+        user.Load(id, DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
+        user.UserGroups.Load(Guid.Empty, DataObjects.DataMemberBase.IDTypeEnum.typeUserID, id)
         BindGroups(user.UserGroups)
         chkSecurityRoles.LoadRolesSelection(user.Roles())
     End Sub
@@ -39,7 +39,7 @@ Partial Public Class UserSecurity
     Private Sub BindGroups(currentGroups As DataObjects.UserGroups)
         Dim grps As New DataObjects.UserGroups("", "")
         m_CurrentGroups = currentGroups
-        grps.Load(UserSettings.BusinessUnit, DataObjects.DataMemberBase.IDTypeEnum.None, 0)
+        grps.Load(UserSettings.BusinessUnit, DataObjects.DataMemberBase.IDTypeEnum.typeNone, 0)
         rpGroups.DataSource = grps
         rpGroups.DataBind()
     End Sub
@@ -96,9 +96,9 @@ Partial Public Class UserSecurity
         Dim actionTextLicenses As String = ""
         Dim actionText As String = ""
 
-        usr.Load(CInt(Request.QueryString("ID")), DataObjects.DataMemberBase.IDTypeEnum.UserID)
-        usr.UserGroups.Load(Guid.Empty, DataObjects.DataMemberBase.IDTypeEnum.UserID, CInt(Request.QueryString("ID")))
-        all.Load(businessUnit, DataObjects.DataMemberBase.IDTypeEnum.None, 0)
+        usr.Load(CInt(Request.QueryString("ID")), DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
+        usr.UserGroups.Load(Guid.Empty, DataObjects.DataMemberBase.IDTypeEnum.typeUserID, CInt(Request.QueryString("ID")))
+        all.Load(businessUnit, DataObjects.DataMemberBase.IDTypeEnum.typeNone, 0)
 
         Dim groups As New List(Of DataObjects.UserGroup)
         For Each ri As RepeaterItem In rpGroups.Items

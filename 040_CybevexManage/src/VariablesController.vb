@@ -19,7 +19,7 @@ Public Class VariablesController
             lst.Add(New Variable(Resources.Strings.User + " " + cf.Title, CInt(cf.ValidationType)))
         Next
 
-        fields = CustomFieldController.GetCustomFields(CustomFieldLocation.Group, businessUnitGuid)
+        fields = CustomFieldController.GetCustomFields(CustomFieldLocation.GroupAddress, businessUnitGuid)
         For Each cf As CustomField In fields
             lst.Add(New Variable(Resources.Strings.UserGroup + " " + cf.Title, CInt(cf.ValidationType)))
         Next

@@ -55,7 +55,7 @@ Public Class AdminService
                                                  searchOptions.Description,
                                                  searchOptions.CategoryId,
                                                  searchOptions.FullText,
-                                                 ApprovalState.Published,
+                                                 ApprovalState.Approved,
                                                  searchOptions.FolderGuid,
                                                  searchOptions.UserId,
                                                  searchOptions.NoFolder)
@@ -93,7 +93,7 @@ Public Class AdminService
         Dim usr As Cybevex.Model.UserSession = ValidateSession()
         Dim content = Cybevex.Controller.ContentItemController.GetContentItem(contentItemGuid, True)
 
-        If content.ContentTypeId = ContentType.DocumentAssembly Then
+        If content.ContentTypeId = ContentType.UnformattedText Then
             Return LibraryService.GetText(content.ProviderName, contentItemGuid.ToString(), DateTime.MaxValue)
         Else
             Return LibraryService.GetData(content.ProviderName, contentItemGuid.ToString(), content.ReferenceId, DateTime.MaxValue)
@@ -106,7 +106,7 @@ Public Class AdminService
         Dim usr As Cybevex.Model.UserSession = ValidateSession()
         Dim content = Cybevex.Controller.ContentItemController.GetContentItem(contentItemGuid, True)
 
-        If content.ContentTypeId = ContentType.DocumentAssembly Then
+        If content.ContentTypeId = ContentType.UnformattedText Then
             Return LibraryService.GetText(content.ProviderName, contentItemGuid.ToString(), version)
         Else
             Return LibraryService.GetData(content.ProviderName, contentItemGuid.ToString(), content.ReferenceId, version)

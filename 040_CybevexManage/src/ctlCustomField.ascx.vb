@@ -19,7 +19,7 @@ Public Class ctlCustomField
         lblTitle.Text = Encoder.HtmlEncode(newField.Title)
         hidCustomFieldID.Value = CStr(newField.Id)
 
-        If newField.ValidationType = ValidationType.Date Then
+        If newField.ValidationType = ValidationType.DateType Then
             txtCustomValue.Visible = False
             dteCustomDate.Visible = True
         ElseIf newField.ValidationType = ValidationType.Image Then

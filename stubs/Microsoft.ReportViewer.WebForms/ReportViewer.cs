@@ -20,6 +20,13 @@ namespace Microsoft.Reporting.WebForms
         Remote
     }
 
+    public enum ContentDisposition
+    {
+        AlwaysAttachment,
+        AlwaysInline,
+        OnlyHtmlInline
+    }
+
     public class ReportDataSource
     {
         public ReportDataSource(string name, object dataSourceValue)
@@ -76,6 +83,11 @@ namespace Microsoft.Reporting.WebForms
         public ProcessingMode ProcessingMode { get; set; }
 
         public bool ShowToolBar { get; set; }
+
+        public bool ShowZoomControl { get; set; }
+
+        /// <summary>How exported reports are sent; this stand-in has no export.</summary>
+        public ContentDisposition ExportContentDisposition { get; set; }
 
         public LocalReport LocalReport
         {
