@@ -7,7 +7,7 @@ using System.Linq;
 
 namespace Cybevex.Data.Service
 {
-    public class TaskListStateService
+    public partial class TaskListStateService
     {
         private CybevexCatalog db = new CybevexCatalog();
 

@@ -10,7 +10,7 @@ Public Class ContentExport
         Dim contentItemID As String = context.Request.QueryString("id").ToString()
         Dim item As ContentItem = ContentItemController.GetContentItem(New Guid(contentItemID), False)
         If Not UserSettings.HasAccess(Permissions.ContentLibrary) OrElse item.BusinessUnitGuid <> UserSettings.BusinessUnit Then
-            context.Response.Redirect("~/AccesssDenied.aspx")
+            context.Response.Redirect("~/AccessDenied.aspx")
         End If
 
         Try

@@ -27,6 +27,18 @@ namespace Talrarix.MvcControllers
             };
         }
 
+        /// <summary>Records that the current user was refused a page.</summary>
+        public static void LogAccessDeniedEvent()
+        {
+            LogEvent("Access Denied - " + AppName, HttpContext.Current?.Request.RawUrl);
+        }
+
+        /// <summary>Records an event for the given user and address (e.g. the lines a project import hands back).</summary>
+        public static void LogAdhocEvent(string ipAddress, Guid userGuid, string userName, string message, string extraDetails)
+        {
+            AuditController.LogEvent(userGuid, userName, message, extraDetails, ipAddress);
+        }
+
         public static Task LogEvent(string message, string extraDetails)
         {
             return LogEvent(UserSettings.UserGuid, message, extraDetails);

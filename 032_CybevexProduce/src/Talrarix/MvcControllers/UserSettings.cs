@@ -1,6 +1,9 @@
 using System;
+using System.Collections.Generic;
+using System.Linq;
 using System.Security.Claims;
 using System.Web;
+using Cybevex.Auth;
 using Cybevex.Controller;
 using Cybevex.Model;
 
@@ -73,6 +76,43 @@ namespace Talrarix.MvcControllers
         public static bool HasAccess(Permissions area)
         {
             return Principal != null && Principal.HasClaim(c => c.Issuer == "Talrarix" && c.Type == "HasRole" && c.Value == area.ToString());
+        }
+
+        /// <summary>A given user's right (the claims a sign-in of that user would carry).</summary>
+        public static bool HasAccess(Guid userGuid, Permissions area)
+        {
+            return GetAccessPermissions(userGuid).Contains(area.ToString());
+        }
+
+        /// <summary>The names of a given user's rights (HasRole claims).</summary>
+        public static List<string> GetAccessPermissions(Guid userGuid)
+        {
+            var user = UserController.GetUser(userGuid);
+            return SessionProperties.GetClaimsIdentity(user.UserId, null, false).FindAll("HasRole").Select(c => c.Value).ToList();
+        }
+
+        /// <summary>Signs the user in again (e.g. after a licence change), keeping the answer file, so new rights apply.</summary>
+        public static void ResetAccess(Guid userGuid, int? currentAnswerFileId)
+        {
+            var user = UserController.GetUser(userGuid);
+            user.CurrentAnswerFileId = currentAnswerFileId;
+            SessionProperties.SignIn(user, true, ApplicationSettings.LocationApiUrl);
+        }
+
+        /// <summary>A date and time the user entered (in the user's time zone) as UTC.</summary>
+        public static DateTime ToUniversalTime(DateTime local)
+        {
+            return Cybevex.Common.DateHelper.TimezoneToUtc(local, GetTimezone());
+        }
+
+        public static DateTime GetNow()
+        {
+            return Cybevex.Common.DateHelper.UtcNowToTimezone(GetTimezone());
+        }
+
+        public static DateTime GetToday()
+        {
+            return GetNow().Date;
         }
 
         /// <summary>

@@ -15,6 +15,7 @@ namespace Talrarix.MvcControllers.Middleware
     /// answer the request itself, redirect it, refuse it or name the user to sign in. A request that ends
     /// unauthenticated with 401 is given to the extension's unauthenticated handling (e.g. the SAML
     /// login redirect); with the forms extension the 401 stays for the cookie middleware's login page.
+    /// When the active extension cannot be determined, the request goes on with the cookie sign-in only.
     /// </summary>
     public class CustomAuthMiddleware : OwinMiddleware
     {
@@ -24,7 +25,19 @@ namespace Talrarix.MvcControllers.Middleware
 
         public override async Task Invoke(IOwinContext context)
         {
-            IdentityExtension extension = Cybevex.ExtensionService.ExtensionService.ActiveIdentityExtension();
+            IdentityExtension extension;
+            try
+            {
+                extension = Cybevex.ExtensionService.ExtensionService.ActiveIdentityExtension();
+            }
+            catch (Exception ex)
+            {
+                // An extension that cannot tell whether it is active (e.g. no default tenant is set up
+                // yet) takes no part; the request goes on to the cookie sign-in and the error is logged.
+                EventLogController.Log("Identity extension error: " + ex.Message, Cybevex.Model.EventLevel.Errored);
+                extension = null;
+            }
+
             if (extension == null)
             {
                 await Next.Invoke(context);

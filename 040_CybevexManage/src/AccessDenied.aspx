@@ -1,0 +1,4 @@
+<%@ Page Language="C#" MasterPageFile="~/ManageMaster.Master" %>
+<asp:Content ContentPlaceHolderID="Content" runat="server">
+<h1><asp:Literal runat="server" Text="<%$ Resources:Strings, AccessDenied %>" /></h1>
+</asp:Content>
