@@ -20,8 +20,8 @@ Public Class SpellCheckHelper
   ''' </summary>
   Private m_Text As String
   ''' <summary>
-  ''' Keys are misspelled words. A second occurrence of the same word makes Add raise, and RunAction
-  ''' rethrows that. Results also build up across calls on one instance.
+  ''' Keys are misspelled words; a word that occurs again keeps one entry. Results also build up
+  ''' across calls on one instance.
   ''' </summary>
   Private m_Results As New Dictionary(Of String, String())
   Private m_LastException As Exception = Nothing
@@ -83,7 +83,7 @@ Public Class SpellCheckHelper
       ' expression.
       While (InlineAssignHelper(currentIndex, wpfControl.GetNextSpellingErrorCharacterIndex(currentIndex, LogicalDirection.Forward))) <> -1
         Dim misspelledWord As String = wpfControl.Text.Substring(currentIndex, wpfControl.GetSpellingErrorLength(currentIndex))
-        m_Results.Add(misspelledWord, wpfControl.GetSpellingError(currentIndex).Suggestions.ToArray())
+        m_Results(misspelledWord) = wpfControl.GetSpellingError(currentIndex).Suggestions.ToArray()
         ' Moves past the word so the next search starts after it.
         currentIndex += misspelledWord.Length
       End While

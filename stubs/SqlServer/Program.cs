@@ -1,7 +1,8 @@
 // Stands in for Microsoft SQL Server, which cannot be had here. A TDS 7.x endpoint on 127.0.0.1 that
 // System.Data.SqlClient can log in to (no encryption, any user and password) and that answers every
-// SQL batch and stored procedure call as a database holding no rows would: an empty result set,
-// 0 rows affected, return status 0 and NULL output parameters. It stores nothing.
+// SQL batch and stored procedure call as a database holding no rows would: an empty result set (a plain
+// COUNT batch gets its one row, 0), 0 rows affected, return status 0 and NULL output parameters. It
+// stores nothing.
 // Start: mono SqlServer.exe [port, default 1433] [-v to dump packets]
 using System;
 using System.IO;
@@ -66,6 +67,8 @@ namespace SqlServer
                             case 0x03: Rpc(message, reply); break;
                             case 0x06: Done(reply, 0xFD, 0x20); break;           // attention: acknowledge
                             case 0x0E: Done(reply, 0xFD, 0); break;              // transaction manager request
+                            case 0x01 when CountsRows(message):                  // an empty table still counts: one row, 0
+                                EmptyResult(reply); reply.Byte(0xD1).Byte(4).Int32(0); Done(reply, 0xFD, 0x10); break;
                             default: EmptyResult(reply); Done(reply, 0xFD, 0x10); break; // SQL batch and the rest
                         }
                         Send(reply.ToArray());
@@ -157,6 +160,14 @@ namespace SqlServer
         {
             w.Byte(token).Int16(status).Int16(0);
             if (Tds72) w.Int32(0).Int32(0); else w.Int32(0);
+        }
+
+        // A batch whose result is a plain COUNT over its rows (no GROUP BY), as Entity Framework's Count() sends it.
+        bool CountsRows(byte[] m)
+        {
+            int skip = Tds72 ? BitConverter.ToInt32(m, 0) : 0;
+            string text = Encoding.Unicode.GetString(m, skip, m.Length - skip).ToUpperInvariant();
+            return System.Text.RegularExpressions.Regex.IsMatch(text, @"\bCOUNT(_BIG)?\s*\(") && !text.Contains("GROUP BY");
         }
 
         // One nullable int column without a name, and no rows.
