@@ -20,8 +20,11 @@ namespace Cybevex.Connector.SharePoint.Tests
 
         private static Task<ActionResult> RunAsync(string documentLibrary, Document document)
         {
-            var properties = ActionRun.Properties(new DocumentCollection { document });
-            properties.Context.Wizard.Metadata.Add(new MetaData { ID = "#sharepoint_documentlibrary", Value = documentLibrary });
+            // Root url, folder and sign-in come from the action's inputs (the global defaults
+            // are looked up only for inputs that are not given).
+            var properties = ActionRun.Properties(new DocumentCollection { document },
+                "F6E59A85-25EC-4F28-81BD-8CE2976D940D", documentLibrary, "C61C2E0A-8527-4842-A081-4E33825E4831", "Reports",
+                "381B11BA-DE3A-47C5-A044-425FB7D1DB49", "ann", "0A583FFA-801A-4C90-B4EC-DB1AAEB2C04F", "secret", "E37A4117-B445-4940-8301-57E21CB40C53", "corp");
             return ExtensionService.ExtensionService.GetAction(new SharePointAction().ExtensionIdentity.Id).RunAsync(properties);
         }
 
@@ -43,7 +46,7 @@ namespace Cybevex.Connector.SharePoint.Tests
                 await serving;
 
                 Assert.Equal(ActionResultType.Success, result.Result);
-                Assert.Equal("PUT /Shared%20Documents/Q3+report.txt figures", received);
+                Assert.Equal("PUT /Shared%20Documents/Reports/Q3%20report.txt figures", received);
             }
         }
 
