@@ -1,5 +1,9 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="Cybevex.Manage.Categories" MasterPageFile="~/ManageMaster.Master" %>
 <asp:Content ContentPlaceHolderID="Content" runat="server">
 <asp:Button ID="btnNew" runat="server" />
-<asp:GridView ID="grdCategories" runat="server" />
+<asp:GridView ID="grdCategories" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateField><ItemTemplate><a href="CategoryEdit.aspx?ID=<%# Eval("CategoryId") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+</Columns>
+</asp:GridView>
 </asp:Content>

@@ -21,6 +21,27 @@
 <asp:TextBox ID="txtFullText" runat="server" />
 <asp:Button ID="btnSearch" runat="server" />
 <asp:TreeView ID="treeFolders" runat="server" />
-<cc:PagedGridView ID="grdContentItems" runat="server" />
-<asp:ObjectDataSource ID="odsContentItems" runat="server" />
+<cc:PagedGridView ID="grdContentItems" runat="server" AutoGenerateColumns="false" DataSourceID="odsContentItems">
+<Columns>
+<asp:TemplateField><ItemTemplate><input type="checkbox" name="chkItem" value="<%# Eval("ContentItemGuid") %>" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField />
+<asp:BoundField DataField="FolderName" />
+<asp:BoundField />
+<asp:BoundField DataField="ModifiedBy" />
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsContentItems" runat="server" TypeName="Cybevex.Controller.ContentItemController" SelectMethod="GetContentItems">
+<SelectParameters>
+<asp:Parameter Name="businessUnitGuid" Type="Object" />
+<asp:Parameter Name="contentTypeId" Type="Int32" />
+<asp:Parameter Name="name" Type="String" />
+<asp:Parameter Name="description" Type="String" />
+<asp:Parameter Name="categoryId" Type="Int32" />
+<asp:Parameter Name="fullText" Type="String" />
+<asp:Parameter Name="approval" Type="Object" />
+<asp:Parameter Name="folderGuid" Type="Object" />
+<asp:Parameter Name="userId" Type="Object" />
+<asp:Parameter Name="noFolder" Type="Boolean" />
+</SelectParameters>
+</asp:ObjectDataSource>
 </asp:Content>

@@ -6,6 +6,19 @@
 <asp:Button ID="btnCompare" runat="server" />
 <asp:UpdatePanel ID="up" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
 <div id="msg" runat="server"></div>
-<cc:PagedGridView ID="grdVersions" runat="server" />
-<asp:ObjectDataSource ID="odsVersions" runat="server" />
+<cc:PagedGridView ID="grdVersions" runat="server" AutoGenerateColumns="false" DataSourceID="odsVersions">
+<Columns>
+<asp:TemplateField><ItemTemplate><input type="checkbox" name="chkVersion" value="<%# Eval("Version") %>" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><asp:LinkButton ID="lnkExport" runat="server" CommandName="Export" CommandArgument='<%# Eval("Version") %>' /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ModifiedBy" />
+<asp:TemplateField><ItemTemplate><%# GetApprovedText((Cybevex.Library.ContentVersion)Container.DataItem) %> <asp:LinkButton ID="lnkApprove" runat="server" Visible="false" CommandName="Approve" CommandArgument='<%# Eval("Version") %>' Text="Approve" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><asp:LinkButton runat="server" CommandName="Restore" CommandArgument='<%# Eval("Version") %>' Text="Restore" /></ItemTemplate></asp:TemplateField>
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsVersions" runat="server" TypeName="Cybevex.Library.LibraryService" SelectMethod="GetContentVersions">
+<SelectParameters>
+<asp:Parameter Name="ProviderName" Type="String" />
+<asp:Parameter Name="ContentItemGuid" Type="Object" />
+</SelectParameters>
+</asp:ObjectDataSource>
 </asp:Content>

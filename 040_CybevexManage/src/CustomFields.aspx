@@ -9,11 +9,30 @@
 <div id="tabGroup" runat="server"></div>
 <div id="tabContact" runat="server"></div>
 <div id="pageResponseMetadata" runat="server"></div>
-<asp:GridView ID="grdResponseMetadata" runat="server" />
+<asp:GridView ID="grdResponseMetadata" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("ResponseMetadataFieldGuid") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+</Columns>
+</asp:GridView>
 <div id="pageUser" runat="server"></div>
-<asp:GridView ID="grdUserCustomFields" runat="server" />
+<asp:GridView ID="grdUserCustomFields" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%#: Eval("Title") %></a></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ValidationType" />
+</Columns>
+</asp:GridView>
 <div id="pageGroup" runat="server"></div>
-<asp:GridView ID="grdGroupCustomFields" runat="server" />
+<asp:GridView ID="grdGroupCustomFields" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%#: Eval("Title") %></a></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ValidationType" />
+</Columns>
+</asp:GridView>
 <div id="pageContact" runat="server"></div>
-<asp:GridView ID="grdContactCustomFields" runat="server" />
+<asp:GridView ID="grdContactCustomFields" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%#: Eval("Title") %></a></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ValidationType" />
+</Columns>
+</asp:GridView>
 </asp:Content>

@@ -1,5 +1,10 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="Cybevex.Manage.Datasources" MasterPageFile="~/ManageMaster.Master" %>
 <asp:Content ContentPlaceHolderID="Content" runat="server">
 <asp:Button ID="btnNew" runat="server" />
-<asp:GridView ID="grdDatasources" runat="server" />
+<asp:GridView ID="grdDatasources" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateField><ItemTemplate><a href="DatasourceEdit.aspx?ID=<%# Eval("DataServiceGuid") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ProviderName" />
+</Columns>
+</asp:GridView>
 </asp:Content>

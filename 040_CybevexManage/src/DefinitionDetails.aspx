@@ -16,6 +16,18 @@
 <asp:Literal ID="litNextRunDate" runat="server" />
 <asp:Literal ID="litOwner" runat="server" />
 <table id="HistoryBreak" runat="server"></table>
-<cc:PagedGridView ID="grdQueue" runat="server" />
-<asp:ObjectDataSource ID="odsQueue" runat="server" />
+<cc:PagedGridView ID="grdQueue" runat="server" AutoGenerateColumns="false" DataSourceID="odsQueue">
+<Columns>
+<asp:BoundField DataField="UserName" />
+<asp:BoundField DataField="ProjectName" />
+<asp:BoundField DataField="DateStartedUtc" />
+<asp:BoundField DataField="Status" />
+<asp:TemplateField><ItemTemplate><asp:HyperLink ID="lnkMessages" runat="server" Text="Messages" /></ItemTemplate></asp:TemplateField>
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsQueue" runat="server" TypeName="Cybevex.Controller.JobController" SelectMethod="GetQueue">
+<SelectParameters>
+<asp:QueryStringParameter Name="jobDefinitionId" QueryStringField="JobDefinitionId" Type="Object" />
+</SelectParameters>
+</asp:ObjectDataSource>
 </asp:Content>

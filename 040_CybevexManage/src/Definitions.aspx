@@ -12,6 +12,23 @@
 <uc:ctlDate ID="dteNextFrom" runat="server" />
 <uc:ctlDate ID="dteNextTo" runat="server" />
 <asp:Button ID="btnSearch" runat="server" />
-<cc:PagedGridView ID="grdDefinitions" runat="server" />
-<asp:ObjectDataSource ID="odsDefs" runat="server" />
+<cc:PagedGridView ID="grdDefinitions" runat="server" AutoGenerateColumns="false" DataSourceID="odsDefs">
+<Columns>
+<asp:TemplateField><ItemTemplate><a href="DefinitionDetails.aspx?JobDefinitionId=<%# Eval("JobDefinitionId") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="OwnerGuid" />
+<asp:BoundField DataField="DateCreatedUtc" />
+<asp:BoundField DataField="NextRunDateUtc" />
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsDefs" runat="server" TypeName="Cybevex.Controller.JobController" SelectMethod="GetJobDefinitionsBySearch">
+<SelectParameters>
+<asp:Parameter Name="BusinessUnitGuid" Type="Object" />
+<asp:ControlParameter Name="name" ControlID="txtName" PropertyName="Text" Type="String" ConvertEmptyStringToNull="false" />
+<asp:Parameter Name="DateCreatedFrom" Type="DateTime" />
+<asp:Parameter Name="DateCreatedTo" Type="DateTime" />
+<asp:Parameter Name="NextRunFrom" Type="DateTime" />
+<asp:Parameter Name="NextRunTo" Type="DateTime" />
+<asp:Parameter Name="sortExpression" Type="String" DefaultValue="" ConvertEmptyStringToNull="false" />
+</SelectParameters>
+</asp:ObjectDataSource>
 </asp:Content>

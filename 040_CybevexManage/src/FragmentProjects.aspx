@@ -4,6 +4,15 @@
 <asp:ScriptManager ID="ScriptManager1" runat="server" />
 <asp:Button ID="btnBack" runat="server" />
 <asp:UpdatePanel ID="projectsPanel" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-<cc:PagedGridView ID="grdProjects" runat="server" />
-<asp:ObjectDataSource ID="odsProjects" runat="server" />
+<cc:PagedGridView ID="grdProjects" runat="server" AutoGenerateColumns="false" DataSourceID="odsProjects">
+<Columns>
+<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsProjects" runat="server" TypeName="Cybevex.Controller.ProjectController" SelectMethod="GetProjectsUsingFragment">
+<SelectParameters>
+<asp:Parameter Name="ProjectGuid" Type="Object" />
+</SelectParameters>
+</asp:ObjectDataSource>
 </asp:Content>

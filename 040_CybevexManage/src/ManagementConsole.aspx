@@ -18,6 +18,22 @@
 <asp:Label ID="litIncludeScheduled" runat="server" />
 <asp:CheckBox ID="chkIncludeScheduled" runat="server" />
 <asp:Button ID="btnSearch" runat="server" />
-<cc:PagedGridView ID="grdQueue" runat="server" />
-<asp:ObjectDataSource ID="odsQueue" runat="server" />
+<cc:PagedGridView ID="grdQueue" runat="server" AutoGenerateColumns="false" DataSourceID="odsQueue" DataKeyNames="JobId">
+<Columns>
+<asp:TemplateField><ItemTemplate><input type="checkbox" name="chkJob" value="<%# Eval("JobId") %>" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="UserName" />
+<asp:BoundField DataField="ProjectName" />
+<asp:BoundField DataField="DateStartedUtc" />
+<asp:BoundField DataField="Status" />
+<asp:TemplateField><ItemTemplate><asp:HyperLink ID="lnkMessages" runat="server" Text="Messages" /></ItemTemplate></asp:TemplateField>
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsQueue" runat="server" TypeName="Cybevex.Controller.JobController" SelectMethod="GetQueue">
+<SelectParameters>
+<asp:Parameter Name="BusinessUnitGuid" Type="Object" />
+<asp:Parameter Name="StartDate" Type="DateTime" />
+<asp:Parameter Name="FinishDate" Type="DateTime" />
+<asp:ControlParameter Name="currentStatus" ControlID="lstStatus" PropertyName="SelectedValue" Type="Int32" />
+</SelectParameters>
+</asp:ObjectDataSource>
 </asp:Content>

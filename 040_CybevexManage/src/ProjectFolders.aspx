@@ -4,6 +4,14 @@
 <asp:ScriptManager ID="ScriptManager1" runat="server" />
 <asp:Button ID="btnBack" runat="server" />
 <asp:UpdatePanel ID="up" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-<cc:PagedGridView ID="grdFolders" runat="server" />
-<asp:ObjectDataSource ID="odsFolders" runat="server" />
+<cc:PagedGridView ID="grdFolders" runat="server" AutoGenerateColumns="false" DataSourceID="odsFolders">
+<Columns>
+<asp:BoundField DataField="Name" />
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsFolders" runat="server" TypeName="Cybevex.Controller.ProjectController" SelectMethod="GetFoldersByProject">
+<SelectParameters>
+<asp:Parameter Name="ProjectGuid" Type="Object" />
+</SelectParameters>
+</asp:ObjectDataSource>
 </asp:Content>

@@ -16,6 +16,13 @@
 <asp:TextBox ID="txtFullText" runat="server" />
 <asp:Button ID="btnSearch" runat="server" />
 <asp:TreeView ID="treeFolders" runat="server" />
-<cc:PagedGridView ID="grdProjects" runat="server" />
-<asp:ObjectDataSource ID="odsProjects" runat="server" />
+<cc:PagedGridView ID="grdProjects" runat="server" AutoGenerateColumns="false" DataSourceID="odsProjects">
+<Columns>
+<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ModifiedBy" />
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsProjects" runat="server" TypeName="Cybevex.Controller.ProjectController" SelectMethod="GetProjects" />
 </asp:Content>

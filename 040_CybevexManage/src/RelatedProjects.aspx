@@ -4,6 +4,18 @@
 <asp:ScriptManager ID="ScriptManager1" runat="server" />
 <asp:Button ID="btnBack" runat="server" />
 <asp:UpdatePanel ID="up" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-<cc:PagedGridView ID="grdProjects" runat="server" />
-<asp:ObjectDataSource ID="odsProjects" runat="server" />
+<cc:PagedGridView ID="grdProjects" runat="server" AutoGenerateColumns="false" DataSourceID="odsProjects">
+<Columns>
+<asp:TemplateField><ItemTemplate><a href="ProjectEdit.aspx?id=<%# Eval("ProjectGuid") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ModifiedBy" />
+</Columns>
+</cc:PagedGridView>
+<asp:ObjectDataSource ID="odsProjects" runat="server" TypeName="Cybevex.Controller.ProjectController" SelectMethod="GetProjectsByContentItem">
+<SelectParameters>
+<asp:Parameter Name="ContentGuid" Type="String" />
+<asp:Parameter Name="BusinessUnitGuid" Type="Object" />
+</SelectParameters>
+</asp:ObjectDataSource>
 </asp:Content>

@@ -5,5 +5,12 @@
 <asp:Button ID="btnBack" runat="server" />
 <asp:Label ID="lblProjectName" runat="server" />
 <asp:Label ID="txtProjectName" runat="server" />
-<asp:GridView ID="grdTaskHistory" runat="server" />
+<asp:GridView ID="grdTaskHistory" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:BoundField DataField="StateName" />
+<asp:BoundField DataField="DateCreated" />
+<asp:TemplateField><ItemTemplate><%# AssignedToDisplayName((Cybevex.Model.TaskListStateAssignedType)Eval("AssignedType"), (string)Eval("AssignedToUsername"), (string)Eval("AssignedToName"), (string)Eval("AssignedToGroup"), (string)Eval("LockedByUsername"), (string)Eval("LockedByName")) %></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="DateCompleted" />
+</Columns>
+</asp:GridView>
 </asp:Content>
