@@ -3,7 +3,7 @@
 <asp:Button ID="btnNew" runat="server" />
 <asp:GridView ID="grdCategories" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="CategoryEdit.aspx?ID=<%# Eval("CategoryId") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="CategoryEdit.aspx?ID=<%# Eval("CategoryId") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Name")) %></a></ItemTemplate></asp:TemplateField>
 </Columns>
 </asp:GridView>
 </asp:Content>

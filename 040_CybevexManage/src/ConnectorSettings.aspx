@@ -5,6 +5,6 @@
 <div id="msg" runat="server"></div>
 <asp:Label ID="lblConnector" runat="server" />
 <asp:DropDownList ID="lstConnectorSettings" runat="server" AutoPostBack="true" />
-<asp:Repeater ID="rptElements" runat="server" />
+<asp:Repeater ID="rptElements" runat="server"><ItemTemplate><div><%# System.Web.HttpUtility.HtmlEncode(Eval("Description")) %> <asp:TextBox ID="txtConnectorSettingsElementTypeVal" runat="server" /></div></ItemTemplate></asp:Repeater>
 <asp:Label ID="lblNone" runat="server" />
 </asp:Content>

@@ -11,27 +11,27 @@
 <div id="pageResponseMetadata" runat="server"></div>
 <asp:GridView ID="grdResponseMetadata" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("ResponseMetadataFieldGuid") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("ResponseMetadataFieldGuid") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Name")) %></a></ItemTemplate></asp:TemplateField>
 </Columns>
 </asp:GridView>
 <div id="pageUser" runat="server"></div>
 <asp:GridView ID="grdUserCustomFields" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%#: Eval("Title") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Title")) %></a></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ValidationType" />
 </Columns>
 </asp:GridView>
 <div id="pageGroup" runat="server"></div>
 <asp:GridView ID="grdGroupCustomFields" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%#: Eval("Title") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Title")) %></a></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ValidationType" />
 </Columns>
 </asp:GridView>
 <div id="pageContact" runat="server"></div>
 <asp:GridView ID="grdContactCustomFields" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%#: Eval("Title") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="CustomFieldEdit.aspx?ID=<%# Eval("Id") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Title")) %></a></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ValidationType" />
 </Columns>
 </asp:GridView>

@@ -4,7 +4,7 @@
 <asp:Button ID="btnBack" runat="server" />
 <asp:GridView ID="grdDataobjects" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="DataObjectEdit.aspx?ID=<%# Eval("DataObjectGuid") %>"><%#: Eval("DisplayName") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="DataObjectEdit.aspx?ID=<%# Eval("DataObjectGuid") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("DisplayName")) %></a></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ObjectType" />
 </Columns>
 </asp:GridView>

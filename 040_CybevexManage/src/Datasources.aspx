@@ -3,7 +3,7 @@
 <asp:Button ID="btnNew" runat="server" />
 <asp:GridView ID="grdDatasources" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="DatasourceEdit.aspx?ID=<%# Eval("DataServiceGuid") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="DatasourceEdit.aspx?ID=<%# Eval("DataServiceGuid") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Name")) %></a></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ProviderName" />
 </Columns>
 </asp:GridView>

@@ -14,7 +14,7 @@
 <asp:Button ID="btnSearch" runat="server" />
 <cc:PagedGridView ID="grdDefinitions" runat="server" AutoGenerateColumns="false" DataSourceID="odsDefs">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="DefinitionDetails.aspx?JobDefinitionId=<%# Eval("JobDefinitionId") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="DefinitionDetails.aspx?JobDefinitionId=<%# Eval("JobDefinitionId") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Name")) %></a></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="OwnerGuid" />
 <asp:BoundField DataField="DateCreatedUtc" />
 <asp:BoundField DataField="NextRunDateUtc" />

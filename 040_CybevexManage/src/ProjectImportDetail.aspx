@@ -4,7 +4,7 @@
 <div id="divImport" runat="server"></div>
 <asp:Button ID="btnCancel" runat="server" />
 <div id="msg" runat="server"></div>
-<asp:Repeater ID="rptFilenames" runat="server" />
+<asp:Repeater ID="rptFilenames" runat="server"><ItemTemplate><div><asp:TextBox ID="txtProjectName" runat="server" /> <asp:Label ID="lblProjectNameValue" runat="server" /></div></ItemTemplate></asp:Repeater>
 <asp:Label ID="litComment" runat="server" />
 <asp:TextBox ID="txtComment" runat="server" />
 <asp:Label ID="lblFolder" runat="server" />

@@ -6,7 +6,7 @@
 <asp:UpdatePanel ID="up" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
 <cc:PagedGridView ID="grdProjects" runat="server" AutoGenerateColumns="false" DataSourceID="odsProjects">
 <Columns>
-<asp:TemplateField><ItemTemplate><a href="ProjectEdit.aspx?id=<%# Eval("ProjectGuid") %>"><%#: Eval("Name") %></a></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><a href="ProjectEdit.aspx?id=<%# Eval("ProjectGuid") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Name")) %></a></ItemTemplate></asp:TemplateField>
 <asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
 <asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ModifiedBy" />

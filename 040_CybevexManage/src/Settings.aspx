@@ -122,7 +122,7 @@
 <asp:TextBox ID="txtFieldToLanguage" runat="server" />
 <asp:Label ID="lblFieldToTimezome" runat="server" />
 <asp:TextBox ID="txtFieldToTimeZone" runat="server" />
-<asp:Repeater ID="rptUserCustFields" runat="server" />
+<asp:Repeater ID="rptUserCustFields" runat="server"><ItemTemplate><div><%# System.Web.HttpUtility.HtmlEncode(Eval("Title")) %> <asp:TextBox ID="txtCustUserFieldVal" runat="server" /></div></ItemTemplate></asp:Repeater>
 <div id="pageSecurity" runat="server"></div>
 <asp:Label ID="lblMinPasswordLength" runat="server" />
 <asp:CheckBox ID="chkMinPasswordLength" runat="server" />

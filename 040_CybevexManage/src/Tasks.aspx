@@ -19,7 +19,7 @@
 <asp:GridView ID="grdTaskList" runat="server" AutoGenerateColumns="false">
 <Columns>
 <asp:BoundField DataField="DateCreated" />
-<asp:TemplateField><ItemTemplate><%#: GetAssignedToName((string)Eval("AssignedTo"), (Guid)Eval("AssignedGuid"), (Cybevex.Model.TaskListStateAssignedType)Eval("AssignedType"), (Guid)Eval("LockedByUserGuid")) %></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><%# System.Web.HttpUtility.HtmlEncode(GetAssignedToName((string)Eval("AssignedTo"), (Guid)Eval("AssignedGuid"), (Cybevex.Model.TaskListStateAssignedType)Eval("AssignedType"), (Guid)Eval("LockedByUserGuid"))) %></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ProjectName" />
 <asp:TemplateField><ItemTemplate><a href="TaskHistory.aspx?ID=<%# Eval("TaskListId") %>">History</a><asp:PlaceHolder runat="server" Visible='<%# (bool)Eval("IsOpen") %>'> | <a href="Reassign.aspx?ID=<%# Eval("TaskListStateId") %>">Reassign</a> | <a href="Tasks.aspx?unlock=<%# Eval("TaskListStateId") %>">Unlock</a> | <a href="Tasks.aspx?abort=<%# Eval("TaskListStateId") %>">Terminate</a></asp:PlaceHolder></ItemTemplate></asp:TemplateField>
 </Columns>

@@ -22,7 +22,7 @@
 <Columns>
 <asp:TemplateField><ItemTemplate><a href="UserEdit.aspx?ID=<%# Eval("UserId") %>"><%# DisplayUserName((Cybevex.Model.User)Container.DataItem) %></a></ItemTemplate></asp:TemplateField>
 <asp:TemplateField><ItemTemplate><%# DisplayFirstName((Cybevex.Model.User)Container.DataItem) %></ItemTemplate></asp:TemplateField>
-<asp:TemplateField><ItemTemplate><%#: ((Cybevex.Model.User)Container.DataItem).AddressDetails?.LastName %></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><%# System.Web.HttpUtility.HtmlEncode(((Cybevex.Model.User)Container.DataItem).AddressDetails?.LastName) %></ItemTemplate></asp:TemplateField>
 <asp:TemplateField><ItemTemplate><%# DisplayRoles((Cybevex.Model.User)Container.DataItem) %></ItemTemplate></asp:TemplateField>
 </Columns>
 </cc:PagedGridView>
