@@ -7,10 +7,19 @@ Public Class AsyncHelper
         ' Running on the default scheduler avoids capturing the ASP.NET synchronization context,
         ' so blocking cannot deadlock. GetResult rethrows the original exception, not
         ' AggregateException.
-        Return AsyncHelper.m_TaskFactory.StartNew(func).Unwrap().GetAwaiter().GetResult()
+        ' The request is handed on to the worker thread (Mono does not flow HttpContext.Current to it).
+        Dim context = System.Web.HttpContext.Current
+        Return AsyncHelper.m_TaskFactory.StartNew(Function()
+                                                       System.Web.HttpContext.Current = context
+                                                       Return func()
+                                                   End Function).Unwrap().GetAwaiter().GetResult()
     End Function
 
     Public Shared Sub RunSync(ByVal func As Func(Of Task))
-        AsyncHelper.m_TaskFactory.StartNew(func).Unwrap().GetAwaiter().GetResult()
+        Dim context = System.Web.HttpContext.Current
+        AsyncHelper.m_TaskFactory.StartNew(Function()
+                                               System.Web.HttpContext.Current = context
+                                               Return func()
+                                           End Function).Unwrap().GetAwaiter().GetResult()
     End Sub
 End Class
