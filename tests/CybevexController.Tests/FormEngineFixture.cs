@@ -20,7 +20,30 @@ namespace Cybevex.Controller.Tests
             var dataService = new Mock<IDataService>();
             dataService.Setup(d => d.GetDefaultGroup(It.IsAny<Guid>())).Returns(new System.Collections.Generic.KeyValuePair<int, Guid>(1, Guid.Empty));
             BindSingleton(typeof(IDataService), dataService.Object);
-            BindSingleton(typeof(IXmlTransform), new Mock<IXmlTransform>().Object);
+            Bind(typeof(IXmlTransform), typeof(StylesheetTransform));
+        }
+    }
+
+    /// <summary>
+    /// Produce's transform for the stylesheets the upgrade package embeds; one it lacks leaves the
+    /// definition as it is.
+    /// </summary>
+    internal class StylesheetTransform : IXmlTransform
+    {
+        private Talrarix.XmlHandling.XmlTransform m_Transform;
+
+        public void LoadTemplate(Stream xsltStream)
+        {
+            if (xsltStream != null)
+            {
+                m_Transform = new Talrarix.XmlHandling.XmlTransform();
+                m_Transform.LoadTemplate(xsltStream);
+            }
+        }
+
+        public void Transform(ref System.Xml.Linq.XDocument xmlDom)
+        {
+            m_Transform?.Transform(ref xmlDom);
         }
     }
 
