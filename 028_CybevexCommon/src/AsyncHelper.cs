@@ -34,8 +34,10 @@ namespace Cybevex.Common
         /// <param name="func">Task&lt;TResult&gt; returning function</param>
         public static TResult RunSync<TResult>(Func<Task<TResult>> func)
         {
-            // Run on the default scheduler so the caller's SynchronizationContext is not captured
-            return m_TaskFactory.StartNew(func)
+            // Run on the default scheduler so the caller's SynchronizationContext is not captured;
+            // the request is handed on to the pool thread (Mono does not flow HttpContext.Current to it).
+            var context = System.Web.HttpContext.Current;
+            return m_TaskFactory.StartNew(() => { System.Web.HttpContext.Current = context; return func(); })
                                 .Unwrap()
                                 .GetAwaiter()
                                 .GetResult();
@@ -51,7 +53,8 @@ namespace Cybevex.Common
             // StartNew returns Task<Task>, and Unwrap waits for the inner task.
             // GetAwaiter().GetResult() rethrows the original exception instead of an
             // AggregateException. The calling thread blocks until the inner task completes.
-            m_TaskFactory.StartNew(func).Unwrap().GetAwaiter().GetResult();
+            var context = System.Web.HttpContext.Current;
+            m_TaskFactory.StartNew(() => { System.Web.HttpContext.Current = context; return func(); }).Unwrap().GetAwaiter().GetResult();
         }
 
     }
