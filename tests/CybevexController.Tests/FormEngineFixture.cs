@@ -1,9 +1,14 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
+using Microsoft.Extensions.Configuration;
 using Microsoft.Practices.ServiceLocation;
 using Moq;
 
@@ -21,6 +26,22 @@ namespace Cybevex.Controller.Tests
             dataService.Setup(d => d.GetDefaultGroup(It.IsAny<Guid>())).Returns(new System.Collections.Generic.KeyValuePair<int, Guid>(1, Guid.Empty));
             BindSingleton(typeof(IDataService), dataService.Object);
             BindSingleton(typeof(IXmlTransform), new Mock<IXmlTransform>().Object);
+            // The controllers' data layer reaches the SQL Server stand-in (an empty database), run in this process.
+            BindSingleton(typeof(IConfigurationRoot), new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string>
+            {
+                { "ConnectionStrings:DefaultConnection", "Server=127.0.0.1," + StartSqlStandIn() + ";Database=Cybevex;User Id=sa;Password=x;" }
+            }).Build());
+        }
+
+        private static int StartSqlStandIn()
+        {
+            var probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            new Thread(() => SqlServer.Program.Main(new[] { port.ToString() })) { IsBackground = true }.Start();
+            Thread.Sleep(300);
+            return port;
         }
     }
 
@@ -30,6 +51,11 @@ namespace Cybevex.Controller.Tests
         {
             var locator = new BasicIocLocator(new TestKernel());
             ServiceLocator.SetLocatorProvider(() => locator);
+        }
+
+        /// <summary>Joins the services (the static constructor does it) for tests that use no form.</summary>
+        public static void Join()
+        {
         }
 
         public static string Xtf(string name = "TestForm.xtf")

@@ -41,6 +41,9 @@ namespace Talrarix.Encryption
 
         public static string Decrypt(byte[] cipherText, string password, bool aes256)
         {
+            // Nothing stored (no licence file yet) is no text.
+            if (cipherText == null)
+                return null;
             return Encoding.UTF8.GetString(Unprotect(cipherText, password, aes256, true));
         }
 
