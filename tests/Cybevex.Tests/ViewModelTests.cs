@@ -16,7 +16,7 @@ namespace Cybevex.Tests
         [Fact]
         public void CommentAgeIsShownInTheLargestFittingUnit()
         {
-            Assert.Equal("(JustNow)", TimeSince(10));
+            Assert.Equal("(Just now)", TimeSince(10));
             Assert.Equal("(Now)", TimeSince(10, true));
             Assert.Equal("(2 Minutes)", TimeSince(90));
             Assert.Equal("(3 Hours)", TimeSince(3 * 3600));

@@ -58,7 +58,7 @@ namespace Cybevex.Common.Tests
         public void ProjectLinkWithoutProduceUrlGivesTheResourceText()
         {
             var link = new ProjectLink("", 0, Guid.Empty, "Lease", null, "Draft", null);
-            Assert.Equal("NoProduceUrl", link.ToString(""));
+            Assert.Equal("[None configured]", link.ToString(""));
         }
 
         [Fact]

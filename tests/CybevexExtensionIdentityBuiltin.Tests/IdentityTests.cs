@@ -56,7 +56,7 @@ namespace Cybevex.Extension.IdentityBuiltin.Tests
             HttpContext.Current.Response.Flush();
 
             Assert.Equal(RequestAction.Handled, details.RequestAction);
-            Assert.Contains("<div style=\"text-align:center\">FailedMessage</div>", response.ToString());
+            Assert.Contains("<div style=\"text-align:center\">Your Cybevex login information is not valid.\nPlease seek technical support.</div>", response.ToString());
         }
 
         [Fact]
