@@ -80,6 +80,7 @@ namespace AspNetHost
         readonly byte[] body;
         readonly string pathInfo = "";
         readonly MemoryStream output = new MemoryStream();
+        bool chunked; // System.Web frames a flushed HTTP/1.1 body in chunks; the listener sends it whole
 
         public ListenerWorkerRequest(HttpListenerContext ctx)
             : base(ctx.Request.Url.AbsolutePath.TrimStart('/'), ctx.Request.Url.Query.TrimStart('?'), TextWriter.Null)
@@ -149,7 +150,8 @@ namespace AspNetHost
         {
             switch (name.ToLowerInvariant())
             {
-                case "content-length": case "transfer-encoding": case "connection": return; // set by the listener
+                case "transfer-encoding": chunked = value.IndexOf("chunked", StringComparison.OrdinalIgnoreCase) >= 0; return;
+                case "content-length": case "connection": return; // set by the listener
                 case "content-type": ctx.Response.ContentType = value; return;
                 default: ctx.Response.AppendHeader(name, value); return;
             }
@@ -180,12 +182,32 @@ namespace AspNetHost
         {
             try
             {
-                ctx.Response.ContentLength64 = output.Length;
-                if (ctx.Request.HttpMethod != "HEAD") output.WriteTo(ctx.Response.OutputStream);
+                byte[] body = chunked ? Unchunk(output.ToArray()) : output.ToArray();
+                ctx.Response.ContentLength64 = body.Length;
+                if (ctx.Request.HttpMethod != "HEAD") ctx.Response.OutputStream.Write(body, 0, body.Length);
                 ctx.Response.Close();
             }
             catch (Exception ex) { Console.Error.WriteLine(ex.Message); }
             base.EndOfRequest();
+        }
+
+        // Chunked framing: a hex size line, that many bytes and CRLF, up to the size 0.
+        static byte[] Unchunk(byte[] framed)
+        {
+            var plain = new MemoryStream();
+            int pos = 0;
+            while (pos < framed.Length)
+            {
+                int eol = pos;
+                while (eol + 1 < framed.Length && !(framed[eol] == '\r' && framed[eol + 1] == '\n')) eol++;
+                if (eol + 1 >= framed.Length) break;
+                string size = System.Text.Encoding.ASCII.GetString(framed, pos, eol - pos).Split(';')[0].Trim();
+                int length = Convert.ToInt32(size, 16);
+                if (length == 0) break;
+                plain.Write(framed, eol + 2, Math.Min(length, framed.Length - eol - 2));
+                pos = eol + 2 + length + 2;
+            }
+            return plain.ToArray();
         }
     }
 }
