@@ -23,7 +23,7 @@ Public Class PublishedProjectsController
         Dim projectGroups = projectGroupService.Available(HttpContext.Current.User.UserGuid())
 
         ' Grouping is by folder name, so folders that share a name are merged into one entry.
-        Dim projectsByFolder = From folderProjects In projectGroups
+        Dim projectsByFolder = From folderProjects In projectGroups.ToList()
              Join folder In db.Folders On folderProjects.FolderGuid Equals folder.FolderGuid
              Join project In db.Projects On folderProjects.ContentGuid Equals project.ProjectGuid
                 Group Projects = folderProjects, ProjectName = project.Name By folder.Name Into Group
@@ -134,7 +134,7 @@ Public Class PublishedProjectsController
 
         ' ToList runs the joins once, so the per-item controller calls in the projection below
         ' work on a fixed list instead of re-running the joins each time the result is enumerated.
-        Dim projectsByFolderList = (From folderProjects In projectGroups
+        Dim projectsByFolderList = (From folderProjects In projectGroups.ToList()
              Join folder In db.Folders On folderProjects.FolderGuid Equals folder.FolderGuid
              Join project In db.Projects On folderProjects.ContentGuid Equals project.ProjectGuid
              Where (folderProjects.FeatureFlags Or filterValue) = filterValue

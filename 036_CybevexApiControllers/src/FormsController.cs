@@ -17,7 +17,7 @@ namespace Cybevex.ApiControllers
             var projectGroupService = new ProjectGroupService(catalog);
             // Only project groups available to the user are listed, so folders that contain none
             // of them are left out.
-            var projectGroups = projectGroupService.Available(UserSettings.UserGuid);
+            var projectGroups = projectGroupService.Available(UserSettings.UserGuid).ToList();
 
             // Inner joins drop any project group whose folder or project record is missing.
             var folderWithForms = projectGroups

@@ -11,7 +11,7 @@ Public Class PublishedProjectsController
 
     Function [Get]() As List(Of Folder)
         ' Has to be separate as IQuery does not support file system.
-        Dim projectGroups = New ProjectGroupService(db).Available(HttpContext.Current.User.UserGuid)
+        Dim projectGroups = New ProjectGroupService(db).Available(HttpContext.Current.User.UserGuid).ToList()
         Dim folders = db.Folders
         Dim folderProjects = (From f In projectGroups
                               Join fl In folders _

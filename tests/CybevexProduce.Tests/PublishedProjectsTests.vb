@@ -1,0 +1,117 @@
+Imports System.Data
+Imports System.Data.Common
+Imports System.Data.Entity.Infrastructure.Interception
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Security.Principal
+Imports System.Text.RegularExpressions
+Imports System.Threading
+Imports System.Web
+Imports Microsoft.Extensions.Configuration
+Imports Microsoft.Practices.ServiceLocation
+
+Public Class PublishedProjectsTests
+    Private Shared ReadOnly UserGuid As New Guid("a0000000-0000-0000-0000-0000000000a1")
+    Private Shared ReadOnly FolderGuid As New Guid("f0000000-0000-0000-0000-0000000000f1")
+
+    Shared Sub New()
+        ' Produce's data layer reaches the SQL Server stand-in (an empty database) run in this process;
+        ' the rows of the published forms are handed to Entity Framework in place of its empty answers.
+        Dim probe = New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim server = New Thread(Sub() SqlServer.Program.Main({port.ToString()})) With {.IsBackground = True}
+        server.Start()
+        Thread.Sleep(300)
+        Dim configuration = New ConfigurationBuilder().AddInMemoryCollection(New Dictionary(Of String, String) From {
+            {"ConnectionStrings:DefaultConnection", "Server=127.0.0.1," & port & ";Database=Cybevex;User Id=sa;Password=x;"}}).Build()
+        ServiceLocator.SetLocatorProvider(Function() New ConfigLocator(configuration))
+        ' With a request context, System.Web reads configuration for the application these name (the test's folder at /).
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        DbInterception.Add(New RowsInterceptor From {
+            {"[dbo].[Template_Group]", {Form("e0000000-0000-0000-0000-0000000000e1", "a0000000-0000-0000-0000-000000000001"),
+                                        Form("e0000000-0000-0000-0000-0000000000e2", "a0000000-0000-0000-0000-000000000002")}},
+            {"[dbo].[Folder]", {New Dictionary(Of String, Object) From {{"Folder_Guid", FolderGuid}, {"Folder_Name", "Fixture Folder"}, {"Business_Unit_GUID", Guid.Empty}}}},
+            {"[dbo].[Template]", {Project("a0000000-0000-0000-0000-000000000001", "Order form"), Project("a0000000-0000-0000-0000-000000000002", "Leave request")}}})
+    End Sub
+
+    <Fact>
+    Public Sub ListsTheFormsTheUserMayOpen()
+        Dim controller = New PublishedProjectsController()
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/api/v1/publishedprojects", ""), New HttpResponse(New IO.StringWriter())) With {
+            .User = New GenericPrincipal(New GenericIdentity(UserGuid.ToString()), Nothing)}
+
+        Dim folder = Assert.Single(controller.Get().ToList())
+
+        Assert.Equal("Fixture Folder", folder.Name)
+        Assert.Equal({"Leave request", "Order form"}, folder.ProjectGroups.Select(Function(g) g.Name).ToArray())
+    End Sub
+
+    Private Shared Function Form(groupGuid As String, projectGuid As String) As Dictionary(Of String, Object)
+        Dim row = New Dictionary(Of String, Object) From {{"Template_Group_Guid", New Guid(groupGuid)}, {"Template_Guid", New Guid(projectGuid)},
+            {"Folder_Guid", FolderGuid}, {"Template_Group_ID", 1}, {"FeatureFlags", 0}, {"TroubleshootingMode", 0}}
+        For Each flag In {"AllowPreview", "HideNavigationPane", "EnforcePublishPeriod", "MatchProjectVersion", "UpdateDocumentFields", "EnforceValidation",
+                          "ShowFormActivity", "AllowSave", "AutoCreateInProgressForms", "AllowRestart", "OfflineDataSources", "LogPageTransition", "IsHomePage"}
+            row(flag) = False
+        Next
+        Return row
+    End Function
+
+    Private Shared Function Project(projectGuid As String, name As String) As Dictionary(Of String, Object)
+        Return New Dictionary(Of String, Object) From {{"Template_Guid", New Guid(projectGuid)}, {"Name", name}, {"Template_ID", 1}, {"Template_Type_ID", 1},
+            {"Business_Unit_GUID", Guid.Empty}, {"Template_Version", "1.0"}, {"FeatureFlags", 0}, {"IsMajorVersion", True}}
+    End Function
+
+    Private Class ConfigLocator
+        Inherits ServiceLocatorImplBase
+        Private ReadOnly m_Configuration As IConfigurationRoot
+
+        Public Sub New(configuration As IConfigurationRoot)
+            m_Configuration = configuration
+        End Sub
+
+        Protected Overrides Function DoGetInstance(serviceType As Type, key As String) As Object
+            If serviceType Is GetType(IConfigurationRoot) Then Return m_Configuration
+            Throw New InvalidOperationException(serviceType.FullName)
+        End Function
+
+        Protected Overrides Function DoGetAllInstances(serviceType As Type) As IEnumerable(Of Object)
+            Return {DoGetInstance(serviceType, Nothing)}
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Answers a query on a table named here with these rows (by the column names the query selects; others are NULL),
+    ''' as SQL Server would, whose reader holds the connection while the rows are read.
+    ''' </summary>
+    Private Class RowsInterceptor
+        Inherits DbCommandInterceptor
+        Implements IEnumerable
+        Private ReadOnly m_Rows As New Dictionary(Of String, Dictionary(Of String, Object)())
+
+        Public Sub Add(table As String, rows As Dictionary(Of String, Object)())
+            m_Rows.Add("FROM " & table & " AS ", rows)
+        End Sub
+
+        Public Overrides Sub ReaderExecuted(command As DbCommand, interceptionContext As DbCommandInterceptionContext(Of DbDataReader))
+            Dim text = Regex.Replace(command.CommandText, "\s+", " ")
+            Dim rows = m_Rows.FirstOrDefault(Function(r) text.Contains(r.Key)).Value
+            If rows Is Nothing OrElse interceptionContext.Result Is Nothing Then Return
+            Dim table = New DataTable()
+            For Each column As Match In Regex.Matches(text.Substring(0, text.IndexOf(" FROM ")), "AS \[(\w+)\]")
+                table.Columns.Add(column.Groups(1).Value, GetType(Object))
+            Next
+            For Each row In rows
+                table.Rows.Add(table.Columns.Cast(Of DataColumn)().Select(Function(c) If(row.ContainsKey(c.ColumnName), row(c.ColumnName), DBNull.Value)).ToArray())
+            Next
+            ' The stand-in's reader is left open: it holds the connection until Entity Framework closes it.
+            interceptionContext.Result = table.CreateDataReader()
+        End Sub
+
+        Private Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return m_Rows.GetEnumerator()
+        End Function
+    End Class
+End Class
