@@ -14,7 +14,7 @@ namespace Talrarix.MvcControllers
         /// </summary>
         public static (decimal?, decimal?) GetAnalyticsDeviceLogData(ref DateTime? loginTimeUtc)
         {
-            return GetAnalyticsDeviceLogData(ref loginTimeUtc, null, null);
+            return GetAnalyticsDeviceLogData(ref loginTimeUtc, (decimal?)null, null);
         }
 
         /// <summary>
@@ -34,6 +34,19 @@ namespace Talrarix.MvcControllers
             }
 
             return AnalyticsHelper.GetLocation(HttpContext.Current, UserSettings.BusinessUnit, ApplicationSettings.LocationApiUrl);
+        }
+
+        /// <summary>
+        /// As above, with the location as the text the callers hold (invariant culture; empty when unknown).
+        /// </summary>
+        public static (decimal?, decimal?) GetAnalyticsDeviceLogData(ref DateTime? loginTimeUtc, string latitude, string longitude)
+        {
+            return GetAnalyticsDeviceLogData(ref loginTimeUtc, ToDecimal(latitude), ToDecimal(longitude));
+        }
+
+        private static decimal? ToDecimal(string value)
+        {
+            return decimal.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, out decimal result) ? result : (decimal?)null;
         }
     }
 }
