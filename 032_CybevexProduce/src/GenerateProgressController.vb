@@ -27,7 +27,7 @@ Public Class GenerateProgressController
             If Request.QueryString("Preview") <> "" Then
                 Return New RedirectResult("~/wizardsupport/PreviewFinish?JobGuid=" & HttpUtility.UrlEncode(jobGuid.ToString))
             Else
-                Return New RedirectResult("~/wizard/Finish?JobGuid=" & HttpUtility.UrlEncode(jobGuid.ToString()) _
+                Return New RedirectResult("~/Wizard/Finish?JobGuid=" & HttpUtility.UrlEncode(jobGuid.ToString()) _
                                           & "&portal=" & HttpUtility.UrlEncode(ApplicationSettings.PortalMode.ToString()) _
                                           & "&portalsave=" & HttpUtility.UrlEncode(ApplicationSettings.PortalSaveMode.ToString()) _
                                           & "&wizardmode=" & HttpUtility.UrlEncode(ApplicationSettings.WizardMode.ToString()) _
