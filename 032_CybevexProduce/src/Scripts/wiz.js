@@ -1,7 +1,9 @@
 // The form page's script (loaded by Views/Wizard/QA.cshtml). The form in the page container (#wizPage) is posted
 // from here and the answer is put in its place, so the scripts the actions answer run in this page; popups in
-// frames call the close and reload members through parent.wiz.
-var wiz = (function () {
+// frames (ids fullscreenModal, largeDraggableModal, largeModal) call the close and reload members through parent.wiz.
+(function (wiz) {
+    if (wiz.reload) return;
+
     function page() {
         return document.getElementById('wizPage');
     }
@@ -26,8 +28,9 @@ var wiz = (function () {
             .then(function (html) { wiz.formIsDirty = false; show(html); });
     }
 
-    function closeModals() {
-        document.querySelectorAll('dialog').forEach(function (d) { d.remove(); });
+    function hide(id) {
+        var frame = document.getElementById(id);
+        if (frame) frame.hidden = true;
     }
 
     document.addEventListener('change', function (e) {
@@ -49,27 +52,25 @@ var wiz = (function () {
         }
     });
 
-    return {
-        formIsDirty: false,
-        lastFocusedControlId: null,
+    wiz.formIsDirty = false;
+    wiz.lastFocusedControlId = null;
 
-        // Runs an action after the user agrees to its message.
-        doAction: function (message, rootUrl, actionUrl) {
-            if (window.confirm(message)) wiz.goToLink(rootUrl, actionUrl);
-        },
-
-        // Opens a link given relative to the application root.
-        goToLink: function (rootUrl, actionUrl) {
-            window.location = rootUrl.replace(/\/$/, '') + '/' + actionUrl.replace(/^\//, '');
-        },
-
-        closeFullscreenModal: closeModals,
-        closeLargeDraggableModal: closeModals,
-        closeLargeModal: closeModals,
-
-        // Posts the page's answers again and shows the page as the server renders it now.
-        reload: function () {
-            post(page().querySelector('form'), null, page().getAttribute('data-reload'));
-        }
+    // Runs an action after the user agrees to its message.
+    wiz.doAction = function (message, rootUrl, actionUrl) {
+        if (window.confirm(message)) wiz.goToLink(rootUrl, actionUrl);
     };
-})();
+
+    // Opens a link given relative to the application root.
+    wiz.goToLink = function (rootUrl, actionUrl) {
+        window.location = rootUrl.replace(/\/$/, '') + '/' + actionUrl.replace(/^\//, '');
+    };
+
+    wiz.closeFullscreenModal = function () { hide('fullscreenModal'); };
+    wiz.closeLargeDraggableModal = function () { hide('largeDraggableModal'); };
+    wiz.closeLargeModal = function () { hide('largeModal'); };
+
+    // Posts the page's answers again and shows the page as the server renders it now.
+    wiz.reload = function () {
+        post(page().querySelector('form'), null, page().getAttribute('data-reload'));
+    };
+})(window.wiz = window.wiz || {});
