@@ -5,7 +5,7 @@ Imports Cybevex.Controller
 Partial Public Class HomeController
     ''' <summary>
     ''' The home page (the default route and the "Index" redirects land here): the user's forms with the
-    ''' recently used ones, and the workflow tasks assigned to the user and to the user's groups.
+    ''' recently used ones, the workflow tasks assigned to the user and to the user's groups, and the last form the user left unfinished.
     ''' </summary>
     <HttpGet()>
     <DuplicateLoginCheck()>
@@ -17,6 +17,7 @@ Partial Public Class HomeController
             .RecentProjects = ProjectGroupController.GetRecent(userGuid, searchTerm),
             .TaskListResults = GetWorkflowList(Nothing, userGuid).ToList(),
             .TaskListResultsForGroup = GetWorkflowListForGroup(Nothing, userGuid).ToList(),
+            .ShowContinueAlert = Not UserSettings.IsGuest AndAlso ProjectLogController.GetLastUnfinished(userGuid) <> Guid.Empty,
             .ShowAnswerFiles = Not UserSettings.IsGuest,
             .ShowDocuments = Not UserSettings.IsGuest
         }
