@@ -25,7 +25,7 @@ Public Class GenerateProgressController
             End If
 
             If Request.QueryString("Preview") <> "" Then
-                Return New RedirectResult("~/wizardsupport/PreviewFinish?JobGuid=" & HttpUtility.UrlEncode(jobGuid.ToString))
+                Return New RedirectResult("~/WizardSupport/PreviewFinish?JobGuid=" & HttpUtility.UrlEncode(jobGuid.ToString))
             Else
                 Return New RedirectResult("~/wizard/Finish?JobGuid=" & HttpUtility.UrlEncode(jobGuid.ToString()) _
                                           & "&portal=" & HttpUtility.UrlEncode(ApplicationSettings.PortalMode.ToString()) _
