@@ -4,18 +4,19 @@
 <asp:Content ContentPlaceHolderID="Content" runat="server">
 <asp:ScriptManager ID="ScriptManager1" runat="server" />
 <asp:UpdatePanel ID="up" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-<asp:Button ID="btnBack" runat="server" />
-<asp:Label ID="litName" runat="server" />
-<asp:TextBox ID="txtName" runat="server" />
-<uc:ctlDate ID="dteFrom" runat="server" />
-<uc:ctlDate ID="dteTo" runat="server" />
-<uc:ctlDate ID="dteNextFrom" runat="server" />
-<uc:ctlDate ID="dteNextTo" runat="server" />
-<asp:Button ID="btnSearch" runat="server" />
-<cc:PagedGridView ID="grdDefinitions" runat="server" AutoGenerateColumns="false" DataSourceID="odsDefs">
+<asp:Button ID="btnBack" runat="server" Text="<%$ Resources:Strings, Back %>" />
+<table>
+<tr><td><asp:Label ID="litName" runat="server" AssociatedControlID="txtName" Text="<%$ Resources:Strings, Name %>" /></td><td colspan="3"><asp:TextBox ID="txtName" runat="server" /></td></tr>
+<tr><td><asp:Literal runat="server" Text="<%$ Resources:Strings, DateCreated %>" /></td><td><uc:ctlDate ID="dteFrom" runat="server" /></td>
+<td><asp:Literal runat="server" Text="<%$ Resources:Strings, UntilString %>" /></td><td><uc:ctlDate ID="dteTo" runat="server" /></td></tr>
+<tr><td><asp:Literal runat="server" Text="<%$ Resources:Strings, NextRunDate %>" /></td><td><uc:ctlDate ID="dteNextFrom" runat="server" /></td>
+<td><asp:Literal runat="server" Text="<%$ Resources:Strings, UntilString %>" /></td><td><uc:ctlDate ID="dteNextTo" runat="server" /></td></tr>
+</table>
+<asp:Button ID="btnSearch" runat="server" Text="<%$ Resources:Strings, Search %>" />
+<cc:PagedGridView ID="grdDefinitions" runat="server" AutoGenerateColumns="false" DataSourceID="odsDefs" EmptyDataText="<%$ Resources:Strings, NoResults %>">
 <Columns>
 <asp:TemplateField><ItemTemplate><a href="DefinitionDetails.aspx?JobDefinitionId=<%# Eval("JobDefinitionId") %>"><%# System.Web.HttpUtility.HtmlEncode(Eval("Name")) %></a></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="OwnerGuid" />
+<asp:TemplateField><ItemTemplate><%# GetUserName((Guid)Eval("OwnerGuid")) %></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="DateCreatedUtc" />
 <asp:BoundField DataField="NextRunDateUtc" />
 </Columns>

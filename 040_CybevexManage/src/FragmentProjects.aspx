@@ -2,12 +2,12 @@
 <%@ Register TagPrefix="cc" Namespace="Cybevex.Manage" Assembly="Cybevex.Manage" %>
 <asp:Content ContentPlaceHolderID="Content" runat="server">
 <asp:ScriptManager ID="ScriptManager1" runat="server" />
-<asp:Button ID="btnBack" runat="server" />
+<asp:Button ID="btnBack" runat="server" Text="<%$ Resources:Strings, Back %>" />
 <asp:UpdatePanel ID="projectsPanel" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-<cc:PagedGridView ID="grdProjects" runat="server" AutoGenerateColumns="false" DataSourceID="odsProjects">
+<cc:PagedGridView ID="grdProjects" runat="server" AutoGenerateColumns="false" DataSourceID="odsProjects" EmptyDataText="<%$ Resources:Strings, NoFragmentProjects %>">
 <Columns>
-<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
-<asp:TemplateField><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="<%$ Resources:Strings, ProjectName %>"><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="<%$ Resources:Strings, Type %>"><ItemTemplate></ItemTemplate></asp:TemplateField>
 </Columns>
 </cc:PagedGridView>
 <asp:ObjectDataSource ID="odsProjects" runat="server" TypeName="Cybevex.Controller.ProjectController" SelectMethod="GetProjectsUsingFragment">

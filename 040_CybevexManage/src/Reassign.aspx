@@ -2,31 +2,18 @@
 <asp:Content ContentPlaceHolderID="Content" runat="server">
 <asp:ScriptManager ID="ScriptManager1" runat="server" />
 <asp:UpdatePanel ID="up" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-<asp:Button ID="btnReassign" runat="server" />
-<asp:Button ID="btnBack" runat="server" />
+<asp:Button ID="btnReassign" runat="server" Text="<%$ Resources:Strings, Reassign %>" />
+<asp:Button ID="btnBack" runat="server" Text="<%$ Resources:Strings, Back %>" />
 <div id="msg" runat="server"></div>
-<table><tr><td id="tdUserName" runat="server"></td></tr></table>
-<asp:Literal ID="litUserName" runat="server" />
-<table><tr><td id="tdLastName" runat="server"></td></tr></table>
-<asp:Literal ID="litLastName" runat="server" />
-<table><tr><td id="tdFirstName" runat="server"></td></tr></table>
-<asp:Literal ID="litFirstName" runat="server" />
-<table><tr><td id="tdEmail" runat="server"></td></tr></table>
-<asp:Literal ID="litEmail" runat="server" />
-<table><tr><td id="tdFullname" runat="server"></td></tr></table>
-<asp:Literal ID="litFullname" runat="server" />
-<table><tr><td id="tdUserNameTxt" runat="server"></td></tr></table>
-<asp:TextBox ID="txtUserName" runat="server" />
-<table><tr><td id="tdLastNameTxt" runat="server"></td></tr></table>
-<asp:TextBox ID="txtLastName" runat="server" />
-<table><tr><td id="tdFirstNameTxt" runat="server"></td></tr></table>
-<asp:TextBox ID="txtFirstName" runat="server" />
-<table><tr><td id="tdEmailTxt" runat="server"></td></tr></table>
-<asp:TextBox ID="txtEmail" runat="server" />
-<table><tr><td id="tdFullnameTxt" runat="server"></td></tr></table>
-<asp:TextBox ID="txtFullname" runat="server" />
-<asp:Button ID="btnSearch" runat="server" />
-<asp:GridView ID="grdUsers" runat="server" DataKeyNames="UserGuid" AutoGenerateColumns="false"><Columns><asp:CommandField ShowSelectButton="true" /><asp:BoundField DataField="UserName" /><asp:BoundField DataField="LastName" /><asp:BoundField DataField="FirstName" /></Columns></asp:GridView>
-<asp:Literal ID="litComment" runat="server" />
+<table>
+<tr><td id="tdUserName" runat="server"><asp:Literal ID="litUserName" runat="server" /></td><td id="tdUserNameTxt" runat="server"><asp:TextBox ID="txtUserName" runat="server" /></td></tr>
+<tr><td id="tdLastName" runat="server"><asp:Literal ID="litLastName" runat="server" Text="<%$ Resources:Strings, LastName %>" /></td><td id="tdLastNameTxt" runat="server"><asp:TextBox ID="txtLastName" runat="server" /></td></tr>
+<tr><td id="tdFirstName" runat="server"><asp:Literal ID="litFirstName" runat="server" Text="<%$ Resources:Strings, FirstName %>" /></td><td id="tdFirstNameTxt" runat="server"><asp:TextBox ID="txtFirstName" runat="server" /></td></tr>
+<tr><td id="tdEmail" runat="server"><asp:Literal ID="litEmail" runat="server" Text="<%$ Resources:Strings, Email %>" /></td><td id="tdEmailTxt" runat="server"><asp:TextBox ID="txtEmail" runat="server" /></td></tr>
+<tr><td id="tdFullname" runat="server"><asp:Literal ID="litFullname" runat="server" Text="<%$ Resources:Strings, FullName %>" /></td><td id="tdFullnameTxt" runat="server"><asp:TextBox ID="txtFullname" runat="server" /></td></tr>
+</table>
+<asp:Button ID="btnSearch" runat="server" Text="<%$ Resources:Strings, Search %>" />
+<asp:GridView ID="grdUsers" runat="server" DataKeyNames="UserGuid" AutoGenerateColumns="false" EmptyDataText="<%$ Resources:Strings, NoUsers %>"><Columns><asp:CommandField ShowSelectButton="true" SelectText="<%$ Resources:Strings, SelectString %>" /><asp:BoundField DataField="UserName" /><asp:BoundField DataField="LastName" /><asp:BoundField DataField="FirstName" /></Columns></asp:GridView>
+<asp:Literal ID="litComment" runat="server" Text="<%$ Resources:Strings, Comment %>" />
 <textarea id="txtComments" runat="server"></textarea>
 </asp:Content>

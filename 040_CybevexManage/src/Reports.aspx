@@ -3,15 +3,13 @@
 <%@ Register TagPrefix="uc" TagName="ctlDate" Src="~/ctlDate.ascx" %>
 <asp:Content ContentPlaceHolderID="Content" runat="server">
 <asp:ScriptManager ID="ScriptManager1" runat="server" />
-<asp:Button ID="btnView" runat="server" />
-<asp:Label ID="litReport" runat="server" />
-<asp:DropDownList ID="cboReport" runat="server" AutoPostBack="true" />
-<uc:ctlDate ID="dteFrom" runat="server" />
-<uc:ctlDate ID="dteTo" runat="server" />
-<asp:CustomValidator ID="valCompareDates" runat="server" />
-<asp:Label ID="litProject" runat="server" />
-<asp:DropDownList ID="cboProject" runat="server" />
-<asp:Label ID="litIncludeText" runat="server" />
-<asp:CheckBox ID="chkIncludeText" runat="server" />
+<table>
+<tr><td><asp:Label ID="litReport" runat="server" AssociatedControlID="cboReport" Text="<%$ Resources:Strings, Report %>" /></td><td><asp:DropDownList ID="cboReport" runat="server" AutoPostBack="true" /></td></tr>
+<tr><td><asp:Literal runat="server" Text="<%$ Resources:Strings, From %>" /></td><td><uc:ctlDate ID="dteFrom" runat="server" /></td></tr>
+<tr><td><asp:Literal runat="server" Text="<%$ Resources:Strings, UntilString %>" /></td><td><uc:ctlDate ID="dteTo" runat="server" /> <asp:CustomValidator ID="valCompareDates" runat="server" /></td></tr>
+<tr><td><asp:Label ID="litProject" runat="server" Visible="false" AssociatedControlID="cboProject" Text="<%$ Resources:Strings, Project %>" /></td><td><asp:DropDownList ID="cboProject" runat="server" Visible="false" /></td></tr>
+<tr><td><asp:Label ID="litIncludeText" runat="server" Visible="false" AssociatedControlID="chkIncludeText" Text="<%$ Resources:Strings, IncludeText %>" /></td><td><asp:CheckBox ID="chkIncludeText" runat="server" Visible="false" /></td></tr>
+</table>
+<asp:Button ID="btnView" runat="server" Text="<%$ Resources:Strings, View %>" />
 <rsweb:ReportViewer ID="ReportViewer1" runat="server" />
 </asp:Content>
