@@ -118,7 +118,8 @@ Public Class FormHost
         Dim user As New ClaimsPrincipal(New ClaimsIdentity({
             New Claim(ClaimTypes.NameIdentifier, "a0000000-0000-0000-0000-0000000000a1", ClaimValueTypes.String, "Talrarix"),
             New Claim("BusinessUnit", "b0000000-0000-0000-0000-0000000000b1", ClaimValueTypes.String, "Talrarix"),
-            New Claim("UserId", "7", ClaimValueTypes.String, "Talrarix")}, "Forms"))
+            New Claim("UserId", "7", ClaimValueTypes.String, "Talrarix"),
+            New Claim("http://schemas.microsoft.com/accesscontrolservice/2010/07/claims/identityprovider", "Forms")}, "Forms"))
         http.User = user
         Threading.Thread.CurrentPrincipal = user
         SessionStateUtility.AddHttpSessionStateToContext(http, New HttpSessionStateContainer("s", Items, New HttpStaticObjectsCollection(), 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
