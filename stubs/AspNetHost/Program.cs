@@ -80,7 +80,6 @@ namespace AspNetHost
         readonly byte[] body;
         readonly string pathInfo = "";
         readonly MemoryStream output = new MemoryStream();
-        bool chunked; // System.Web frames a flushed HTTP/1.1 body in chunks; the listener sends it whole
 
         public ListenerWorkerRequest(HttpListenerContext ctx)
             : base(ctx.Request.Url.AbsolutePath.TrimStart('/'), ctx.Request.Url.Query.TrimStart('?'), TextWriter.Null)
@@ -120,6 +119,10 @@ namespace AspNetHost
 
         public override string GetUnknownRequestHeader(string name) { return ctx.Request.Headers[name]; }
 
+        // As IIS does. System.Web then frames no body in chunks (it does so for HTTP/1.1 unless the gateway is CGI):
+        // the listener sends each response whole, with its own length.
+        public override string GetServerVariable(string name) { return name == "GATEWAY_INTERFACE" ? "CGI/1.1" : base.GetServerVariable(name); }
+
         public override string[][] GetUnknownRequestHeaders()
         {
             var list = new List<string[]>();
@@ -150,8 +153,7 @@ namespace AspNetHost
         {
             switch (name.ToLowerInvariant())
             {
-                case "transfer-encoding": chunked = value.IndexOf("chunked", StringComparison.OrdinalIgnoreCase) >= 0; return;
-                case "content-length": case "connection": return; // set by the listener
+                case "content-length": case "transfer-encoding": case "connection": return; // set by the listener
                 case "content-type": ctx.Response.ContentType = value; return;
                 default: ctx.Response.AppendHeader(name, value); return;
             }
@@ -182,32 +184,12 @@ namespace AspNetHost
         {
             try
             {
-                byte[] body = chunked ? Unchunk(output.ToArray()) : output.ToArray();
-                ctx.Response.ContentLength64 = body.Length;
-                if (ctx.Request.HttpMethod != "HEAD") ctx.Response.OutputStream.Write(body, 0, body.Length);
+                ctx.Response.ContentLength64 = output.Length;
+                if (ctx.Request.HttpMethod != "HEAD") output.WriteTo(ctx.Response.OutputStream);
                 ctx.Response.Close();
             }
             catch (Exception ex) { Console.Error.WriteLine(ex.Message); }
             base.EndOfRequest();
-        }
-
-        // Chunked framing: a hex size line, that many bytes and CRLF, up to the size 0.
-        static byte[] Unchunk(byte[] framed)
-        {
-            var plain = new MemoryStream();
-            int pos = 0;
-            while (pos < framed.Length)
-            {
-                int eol = pos;
-                while (eol + 1 < framed.Length && !(framed[eol] == '\r' && framed[eol + 1] == '\n')) eol++;
-                if (eol + 1 >= framed.Length) break;
-                string size = System.Text.Encoding.ASCII.GetString(framed, pos, eol - pos).Split(';')[0].Trim();
-                int length = Convert.ToInt32(size, 16);
-                if (length == 0) break;
-                plain.Write(framed, eol + 2, Math.Min(length, framed.Length - eol - 2));
-                pos = eol + 2 + length + 2;
-            }
-            return plain.ToArray();
         }
     }
 }
