@@ -118,6 +118,8 @@ Public Class Global_asax
   End Sub
 
   Public Sub Application_BeginRequest(ByVal sender As Object, ByVal e As EventArgs)
+    ' Async actions go on with their request after an Await (the runtime's own context wins where there is one).
+    If Threading.SynchronizationContext.Current Is Nothing Then Threading.SynchronizationContext.SetSynchronizationContext(New RequestSynchronizationContext(Context))
     Dim cookie As HttpCookie
     If Not String.IsNullOrEmpty(Request.QueryString("lang")) AndAlso IsValidCulture(Request.QueryString("lang")) Then
       System.Globalization.CultureInfo.CurrentCulture = New System.Globalization.CultureInfo(Request.QueryString("lang"), False)
