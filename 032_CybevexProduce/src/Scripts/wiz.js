@@ -41,9 +41,16 @@
     wiz.formIsDirty = false;
     wiz.lastFocusedControlId = null;
 
-    // Runs an action after the user agrees to its message.
+    // Runs an action after the user agrees to its message: posted with the page's anti-forgery token, as the
+    // actions it runs (deleting and aborting) take only a post that carries it.
     wiz.doAction = function (message, rootUrl, actionUrl) {
-        if (window.confirm(message)) wiz.goToLink(rootUrl, actionUrl);
+        if (!window.confirm(message)) return;
+        var post = document.createElement('form'), token = document.querySelector('input[name=__RequestVerificationToken]');
+        post.method = 'post';
+        post.action = rootUrl.replace(/\/$/, '') + '/' + actionUrl.replace(/^\//, '');
+        if (token) post.appendChild(token.cloneNode());
+        document.body.appendChild(post);
+        post.submit();
     };
 
     // Opens a link given relative to the application root.
