@@ -5,7 +5,7 @@ Public Class DeleteButton
 
     Private Sub DeleteButton_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         Me.Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "DeletePrompt", _
-            String.Format("<script src=""{0}?v=3"" type=""text/javascript""></script>", ResolveUrl("~/scripts/DeletePrompt.js")))
+            String.Format("<script src=""{0}?v=3"" type=""text/javascript""></script>", ResolveUrl("~/Scripts/DeletePrompt.js")))
 
         If Me.Text = "" Then
             Me.Text = Resources.Strings.Delete

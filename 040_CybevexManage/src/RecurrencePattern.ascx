@@ -10,11 +10,11 @@
 <asp:RadioButton ID="optMonthly" runat="server" GroupName="Frequency" Text="<%$ Resources:Strings, Monthly %>" /><br />
 <asp:RadioButton ID="optYearly" runat="server" GroupName="Frequency" Text="<%$ Resources:Strings, Yearly %>" />
 </td><td>
-<div><asp:Literal runat="server" Text="<%$ Resources:Strings, Every %>" /> <asp:TextBox ID="txtMinutelyEvery" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, Minutes %>" /></div>
-<div><asp:Literal runat="server" Text="<%$ Resources:Strings, Every %>" /> <asp:TextBox ID="txtHourlyEvery" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, Hours %>" /></div>
-<div><asp:RadioButton ID="optDailyEvery" runat="server" GroupName="Daily" Checked="true" Text="<%$ Resources:Strings, Every %>" /> <asp:TextBox ID="txtDailyEveryDay" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, Days %>" /><br />
+<div data-recurrence-view="5"><asp:Literal runat="server" Text="<%$ Resources:Strings, Every %>" /> <asp:TextBox ID="txtMinutelyEvery" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, Minutes %>" /></div>
+<div data-recurrence-view="0"><asp:Literal runat="server" Text="<%$ Resources:Strings, Every %>" /> <asp:TextBox ID="txtHourlyEvery" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, Hours %>" /></div>
+<div data-recurrence-view="1"><asp:RadioButton ID="optDailyEvery" runat="server" GroupName="Daily" Checked="true" Text="<%$ Resources:Strings, Every %>" /> <asp:TextBox ID="txtDailyEveryDay" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, Days %>" /><br />
 <asp:RadioButton ID="optDailyWeekday" runat="server" GroupName="Daily" Text="<%$ Resources:Strings, Everyweekday %>" /></div>
-<div><asp:Literal runat="server" Text="<%$ Resources:Strings, RecurEvery %>" /> <asp:TextBox ID="txtWeeklyEveryDay" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, WeeksOn %>" /><br />
+<div data-recurrence-view="2"><asp:Literal runat="server" Text="<%$ Resources:Strings, RecurEvery %>" /> <asp:TextBox ID="txtWeeklyEveryDay" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, WeeksOn %>" /><br />
 <asp:CheckBox ID="chkMonday" runat="server" Text="<%$ Resources:Strings, Monday %>" />
 <asp:CheckBox ID="chkTuesday" runat="server" Text="<%$ Resources:Strings, Tuesday %>" />
 <asp:CheckBox ID="chkWednesday" runat="server" Text="<%$ Resources:Strings, Wednesday %>" />
@@ -22,7 +22,7 @@
 <asp:CheckBox ID="chkFriday" runat="server" Text="<%$ Resources:Strings, Friday %>" />
 <asp:CheckBox ID="chkSaturday" runat="server" Text="<%$ Resources:Strings, Saturday %>" />
 <asp:CheckBox ID="chkSunday" runat="server" Text="<%$ Resources:Strings, Sunday %>" /></div>
-<div><asp:RadioButton ID="optMonthlyDay" runat="server" GroupName="Monthly" Checked="true" Text="<%$ Resources:Strings, Day %>" /> <asp:TextBox ID="txtMonthEveryDay" runat="server" />
+<div data-recurrence-view="3"><asp:RadioButton ID="optMonthlyDay" runat="server" GroupName="Monthly" Checked="true" Text="<%$ Resources:Strings, Day %>" /> <asp:TextBox ID="txtMonthEveryDay" runat="server" />
 <asp:Literal runat="server" Text="<%$ Resources:Strings, OfEvery %>" /> <asp:TextBox ID="txtMonthEveryMonth" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, Months %>" /><br />
 <asp:RadioButton ID="optMonthlyThe" runat="server" GroupName="Monthly" Text="<%$ Resources:Strings, The %>" />
 <asp:DropDownList ID="lstMonthTheFrequency" runat="server">
@@ -42,7 +42,7 @@
 <asp:ListItem Value="SA" Text="<%$ Resources:Strings, Saturday %>" />
 </asp:DropDownList>
 <asp:Literal runat="server" Text="<%$ Resources:Strings, OfEvery %>" /> <asp:TextBox ID="txtMonthlyTheMonth" runat="server" /> <asp:Literal runat="server" Text="<%$ Resources:Strings, Months %>" /></div>
-<div><asp:RadioButton ID="optYearlyEvery" runat="server" GroupName="Yearly" Checked="true" Text="<%$ Resources:Strings, Every %>" />
+<div data-recurrence-view="4"><asp:RadioButton ID="optYearlyEvery" runat="server" GroupName="Yearly" Checked="true" Text="<%$ Resources:Strings, Every %>" />
 <asp:DropDownList ID="lstYearlyEveryMonth" runat="server">
 <asp:ListItem Value="1" Text="<%$ Resources:Strings, January %>" />
 <asp:ListItem Value="2" Text="<%$ Resources:Strings, February %>" />

@@ -10,7 +10,7 @@ Partial Public Class ctlDate
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' The key pairs with the control type, so the script is emitted once per page however many
         ' instances there are.
-        Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "PickDate", String.Format("<script src=""{0}""></script>", ResolveUrl("~/scripts/PickDate.js")))
+        Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "PickDate", String.Format("<script src=""{0}""></script>", ResolveUrl("~/Scripts/PickDate.js")))
         ' ClientID is read here, so TextboxId must be set before Load, for example in markup.
         lnkPickDate.NavigateUrl = String.Format("javascript:pickDate('{0}', '{1}')", Server.UrlEncode(Me.ResolveUrl("~/controls/DateSelect.aspx")), txtDate.ClientID)
 
