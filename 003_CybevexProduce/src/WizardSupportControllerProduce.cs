@@ -139,7 +139,7 @@ namespace Cybevex.Produce
                 if (bytes == null || bytes.Length == 0)
                 {
                     // image isn't found or error - display the 'no image' image
-                    stream = new MemoryStream(System.IO.File.ReadAllBytes(Server.MapPath("~\\Images\\NoImage.png")));
+                    stream = new MemoryStream(System.IO.File.ReadAllBytes(Server.MapPath("~/Images/NoImage.png")));
                 }
                 else
                 {

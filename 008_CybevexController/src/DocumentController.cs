@@ -68,7 +68,7 @@ namespace Cybevex.Controller
             }
             else
             {
-                File.WriteAllBytes(docFolder + "\\" + jobGuid.ToString() + "\\" + documentId + extension, documentBinary);
+                File.WriteAllBytes(docFolder + "/" + jobGuid.ToString() + "/" + documentId + extension, documentBinary);
             }
         }
 
@@ -94,7 +94,7 @@ namespace Cybevex.Controller
             }
             else
             {
-                var outPath = tempDocFolder + "\\" + jobGuid.ToString() + "\\" + documentId + extension;
+                var outPath = tempDocFolder + "/" + jobGuid.ToString() + "/" + documentId + extension;
                 using (var fs = new FileStream(outPath, FileMode.Create, FileAccess.Write, FileShare.Read, 4096, true))
                 {
                     await documentBinary.CopyToAsync(fs);
@@ -115,7 +115,7 @@ namespace Cybevex.Controller
             }
             else
             {
-                var fs = File.OpenRead(docFolder + "\\" + jobId.ToString() + "\\" + documentId + extension);
+                var fs = File.OpenRead(docFolder + "/" + jobId.ToString() + "/" + documentId + extension);
                 documentLength = (int)fs.Length;
                 return fs;
             }
@@ -134,7 +134,7 @@ namespace Cybevex.Controller
             }
             else
             {
-                var fs = File.OpenRead(tempDocFolder + "\\" + jobId.ToString() + "\\" + documentId + extension);
+                var fs = File.OpenRead(tempDocFolder + "/" + jobId.ToString() + "/" + documentId + extension);
                 return fs;
             }
         }
@@ -249,7 +249,7 @@ namespace Cybevex.Controller
             {
                 // CreateDirectory does nothing when the folder already exists, so repeated saves
                 // for one job are fine.
-                docDirectory = Directory.CreateDirectory(tempDocFolder + "\\" + jobGuid.ToString()).FullName;
+                docDirectory = Directory.CreateDirectory(tempDocFolder + "/" + jobGuid.ToString()).FullName;
             }
 
             foreach (var docKvp in documentSet)
@@ -263,7 +263,7 @@ namespace Cybevex.Controller
                     }
                     else
                     {
-                        var newDocLocation = docDirectory + "\\" + Path.GetFileName(createdDoc.FileName);
+                        var newDocLocation = docDirectory + "/" + Path.GetFileName(createdDoc.FileName);
                         using (var source = File.Open(createdDoc.FileName, FileMode.Open))
                         {
                             using (var destination = File.Create(newDocLocation))

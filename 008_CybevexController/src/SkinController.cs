@@ -430,7 +430,7 @@ namespace Cybevex.Controller
             // Css already set is kept, so cached skins are not generated again.
             if (!skin.HasCss)
             {
-                string sPath = System.IO.Path.GetFullPath(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "content\\skins\\"));
+                string sPath = System.IO.Path.GetFullPath(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "content/skins/"));
                 if (skin.HasSkinCssSettings)
                 {
                     string sFile = Path.Combine(sPath, "skintemplate.css");

@@ -204,7 +204,7 @@ Public Class WizardSupportController
 
             ' If image does not exist, return the 'No Image' image.
             If data Is Nothing OrElse data.Length = 0 Then
-                stream = New MemoryStream(System.IO.File.ReadAllBytes(Server.MapPath("~\Images\NoImage.png")))
+                stream = New MemoryStream(System.IO.File.ReadAllBytes(Server.MapPath("~/Images/NoImage.png")))
             Else
                 stream = New MemoryStream(data)
             End If

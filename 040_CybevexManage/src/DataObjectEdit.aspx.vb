@@ -524,7 +524,7 @@ Public Class DataObjectEdit
         oldName = If(String.IsNullOrEmpty(oldName) OrElse String.Equals(oldName, objUpdate.Name), "", " | Old Data Object Name: " & oldName)
         AuditLogger.LogEvent(If(Request.QueryString("ID") = "", "Create Data Object", "Edit Data Object"), "Data Object Guid: " & objUpdate.DataObjectGuid.ToString() & " | Data Object Name: " & objUpdate.Name & oldName & " | Data Source Guid: " & objUpdate.DataServiceGuid.ToString())
         ' Saved=1 makes Page_Load show the saved message after the redirect.
-        Response.Redirect("DataobjectEdit.aspx?Saved=1&DatasourceId=" & HttpUtility.UrlEncode(Request.QueryString("DatasourceID")) & "&id=" & HttpUtility.UrlEncode(objUpdate.DataObjectGuid.ToString))
+        Response.Redirect("DataObjectEdit.aspx?Saved=1&DatasourceId=" & HttpUtility.UrlEncode(Request.QueryString("DatasourceID")) & "&id=" & HttpUtility.UrlEncode(objUpdate.DataObjectGuid.ToString))
       Else
         DisplayMessage(String.Format(Resources.Strings.MsgDuplicate, Resources.Strings.DisplayName, txtDisplayObjectName.Text), True)
       End If

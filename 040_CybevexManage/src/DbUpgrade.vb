@@ -36,7 +36,7 @@ Public Class DbUpgrade
 
             ' Paths resolve through HttpContext.Current, so this must run inside a request
             ' context.
-            Dim blankSql = File.ReadAllText(HttpContext.Current.Server.MapPath("_Database\CreateDB.sql"))
+            Dim blankSql = File.ReadAllText(HttpContext.Current.Server.MapPath("_Database/CreateDB.sql"))
             Dim err As String = Dal.DataService.Instance.ExecuteSQLScript(dbconn, blankSql)
             If err.Length > 0 Then
                 EventLogController.Log("Database Init Error:" & vbCrLf & vbCrLf & err,
@@ -59,7 +59,7 @@ Public Class DbUpgrade
             ' Only loading and parsing the XML is guarded here. The Select runs lazily, inside the
             ' loop below. Versions are compared as exact strings, never ordered, so the order of
             ' update elements in the file is the upgrade order.
-            items = XDocument.Load(HttpContext.Current.Server.MapPath("_Database\DBUpdates.xml")).Descendants("update").Select(Function(u) u.Attribute("ver").Value)
+            items = XDocument.Load(HttpContext.Current.Server.MapPath("_Database/DBUpdates.xml")).Descendants("update").Select(Function(u) u.Attribute("ver").Value)
         Catch
             Exit Sub
         End Try
@@ -71,8 +71,8 @@ Public Class DbUpgrade
             End If
 
             If currentVerOffset = True And currentVersion <> itm Then
-                If File.Exists(HttpContext.Current.Server.MapPath("_Database\SQLServer\" & itm & ".sql")) Then
-                    Dim upgradeSql = File.ReadAllText(HttpContext.Current.Server.MapPath("_Database\SQLServer\" & itm & ".sql"))
+                If File.Exists(HttpContext.Current.Server.MapPath("_Database/SQLServer/" & itm & ".sql")) Then
+                    Dim upgradeSql = File.ReadAllText(HttpContext.Current.Server.MapPath("_Database/SQLServer/" & itm & ".sql"))
                     Dim err As String = Dal.DataService.Instance.ExecuteSQLScript(dbconn, upgradeSql)
                     ' A failed script is logged, but the run still reports completion, runs its
                     ' post-step and goes on to the next version.
@@ -135,8 +135,8 @@ Public Class DbUpgrade
             Try
                 ' The Producer site is expected in a sibling folder. Any failure in reading or
                 ' parsing its settings is ignored, and PRODUCER_URL above stays updated.
-                If File.Exists(HttpContext.Current.Server.MapPath(".") & "\..\Producer\appsettings.json") Then
-                    Dim directorUrl As String = JObject.Parse(System.IO.File.ReadAllText(HttpContext.Current.Server.MapPath(".") & "\..\Producer\appsettings.json"))("AppSettings")("ManageURL")
+                If File.Exists(HttpContext.Current.Server.MapPath(".") & "/../Producer/appsettings.json") Then
+                    Dim directorUrl As String = JObject.Parse(System.IO.File.ReadAllText(HttpContext.Current.Server.MapPath(".") & "/../Producer/appsettings.json"))("AppSettings")("ManageURL")
 
                     If directorUrl IsNot Nothing Then
                         cmd = New SqlCommand("UPDATE Global_Options SET OptionValue=@OptionValue WHERE OptionCode='DIRECTOR_URL';", conn)

@@ -39,7 +39,7 @@ Public Class GetImage
 
         Try
             If bImageContent Is Nothing OrElse bImageContent.Length = 0 Then
-                ctlStreamImage = New MemoryStream(File.ReadAllBytes(context.Server.MapPath("Images\NoImage.jpg")))
+                ctlStreamImage = New MemoryStream(File.ReadAllBytes(context.Server.MapPath("Images/NoImage.jpg")))
             Else
                 ctlStreamImage = New MemoryStream(bImageContent)
             End If

@@ -38,7 +38,7 @@ Partial Public Class GroupAddressEdit
             trAdditional.Visible = True
             For Each field As CustomField In customFields
                 Dim fieldControl As ctlCustomField
-                fieldControl = CType(LoadControl("controls\ctlCustomField.ascx"), ctlCustomField)
+                fieldControl = CType(LoadControl("controls/ctlCustomField.ascx"), ctlCustomField)
                 fieldControl.LoadQuestion(field)
                 ' Clears the inline style on the control's row so the row renders on this page.
                 CType(fieldControl.FindControl("trCustom"), HtmlTableRow).Style.Clear()

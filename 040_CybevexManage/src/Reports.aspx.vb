@@ -95,10 +95,10 @@ Public Class Reports
         ' sets no report path.
         Select Case cboReport.Text
             Case Resources.Strings.Report_Usage
-                ReportViewer1.LocalReport.ReportPath = "Reports\Usage.rdlc"
+                ReportViewer1.LocalReport.ReportPath = "Reports/Usage.rdlc"
                 LocalizeReport(ReportViewer1.LocalReport)
             Case Resources.Strings.Report_Response
-                ReportViewer1.LocalReport.ReportPath = "Reports\Responses.rdlc"
+                ReportViewer1.LocalReport.ReportPath = "Reports/Responses.rdlc"
                 LocalizeReport(ReportViewer1.LocalReport)
         End Select
 

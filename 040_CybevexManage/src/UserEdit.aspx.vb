@@ -82,7 +82,7 @@ Public Class UserEdit
             trAdditional.Visible = True
 
             For Each field In customFields
-                userCustomField = LoadControl("controls\ctlCustomField.ascx")
+                userCustomField = LoadControl("controls/ctlCustomField.ascx")
                 userCustomField.LoadQuestion(field)
 
                 DirectCast(userCustomField.FindControl("trCustom"), HtmlControls.HtmlTableRow).Style.Clear()
