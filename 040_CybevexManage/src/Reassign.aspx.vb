@@ -162,11 +162,11 @@ Public Class Reassign
 
         Dim assignTo As Guid
         If m_IsTemporaryUser Then
-            If Not Cybevex.Common.Functions.IsValidEmailAddress(txtEmail.Text) Then
+            If Not Cybevex.Common.Functions.IsValidEmailAddress(CStr(Session("Email"))) Then
                 DisplayMessage(Global.Cybevex.Manage.Resources.Strings.ValidEmailAddress, True)
                 Return
             End If
-            assignTo = DataObjects.User.CreateTemporaryUser(txtEmail.Text.Trim, txtFullname.Text.Trim, Talrarix.MvcControllers.UserSettings.BusinessUnit).UserGuid
+            assignTo = DataObjects.User.CreateTemporaryUser(CStr(Session("Email")).Trim, CStr(Session("FullName")).Trim, Talrarix.MvcControllers.UserSettings.BusinessUnit).UserGuid
         ElseIf grdUsers.SelectedDataKey IsNot Nothing Then
             assignTo = New Guid(grdUsers.SelectedDataKey.Value.ToString())
         Else
