@@ -66,6 +66,7 @@ Public Class Global_asax
     LicenseOptions.SetLicense()
 
     InitExtensions()
+    JobScheduler.Start()
 
     AntiForgeryConfig.SuppressXFrameOptionsHeader = True
     MvcHandler.DisableMvcResponseHeader = True
