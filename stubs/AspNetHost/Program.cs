@@ -119,6 +119,10 @@ namespace AspNetHost
 
         public override string GetUnknownRequestHeader(string name) { return ctx.Request.Headers[name]; }
 
+        // As IIS does. System.Web then frames no body in chunks (it does so for HTTP/1.1 unless the gateway is CGI):
+        // the listener sends each response whole, with its own length.
+        public override string GetServerVariable(string name) { return name == "GATEWAY_INTERFACE" ? "CGI/1.1" : base.GetServerVariable(name); }
+
         public override string[][] GetUnknownRequestHeaders()
         {
             var list = new List<string[]>();
