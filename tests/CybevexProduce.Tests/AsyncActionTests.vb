@@ -1,9 +1,6 @@
 Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
-Imports System.Threading
-Imports System.Web.Hosting
 Imports Cybevex.Extension.IdentityExtension
 
 ''' <summary>
@@ -27,27 +24,14 @@ Public Class AsyncActionTests
     End Sub
 
     Private Shared Function StartProduce() As String
-        Dim sqlPort = FreePort()
-        Dim sql As New Thread(Sub() SqlServer.Program.Main({sqlPort.ToString()})) With {.IsBackground = True}
-        sql.Start()
-
-        Dim source = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../032_CybevexProduce/src"))
-        Dim root = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProduceWebRoot")
-        If Directory.Exists(root) Then Directory.Delete(root, True)
-        For Each file In Directory.GetFiles(Path.Combine(source, "bin")).Concat(Directory.GetFiles(Path.Combine(source, "Views"), "*", SearchOption.AllDirectories))
-            Dim target = Path.Combine(root, file.Substring(source.Length + 1))
-            Directory.CreateDirectory(Path.GetDirectoryName(target))
-            IO.File.Copy(file, target)
-        Next
+        Dim source = ProduceWebRoot.Source
+        Dim root = ProduceWebRoot.Copy("ProduceWebRoot", GetType(AspNetHost.Host))
         IO.File.Copy(Path.Combine(source, "Global.asax"), Path.Combine(root, "Global.asax"))
-        IO.File.WriteAllText(Path.Combine(root, "Web.config"), IO.File.ReadAllText(Path.Combine(source, "Web.config")).Replace("127.0.0.1,1433;", "127.0.0.1," & sqlPort & ";"))
+        IO.File.WriteAllText(Path.Combine(root, "Web.config"), IO.File.ReadAllText(Path.Combine(source, "Web.config")).Replace("127.0.0.1,1433;", "127.0.0.1," & ProduceWebRoot.StandIn.Port & ";"))
         IO.File.WriteAllText(Path.Combine(root, "appsettings.json"), IO.File.ReadAllText(Path.Combine(source, "appsettings.json")).Replace("""Extensions"": {", """Extensions"": {" & vbLf & "    ""Directory"": """ & GetType(RemoteDirectoryIdentity).AssemblyQualifiedName & ""","))
-        For Each assembly In {GetType(AsyncActionTests).Assembly.Location, GetType(AspNetHost.Host).Assembly.Location}
-            IO.File.Copy(assembly, Path.Combine(root, "bin", Path.GetFileName(assembly)), True)
-        Next
 
-        Dim url = "http://127.0.0.1:" & FreePort() & "/"
-        DirectCast(ApplicationHost.CreateApplicationHost(GetType(AspNetHost.Host), "/", root), AspNetHost.Host).Start(url)
+        Dim url = "http://127.0.0.1:" & ProduceWebRoot.FreePort() & "/"
+        ProduceWebRoot.Host(Of AspNetHost.Host)(root).Start(url)
         Return url
     End Function
 
@@ -71,14 +55,6 @@ Public Class AsyncActionTests
         Using reader As New StreamReader(response.GetResponseStream())
             Return Tuple.Create(CInt(response.StatusCode), reader.ReadToEnd())
         End Using
-    End Function
-
-    Private Shared Function FreePort() As Integer
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Return port
     End Function
 
 End Class

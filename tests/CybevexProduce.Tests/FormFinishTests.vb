@@ -6,10 +6,6 @@ Imports System.Web.Hosting
 Imports System.Web.Mvc
 Imports System.Web.Routing
 Imports System.Web.SessionState
-Imports Cybevex.QAWizard
-Imports Cybevex.QAWizard.Design
-Imports Microsoft.Extensions.Configuration
-Imports Microsoft.Practices.ServiceLocation
 
 ''' <summary>
 ''' Filling in and finishing a form (TestForm.xtf) as the form page posts it: WizardController's actions with their
@@ -17,7 +13,7 @@ Imports Microsoft.Practices.ServiceLocation
 ''' of the web root, with the data layer on the SQL Server stand-in (an empty database).
 ''' </summary>
 Public Class FormFinishTests
-    Private Shared ReadOnly Form As FormHost = StartFormHost()
+    Private Shared ReadOnly Form As FormHost = ProduceWebRoot.Host(Of FormHost)(ProduceWebRoot.Copy("FormWebRoot", GetType(SqlServer.Program)))
 
     <Fact>
     Public Sub RequiredAnswerLeftEmptyShowsTheMessageAndThePageStays()
@@ -44,22 +40,6 @@ Public Class FormFinishTests
 
         Assert.Matches("^<script type=""text/javascript"">wiz.formIsDirty=false;window.location='/GenerateProgress\?JobGuid=[0-9a-f-]{36}&", answer)
     End Sub
-
-    Private Shared Function StartFormHost() As FormHost
-        Dim source = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../032_CybevexProduce/src"))
-        Dim root = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FormWebRoot")
-        If Directory.Exists(root) Then Directory.Delete(root, True)
-        For Each file In Directory.GetFiles(Path.Combine(source, "bin")).Concat(Directory.GetFiles(Path.Combine(source, "Views"), "*", SearchOption.AllDirectories))
-            Dim target = Path.Combine(root, file.Substring(source.Length + 1))
-            Directory.CreateDirectory(Path.GetDirectoryName(target))
-            IO.File.Copy(file, target)
-        Next
-        IO.File.Copy(Path.Combine(source, "Web.config"), Path.Combine(root, "Web.config"))
-        For Each assembly In {GetType(FormHost).Assembly.Location, GetType(SqlServer.Program).Assembly.Location}
-            IO.File.Copy(assembly, Path.Combine(root, "bin", Path.GetFileName(assembly)), True)
-        Next
-        Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(FormHost), "/", root), FormHost)
-    End Function
 End Class
 
 ''' <summary>
@@ -76,25 +56,14 @@ Public Class FormHost
     End Function
 
     Public Sub New()
-        ' A first request starts the application (its pre-start code registers the Razor build provider).
-        HttpRuntime.ProcessRequest(New SimpleWorkerRequest("Web.config", "", New StringWriter()))
-        Cybevex.Produce.RouteConfig.RegisterRoutes(RouteTable.Routes)
-        Dim locator As New BasicIocLocator(New Kernel())
-        ServiceLocator.SetLocatorProvider(Function() locator)
+        ProduceWebRoot.StartApplication("Web.config")
         ' The user's business unit is read through the controller's cache (the stand-in database has no rows).
         Runtime.Caching.MemoryCache.Default.Set("b0000000-0000-0000-0000-0000000000b1TenantKey", Talrarix.Encryption.Security.AppEncrypt(Guid.NewGuid().ToString()), DateTimeOffset.MaxValue)
     End Sub
 
     ''' <summary>A new form session in the user's session, as the QA action leaves it; its project log guid.</summary>
     Public Function Start() As Guid
-        Dim xtf As String
-        Using reader As New StreamReader(GetType(FormHost).Assembly.GetManifestResourceStream("TestForm.xtf"))
-            xtf = reader.ReadToEnd()
-        End Using
-#Disable Warning BC40000
-        Dim wizard As New WizardSession(New Cybevex.QAWizard.Design.WizardController(Guid.Empty).CreateFromXTF(xtf, False), New WizardLoadProperties())
-#Enable Warning BC40000
-        wizard.ProjectLog = Guid.NewGuid()
+        Dim wizard = ProduceWebRoot.FormSession("TestForm.xtf")
         wizard.ProjectGroupGuid = New Guid("e0000000-0000-0000-0000-0000000000e1")
         wizard.CurrentPageIndex = 0
         Cybevex.Produce.General.SetWizardSession(New HttpSessionStateWrapper(Request("Wizard/QA", Nothing, New StringWriter()).Session), wizard.ProjectLog, wizard)
@@ -155,23 +124,5 @@ Public Class FormHost
             If Body IsNot Nothing AndAlso index = HeaderContentLength Then Return Body.Length.ToString()
             Return MyBase.GetKnownRequestHeader(index)
         End Function
-    End Class
-
-    ''' <summary>Produce's own services, with its data layer on the SQL Server stand-in (an empty database) in this domain.</summary>
-    Private Class Kernel
-        Inherits Cybevex.Produce.ProduceServiceModule
-
-        Public Overrides Sub Load()
-            MyBase.Load()
-            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            probe.Start()
-            Dim port = DirectCast(probe.LocalEndpoint, Net.IPEndPoint).Port
-            probe.Stop()
-            Dim sql As New Threading.Thread(Sub() SqlServer.Program.Main({port.ToString()})) With {.IsBackground = True}
-            sql.Start()
-            Threading.Thread.Sleep(300)
-            BindSingleton(GetType(IConfigurationRoot), New ConfigurationBuilder().AddInMemoryCollection(
-                New Dictionary(Of String, String) From {{"ConnectionStrings:DefaultConnection", "Server=127.0.0.1," & port & ";Database=Cybevex;User Id=sa;Password=x;"}}).Build())
-        End Sub
     End Class
 End Class

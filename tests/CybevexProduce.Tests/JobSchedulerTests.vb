@@ -1,18 +1,16 @@
-Imports System.IO
 Imports System.Text
 Imports Cybevex.Data.Service
 Imports Cybevex.Model
 Imports Cybevex.Produce
-Imports Cybevex.QAWizard.Design
-Imports Microsoft.Extensions.Configuration
-Imports Microsoft.Practices.ServiceLocation
 
 ''' <summary>
 ''' The scheduler's three steps through the real controllers, worker and data services, with the data layer on the SQL
 ''' Server stand-in (an empty database) run in this process; the stand-in's packet dump shows which calls reached it.
 ''' </summary>
 Public Class JobSchedulerTests
-    Private Shared ReadOnly Dump As StringWriter = StartStandIn()
+    Shared Sub New()
+        ProduceWebRoot.UseServices()
+    End Sub
 
     <Fact>
     Public Sub DueDefinitionHasItsNextRunMovedOnAndAJobQueued()
@@ -55,25 +53,6 @@ Public Class JobSchedulerTests
     ''' <summary>Whether one call that reached the stand-in holds each text (as SqlClient sends it, UTF-16) and Guid.</summary>
     Private Shared Function Received(ParamArray values As Object()) As Boolean
         Dim parts = values.Select(Function(v) BitConverter.ToString(If(TypeOf v Is Guid, DirectCast(v, Guid).ToByteArray(), Encoding.Unicode.GetBytes(CStr(v)))))
-        Return Dump.ToString().Split({vbLf}, StringSplitOptions.None).Any(Function(line) line.StartsWith("<- type 0x03") AndAlso parts.All(Function(p) line.Contains(p)))
-    End Function
-
-    ''' <summary>The stand-in with its packet dump (-v) written here, and Produce's own service locator pointed at it.</summary>
-    Private Shared Function StartStandIn() As StringWriter
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = DirectCast(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        Dim dumpWriter As New StringWriter()
-        Console.SetOut(TextWriter.Synchronized(dumpWriter))
-        Dim sql As New Threading.Thread(Sub() SqlServer.Program.Main({port.ToString(), "-v"})) With {.IsBackground = True}
-        sql.Start()
-        Threading.Thread.Sleep(300)
-        Dim services As New ProduceServiceModule()
-        services.BindSingleton(GetType(IConfigurationRoot), New ConfigurationBuilder().AddInMemoryCollection(
-            New Dictionary(Of String, String) From {{"ConnectionStrings:DefaultConnection", "Server=127.0.0.1," & port & ";Database=Cybevex;User Id=sa;Password=x;"}}).Build())
-        Dim locator As New BasicIocLocator(services)
-        ServiceLocator.SetLocatorProvider(Function() locator)
-        Return dumpWriter
+        Return ProduceWebRoot.StandIn.Dump.ToString().Split({vbLf}, StringSplitOptions.None).Any(Function(line) line.StartsWith("<- type 0x03") AndAlso parts.All(Function(p) line.Contains(p)))
     End Function
 End Class

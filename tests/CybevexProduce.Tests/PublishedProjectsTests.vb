@@ -1,14 +1,9 @@
 Imports System.Data
 Imports System.Data.Common
 Imports System.Data.Entity.Infrastructure.Interception
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Security.Principal
 Imports System.Text.RegularExpressions
-Imports System.Threading
 Imports System.Web
-Imports Microsoft.Extensions.Configuration
-Imports Microsoft.Practices.ServiceLocation
 
 Public Class PublishedProjectsTests
     Private Shared ReadOnly UserGuid As New Guid("a0000000-0000-0000-0000-0000000000a1")
@@ -17,16 +12,7 @@ Public Class PublishedProjectsTests
     Shared Sub New()
         ' Produce's data layer reaches the SQL Server stand-in (an empty database) run in this process;
         ' the rows of the published forms are handed to Entity Framework in place of its empty answers.
-        Dim probe = New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim server = New Thread(Sub() SqlServer.Program.Main({port.ToString()})) With {.IsBackground = True}
-        server.Start()
-        Thread.Sleep(300)
-        Dim configuration = New ConfigurationBuilder().AddInMemoryCollection(New Dictionary(Of String, String) From {
-            {"ConnectionStrings:DefaultConnection", "Server=127.0.0.1," & port & ";Database=Cybevex;User Id=sa;Password=x;"}}).Build()
-        ServiceLocator.SetLocatorProvider(Function() New ConfigLocator(configuration))
+        ProduceWebRoot.UseServices()
         ' With a request context, System.Web reads configuration for the application these name (the test's folder at /).
         AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
@@ -63,24 +49,6 @@ Public Class PublishedProjectsTests
         Return New Dictionary(Of String, Object) From {{"Template_Guid", New Guid(projectGuid)}, {"Name", name}, {"Template_ID", 1}, {"Template_Type_ID", 1},
             {"Business_Unit_GUID", Guid.Empty}, {"Template_Version", "1.0"}, {"FeatureFlags", 0}, {"IsMajorVersion", True}}
     End Function
-
-    Private Class ConfigLocator
-        Inherits ServiceLocatorImplBase
-        Private ReadOnly m_Configuration As IConfigurationRoot
-
-        Public Sub New(configuration As IConfigurationRoot)
-            m_Configuration = configuration
-        End Sub
-
-        Protected Overrides Function DoGetInstance(serviceType As Type, key As String) As Object
-            If serviceType Is GetType(IConfigurationRoot) Then Return m_Configuration
-            Throw New InvalidOperationException(serviceType.FullName)
-        End Function
-
-        Protected Overrides Function DoGetAllInstances(serviceType As Type) As IEnumerable(Of Object)
-            Return {DoGetInstance(serviceType, Nothing)}
-        End Function
-    End Class
 
     ''' <summary>
     ''' Answers a query on a table named here with these rows (by the column names the query selects; others are NULL),

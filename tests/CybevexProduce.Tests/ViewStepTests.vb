@@ -5,10 +5,6 @@ Imports System.Web
 Imports System.Web.Hosting
 Imports System.Web.Mvc
 Imports System.Web.Routing
-Imports Cybevex.QAWizard
-Imports Cybevex.QAWizard.Design
-Imports Microsoft.Extensions.Configuration
-Imports Microsoft.Practices.ServiceLocation
 
 ''' <summary>
 ''' The steps the form and home pages offer, as Produce's own views render them from a form session (StepsForm.xtf)
@@ -16,7 +12,7 @@ Imports Microsoft.Practices.ServiceLocation
 ''' the action and its binder read.
 ''' </summary>
 Public Class ViewStepTests
-    Private Shared ReadOnly Views As Renderer = StartRenderer()
+    Private Shared ReadOnly Views As Renderer = ProduceWebRoot.Host(Of Renderer)(ProduceWebRoot.Copy("ViewsWebRoot", GetType(SqlServer.Program)))
 
     <Fact>
     Public Sub RepeatSectionsPagesAndTabsOfferTheirSteps()
@@ -92,22 +88,6 @@ Public Class ViewStepTests
         Assert.Contains("<link rel=""stylesheet"" href=""/Styles/Skin"" />", Views.HomePage())
         Assert.Contains("<link rel=""stylesheet"" href=""/Styles/ProjectSkin/e0000000-0000-0000-0000-0000000000e2"" />", Views.FormPage(0))
     End Sub
-
-    Private Shared Function StartRenderer() As Renderer
-        Dim source = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../032_CybevexProduce/src"))
-        Dim root = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ViewsWebRoot")
-        If Directory.Exists(root) Then Directory.Delete(root, True)
-        For Each file In Directory.GetFiles(Path.Combine(source, "bin")).Concat(Directory.GetFiles(Path.Combine(source, "Views"), "*", SearchOption.AllDirectories))
-            Dim target = Path.Combine(root, file.Substring(source.Length + 1))
-            Directory.CreateDirectory(Path.GetDirectoryName(target))
-            IO.File.Copy(file, target)
-        Next
-        IO.File.Copy(Path.Combine(source, "Web.config"), Path.Combine(root, "Web.config"))
-        For Each assembly In {GetType(Renderer).Assembly.Location, GetType(SqlServer.Program).Assembly.Location}
-            IO.File.Copy(assembly, Path.Combine(root, "bin", Path.GetFileName(assembly)), True)
-        Next
-        Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(Renderer), "/", root), Renderer)
-    End Function
 End Class
 
 ''' <summary>
@@ -121,22 +101,11 @@ Public Class Renderer
     End Function
 
     Public Sub New()
-        ' A first request starts the application (its pre-start code registers the Razor build provider).
-        HttpRuntime.ProcessRequest(New SimpleWorkerRequest("Scripts/wiz.js", "", New StringWriter()))
-        Cybevex.Produce.RouteConfig.RegisterRoutes(RouteTable.Routes)
-        Dim locator As New BasicIocLocator(New Kernel())
-        ServiceLocator.SetLocatorProvider(Function() locator)
+        ProduceWebRoot.StartApplication("Scripts/wiz.js")
     End Sub
 
     Public Function FormPage(pageIndex As Integer) As String
-        Dim xtf As String
-        Using reader As New StreamReader(GetType(Renderer).Assembly.GetManifestResourceStream("StepsForm.xtf"))
-            xtf = reader.ReadToEnd()
-        End Using
-#Disable Warning BC40000
-        Dim wizard As New WizardSession(New Cybevex.QAWizard.Design.WizardController(Guid.Empty).CreateFromXTF(xtf, False), New WizardLoadProperties())
-#Enable Warning BC40000
-        wizard.ProjectLog = Guid.NewGuid()
+        Dim wizard = ProduceWebRoot.FormSession("StepsForm.xtf")
         wizard.ProjectGroupGuid = New Guid("e0000000-0000-0000-0000-0000000000e2")
         wizard.WizardModel.AllowSave = True
         wizard.WizardModel.AllowPreview = True
@@ -173,22 +142,4 @@ Public Class Renderer
             Return writer.ToString()
         End Using
     End Function
-
-    ''' <summary>Produce's own services, with its data layer on the SQL Server stand-in (an empty database) in this domain.</summary>
-    Private Class Kernel
-        Inherits Cybevex.Produce.ProduceServiceModule
-
-        Public Overrides Sub Load()
-            MyBase.Load()
-            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            probe.Start()
-            Dim port = DirectCast(probe.LocalEndpoint, Net.IPEndPoint).Port
-            probe.Stop()
-            Dim sql As New Threading.Thread(Sub() SqlServer.Program.Main({port.ToString()})) With {.IsBackground = True}
-            sql.Start()
-            Threading.Thread.Sleep(300)
-            BindSingleton(GetType(IConfigurationRoot), New ConfigurationBuilder().AddInMemoryCollection(
-                New Dictionary(Of String, String) From {{"ConnectionStrings:DefaultConnection", "Server=127.0.0.1," & port & ";Database=Cybevex;User Id=sa;Password=x;"}}).Build())
-        End Sub
-    End Class
 End Class
