@@ -628,7 +628,7 @@ Public Class WizardBinder
 
             End If
 
-        ElseIf item.QuestionModel.DisplayType = QuestionDisplayType.Search Then
+        ElseIf item.QuestionModel.DisplayType = QuestionDisplayType.Search OrElse item.QuestionModel.DisplayType = QuestionDisplayType.Popup Then
             Dim myKeyFields() As String = Nothing
 
             If Not datasource.AllowUserUpload Or (datasource.AllowUserUpload AndAlso item.IsCustomDataSet) Then
@@ -680,7 +680,7 @@ Public Class WizardBinder
                     item.SelectedIndices = New List(Of String)
                 End If
             End If
-        ElseIf item.QuestionModel.DisplayType = QuestionDisplayType.TextBox Then
+        ElseIf item.QuestionModel.DisplayType = QuestionDisplayType.TextBox OrElse item.QuestionModel.DisplayType = QuestionDisplayType.AutoComplete Then
             ' _Original is either "dirty" or the rendered index. OrElse keeps CInt from running on
             ' "dirty", but any other value must be an integer.
             Dim val As String = ControlHtmlHelper.GetString(bindingContext.ValueProvider, questionBindId & "_Original")
