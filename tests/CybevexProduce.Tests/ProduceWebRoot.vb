@@ -81,14 +81,22 @@ Public NotInheritable Class ProduceWebRoot
 
     ''' <summary>This domain's stand-in, started once, and Produce's services with their data layer on it.</summary>
     Public NotInheritable Class StandIn
-        ''' <summary>The stand-in's packet dump: all that is written to the console in this domain.</summary>
-        Public Shared ReadOnly Dump As New StringWriter()
+        Private Shared ReadOnly Text As New StringWriter()
+        Private Shared ReadOnly Writer As TextWriter = TextWriter.Synchronized(Text)
+        ''' <summary>The stand-in's packet dump so far: all that is written to the console in this domain (read under the writer's lock).</summary>
+        Public Shared ReadOnly Property Dump As String
+            Get
+                SyncLock Writer
+                    Return Text.ToString()
+                End SyncLock
+            End Get
+        End Property
         Public Shared ReadOnly Port As Integer = Start()
         Friend Shared ReadOnly Services As New BasicIocLocator(New Kernel())
 
         Private Shared Function Start() As Integer
             Dim port = FreePort()
-            Console.SetOut(TextWriter.Synchronized(Dump))
+            Console.SetOut(Writer)
             Dim sql As New Threading.Thread(Sub() SqlServer.Program.Main({port.ToString(), "-v"})) With {.IsBackground = True}
             sql.Start()
             Threading.Thread.Sleep(300)
