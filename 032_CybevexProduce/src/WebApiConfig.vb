@@ -4,6 +4,8 @@ Imports Cybevex.ApiControllers.Common
 Public Class WebApiConfig
     Public Shared Sub Register(ByVal config As HttpConfiguration)
         ' Web API configuration and services
+        ' [Serializable] classes are written and read by their public properties, as Json.NET does outside Web API.
+        DirectCast(config.Formatters.JsonFormatter.SerializerSettings.ContractResolver, Newtonsoft.Json.Serialization.DefaultContractResolver).IgnoreSerializableAttribute = True
 
         ' Web API routes
         config.MapHttpAttributeRoutes()

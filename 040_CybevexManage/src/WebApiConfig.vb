@@ -14,6 +14,8 @@ Public Class WebApiConfig
         ' ServerCompressionHandler is their priority order.
         GlobalConfiguration.Configuration.MessageHandlers.Insert(0,
             New ServerCompressionHandler(New ICompressor() {New GZipCompressor(), New DeflateCompressor()}))
+        ' [Serializable] classes are written and read by their public properties, as Json.NET does outside Web API.
+        DirectCast(config.Formatters.JsonFormatter.SerializerSettings.ContractResolver, Newtonsoft.Json.Serialization.DefaultContractResolver).IgnoreSerializableAttribute = True
         config.MapHttpAttributeRoutes()
 
         ' Specific routes must precede DefaultApi. The catch-all takes the remaining path:
