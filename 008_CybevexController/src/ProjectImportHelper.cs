@@ -26,6 +26,7 @@ namespace Cybevex.Controller
             ProjectCollection projects;
             ImportResults results = new ImportResults();
             string lockedByName = null;
+            Project lockedProject = null;
 
             // The folder permission check comes first and throws instead of returning a failure
             // code, so callers must catch it apart from the ImportResults outcomes.
@@ -79,6 +80,7 @@ namespace Cybevex.Controller
                                 // its lock holder is kept for the lock check below.
                                 detail.DestinationProjectGuid = proj.ProjectGuid;
                                 lockedByName = proj.LockedBy;
+                                lockedProject = proj;
                                 break;
                             }
                             else
@@ -86,6 +88,7 @@ namespace Cybevex.Controller
                                 // Without overwrite, one name clash fails the whole import before
                                 // anything is written.
                                 results.FailureType = ImportFailure.ProjectAlreadyExists;
+                                results.FailureMsgParameters = new[] { proj.IsProjectFragment.ToString(), proj.Name };
                                 return results;
                             }
                         }
@@ -96,6 +99,7 @@ namespace Cybevex.Controller
                     Project proj = ProjectController.GetProject(settings.ProjectGuid);
                     detail.Name = proj.Name;
                     lockedByName = proj.LockedBy;
+                    lockedProject = proj;
                 }
 
                 // lockedByName is not reset per detail, so a lock found on an earlier project is
@@ -104,6 +108,7 @@ namespace Cybevex.Controller
                 if (settings.OverwriteProject && !string.IsNullOrEmpty(lockedByName) && UserController.FindUserByUsername(lockedByName).UserGuid != settings.UserGuid)
                 {
                     results.FailureType = ImportFailure.ProjectLockedByAnotherUser;
+                    results.FailureMsgParameters = new[] { lockedProject.IsProjectFragment.ToString(), lockedProject.Name, lockedByName };
                     return results;
                 }
             }
