@@ -41,6 +41,8 @@ namespace Cybevex.Data.Service
                             ProjectName = projectGroup.Content.Name, projectGroup.MatchProjectVersion,
                             AssignedBy = assigner.Username, AssignedByName = assigner.AddressDetails.FullName
                         }).ToList();
+            // The user's in-progress answer files, the list Home's DeleteInProgress deletes from; a task's is the one of its run.
+            var inProgress = Controller.AnswerFileController.GetInProgressAnswerFiles(userGuid);
 
             return rows.Select(r => new TaskListResult
             {
@@ -59,6 +61,7 @@ namespace Cybevex.Data.Service
                 LockedByUser = r.LockedByUserGuid,
                 AllowReassign = r.AllowReassign,
                 AllowCancellation = r.AllowCancellation,
+                AnswerFileId = inProgress.FirstOrDefault(af => r.RunID != Guid.Empty && af.RunID == r.RunID)?.AnswerFileId ?? 0,
                 DateDueUtc = r.DateDueUtc,
                 StateGuid = r.StateGuid,
                 RunID = r.RunID,

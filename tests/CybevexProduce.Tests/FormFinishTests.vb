@@ -77,7 +77,8 @@ Public Class FormHost
         Dim route As New RouteData()
         route.Values("controller") = "Wizard"
         route.Values("action") = action
-        DirectCast(New Cybevex.Produce.WizardController(), IController).Execute(New RequestContext(New HttpContextWrapper(http), route))
+        Dim controller As System.Web.Mvc.Async.IAsyncController = New Cybevex.Produce.WizardController()
+        controller.EndExecute(controller.BeginExecute(New RequestContext(New HttpContextWrapper(http), route), Nothing, Nothing))
         http.Response.Flush()
         Return output.ToString()
     End Function

@@ -1,0 +1,236 @@
+Imports System.Data
+Imports System.Data.Common
+Imports System.Data.Entity.Infrastructure.Interception
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Security.Claims
+Imports System.Text.RegularExpressions
+Imports System.Web
+Imports System.Web.Hosting
+Imports System.Web.Mvc
+Imports System.Web.Routing
+Imports Microsoft.Extensions.Configuration
+Imports Microsoft.Practices.ServiceLocation
+
+''' <summary>
+''' What the controllers set for a page and its view shows: the form page after a save (WizardController, TestForm.xtf)
+''' and the home page's task list (HomeController), in ASP.NET application domains over copies of the web root.
+''' </summary>
+Public Class ViewMessageTests
+    Private Shared ReadOnly Form As FormHost = ProduceWebRoot.Host(Of FormHost)(ProduceWebRoot.Copy("SaveWebRoot", GetType(SqlServer.Program)))
+    Private Shared ReadOnly Pages As TaskPagesHost = ProduceWebRoot.Host(Of TaskPagesHost)(ProduceWebRoot.Copy("HomeWebRoot", GetType(SqlServer.Program), GetType(DbInterception)))
+
+    <Fact>
+    Public Sub SavingTheAnswersSaysSo()
+        Dim log = Form.Start()
+
+        Dim page = Form.Post(log, "SaveAnswerFile", "hidLogGuid=" & log.ToString() & "&hidCurrentPage=0&hidCurrentRepeat=0&custAction=&Q1=Ada&Q2=3&Q4=no&hidSaveDescription=Order+for+Ada")
+
+        Assert.Contains("<h2>Customer</h2>", page)
+        Assert.Contains("<p>Progress saved.</p>", page)
+    End Sub
+
+    <Fact>
+    Public Sub TaskWithAnInProgressAnswerFileOffersItsDelete()
+        Dim page = Pages.Index()
+
+        Assert.Contains("<form action=""/Home/DeleteInProgress/21"" method=""post"">", page)
+    End Sub
+
+    <Fact>
+    Public Sub FormPageSaysTheTaskWasReassignedOrIsNoLongerTheUsers()
+        Assert.Contains("<p>Task successfully reassigned.</p>", Pages.FormPage(True, False))
+        Assert.Contains("<p>No longer owns this task.</p>", Pages.FormPage(False, True))
+    End Sub
+End Class
+
+''' <summary>
+''' Runs in the web root's application domain, for a signed-in user: Home/Index run by MVC, with the user's open task (its
+''' run 40000000-...-401) that Entity Framework reads and the user's in-progress answer file of that run (id 21) in the
+''' answer file list (spAnswer_AnswerFileList); and the form page rendered by its view.
+''' </summary>
+Public Class TaskPagesHost
+    Inherits MarshalByRefObject
+
+    Private Shared ReadOnly RunId As New Guid("40000000-0000-0000-0000-000000000401")
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
+    Public Sub New()
+        ProduceWebRoot.StartApplication("Web.config")
+        Dim relay = AnswerFileListRelay.Start(ProduceWebRoot.StandIn.Port)
+        Dim locator As New Cybevex.QAWizard.Design.BasicIocLocator(New Kernel(relay))
+        ServiceLocator.SetLocatorProvider(Function() locator)
+        DbInterception.Add(New OpenTask())
+    End Sub
+
+    Public Function Index() As String
+        Dim output As New StringWriter()
+        Dim http = SignedIn("Home/Index", output)
+        Dim route As New RouteData()
+        route.Values("controller") = "Home"
+        route.Values("action") = "Index"
+        DirectCast(New Cybevex.Produce.HomeController(), IController).Execute(New RequestContext(New HttpContextWrapper(http), route))
+        http.Response.Flush()
+        Return output.ToString()
+    End Function
+
+    ''' <summary>
+    ''' The form page (TestForm.xtf) as WizardController's save leaves it (RenderCurrentPage) after it reassigned the task
+    ''' or found the task done.
+    ''' </summary>
+    Public Function FormPage(hasReassigned As Boolean, taskCompleted As Boolean) As String
+        Dim http = SignedIn("Wizard/SaveAnswerFile", New StringWriter())
+        Dim model As New Cybevex.Produce.PageViewModel(ProduceWebRoot.FormSession("TestForm.xtf"), 0, "Finish") With {.HasReassigned = hasReassigned, .ShowTaskCompletedMessage = taskCompleted}
+        Dim route As New RouteData()
+        route.Values("controller") = "Wizard"
+        route.Values("action") = "SaveAnswerFile"
+        Dim controller As New Cybevex.Produce.WizardController()
+        controller.ControllerContext = New ControllerContext(New RequestContext(New HttpContextWrapper(http), route), controller)
+        Dim view = ViewEngines.Engines.FindPartialView(controller.ControllerContext, "Page").View
+        Using writer As New StringWriter()
+            view.Render(New ViewContext(controller.ControllerContext, view, New ViewDataDictionary(model), New TempDataDictionary(), writer), writer)
+            Return writer.ToString()
+        End Using
+    End Function
+
+    Private Shared Function SignedIn(page As String, output As StringWriter) As HttpContext
+        Dim http As New HttpContext(New SimpleWorkerRequest(page, "", output))
+        Dim user As New ClaimsPrincipal(New ClaimsIdentity({
+            New Claim(ClaimTypes.NameIdentifier, "a0000000-0000-0000-0000-0000000000a1", ClaimValueTypes.String, "Talrarix"),
+            New Claim("BusinessUnit", "b0000000-0000-0000-0000-0000000000b1", ClaimValueTypes.String, "Talrarix"),
+            New Claim("UserId", "7", ClaimValueTypes.String, "Talrarix"),
+            New Claim("http://schemas.microsoft.com/accesscontrolservice/2010/07/claims/identityprovider", "Forms")}, "Forms"))
+        http.User = user
+        Threading.Thread.CurrentPrincipal = user
+        HttpContext.Current = http
+        Return http
+    End Function
+
+    ''' <summary>Produce's own services, with its data layer on the relay.</summary>
+    Private Class Kernel
+        Inherits Cybevex.Produce.ProduceServiceModule
+        Private ReadOnly Port As Integer
+
+        Public Sub New(port As Integer)
+            Me.Port = port
+        End Sub
+
+        Public Overrides Sub Load()
+            MyBase.Load()
+            BindSingleton(GetType(IConfigurationRoot), New ConfigurationBuilder().AddInMemoryCollection(
+                New Dictionary(Of String, String) From {{"ConnectionStrings:DefaultConnection", "Server=127.0.0.1," & Port & ";Database=Cybevex;User Id=sa;Password=x;"}}).Build())
+        End Sub
+    End Class
+
+    ''' <summary>Answers Entity Framework's read of the user's open tasks with one task of the run.</summary>
+    Private Class OpenTask
+        Inherits DbCommandInterceptor
+
+        Public Overrides Sub ReaderExecuted(command As DbCommand, interceptionContext As DbCommandInterceptionContext(Of DbDataReader))
+            Dim text = command.CommandText
+            If Not text.Contains("(0 = [Extent1].[AssignedType])") Then Return
+            Dim values As New Dictionary(Of String, Object) From {
+                {"AssignedType", 0}, {"ActionListStateId", New Guid("20000000-0000-0000-0000-000000000202")}, {"DateCreatedUtc", Date.UtcNow},
+                {"StateName", "Approve"}, {"StateGuid", Guid.NewGuid()}, {"RunID", RunId}, {"LockedByUserGuid", Guid.Empty}, {"AllowReassign", False},
+                {"AllowCancellation", False}, {"ProjectGroupGuid", New Guid("e0000000-0000-0000-0000-0000000000e1")}, {"DateCreatedUtc1", Date.UtcNow},
+                {"Name", "Order form"}, {"MatchProjectVersion", False}}
+            ' The columns the query selects, in its order; the others are NULL.
+            Dim table As New DataTable()
+            For Each column As Match In Regex.Matches(text.Substring(0, text.IndexOf("FROM")), "AS \[(\w+)\]")
+                table.Columns.Add(column.Groups(1).Value, GetType(Object))
+            Next
+            table.Rows.Add(table.Columns.Cast(Of DataColumn)().Select(Function(c) If(values.ContainsKey(c.ColumnName), values(c.ColumnName), DBNull.Value)).ToArray())
+            interceptionContext.Result = table.CreateDataReader()
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A relay to the SQL Server stand-in that answers a call of spAnswer_AnswerFileList itself, with the in-progress
+    ''' answer file of the run; the relay's port.
+    ''' </summary>
+    Private Class AnswerFileListRelay
+        Public Shared Function Start(standInPort As Integer) As Integer
+            Dim listener As New TcpListener(IPAddress.Loopback, 0)
+            listener.Start()
+            Dim accept As New Threading.Thread(Sub()
+                                                   Do
+                                                       Dim client = listener.AcceptTcpClient()
+                                                       Dim server As New TcpClient("127.0.0.1", standInPort)
+                                                       Dim toClient As New Threading.Thread(Sub() server.GetStream().CopyTo(client.GetStream())) With {.IsBackground = True}
+                                                       toClient.Start()
+                                                       Dim fromClient As New Threading.Thread(Sub() Relay(client.GetStream(), server.GetStream())) With {.IsBackground = True}
+                                                       fromClient.Start()
+                                                   Loop
+                                               End Sub) With {.IsBackground = True}
+            accept.Start()
+            Return DirectCast(listener.LocalEndpoint, IPEndPoint).Port
+        End Function
+
+        ''' <summary>Forwards each message (packets up to the one marked last) unless it is the list's call.</summary>
+        Private Shared Sub Relay(client As Stream, server As Stream)
+            Dim message As New MemoryStream()
+            Dim header(7) As Byte
+            While Read(client, header)
+                Dim body((header(2) * 256 + header(3)) - 9) As Byte
+                If Not Read(client, body) Then Return
+                message.Write(header, 0, 8)
+                message.Write(body, 0, body.Length)
+                If (header(1) And 1) = 0 Then Continue While
+                Dim packets = message.ToArray()
+                message.SetLength(0)
+                If header(0) = 3 AndAlso Text.Encoding.Unicode.GetString(packets).Contains("spAnswer_AnswerFileList") Then
+                    Dim reply = AnswerFileList()
+                    client.Write(reply, 0, reply.Length)
+                Else
+                    server.Write(packets, 0, packets.Length)
+                End If
+            End While
+        End Sub
+
+        Private Shared Function Read(stream As Stream, buffer As Byte()) As Boolean
+            Dim done = 0
+            While done < buffer.Length
+                Dim n = stream.Read(buffer, done, buffer.Length - done)
+                If n <= 0 Then Return False
+                done += n
+            End While
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' The list's columns (GUIDs as uniqueidentifier, the others nvarchar, NULL where the list's reader allows it) with
+        ''' one row, the procedure's return status and its end, in one reply packet.
+        ''' </summary>
+        Private Shared Function AnswerFileList() As Byte()
+            Dim guids As New Dictionary(Of String, Guid) From {{"AnswerFile_Guid", New Guid("30000000-0000-0000-0000-000000000303")}, {"RunID", RunId}}
+            Dim columns = {"AnswerFile_ID", "AnswerFile_Guid", "Description", "InProgress", "RunDate", "User_Guid", "Template_Name", "Template_Group_Guid", "FirstLaunchTimeUtc", "MatchProjectVersion", "RunID"}
+            Dim reply As New List(Of Byte) From {&H81, CByte(columns.Length), 0}
+            For Each column In columns
+                reply.AddRange(New Byte() {0, 0, 0, 0, 1, 0})
+                reply.AddRange(If(guids.ContainsKey(column), New Byte() {&H24, 16}, New Byte() {&HE7, 0, 1, 9, 4, &HD0, 0, &H34}))
+                reply.Add(CByte(column.Length))
+                reply.AddRange(Text.Encoding.Unicode.GetBytes(column))
+            Next
+            reply.Add(&HD1)
+            For Each column In columns
+                If guids.ContainsKey(column) Then
+                    reply.Add(16)
+                    reply.AddRange(guids(column).ToByteArray())
+                ElseIf column = "AnswerFile_ID" Then
+                    reply.AddRange(New Byte() {4, 0, CByte(AscW("2"c)), 0, CByte(AscW("1"c)), 0})
+                Else
+                    reply.AddRange(New Byte() {&HFF, &HFF})
+                End If
+            Next
+            ' The end of the rows (one), the return status 0, the end of the call.
+            reply.AddRange(New Byte() {&HFF, &H11, 0, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, &H79, 0, 0, 0, 0, &HFE, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0})
+            Dim length = reply.Count + 8
+            reply.InsertRange(0, New Byte() {4, 1, CByte(length \ 256), CByte(length Mod 256), 0, 0, 1, 0})
+            Return reply.ToArray()
+        End Function
+    End Class
+End Class
