@@ -38,8 +38,8 @@ namespace Cybevex.QAWizard
                 // below.
                 var bypassData = Question.WizardFragment.IsCompatible(Design.CompatibilityLevel.Version2014) && !IsActive;
 
-                //If not single, then only return data values from selected row
-                if (DatasourceQuestion.QuestionModel.SelectionType != Cybevex.Model.SelectionType.Single || DatasourceQuestion == Question.WizardFragment.WizardSession.RepeatSource)
+                //If not multiple, then only return data values from selected row
+                if (DatasourceQuestion.QuestionModel.SelectionType != Cybevex.Model.SelectionType.Multiple || DatasourceQuestion == Question.WizardFragment.WizardSession.RepeatSource)
                 {
                     // With the DbNull convert type, a missing value stays null instead of becoming
                     // an empty string, and the value is neither converted nor formatted.
@@ -99,7 +99,7 @@ namespace Cybevex.QAWizard
                     if (bypassData)
                         return null;
 
-                    // Values from all output rows are joined with '|'. A null value still adds its
+                    // Values from the selected rows are joined with '|'. A null value still adds its
                     // delimiter, so every position stays in place. Example: "a", null, "c" gives
                     // "a||c".
                     StringBuilder csvList = new StringBuilder();
