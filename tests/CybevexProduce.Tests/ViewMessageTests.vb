@@ -14,8 +14,9 @@ Imports Microsoft.Extensions.Configuration
 Imports Microsoft.Practices.ServiceLocation
 
 ''' <summary>
-''' What the controllers set for a page and its view shows: the form page after a save (WizardController, TestForm.xtf)
-''' and the home page's task list (HomeController), in ASP.NET application domains over copies of the web root.
+''' What the controllers set for a page and its view shows: the form page after a save and its step list (WizardController,
+''' TestForm.xtf), the finish page and the home page's task list (HomeController), in ASP.NET application domains over
+''' copies of the web root.
 ''' </summary>
 Public Class ViewMessageTests
     Private Shared ReadOnly Form As FormHost = ProduceWebRoot.Host(Of FormHost)(ProduceWebRoot.Copy("SaveWebRoot", GetType(SqlServer.Program)))
@@ -42,6 +43,38 @@ Public Class ViewMessageTests
     Public Sub FormPageSaysTheTaskWasReassignedOrIsNoLongerTheUsers()
         Assert.Contains("<p>Task successfully reassigned.</p>", Pages.FormPage(True, False))
         Assert.Contains("<p>No longer owns this task.</p>", Pages.FormPage(False, True))
+    End Sub
+
+    <Fact>
+    Public Sub FormPageListsItsStepsAndKeepsItsPlaceOnAReload()
+        Dim log = Form.Start()
+        Dim fields = "hidLogGuid=" & log.ToString() & "&hidCurrentPage=2&hidCurrentRepeat=0&custAction="
+
+        Dim nextPage = Form.Post(log, "NextPage", "hidLogGuid=" & log.ToString() & "&hidCurrentPage=0&hidCurrentRepeat=0&custAction=&Q1=Ada&Q2=3&Q4=no")
+        Assert.Contains("<button type=""submit"" formaction=""/Wizard/ReloadPage"" name=""hidNextGroup"" value=""0"" onclick=""this.form.elements.hidNextRepeatIndex.value = -1"">Customer</button>", nextPage)
+        Assert.DoesNotContain("data-keep-scroll=""1""", nextPage)
+        Assert.Contains("data-keep-scroll=""1""", Form.Post(log, "ReloadPage", fields))
+        Assert.Contains("<h2>Customer</h2>", Form.Post(log, "ReloadPage", fields & "&hidNextGroup=0&hidNextRepeatIndex=-1"))
+        Assert.Contains("<script>document.write('\x3cp\x3eArchived\x3c\x2fp\x3e');</script>", Pages.FormPage(False, False))
+    End Sub
+
+    <Fact>
+    Public Sub FinishPageShowsWhatTheControllerSetForIt()
+        Dim documents = Pages.FinishPage(False)
+        Assert.Contains("<title>Order form - Download</title>", documents)
+        Assert.DoesNotContain("<h1>", documents)
+        Assert.Contains("<p>Some content in the documents has expired.</p>", documents)
+        Assert.Contains("<p><strong>Actions</strong>Mail sent</p>", documents)
+        Assert.Contains("<h2>Download</h2>", documents)
+        Assert.Contains("<h3>2 Files To Download</h3>", documents)
+        Assert.Contains("<input type=""hidden"" name=""ShowWorkflow"" value=""False"" />", documents)
+        Assert.Contains("<p class=""sign"">Sign here</p>", documents)
+        Assert.Contains("gtag('config', 'G-1A2B3C');", documents)
+        Assert.Contains("<a href=""/wizard/e0000000-0000-0000-0000-0000000000e1/"">Restart</a>", documents)
+        Dim workflow = Pages.FinishPage(True)
+        Assert.Contains("<h2>Order form - Approve</h2>", workflow)
+        Assert.Contains("<p>Thank you.</p>", workflow)
+        Assert.DoesNotContain("Restart", workflow)
     End Sub
 End Class
 
@@ -84,7 +117,8 @@ Public Class TaskPagesHost
     ''' </summary>
     Public Function FormPage(hasReassigned As Boolean, taskCompleted As Boolean) As String
         Dim http = SignedIn("Wizard/SaveAnswerFile", New StringWriter())
-        Dim model As New Cybevex.Produce.PageViewModel(ProduceWebRoot.FormSession("TestForm.xtf"), 0, "Finish") With {.HasReassigned = hasReassigned, .ShowTaskCompletedMessage = taskCompleted}
+        Dim model As New Cybevex.Produce.PageViewModel(ProduceWebRoot.FormSession("TestForm.xtf"), 0, "Finish") With {.HasReassigned = hasReassigned, .ShowTaskCompletedMessage = taskCompleted,
+            .StateProviderCustomUI = Microsoft.Security.Application.Encoder.JavaScriptEncode("<p>Archived</p>")}
         Dim route As New RouteData()
         route.Values("controller") = "Wizard"
         route.Values("action") = "SaveAnswerFile"
@@ -97,8 +131,42 @@ Public Class TaskPagesHost
         End Using
     End Function
 
-    Private Shared Function SignedIn(page As String, output As StringWriter) As HttpContext
-        Dim http As New HttpContext(New SimpleWorkerRequest(page, "", output))
+    ''' <summary>
+    ''' The finish page (its view in the layout) as WizardController's Finish leaves it for a form of group e0000000-...-e1
+    ''' whose documents were made (two to download, the download page title Download), or whose workflow moved on to Approve.
+    ''' </summary>
+    Public Function FinishPage(showWorkflow As Boolean) As String
+        Dim http = SignedIn("Wizard/Finish", New StringWriter(), "JobGuid=" & Guid.NewGuid().ToString() & "&GroupID=e0000000-0000-0000-0000-0000000000e1")
+        Dim model As New Cybevex.Produce.FinishViewModel With {.HeaderVisible = showWorkflow, .ProjectName = "Order form", .DefaultTitle = "Order form - Download",
+            .ExpiredContentVisible = True, .ActionTroubleshootingText = "<strong>Actions</strong>Mail sent", .GoogleAnalyticsCode = "G-1A2B3C",
+            .CustomUIText = "<p class=""sign"">Sign here</p>", .CreatedDocuments = New Cybevex.Model.DocumentCollection()}
+        If showWorkflow Then
+            model.ShowWorkflow = True
+            model.WorkflowFinishVisible = True
+            model.WorkflowDoneVisible = True
+            model.ProjectData = "Order form - Approve"
+            model.WorkflowMessage = "Thank you."
+        Else
+            model.DocFinishVisible = True
+            model.AllowRestart = True
+            model.PageTitle = "Download"
+            model.DownloadCount = 2
+            model.FileSummaryHeading = "2 Files To Download"
+        End If
+        Dim route As New RouteData()
+        route.Values("controller") = "Wizard"
+        route.Values("action") = "Finish"
+        Dim controller As New Cybevex.Produce.WizardController()
+        controller.ControllerContext = New ControllerContext(New RequestContext(New HttpContextWrapper(http), route), controller)
+        Dim view = ViewEngines.Engines.FindView(controller.ControllerContext, "Finish", Nothing).View
+        Using writer As New StringWriter()
+            view.Render(New ViewContext(controller.ControllerContext, view, New ViewDataDictionary(model), New TempDataDictionary(), writer), writer)
+            Return writer.ToString()
+        End Using
+    End Function
+
+    Private Shared Function SignedIn(page As String, output As StringWriter, Optional query As String = "") As HttpContext
+        Dim http As New HttpContext(New SimpleWorkerRequest(page, query, output))
         Dim user As New ClaimsPrincipal(New ClaimsIdentity({
             New Claim(ClaimTypes.NameIdentifier, "a0000000-0000-0000-0000-0000000000a1", ClaimValueTypes.String, "Talrarix"),
             New Claim("BusinessUnit", "b0000000-0000-0000-0000-0000000000b1", ClaimValueTypes.String, "Talrarix"),

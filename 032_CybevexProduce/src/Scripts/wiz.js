@@ -18,6 +18,7 @@
 
     document.addEventListener('submit', function (e) {
         wiz.formIsDirty = false;
+        sessionStorage.setItem('wizScrollY', window.scrollY);
         var button = e.submitter;
         if (!button || button.name !== 'generateAction') return;
         e.preventDefault();
@@ -26,9 +27,13 @@
             .then(function (html) { document.open(); document.write(html); document.close(); });
     });
 
+    // A page that keeps its place (data-keep-scroll) opens where the page it was posted from was scrolled to.
     document.addEventListener('DOMContentLoaded', function () {
         var focused = wiz.lastFocusedControlId && document.getElementsByName(wiz.lastFocusedControlId)[0];
         if (focused) focused.focus();
+        var y = sessionStorage.getItem('wizScrollY');
+        sessionStorage.removeItem('wizScrollY');
+        if (y && pageForm() && pageForm().getAttribute('data-keep-scroll')) window.scrollTo(0, +y);
     });
 
     window.addEventListener('beforeunload', function (e) {
@@ -67,6 +72,7 @@
         var form = pageForm();
         form.action = form.getAttribute('data-reload');
         wiz.formIsDirty = false;
+        sessionStorage.setItem('wizScrollY', window.scrollY);
         form.submit();
     };
 })(window.wiz = window.wiz || {});
