@@ -10,6 +10,7 @@ Imports System.Web
 Imports System.Web.Hosting
 Imports System.Web.Mvc
 Imports System.Web.Routing
+Imports System.Web.SessionState
 Imports Microsoft.Extensions.Configuration
 Imports Microsoft.Practices.ServiceLocation
 
@@ -19,7 +20,7 @@ Imports Microsoft.Practices.ServiceLocation
 ''' copies of the web root.
 ''' </summary>
 Public Class ViewMessageTests
-    Private Shared ReadOnly Form As FormHost = ProduceWebRoot.Host(Of FormHost)(ProduceWebRoot.Copy("SaveWebRoot", GetType(SqlServer.Program)))
+    Private Shared ReadOnly Form As SearchFormHost = ProduceWebRoot.Host(Of SearchFormHost)(ProduceWebRoot.Copy("SaveWebRoot", GetType(SqlServer.Program)))
     Private Shared ReadOnly Pages As TaskPagesHost = ProduceWebRoot.Host(Of TaskPagesHost)(ProduceWebRoot.Copy("HomeWebRoot", GetType(SqlServer.Program), GetType(DbInterception)))
 
     <Fact>
@@ -76,6 +77,85 @@ Public Class ViewMessageTests
         Assert.Contains("<p>Thank you.</p>", workflow)
         Assert.DoesNotContain("Restart", workflow)
     End Sub
+
+    <Fact>
+    Public Sub SearchPagePicksARowIntoTheFormPageField()
+        Dim log = Form.StartProducts()
+
+        Dim page = Form.Post(log, "ReloadPage", "hidLogGuid=" & log.ToString() & "&hidCurrentPage=1&hidCurrentRepeat=0&custAction=")
+        Assert.Contains("<input id=""Q3_hidSelectedIndex"" name=""Q3_hidSelectedIndex""", page)
+        Dim search = Regex.Match(page, "wiz.openModal\('large', '/(Data/Search)\?([^']*&amp;Data=Q3_hidSelectedIndex)'\)")
+        Assert.True(search.Success)
+        Assert.Matches("<button type=""button"" onclick=""parent.document.getElementById\('Q3_hidSelectedIndex'\).value = 1; parent.wiz.closeLargeModal\(\)"">1</button></td> <td>[0-9a-f-]{36}</td>  <td>P-200</td>  <td>Oak dowel</td>",
+                       Form.Search(search.Groups(1).Value, HttpUtility.HtmlDecode(search.Groups(2).Value)))
+    End Sub
+End Class
+
+''' <summary>
+''' FormHost's user and actions, with a form session whose first page's section holds two products and whose second page
+''' asks for one of them with a data question of Search display (the form's own section as its data); and the Data
+''' controller's pages run by MVC in the same session.
+''' </summary>
+Public Class SearchFormHost
+    Inherits FormHost
+
+    Private Session As IHttpSessionState
+
+    Public Function StartProducts() As Guid
+        Dim log = Start()
+        Dim xtf = <Cybevex_TemplateFile version="2.5.0">
+                      <HeaderInfo><TemplateGuid>a0000000-0000-0000-0000-000000000004</TemplateGuid><Name>Product order</Name><TemplateTypeId>1</TemplateTypeId></HeaderInfo>
+                      <WizardInfo>
+                          <BookmarkGroup ID="1" Guid="b4000000-0000-0000-0000-000000000001" Name="Products">
+                              <Question ID="1" Guid="c4000000-0000-0000-0000-000000000001" Text="Code" TypeId="7"><Answer ID="1" Guid="d4000000-0000-0000-0000-000000000001" Name="Code"/></Question>
+                              <Question ID="2" Guid="c4000000-0000-0000-0000-000000000002" Text="Name" TypeId="7"><Answer ID="2" Guid="d4000000-0000-0000-0000-000000000002" Name="Name"/></Question>
+                              <Layout>
+                                  <Section Guid="e4000000-0000-0000-0000-000000000001" Title="Products" Repeated="True">
+                                      <Column Guid="f4000000-0000-0000-0000-000000000001" Title="Code"><Layout><Control Guid="c4000000-0000-0000-0000-000000000001"/></Layout></Column>
+                                      <Column Guid="f4000000-0000-0000-0000-000000000002" Title="Name"><Layout><Control Guid="c4000000-0000-0000-0000-000000000002"/></Layout></Column>
+                                  </Section>
+                              </Layout>
+                          </BookmarkGroup>
+                          <BookmarkGroup ID="2" Guid="b4000000-0000-0000-0000-000000000002" Name="Order">
+                              <Question ID="3" Guid="c4000000-0000-0000-0000-000000000003" Text="Product" TypeId="14" DisplayType="4" DataServiceGuid="6a4af944-0563-4c95-aba1-ddf2da4337b1" DataObjectGuid="e4000000-0000-0000-0000-000000000001" DisplayField="Q2">
+                                  <Answer ID="3" Guid="d4000000-0000-0000-0000-000000000003" Name="Product" FieldName="Q2"/>
+                              </Question>
+                              <Layout><Control Guid="c4000000-0000-0000-0000-000000000003"/></Layout>
+                          </BookmarkGroup>
+                      </WizardInfo>
+                  </Cybevex_TemplateFile>
+#Disable Warning BC40000
+        Dim wizard As New Cybevex.QAWizard.WizardSession(New Cybevex.QAWizard.Design.WizardController(Guid.Empty).CreateFromXTF(xtf.ToString(), False), New Cybevex.QAWizard.WizardLoadProperties())
+#Enable Warning BC40000
+        wizard.ProjectLog = log
+        wizard.ProjectGroupGuid = New Guid("e0000000-0000-0000-0000-0000000000e1")
+        Dim products = wizard.Pages(0).Children.OfType(Of Cybevex.QAWizard.Section)().Single()
+        products.AddRepeatedInstance(1)
+        For Each row In {"P-100 Copper pipe", "P-200 Oak dowel"}.Select(Function(text, i) New With {text, i})
+            Dim cells = products.Rows(row.i).GetAllNonRepeatingQuestions().ToList()
+            cells(0).Value = row.text.Substring(0, 5)
+            cells(1).Value = row.text.Substring(6)
+        Next
+        wizard.CurrentPageIndex = 1
+        Session = SessionStateUtility.GetHttpSessionStateFromContext(HttpContext.Current)
+        Cybevex.Produce.General.SetWizardSession(New HttpSessionStateWrapper(HttpContext.Current.Session), log, wizard)
+        Return log
+    End Function
+
+    ''' <summary>The answer of the Data controller's action at this path to a GET with this query.</summary>
+    Public Function Search(path As String, query As String) As String
+        Dim output As New StringWriter()
+        Dim http As New HttpContext(New SimpleWorkerRequest(path, query, output))
+        http.User = HttpContext.Current.User
+        SessionStateUtility.AddHttpSessionStateToContext(http, Session)
+        HttpContext.Current = http
+        Dim route As New RouteData()
+        route.Values("controller") = "Data"
+        route.Values("action") = "Search"
+        DirectCast(New Cybevex.Produce.DataController(), IController).Execute(New RequestContext(New HttpContextWrapper(http), route))
+        http.Response.Flush()
+        Return output.ToString()
+    End Function
 End Class
 
 ''' <summary>
