@@ -87,19 +87,36 @@ Public Class ViewMessageTests
         Dim search = Regex.Match(page, "wiz.openModal\('large', '/(Data/Search)\?([^']*&amp;Data=Q3_hidSelectedIndex)'\)")
         Assert.True(search.Success)
         Assert.Matches("<button type=""button"" onclick=""parent.document.getElementById\('Q3_hidSelectedIndex'\).value = 1; parent.wiz.closeLargeModal\(\)"">1</button></td> <td>[0-9a-f-]{36}</td>  <td>P-200</td>  <td>Oak dowel</td>",
-                       Form.Search(search.Groups(1).Value, HttpUtility.HtmlDecode(search.Groups(2).Value)))
+                       Form.Page(search.Groups(1).Value, HttpUtility.HtmlDecode(search.Groups(2).Value)))
+    End Sub
+
+    <Fact>
+    Public Sub ProgressPageAsksForItsJobsStatus()
+        Dim log = Form.Start()
+        Dim job = Guid.NewGuid()
+
+        Dim page = Form.Page("GenerateProgress/Index", "jobGuid=" & job.ToString() & "&logGuid=" & log.ToString())
+
+        Assert.Contains("<p data-status=""/GenerateProgress/CheckStatus?jobGuid=" & job.ToString() & """>", page)
     End Sub
 End Class
 
 ''' <summary>
 ''' FormHost's user and actions, with a form session whose first page's section holds two products and whose second page
-''' asks for one of them with a data question of Search display (the form's own section as its data); and the Data
-''' controller's pages run by MVC in the same session.
+''' asks for one of them with a data question of Search display (the form's own section as its data); and the other
+''' controllers' pages run by MVC in the same session.
 ''' </summary>
 Public Class SearchFormHost
     Inherits FormHost
 
     Private Session As IHttpSessionState
+
+    ''' <summary>FormHost's new form session; the user's session is kept for the other controllers' pages.</summary>
+    Public Shadows Function Start() As Guid
+        Dim log = MyBase.Start()
+        Session = SessionStateUtility.GetHttpSessionStateFromContext(HttpContext.Current)
+        Return log
+    End Function
 
     Public Function StartProducts() As Guid
         Dim log = Start()
@@ -137,22 +154,22 @@ Public Class SearchFormHost
             cells(1).Value = row.text.Substring(6)
         Next
         wizard.CurrentPageIndex = 1
-        Session = SessionStateUtility.GetHttpSessionStateFromContext(HttpContext.Current)
         Cybevex.Produce.General.SetWizardSession(New HttpSessionStateWrapper(HttpContext.Current.Session), log, wizard)
         Return log
     End Function
 
-    ''' <summary>The answer of the Data controller's action at this path to a GET with this query.</summary>
-    Public Function Search(path As String, query As String) As String
+    ''' <summary>The answer of the action at this path (controller/action) to a GET with this query, run by MVC.</summary>
+    Public Function Page(path As String, query As String) As String
         Dim output As New StringWriter()
         Dim http As New HttpContext(New SimpleWorkerRequest(path, query, output))
         http.User = HttpContext.Current.User
         SessionStateUtility.AddHttpSessionStateToContext(http, Session)
         HttpContext.Current = http
         Dim route As New RouteData()
-        route.Values("controller") = "Data"
-        route.Values("action") = "Search"
-        DirectCast(New Cybevex.Produce.DataController(), IController).Execute(New RequestContext(New HttpContextWrapper(http), route))
+        route.Values("controller") = path.Split("/"c)(0)
+        route.Values("action") = path.Split("/"c)(1)
+        Dim request As New RequestContext(New HttpContextWrapper(http), route)
+        ControllerBuilder.Current.GetControllerFactory().CreateController(request, path.Split("/"c)(0)).Execute(request)
         http.Response.Flush()
         Return output.ToString()
     End Function

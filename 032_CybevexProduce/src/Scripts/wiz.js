@@ -185,9 +185,13 @@
             });
         });
     };
-    // Page start: keep the session alive, capture usage, load grids and prompts the page asks for.
+    // Page start: keep the session alive, capture usage, load grids and prompts the page asks for; the progress page
+    // asks for its job's status (data-status) until it is complete ("1"), then loads again to move on.
     document.addEventListener('DOMContentLoaded', function () {
         var f = form();
+        document.querySelectorAll('[data-status]').forEach(function (e) {
+            var poll = setInterval(function () { send('GET', e.getAttribute('data-status'), undefined, function (t) { if (t === '1') { clearInterval(poll); location.reload(); } }); }, 2000);
+        });
         document.querySelectorAll('[data-grid]').forEach(function (box) { box.setAttribute('data-url', box.getAttribute('data-grid')); wiz.grid(box); });
         document.querySelectorAll('[data-get]').forEach(function (e) { wiz.get(e.getAttribute('data-get')); });
         document.querySelectorAll('[data-prompt]').forEach(function (box) { wiz.prompt(box.getAttribute('data-prompt'), box.id); });
