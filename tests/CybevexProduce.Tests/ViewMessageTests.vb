@@ -56,6 +56,8 @@ Public Class ViewMessageTests
         Assert.DoesNotContain("data-keep-scroll=""1""", nextPage)
         Assert.Contains("data-keep-scroll=""1""", Form.Post(log, "ReloadPage", fields))
         Assert.Contains("<h2>Customer</h2>", Form.Post(log, "ReloadPage", fields & "&hidNextGroup=0&hidNextRepeatIndex=-1"))
+        Dim emptied = "hidLogGuid=" & log.ToString() & "&hidCurrentPage=0&hidCurrentRepeat=0&custAction=&Q1=&Q2=3&Q4=no"
+        Assert.Contains(">Customer</button> Invalid</li>", Form.Post(log, "ReloadPage", emptied & "&hidNextGroup=2&hidNextRepeatIndex=-1"))
         Assert.Contains("<script>document.write('\x3cp\x3eArchived\x3c\x2fp\x3e');</script>", Pages.FormPage(False, False))
     End Sub
 
