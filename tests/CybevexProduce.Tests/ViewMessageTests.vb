@@ -10,15 +10,17 @@ Imports System.Web
 Imports System.Web.Hosting
 Imports System.Web.Mvc
 Imports System.Web.Routing
+Imports System.Web.SessionState
 Imports Microsoft.Extensions.Configuration
 Imports Microsoft.Practices.ServiceLocation
 
 ''' <summary>
-''' What the controllers set for a page and its view shows: the form page after a save (WizardController, TestForm.xtf)
-''' and the home page's task list (HomeController), in ASP.NET application domains over copies of the web root.
+''' What the controllers set for a page and its view shows: the form page after a save and its step list (WizardController,
+''' TestForm.xtf), the finish page and the home page's task list (HomeController), in ASP.NET application domains over
+''' copies of the web root.
 ''' </summary>
 Public Class ViewMessageTests
-    Private Shared ReadOnly Form As FormHost = ProduceWebRoot.Host(Of FormHost)(ProduceWebRoot.Copy("SaveWebRoot", GetType(SqlServer.Program)))
+    Private Shared ReadOnly Form As SearchFormHost = ProduceWebRoot.Host(Of SearchFormHost)(ProduceWebRoot.Copy("SaveWebRoot", GetType(SqlServer.Program)))
     Private Shared ReadOnly Pages As TaskPagesHost = ProduceWebRoot.Host(Of TaskPagesHost)(ProduceWebRoot.Copy("HomeWebRoot", GetType(SqlServer.Program), GetType(DbInterception)))
 
     <Fact>
@@ -43,6 +45,136 @@ Public Class ViewMessageTests
         Assert.Contains("<p>Task successfully reassigned.</p>", Pages.FormPage(True, False))
         Assert.Contains("<p>No longer owns this task.</p>", Pages.FormPage(False, True))
     End Sub
+
+    <Fact>
+    Public Sub FormPageListsItsStepsAndKeepsItsPlaceOnAReload()
+        Dim log = Form.Start()
+        Dim fields = "hidLogGuid=" & log.ToString() & "&hidCurrentPage=2&hidCurrentRepeat=0&custAction="
+
+        Dim nextPage = Form.Post(log, "NextPage", "hidLogGuid=" & log.ToString() & "&hidCurrentPage=0&hidCurrentRepeat=0&custAction=&Q1=Ada&Q2=3&Q4=no")
+        Assert.Contains("<button type=""submit"" formaction=""/Wizard/ReloadPage"" name=""hidNextGroup"" value=""0"" onclick=""this.form.elements.hidNextRepeatIndex.value = -1"">Customer</button>", nextPage)
+        Assert.DoesNotContain("data-keep-scroll=""1""", nextPage)
+        Assert.Contains("data-keep-scroll=""1""", Form.Post(log, "ReloadPage", fields))
+        Assert.Contains("<h2>Customer</h2>", Form.Post(log, "ReloadPage", fields & "&hidNextGroup=0&hidNextRepeatIndex=-1"))
+        Dim emptied = "hidLogGuid=" & log.ToString() & "&hidCurrentPage=0&hidCurrentRepeat=0&custAction=&Q1=&Q2=3&Q4=no"
+        Assert.Contains(">Customer</button> Invalid</li>", Form.Post(log, "ReloadPage", emptied & "&hidNextGroup=2&hidNextRepeatIndex=-1"))
+        Assert.Contains("<script>document.write('\x3cp\x3eArchived\x3c\x2fp\x3e');</script>", Pages.FormPage(False, False))
+    End Sub
+
+    <Fact>
+    Public Sub FinishPageShowsWhatTheControllerSetForIt()
+        Dim documents = Pages.FinishPage(False)
+        Assert.Contains("<title>Order form - Download</title>", documents)
+        Assert.DoesNotContain("<h1>", documents)
+        Assert.Contains("<p>Some content in the documents has expired.</p>", documents)
+        Assert.Contains("<p><strong>Actions</strong>Mail sent</p>", documents)
+        Assert.Contains("<h2>Download</h2>", documents)
+        Assert.Contains("<h3>2 Files To Download</h3>", documents)
+        Assert.Contains("<input type=""hidden"" name=""ShowWorkflow"" value=""False"" />", documents)
+        Assert.Contains("<p class=""sign"">Sign here</p>", documents)
+        Assert.Contains("gtag('config', 'G-1A2B3C');", documents)
+        Assert.Contains("<a href=""/wizard/e0000000-0000-0000-0000-0000000000e1/"">Restart</a>", documents)
+        Dim workflow = Pages.FinishPage(True)
+        Assert.Contains("<h2>Order form - Approve</h2>", workflow)
+        Assert.Contains("<p>Thank you.</p>", workflow)
+        Assert.DoesNotContain("Restart", workflow)
+    End Sub
+
+    <Fact>
+    Public Sub SearchPagePicksARowIntoTheFormPageField()
+        Dim log = Form.StartProducts()
+
+        Dim page = Form.Post(log, "ReloadPage", "hidLogGuid=" & log.ToString() & "&hidCurrentPage=1&hidCurrentRepeat=0&custAction=")
+        Assert.Contains("<input id=""Q3_hidSelectedIndex"" name=""Q3_hidSelectedIndex""", page)
+        Dim search = Regex.Match(page, "wiz.openModal\('large', '/(Data/Search)\?([^']*&amp;Data=Q3_hidSelectedIndex)'\)")
+        Assert.True(search.Success)
+        Assert.Matches("<button type=""button"" onclick=""parent.document.getElementById\('Q3_hidSelectedIndex'\).value = 1; parent.wiz.closeLargeModal\(\)"">1</button></td> <td>[0-9a-f-]{36}</td>  <td>P-200</td>  <td>Oak dowel</td>",
+                       Form.Page(search.Groups(1).Value, HttpUtility.HtmlDecode(search.Groups(2).Value)))
+    End Sub
+
+    <Fact>
+    Public Sub ProgressPageAsksForItsJobsStatus()
+        Dim log = Form.Start()
+        Dim job = Guid.NewGuid()
+
+        Dim page = Form.Page("GenerateProgress/Index", "jobGuid=" & job.ToString() & "&logGuid=" & log.ToString())
+
+        Assert.Contains("<p data-status=""/GenerateProgress/CheckStatus?jobGuid=" & job.ToString() & """>", page)
+    End Sub
+End Class
+
+''' <summary>
+''' FormHost's user and actions, with a form session whose first page's section holds two products and whose second page
+''' asks for one of them with a data question of Search display (the form's own section as its data); and the other
+''' controllers' pages run by MVC in the same session.
+''' </summary>
+Public Class SearchFormHost
+    Inherits FormHost
+
+    Private Session As IHttpSessionState
+
+    ''' <summary>FormHost's new form session; the user's session is kept for the other controllers' pages.</summary>
+    Public Shadows Function Start() As Guid
+        Dim log = MyBase.Start()
+        Session = SessionStateUtility.GetHttpSessionStateFromContext(HttpContext.Current)
+        Return log
+    End Function
+
+    Public Function StartProducts() As Guid
+        Dim log = Start()
+        Dim xtf = <Cybevex_TemplateFile version="2.5.0">
+                      <HeaderInfo><TemplateGuid>a0000000-0000-0000-0000-000000000004</TemplateGuid><Name>Product order</Name><TemplateTypeId>1</TemplateTypeId></HeaderInfo>
+                      <WizardInfo>
+                          <BookmarkGroup ID="1" Guid="b4000000-0000-0000-0000-000000000001" Name="Products">
+                              <Question ID="1" Guid="c4000000-0000-0000-0000-000000000001" Text="Code" TypeId="7"><Answer ID="1" Guid="d4000000-0000-0000-0000-000000000001" Name="Code"/></Question>
+                              <Question ID="2" Guid="c4000000-0000-0000-0000-000000000002" Text="Name" TypeId="7"><Answer ID="2" Guid="d4000000-0000-0000-0000-000000000002" Name="Name"/></Question>
+                              <Layout>
+                                  <Section Guid="e4000000-0000-0000-0000-000000000001" Title="Products" Repeated="True">
+                                      <Column Guid="f4000000-0000-0000-0000-000000000001" Title="Code"><Layout><Control Guid="c4000000-0000-0000-0000-000000000001"/></Layout></Column>
+                                      <Column Guid="f4000000-0000-0000-0000-000000000002" Title="Name"><Layout><Control Guid="c4000000-0000-0000-0000-000000000002"/></Layout></Column>
+                                  </Section>
+                              </Layout>
+                          </BookmarkGroup>
+                          <BookmarkGroup ID="2" Guid="b4000000-0000-0000-0000-000000000002" Name="Order">
+                              <Question ID="3" Guid="c4000000-0000-0000-0000-000000000003" Text="Product" TypeId="14" DisplayType="4" DataServiceGuid="6a4af944-0563-4c95-aba1-ddf2da4337b1" DataObjectGuid="e4000000-0000-0000-0000-000000000001" DisplayField="Q2">
+                                  <Answer ID="3" Guid="d4000000-0000-0000-0000-000000000003" Name="Product" FieldName="Q2"/>
+                              </Question>
+                              <Layout><Control Guid="c4000000-0000-0000-0000-000000000003"/></Layout>
+                          </BookmarkGroup>
+                      </WizardInfo>
+                  </Cybevex_TemplateFile>
+#Disable Warning BC40000
+        Dim wizard As New Cybevex.QAWizard.WizardSession(New Cybevex.QAWizard.Design.WizardController(Guid.Empty).CreateFromXTF(xtf.ToString(), False), New Cybevex.QAWizard.WizardLoadProperties())
+#Enable Warning BC40000
+        wizard.ProjectLog = log
+        wizard.ProjectGroupGuid = New Guid("e0000000-0000-0000-0000-0000000000e1")
+        Dim products = wizard.Pages(0).Children.OfType(Of Cybevex.QAWizard.Section)().Single()
+        products.AddRepeatedInstance(1)
+        For Each row In {"P-100 Copper pipe", "P-200 Oak dowel"}.Select(Function(text, i) New With {text, i})
+            Dim cells = products.Rows(row.i).GetAllNonRepeatingQuestions().ToList()
+            cells(0).Value = row.text.Substring(0, 5)
+            cells(1).Value = row.text.Substring(6)
+        Next
+        wizard.CurrentPageIndex = 1
+        Cybevex.Produce.General.SetWizardSession(New HttpSessionStateWrapper(HttpContext.Current.Session), log, wizard)
+        Return log
+    End Function
+
+    ''' <summary>The answer of the action at this path (controller/action) to a GET with this query, run by MVC.</summary>
+    Public Function Page(path As String, query As String) As String
+        Dim output As New StringWriter()
+        Dim http As New HttpContext(New SimpleWorkerRequest(path, query, output))
+        http.User = HttpContext.Current.User
+        SessionStateUtility.AddHttpSessionStateToContext(http, Session)
+        HttpContext.Current = http
+        Dim route As New RouteData()
+        route.Values("controller") = path.Split("/"c)(0)
+        route.Values("action") = path.Split("/"c)(1)
+        Dim request As New RequestContext(New HttpContextWrapper(http), route)
+        ControllerBuilder.Current.GetControllerFactory().CreateController(request, path.Split("/"c)(0)).Execute(request)
+        http.Response.Flush()
+        Return output.ToString()
+    End Function
 End Class
 
 ''' <summary>
@@ -84,7 +216,8 @@ Public Class TaskPagesHost
     ''' </summary>
     Public Function FormPage(hasReassigned As Boolean, taskCompleted As Boolean) As String
         Dim http = SignedIn("Wizard/SaveAnswerFile", New StringWriter())
-        Dim model As New Cybevex.Produce.PageViewModel(ProduceWebRoot.FormSession("TestForm.xtf"), 0, "Finish") With {.HasReassigned = hasReassigned, .ShowTaskCompletedMessage = taskCompleted}
+        Dim model As New Cybevex.Produce.PageViewModel(ProduceWebRoot.FormSession("TestForm.xtf"), 0, "Finish") With {.HasReassigned = hasReassigned, .ShowTaskCompletedMessage = taskCompleted,
+            .StateProviderCustomUI = Microsoft.Security.Application.Encoder.JavaScriptEncode("<p>Archived</p>")}
         Dim route As New RouteData()
         route.Values("controller") = "Wizard"
         route.Values("action") = "SaveAnswerFile"
@@ -97,8 +230,42 @@ Public Class TaskPagesHost
         End Using
     End Function
 
-    Private Shared Function SignedIn(page As String, output As StringWriter) As HttpContext
-        Dim http As New HttpContext(New SimpleWorkerRequest(page, "", output))
+    ''' <summary>
+    ''' The finish page (its view in the layout) as WizardController's Finish leaves it for a form of group e0000000-...-e1
+    ''' whose documents were made (two to download, the download page title Download), or whose workflow moved on to Approve.
+    ''' </summary>
+    Public Function FinishPage(showWorkflow As Boolean) As String
+        Dim http = SignedIn("Wizard/Finish", New StringWriter(), "JobGuid=" & Guid.NewGuid().ToString() & "&GroupID=e0000000-0000-0000-0000-0000000000e1")
+        Dim model As New Cybevex.Produce.FinishViewModel With {.HeaderVisible = showWorkflow, .ProjectName = "Order form", .DefaultTitle = "Order form - Download",
+            .ExpiredContentVisible = True, .ActionTroubleshootingText = "<strong>Actions</strong>Mail sent", .GoogleAnalyticsCode = "G-1A2B3C",
+            .CustomUIText = "<p class=""sign"">Sign here</p>", .CreatedDocuments = New Cybevex.Model.DocumentCollection()}
+        If showWorkflow Then
+            model.ShowWorkflow = True
+            model.WorkflowFinishVisible = True
+            model.WorkflowDoneVisible = True
+            model.ProjectData = "Order form - Approve"
+            model.WorkflowMessage = "Thank you."
+        Else
+            model.DocFinishVisible = True
+            model.AllowRestart = True
+            model.PageTitle = "Download"
+            model.DownloadCount = 2
+            model.FileSummaryHeading = "2 Files To Download"
+        End If
+        Dim route As New RouteData()
+        route.Values("controller") = "Wizard"
+        route.Values("action") = "Finish"
+        Dim controller As New Cybevex.Produce.WizardController()
+        controller.ControllerContext = New ControllerContext(New RequestContext(New HttpContextWrapper(http), route), controller)
+        Dim view = ViewEngines.Engines.FindView(controller.ControllerContext, "Finish", Nothing).View
+        Using writer As New StringWriter()
+            view.Render(New ViewContext(controller.ControllerContext, view, New ViewDataDictionary(model), New TempDataDictionary(), writer), writer)
+            Return writer.ToString()
+        End Using
+    End Function
+
+    Private Shared Function SignedIn(page As String, output As StringWriter, Optional query As String = "") As HttpContext
+        Dim http As New HttpContext(New SimpleWorkerRequest(page, query, output))
         Dim user As New ClaimsPrincipal(New ClaimsIdentity({
             New Claim(ClaimTypes.NameIdentifier, "a0000000-0000-0000-0000-0000000000a1", ClaimValueTypes.String, "Talrarix"),
             New Claim("BusinessUnit", "b0000000-0000-0000-0000-0000000000b1", ClaimValueTypes.String, "Talrarix"),

@@ -18,6 +18,7 @@
 
     document.addEventListener('submit', function (e) {
         wiz.formIsDirty = false;
+        sessionStorage.setItem('wizScrollY', window.scrollY);
         var button = e.submitter;
         if (!button || button.name !== 'generateAction') return;
         e.preventDefault();
@@ -26,9 +27,13 @@
             .then(function (html) { document.open(); document.write(html); document.close(); });
     });
 
+    // A page that keeps its place (data-keep-scroll) opens where the page it was posted from was scrolled to.
     document.addEventListener('DOMContentLoaded', function () {
         var focused = wiz.lastFocusedControlId && document.getElementsByName(wiz.lastFocusedControlId)[0];
         if (focused) focused.focus();
+        var y = sessionStorage.getItem('wizScrollY');
+        sessionStorage.removeItem('wizScrollY');
+        if (y && pageForm() && pageForm().getAttribute('data-keep-scroll')) window.scrollTo(0, +y);
     });
 
     window.addEventListener('beforeunload', function (e) {
@@ -67,6 +72,7 @@
         var form = pageForm();
         form.action = form.getAttribute('data-reload');
         wiz.formIsDirty = false;
+        sessionStorage.setItem('wizScrollY', window.scrollY);
         form.submit();
     };
 })(window.wiz = window.wiz || {});
@@ -179,9 +185,13 @@
             });
         });
     };
-    // Page start: keep the session alive, capture usage, load grids and prompts the page asks for.
+    // Page start: keep the session alive, capture usage, load grids and prompts the page asks for; the progress page
+    // asks for its job's status (data-status) until it is complete ("1"), then loads again to move on.
     document.addEventListener('DOMContentLoaded', function () {
         var f = form();
+        document.querySelectorAll('[data-status]').forEach(function (e) {
+            var poll = setInterval(function () { send('GET', e.getAttribute('data-status'), undefined, function (t) { if (t === '1') { clearInterval(poll); location.reload(); } }); }, 2000);
+        });
         document.querySelectorAll('[data-grid]').forEach(function (box) { box.setAttribute('data-url', box.getAttribute('data-grid')); wiz.grid(box); });
         document.querySelectorAll('[data-get]').forEach(function (e) { wiz.get(e.getAttribute('data-get')); });
         document.querySelectorAll('[data-prompt]').forEach(function (box) { wiz.prompt(box.getAttribute('data-prompt'), box.id); });
