@@ -38,10 +38,13 @@ Public Class JobScheduler
             Await RunQueuedJobAsync(job)
         Next
 
+        ' Each due escalation is read again at its turn and run and saved through a service (data context) of its own, so
+        ' that its save carries no row an earlier one changed and a failed save stays with it.
         Dim now = DateTime.UtcNow
-        Dim escalations As New WorkflowEscalationService()
-        For Each escalation In escalations.All().Where(Function(e) e.EscalateOnUtc.HasValue AndAlso e.EscalateOnUtc.Value <= now).ToList()
-            Await RunEscalationAsync(escalation, escalations)
+        For Each id In New WorkflowEscalationService().All().Where(Function(e) e.EscalateOnUtc.HasValue AndAlso e.EscalateOnUtc.Value <= now).Select(Function(e) e.WorkflowEscalationId).ToList()
+            Dim service As New WorkflowEscalationService()
+            Dim escalation = service.All().FirstOrDefault(Function(e) e.WorkflowEscalationId = id)
+            If escalation IsNot Nothing Then Await RunEscalationAsync(escalation, service)
         Next
     End Function
 
