@@ -39,7 +39,7 @@ Public Class JobScheduler
         Next
 
         ' Each due escalation is read again at its turn and run and saved through a service (data context) of its own, so
-        ' that its save carries no row an earlier one changed and a failed save stays with it.
+        ' that its save carries only its own change (its time) and a failed save stays with it.
         Dim now = DateTime.UtcNow
         For Each id In New WorkflowEscalationService().All().Where(Function(e) e.EscalateOnUtc.HasValue AndAlso e.EscalateOnUtc.Value <= now).Select(Function(e) e.WorkflowEscalationId).ToList()
             Dim service As New WorkflowEscalationService()
@@ -80,7 +80,8 @@ Public Class JobScheduler
 
     ''' <summary>
     ''' Runs the escalation's extension for its task state, then moves it on to its recurrence pattern's next date,
-    ''' or leaves it with no time (so it does not run again) when it does not recur or its pattern has ended.
+    ''' or leaves it with no time (so it does not run again) when it does not recur or its pattern has ended; the service
+    ''' is the one the escalation was read through, so its save writes only that time.
     ''' </summary>
     Public Shared Async Function RunEscalationAsync(escalation As WorkflowEscalation, service As WorkflowEscalationService) As Task
         Try
@@ -102,7 +103,7 @@ Public Class JobScheduler
                 If pattern.RecurrencePatternId <> Guid.Empty Then nextDate = RecurrencePatternController.GetNextDate(pattern)
             End If
             escalation.EscalateOnUtc = If(nextDate = DateTime.MinValue, CType(Nothing, DateTime?), nextDate)
-            service.Update(escalation)
+            service.Save()
         Catch ex As Exception
             EventLogController.LogException("Escalation error: escalationId " & escalation.WorkflowEscalationId.ToString() & " ", ex)
         End Try

@@ -40,21 +40,6 @@ Public Class JobSchedulerTests
     End Sub
 
     <Fact>
-    Public Sub DueEscalationIsRunForItsTaskStateAndLeftWithNoTime()
-        Dim escalation As New WorkflowEscalation With {.WorkflowEscalationId = Guid.NewGuid(), .ActionListStateId = Guid.NewGuid(),
-            .EscalateOnUtc = DateTime.UtcNow.AddMinutes(-1), .EscalationTypeId = Guid.NewGuid()}
-
-        JobScheduler.RunEscalationAsync(escalation, New WorkflowEscalationService()).Wait()
-
-        ' Its task state is looked up (the empty database has none, so the run fails and is logged) and, as it does
-        ' not recur, it is saved with no time.
-        Assert.True(Received("FROM [dbo].[ActionListState]", escalation.ActionListStateId))
-        Assert.True(Received("spAudit_UpdateSiteEvent", "Escalation error: escalationId " & escalation.WorkflowEscalationId.ToString()))
-        Assert.Null(escalation.EscalateOnUtc)
-        Assert.True(Received("UPDATE [dbo].[Workflow_Escalation]", escalation.WorkflowEscalationId))
-    End Sub
-
-    <Fact>
     Public Sub DueEscalationsAreEachReadAndSavedOnTheirOwn()
         ' Three due escalations that do not recur, through the scheduler's tick: the first's run re-points its task
         ' state's escalations to a new state (as a reassignment does), the second's row is removed while it runs, the
@@ -71,8 +56,10 @@ Public Class JobSchedulerTests
             DbInterception.Remove(rows)
         End Try
 
-        ' The third is saved on the new state; the second's save alone fails, once, and is logged.
-        Assert.Contains(rows.Updates, Function(values) values.Contains(ids(2)) AndAlso values.Contains(newState))
+        ' The third is run for the new state; each save carries only its own change (no time, so its one value is its
+        ' id) and writes no state back; the second's save alone fails, once, and is logged.
+        Assert.True(Received("FROM [dbo].[ActionListState]", newState))
+        Assert.All(ids, Sub(id) Assert.Contains(rows.Updates, Function(values) values.SequenceEqual({CObj(id)})))
         Assert.Equal(1, rows.Updates.Where(Function(values) values.Contains(ids(1))).Count())
         Assert.True(Received("spAudit_UpdateSiteEvent", "Escalation error: escalationId " & ids(1).ToString(), "unexpected number of rows"))
         Assert.False(Received("spAudit_UpdateSiteEvent", "Escalation error: escalationId " & ids(0).ToString(), "unexpected number of rows"))
