@@ -39,8 +39,13 @@ Public NotInheritable Class ProduceWebRoot
 
     ''' <summary>The ASP.NET application domain over a copy, with a host of type T made in it.</summary>
     Public Shared Function Host(Of T)(root As String) As T
-        Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(T), "/", root), T)
+        ' One at a time: Mono's remoting can fail (NullReferenceException in ObjRef) when test classes create domains at once.
+        SyncLock Creating
+            Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(T), "/", root), T)
+        End SyncLock
     End Function
+
+    Private Shared ReadOnly Creating As New Object()
 
     ''' <summary>
     ''' In the application domain of a copy: a first request starts the application (its pre-start code registers the
