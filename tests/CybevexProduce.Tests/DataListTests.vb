@@ -15,16 +15,24 @@ Public Class DataListTests
         Dim page = Form.Post(log, "NextPage", "hidLogGuid=" & log.ToString() & "&hidCurrentPage=1&hidCurrentRepeat=0&custAction=")
         Assert.Matches("<span id=""error_Q3"" class=""wrn""> \S", page)
 
-        ' The page's own fields, with the third product picked and the second and fourth extras checked.
+        ' The page's own fields, with the third product picked and the second and fourth extras checked; then back on
+        ' that page, the first extra alone.
+        Form.Post(log, "NextPage", Picks(page, "1", "3"))
+        Assert.Equal({"Steel bracket", "P-300", "Oak dowel|Brass hinge"}, Form.Answers(3, 4, 5))
+
+        page = Form.Post(log, "PreviousPage", "hidLogGuid=" & log.ToString() & "&hidCurrentPage=2&hidCurrentRepeat=0&custAction=")
+        Form.Post(log, "NextPage", Picks(page, "0"))
+        Assert.Equal("Copper pipe", Form.Answers(5)(0))
+    End Sub
+
+    Private Shared Function Picks(page As String, ParamArray extras As String()) As String
         Dim fields = Regex.Matches(page, "<input type=""hidden"" name=""([^""]*)"" value=""([^""]*)""").Cast(Of Match)().
             Select(Function(m) m.Groups(1).Value & "=" & Uri.EscapeDataString(m.Groups(2).Value)).ToList()
         fields.Add(Regex.Match(page, "<input type=""radio"" name=""([^""]+)"" value=""2""").Groups(1).Value & "=2")
-        Dim extras = Regex.Match(page, "<input type=""checkbox"" name=""([^""]+)""").Groups(1).Value
-        fields.Add(extras & "=1&" & extras & "=3")
-        Form.Post(log, "NextPage", String.Join("&", fields))
-
-        Assert.Equal({"Steel bracket", "P-300", "Oak dowel|Brass hinge"}, Form.Answers(3, 4, 5))
-    End Sub
+        Dim extrasName = Regex.Match(page, "<input type=""checkbox"" name=""([^""]+)""").Groups(1).Value
+        fields.AddRange(extras.Select(Function(e) extrasName & "=" & e))
+        Return String.Join("&", fields)
+    End Function
 End Class
 
 ''' <summary>FormHost's user and actions, with a form session of DataForm.xtf whose products section holds four rows.</summary>
