@@ -85,6 +85,14 @@ Public Class FormHost
 
     Private Function Request(page As String, form As String, output As StringWriter) As HttpContext
         Dim http As New HttpContext(New PostRequest(page, form, output))
+        SignIn(http)
+        SessionStateUtility.AddHttpSessionStateToContext(http, New HttpSessionStateContainer("s", Items, New HttpStaticObjectsCollection(), 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        HttpContext.Current = http
+        Return http
+    End Function
+
+    ''' <summary>The request's user (and the thread's): the user of business unit b0000000-...-b1, signed in by forms.</summary>
+    Public Shared Sub SignIn(http As HttpContext)
         Dim user As New ClaimsPrincipal(New ClaimsIdentity({
             New Claim(ClaimTypes.NameIdentifier, "a0000000-0000-0000-0000-0000000000a1", ClaimValueTypes.String, "Talrarix"),
             New Claim("BusinessUnit", "b0000000-0000-0000-0000-0000000000b1", ClaimValueTypes.String, "Talrarix"),
@@ -92,10 +100,7 @@ Public Class FormHost
             New Claim("http://schemas.microsoft.com/accesscontrolservice/2010/07/claims/identityprovider", "Forms")}, "Forms"))
         http.User = user
         Threading.Thread.CurrentPrincipal = user
-        SessionStateUtility.AddHttpSessionStateToContext(http, New HttpSessionStateContainer("s", Items, New HttpStaticObjectsCollection(), 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
-        HttpContext.Current = http
-        Return http
-    End Function
+    End Sub
 
     ''' <summary>A request for the page; a POST of the form when one is given.</summary>
     Private Class PostRequest

@@ -2,9 +2,6 @@ Imports System.Data
 Imports System.Data.Common
 Imports System.Data.Entity.Infrastructure.Interception
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Security.Claims
 Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.Web.Hosting
@@ -21,7 +18,7 @@ Imports Microsoft.Practices.ServiceLocation
 ''' </summary>
 Public Class ViewMessageTests
     Private Shared ReadOnly Form As SearchFormHost = ProduceWebRoot.Host(Of SearchFormHost)(ProduceWebRoot.Copy("SaveWebRoot", GetType(SqlServer.Program)))
-    Private Shared ReadOnly Pages As TaskPagesHost = ProduceWebRoot.Host(Of TaskPagesHost)(ProduceWebRoot.Copy("HomeWebRoot", GetType(SqlServer.Program), GetType(DbInterception)))
+    Private Shared ReadOnly Pages As TaskPagesHost = ProduceWebRoot.Host(Of TaskPagesHost)(ProduceWebRoot.Copy("HomeWebRoot", GetType(SqlServer.Program), GetType(DbInterception), GetType(Cybevex.Controller.Tests.SqlRelay)))
 
     <Fact>
     Public Sub SavingTheAnswersSaysSo()
@@ -85,10 +82,10 @@ Public Class ViewMessageTests
         Dim log = Form.StartProducts()
 
         Dim page = Form.Post(log, "ReloadPage", "hidLogGuid=" & log.ToString() & "&hidCurrentPage=1&hidCurrentRepeat=0&custAction=")
-        Assert.Contains("<input id=""Q3_hidSelectedIndex"" name=""Q3_hidSelectedIndex""", page)
-        Dim search = Regex.Match(page, "wiz.openModal\('large', '/(Data/Search)\?([^']*&amp;Data=Q3_hidSelectedIndex)'\)")
+        Assert.Contains("<input id=""Q5_hidSelectedIndex"" name=""Q5_hidSelectedIndex""", page)
+        Dim search = Regex.Match(page, "wiz.openModal\('large', '/(Data/Search)\?([^']*&amp;Data=Q5_hidSelectedIndex)'\)")
         Assert.True(search.Success)
-        Assert.Matches("<button type=""button"" onclick=""parent.document.getElementById\('Q3_hidSelectedIndex'\).value = 1; parent.wiz.closeLargeModal\(\)"">1</button></td> <td>[0-9a-f-]{36}</td>  <td>P-200</td>  <td>Oak dowel</td>",
+        Assert.Matches("<button type=""button"" onclick=""parent.document.getElementById\('Q5_hidSelectedIndex'\).value = 1; parent.wiz.closeLargeModal\(\)"">1</button></td> <td>[0-9a-f-]{36}</td>  <td>P-200</td>  <td>Oak dowel</td>",
                        Form.Page(search.Groups(1).Value, HttpUtility.HtmlDecode(search.Groups(2).Value)))
     End Sub
 
@@ -103,69 +100,16 @@ Public Class ViewMessageTests
     End Sub
 End Class
 
-''' <summary>
-''' FormHost's user and actions, with a form session whose first page's section holds two products and whose second page
-''' asks for one of them with a data question of Search display (the form's own section as its data); and the other
-''' controllers' pages run by MVC in the same session.
-''' </summary>
+''' <summary>DataFormHost's form sessions, and the other controllers' pages run by MVC in the same session.</summary>
 Public Class SearchFormHost
-    Inherits FormHost
-
-    Private Session As IHttpSessionState
-
-    ''' <summary>FormHost's new form session; the user's session is kept for the other controllers' pages.</summary>
-    Public Shadows Function Start() As Guid
-        Dim log = MyBase.Start()
-        Session = SessionStateUtility.GetHttpSessionStateFromContext(HttpContext.Current)
-        Return log
-    End Function
-
-    Public Function StartProducts() As Guid
-        Dim log = Start()
-        Dim xtf = <Cybevex_TemplateFile version="2.5.0">
-                      <HeaderInfo><TemplateGuid>a0000000-0000-0000-0000-000000000004</TemplateGuid><Name>Product order</Name><TemplateTypeId>1</TemplateTypeId></HeaderInfo>
-                      <WizardInfo>
-                          <BookmarkGroup ID="1" Guid="b4000000-0000-0000-0000-000000000001" Name="Products">
-                              <Question ID="1" Guid="c4000000-0000-0000-0000-000000000001" Text="Code" TypeId="7"><Answer ID="1" Guid="d4000000-0000-0000-0000-000000000001" Name="Code"/></Question>
-                              <Question ID="2" Guid="c4000000-0000-0000-0000-000000000002" Text="Name" TypeId="7"><Answer ID="2" Guid="d4000000-0000-0000-0000-000000000002" Name="Name"/></Question>
-                              <Layout>
-                                  <Section Guid="e4000000-0000-0000-0000-000000000001" Title="Products" Repeated="True">
-                                      <Column Guid="f4000000-0000-0000-0000-000000000001" Title="Code"><Layout><Control Guid="c4000000-0000-0000-0000-000000000001"/></Layout></Column>
-                                      <Column Guid="f4000000-0000-0000-0000-000000000002" Title="Name"><Layout><Control Guid="c4000000-0000-0000-0000-000000000002"/></Layout></Column>
-                                  </Section>
-                              </Layout>
-                          </BookmarkGroup>
-                          <BookmarkGroup ID="2" Guid="b4000000-0000-0000-0000-000000000002" Name="Order">
-                              <Question ID="3" Guid="c4000000-0000-0000-0000-000000000003" Text="Product" TypeId="14" DisplayType="4" DataServiceGuid="6a4af944-0563-4c95-aba1-ddf2da4337b1" DataObjectGuid="e4000000-0000-0000-0000-000000000001" DisplayField="Q2">
-                                  <Answer ID="3" Guid="d4000000-0000-0000-0000-000000000003" Name="Product" FieldName="Q2"/>
-                              </Question>
-                              <Layout><Control Guid="c4000000-0000-0000-0000-000000000003"/></Layout>
-                          </BookmarkGroup>
-                      </WizardInfo>
-                  </Cybevex_TemplateFile>
-#Disable Warning BC40000
-        Dim wizard As New Cybevex.QAWizard.WizardSession(New Cybevex.QAWizard.Design.WizardController(Guid.Empty).CreateFromXTF(xtf.ToString(), False), New Cybevex.QAWizard.WizardLoadProperties())
-#Enable Warning BC40000
-        wizard.ProjectLog = log
-        wizard.ProjectGroupGuid = New Guid("e0000000-0000-0000-0000-0000000000e1")
-        Dim products = wizard.Pages(0).Children.OfType(Of Cybevex.QAWizard.Section)().Single()
-        products.AddRepeatedInstance(1)
-        For Each row In {"P-100 Copper pipe", "P-200 Oak dowel"}.Select(Function(text, i) New With {text, i})
-            Dim cells = products.Rows(row.i).GetAllNonRepeatingQuestions().ToList()
-            cells(0).Value = row.text.Substring(0, 5)
-            cells(1).Value = row.text.Substring(6)
-        Next
-        wizard.CurrentPageIndex = 1
-        Cybevex.Produce.General.SetWizardSession(New HttpSessionStateWrapper(HttpContext.Current.Session), log, wizard)
-        Return log
-    End Function
+    Inherits DataFormHost
 
     ''' <summary>The answer of the action at this path (controller/action) to a GET with this query, run by MVC.</summary>
     Public Function Page(path As String, query As String) As String
         Dim output As New StringWriter()
         Dim http As New HttpContext(New SimpleWorkerRequest(path, query, output))
         http.User = HttpContext.Current.User
-        SessionStateUtility.AddHttpSessionStateToContext(http, Session)
+        SessionStateUtility.AddHttpSessionStateToContext(http, SessionStateUtility.GetHttpSessionStateFromContext(HttpContext.Current))
         HttpContext.Current = http
         Dim route As New RouteData()
         route.Values("controller") = path.Split("/"c)(0)
@@ -193,7 +137,9 @@ Public Class TaskPagesHost
 
     Public Sub New()
         ProduceWebRoot.StartApplication("Web.config")
-        Dim relay = AnswerFileListRelay.Start(ProduceWebRoot.StandIn.Port)
+        Dim relay = Cybevex.Controller.Tests.SqlRelay.Start(ProduceWebRoot.StandIn.Port, "spAnswer_AnswerFileList",
+            {"AnswerFile_ID", "AnswerFile_Guid", "Description", "InProgress", "RunDate", "User_Guid", "Template_Name", "Template_Group_Guid", "FirstLaunchTimeUtc", "MatchProjectVersion", "RunID"},
+            {21, New Guid("30000000-0000-0000-0000-000000000303"), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, RunId})
         Dim locator As New Cybevex.QAWizard.Design.BasicIocLocator(New Kernel(relay))
         ServiceLocator.SetLocatorProvider(Function() locator)
         DbInterception.Add(New OpenTask())
@@ -218,16 +164,7 @@ Public Class TaskPagesHost
         Dim http = SignedIn("Wizard/SaveAnswerFile", New StringWriter())
         Dim model As New Cybevex.Produce.PageViewModel(ProduceWebRoot.FormSession("TestForm.xtf"), 0, "Finish") With {.HasReassigned = hasReassigned, .ShowTaskCompletedMessage = taskCompleted,
             .StateProviderCustomUI = Microsoft.Security.Application.Encoder.JavaScriptEncode("<p>Archived</p>")}
-        Dim route As New RouteData()
-        route.Values("controller") = "Wizard"
-        route.Values("action") = "SaveAnswerFile"
-        Dim controller As New Cybevex.Produce.WizardController()
-        controller.ControllerContext = New ControllerContext(New RequestContext(New HttpContextWrapper(http), route), controller)
-        Dim view = ViewEngines.Engines.FindPartialView(controller.ControllerContext, "Page").View
-        Using writer As New StringWriter()
-            view.Render(New ViewContext(controller.ControllerContext, view, New ViewDataDictionary(model), New TempDataDictionary(), writer), writer)
-            Return writer.ToString()
-        End Using
+        Return Render(http, "SaveAnswerFile", Function(context) ViewEngines.Engines.FindPartialView(context, "Page"), model)
     End Function
 
     ''' <summary>
@@ -252,12 +189,17 @@ Public Class TaskPagesHost
             model.DownloadCount = 2
             model.FileSummaryHeading = "2 Files To Download"
         End If
+        Return Render(http, "Finish", Function(context) ViewEngines.Engines.FindView(context, "Finish", Nothing), model)
+    End Function
+
+    ''' <summary>The view that WizardController's action finds, rendered with the model for the request.</summary>
+    Private Shared Function Render(http As HttpContext, action As String, find As Func(Of ControllerContext, ViewEngineResult), model As Object) As String
         Dim route As New RouteData()
         route.Values("controller") = "Wizard"
-        route.Values("action") = "Finish"
+        route.Values("action") = action
         Dim controller As New Cybevex.Produce.WizardController()
         controller.ControllerContext = New ControllerContext(New RequestContext(New HttpContextWrapper(http), route), controller)
-        Dim view = ViewEngines.Engines.FindView(controller.ControllerContext, "Finish", Nothing).View
+        Dim view = find(controller.ControllerContext).View
         Using writer As New StringWriter()
             view.Render(New ViewContext(controller.ControllerContext, view, New ViewDataDictionary(model), New TempDataDictionary(), writer), writer)
             Return writer.ToString()
@@ -266,13 +208,7 @@ Public Class TaskPagesHost
 
     Private Shared Function SignedIn(page As String, output As StringWriter, Optional query As String = "") As HttpContext
         Dim http As New HttpContext(New SimpleWorkerRequest(page, query, output))
-        Dim user As New ClaimsPrincipal(New ClaimsIdentity({
-            New Claim(ClaimTypes.NameIdentifier, "a0000000-0000-0000-0000-0000000000a1", ClaimValueTypes.String, "Talrarix"),
-            New Claim("BusinessUnit", "b0000000-0000-0000-0000-0000000000b1", ClaimValueTypes.String, "Talrarix"),
-            New Claim("UserId", "7", ClaimValueTypes.String, "Talrarix"),
-            New Claim("http://schemas.microsoft.com/accesscontrolservice/2010/07/claims/identityprovider", "Forms")}, "Forms"))
-        http.User = user
-        Threading.Thread.CurrentPrincipal = user
+        FormHost.SignIn(http)
         HttpContext.Current = http
         Return http
     End Function
@@ -313,91 +249,5 @@ Public Class TaskPagesHost
             table.Rows.Add(table.Columns.Cast(Of DataColumn)().Select(Function(c) If(values.ContainsKey(c.ColumnName), values(c.ColumnName), DBNull.Value)).ToArray())
             interceptionContext.Result = table.CreateDataReader()
         End Sub
-    End Class
-
-    ''' <summary>
-    ''' A relay to the SQL Server stand-in that answers a call of spAnswer_AnswerFileList itself, with the in-progress
-    ''' answer file of the run; the relay's port.
-    ''' </summary>
-    Private Class AnswerFileListRelay
-        Public Shared Function Start(standInPort As Integer) As Integer
-            Dim listener As New TcpListener(IPAddress.Loopback, 0)
-            listener.Start()
-            Dim accept As New Threading.Thread(Sub()
-                                                   Do
-                                                       Dim client = listener.AcceptTcpClient()
-                                                       Dim server As New TcpClient("127.0.0.1", standInPort)
-                                                       Dim toClient As New Threading.Thread(Sub() server.GetStream().CopyTo(client.GetStream())) With {.IsBackground = True}
-                                                       toClient.Start()
-                                                       Dim fromClient As New Threading.Thread(Sub() Relay(client.GetStream(), server.GetStream())) With {.IsBackground = True}
-                                                       fromClient.Start()
-                                                   Loop
-                                               End Sub) With {.IsBackground = True}
-            accept.Start()
-            Return DirectCast(listener.LocalEndpoint, IPEndPoint).Port
-        End Function
-
-        ''' <summary>Forwards each message (packets up to the one marked last) unless it is the list's call.</summary>
-        Private Shared Sub Relay(client As Stream, server As Stream)
-            Dim message As New MemoryStream()
-            Dim header(7) As Byte
-            While Read(client, header)
-                Dim body((header(2) * 256 + header(3)) - 9) As Byte
-                If Not Read(client, body) Then Return
-                message.Write(header, 0, 8)
-                message.Write(body, 0, body.Length)
-                If (header(1) And 1) = 0 Then Continue While
-                Dim packets = message.ToArray()
-                message.SetLength(0)
-                If header(0) = 3 AndAlso Text.Encoding.Unicode.GetString(packets).Contains("spAnswer_AnswerFileList") Then
-                    Dim reply = AnswerFileList()
-                    client.Write(reply, 0, reply.Length)
-                Else
-                    server.Write(packets, 0, packets.Length)
-                End If
-            End While
-        End Sub
-
-        Private Shared Function Read(stream As Stream, buffer As Byte()) As Boolean
-            Dim done = 0
-            While done < buffer.Length
-                Dim n = stream.Read(buffer, done, buffer.Length - done)
-                If n <= 0 Then Return False
-                done += n
-            End While
-            Return True
-        End Function
-
-        ''' <summary>
-        ''' The list's columns (GUIDs as uniqueidentifier, the others nvarchar, NULL where the list's reader allows it) with
-        ''' one row, the procedure's return status and its end, in one reply packet.
-        ''' </summary>
-        Private Shared Function AnswerFileList() As Byte()
-            Dim guids As New Dictionary(Of String, Guid) From {{"AnswerFile_Guid", New Guid("30000000-0000-0000-0000-000000000303")}, {"RunID", RunId}}
-            Dim columns = {"AnswerFile_ID", "AnswerFile_Guid", "Description", "InProgress", "RunDate", "User_Guid", "Template_Name", "Template_Group_Guid", "FirstLaunchTimeUtc", "MatchProjectVersion", "RunID"}
-            Dim reply As New List(Of Byte) From {&H81, CByte(columns.Length), 0}
-            For Each column In columns
-                reply.AddRange(New Byte() {0, 0, 0, 0, 1, 0})
-                reply.AddRange(If(guids.ContainsKey(column), New Byte() {&H24, 16}, New Byte() {&HE7, 0, 1, 9, 4, &HD0, 0, &H34}))
-                reply.Add(CByte(column.Length))
-                reply.AddRange(Text.Encoding.Unicode.GetBytes(column))
-            Next
-            reply.Add(&HD1)
-            For Each column In columns
-                If guids.ContainsKey(column) Then
-                    reply.Add(16)
-                    reply.AddRange(guids(column).ToByteArray())
-                ElseIf column = "AnswerFile_ID" Then
-                    reply.AddRange(New Byte() {4, 0, CByte(AscW("2"c)), 0, CByte(AscW("1"c)), 0})
-                Else
-                    reply.AddRange(New Byte() {&HFF, &HFF})
-                End If
-            Next
-            ' The end of the rows (one), the return status 0, the end of the call.
-            reply.AddRange(New Byte() {&HFF, &H11, 0, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, &H79, 0, 0, 0, 0, &HFE, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0})
-            Dim length = reply.Count + 8
-            reply.InsertRange(0, New Byte() {4, 1, CByte(length \ 256), CByte(length Mod 256), 0, 0, 1, 0})
-            Return reply.ToArray()
-        End Function
     End Class
 End Class
