@@ -33,7 +33,8 @@ namespace Cybevex.Controller.Tests
             }).Build());
         }
 
-        private static int StartSqlStandIn()
+        /// <summary>Starts the SQL Server stand-in (an empty database) in this process on a free port; the port.</summary>
+        internal static int StartSqlStandIn()
         {
             var probe = new TcpListener(IPAddress.Loopback, 0);
             probe.Start();

@@ -1,8 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Net;
-using System.Net.Sockets;
-using System.Threading;
 using Cybevex.Model;
 using Cybevex.QAWizard.Design;
 using Microsoft.Extensions.Configuration;
@@ -55,15 +52,9 @@ namespace Cybevex.Controller.Tests
 
         public ImportResults Import(string importedName, string existingName)
         {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int standIn = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            new Thread(() => SqlServer.Program.Main(new[] { standIn.ToString() })) { IsBackground = true }.Start();
-            int relay = SqlRelay.Start(standIn, "spProject_ProjectList", new[] { "Business_Unit_Guid", "Project_Name", "Template_Id", "Template_Guid",
+            int relay = SqlRelay.Start(TestKernel.StartSqlStandIn(), "spProject_ProjectList", new[] { "Business_Unit_Guid", "Project_Name", "Template_Id", "Template_Guid",
                 "Template_Type_Id", "Supplier_Guid", "Modified_Date", "Username", "Modified_By", "FeatureFlags", "FolderGuid", "Import_Date", "LockedBy",
                 "Template_Version" }, new object[] { null, existingName, null, null, null, null, null, null, null, null, null, null, null, null });
-            Thread.Sleep(300);
             var locator = new BasicIocLocator(new ConnectionKernel { Port = relay });
             ServiceLocator.SetLocatorProvider(() => locator);
 
