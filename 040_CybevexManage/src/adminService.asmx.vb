@@ -10,7 +10,7 @@ Imports Cybevex.Manage.Resources
 Imports Talrarix.Model
 Imports Cybevex.Library
 
-<System.Web.Services.WebService(Namespace:="http://webservices.example/")>
+<System.Web.Services.WebService(Namespace:="http://services.cybevex.com/")>
 <System.Web.Services.WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1)>
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Public Class AdminService

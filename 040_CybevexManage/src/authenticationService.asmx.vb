@@ -10,7 +10,7 @@ Imports Talrarix.Model
 ''' <summary>
 ''' Summary description for authenticationService
 ''' </summary>
-<System.Web.Services.WebService(Namespace:="http://webservices.example/")>
+<System.Web.Services.WebService(Namespace:="http://services.cybevex.com/")>
 <System.Web.Services.WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1)>
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Public Class AuthenticationService
