@@ -1,0 +1,60 @@
+Imports System.IO
+Imports System.Web.Hosting
+Imports System.Web.Services.Protocols
+Imports Cybevex.Administration.Proxy
+Imports Cybevex.Model
+
+''' <summary>
+''' 038's SOAP client (AdminServiceProxy) against Manage's authentication and admin services, served over HTTP from a
+''' copy of Manage's web root by the project's host (stubs/AspNetHost) with the data layer on the SQL Server stand-in
+''' (an empty database).
+''' </summary>
+Public Class SoapProxyTests
+
+    <Fact>
+    Public Sub SoapProxyReachesManagesServices()
+        Dim baseUrl = StartManage()
+        Dim proxy As New AdminServiceProxy() With {.Url = baseUrl & "authenticationService.asmx"}
+
+        Assert.Equal("forms", proxy.AuthMode())
+        ' The empty database has no such user: the service's own refusal.
+        Assert.Contains("User Name or Password is invalid.", Assert.Throws(Of SoapException)(Function() proxy.Login("admin", "wrong")).Message)
+
+        proxy.Url = baseUrl & "adminService.asmx"
+        proxy.SessionHeaderValue = New SessionHeader() With {.SessionId = Guid.NewGuid()}
+        Assert.Contains("Invalid session id", Assert.Throws(Of SoapException)(Function() proxy.GetContentItemList(New ContentItemSearchOptions())).Message)
+    End Sub
+
+    Private Shared Function StartManage() As String
+        Dim sqlPort = FreePort()
+        Dim sql As New Threading.Thread(Sub() SqlServer.Program.Main({sqlPort.ToString()})) With {.IsBackground = True}
+        sql.Start()
+        Threading.Thread.Sleep(300)
+
+        Dim source = PageCodeTests.FindWebRoot()
+        Dim root = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SoapWebRoot")
+        If Directory.Exists(root) Then Directory.Delete(root, True)
+        Directory.CreateDirectory(Path.Combine(root, "bin"))
+        For Each file In Directory.GetFiles(Path.Combine(source, "bin")).Concat({GetType(AspNetHost.Host).Assembly.Location})
+            IO.File.Copy(file, Path.Combine(root, "bin", Path.GetFileName(file)), True)
+        Next
+        For Each name In {"Global.asax", "authenticationService.asmx", "adminService.asmx"}
+            IO.File.Copy(Path.Combine(source, name), Path.Combine(root, name))
+        Next
+        For Each name In {"Web.config", "appsettings.json"}
+            IO.File.WriteAllText(Path.Combine(root, name), IO.File.ReadAllText(Path.Combine(source, name)).Replace("127.0.0.1,1433;", "127.0.0.1," & sqlPort & ";"))
+        Next
+
+        Dim url = "http://127.0.0.1:" & FreePort() & "/"
+        DirectCast(ApplicationHost.CreateApplicationHost(GetType(AspNetHost.Host), "/", root), AspNetHost.Host).Start(url)
+        Return url
+    End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = DirectCast(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
+End Class
