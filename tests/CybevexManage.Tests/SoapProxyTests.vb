@@ -26,10 +26,7 @@ Public Class SoapProxyTests
     End Sub
 
     Private Shared Function StartManage() As String
-        Dim sqlPort = FreePort()
-        Dim sql As New Threading.Thread(Sub() SqlServer.Program.Main({sqlPort.ToString()})) With {.IsBackground = True}
-        sql.Start()
-        Threading.Thread.Sleep(300)
+        Dim sqlPort = PageHost.StartSqlStandIn()
 
         Dim source = PageCodeTests.FindWebRoot()
         Dim root = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SoapWebRoot")
@@ -45,16 +42,8 @@ Public Class SoapProxyTests
             IO.File.WriteAllText(Path.Combine(root, name), IO.File.ReadAllText(Path.Combine(source, name)).Replace("127.0.0.1,1433;", "127.0.0.1," & sqlPort & ";"))
         Next
 
-        Dim url = "http://127.0.0.1:" & FreePort() & "/"
+        Dim url = "http://127.0.0.1:" & PageHost.FreePort() & "/"
         DirectCast(ApplicationHost.CreateApplicationHost(GetType(AspNetHost.Host), "/", root), AspNetHost.Host).Start(url)
         Return url
-    End Function
-
-    Private Shared Function FreePort() As Integer
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = DirectCast(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        Return port
     End Function
 End Class
