@@ -63,6 +63,11 @@ namespace Cybevex.Produce
             // Holds the display values that contain the typed term, matched case-insensitively
             // anywhere in the text.
             var noDuplicatesResult = new List<string>();
+            if (wizard == null)
+            {
+                return Json(noDuplicatesResult, JsonRequestBehavior.AllowGet);
+            }
+
             var question = GetCurrentDataSourceQuestion(wizard, fragmentGuid, questionId, logGuid, repeatPath);
 
             // Any failure while reading the data source returns the matches gathered so far,
@@ -97,6 +102,11 @@ namespace Cybevex.Produce
             string repeatPath)
         {
             var noDuplicatesResult = new List<string>();
+            if (wizard == null)
+            {
+                return Json(noDuplicatesResult, JsonRequestBehavior.AllowGet);
+            }
+
             var question = GetCurrentDataSourceQuestion(wizard, fragmentGuid, questionId, logGuid, repeatPath);
             // The typed term is handed to the data source as a filter, so all returned values are
             // passed through unfiltered here.
