@@ -880,7 +880,7 @@ namespace Cybevex.Produce
                 repPath = item.LayoutRepeatParent.RepeatPath();
             }
             string custAction = bindingContext.ValueProvider.GetString("custAction");
-            if (custAction.StartsWith("select" + item.WizardFragment.InstanceId.ToString() + item.QuestionGuid.ToString() + repPath))
+            if (custAction != null && custAction.StartsWith("select" + item.WizardFragment.InstanceId.ToString() + item.QuestionGuid.ToString() + repPath))
             {
                 item.ContentItemGuid = new Guid(custAction.Substring(("select" + item.WizardFragment.InstanceId.ToString() + item.QuestionGuid.ToString() + repPath + "_").Length));
                 item.ContentData = null;
