@@ -765,9 +765,9 @@ namespace Cybevex.Produce
             {
                 if (repeatIndex.HasValue)
                 {
-                    // NORMAL_PAGE here means the pane heading was chosen, which opens the first
-                    // row.
-                    if (repeatIndex.Value == NORMAL_PAGE)
+                    // NORMAL_PAGE or REPEAT_PAGE_HEADING here means the pane heading was chosen,
+                    // which opens the first row.
+                    if (repeatIndex.Value == NORMAL_PAGE || repeatIndex.Value == REPEAT_PAGE_HEADING)
                     {
                         // Going to repeat page heading
                         wizard.CurrentPageRepeatIndex = 0;
