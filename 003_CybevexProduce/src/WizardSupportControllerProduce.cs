@@ -43,6 +43,10 @@ namespace Cybevex.Produce
                     {
                         bp.RotateFlip(RotateFlipType.Rotate180FlipNone);
                     }
+                    else if (prop.Value[0] == 6)
+                    {
+                        bp.RotateFlip(RotateFlipType.Rotate90FlipNone);
+                    }
                     else if (prop.Value[0] == 8)
                     {
                         bp.RotateFlip(RotateFlipType.Rotate270FlipNone);
@@ -67,7 +71,14 @@ namespace Cybevex.Produce
                         scaled.Height = MeasureConversionHelper.Convert(scaled.Height, UnitsOfMeasure.Points, UnitsOfMeasure.Pixels);
                         using (Image imgPhoto = new Bitmap(bp, Convert.ToInt32(scaled.Width), Convert.ToInt32(scaled.Height)))
                         {
-                            imgPhoto.Save(imageStream, useNativeFormat ? imgPhoto.RawFormat : ImageFormat.Png);
+                            try
+                            {
+                                imgPhoto.Save(imageStream, useNativeFormat ? imgPhoto.RawFormat : ImageFormat.Png);
+                            }
+                            catch (ArgumentNullException)
+                            {
+                                imgPhoto.Save(imageStream, ImageFormat.Png);
+                            }
                         }
                     }
                     else
