@@ -137,9 +137,14 @@ namespace Cybevex.Controller
                             if (data != null)
                             {
                                 byte[] buff = new byte[datalength];
-                                // A single Read call is expected to fill all datalength bytes; the
-                                // return value is not checked.
-                                data.Read(buff, 0, buff.Length);
+                                // Read is repeated until all datalength bytes are filled or the
+                                // stream ends.
+                                int total = 0;
+                                int read;
+                                while (total < buff.Length && (read = data.Read(buff, total, buff.Length - total)) > 0)
+                                {
+                                    total += read;
+                                }
                                 AssetStorageController.StoreAsset(businessUnit.BusinessUnitGuid, buff, (Guid)dr["RunID"], (Guid)dr["ID"]);
                             }
                         }
