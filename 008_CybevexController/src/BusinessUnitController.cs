@@ -148,7 +148,10 @@ namespace Cybevex.Controller
                 policy.AbsoluteExpiration = DateTimeOffset.UtcNow.AddMinutes(10);
 
                 // A null key is not cached, since MemoryCache rejects null values.
-                m_Cache.Set(cacheKey, tenantKey, policy);
+                if (tenantKey != null)
+                {
+                    m_Cache.Set(cacheKey, tenantKey, policy);
+                }
             }
 
             return tenantKey;
