@@ -300,6 +300,7 @@ namespace Cybevex.Controller
             }
             catch
             {
+                throw;
             }
         }
     }
