@@ -82,6 +82,7 @@ namespace Cybevex.Controller
             //Folder Groups
             foreach (Cybevex.Model.Folder folder in folders)
             {
+                DbUtils.IsSource = false;
                 FolderController.Update(folder);
                 DbUtils.IsSource = true;
                 foreach (ProjectGroup pg in ProjectGroupController.GetProjectGroupsByFolder(folder.FolderGuid))
@@ -226,14 +227,15 @@ namespace Cybevex.Controller
                     DbUtils.IsSource = true;
                     Cybevex.Model.Project templateProject = ProjectController.GetProject(project.ProjectGuid);
                     string projectDefinition = string.Empty;
-                    // If the definition cannot be read or decrypted, an empty definition is
-                    // written to the destination instead of stopping the run.
+                    // If the definition cannot be read or decrypted, the error ends the project
+                    // loop and nothing is written for this project.
                     try
                     {
                         projectDefinition = ProjectController.GetProjectDefinition(project.ProjectGuid, sourceKey);
                     }
                     catch
                     {
+                        throw;
                     }
                     DbUtils.IsSource = false;
 
@@ -268,6 +270,7 @@ namespace Cybevex.Controller
                             }
                             catch
                             {
+                                throw;
                             }
 
                             DbUtils.IsSource = false;
@@ -382,11 +385,11 @@ namespace Cybevex.Controller
                 DbUtils.IsSource = true;
                 ContentItemCollection contentItems = ContentItemController.GetContentItems(sourceUser.BusinessUnitGuid, ApprovalState.Both);
                 // LibraryService keeps its own source and destination switches, separate from
-                // DbUtils. It is always aimed at the local SyncSource and DefaultConnection pair,
-                // whatever roles Sync was started with.
+                // DbUtils. It is aimed at the same source and destination pair that Sync was
+                // started with.
                 LibraryService.IsSyncing = true;
-                LibraryService.SourceDB = EnvironmentSyncController.GetSourceConn();
-                LibraryService.DestinationDB = EnvironmentSyncController.GetDestinationConn();
+                LibraryService.SourceDB = DbUtils.SourceDB;
+                LibraryService.DestinationDB = DbUtils.DestinationDB;
                 foreach (ContentItem contentItem in contentItems)
                 {
                     DbUtils.IsSource = false;
