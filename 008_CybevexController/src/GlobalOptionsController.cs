@@ -299,9 +299,9 @@ namespace Cybevex.Controller
 
         public static bool GetComplexPasswords(Guid businessUnitGuid, bool bypassCache = false)
         {
-            // This getter goes straight to Convert.ToBoolean rather than GetBoolOption, so an
-            // empty value or "0"/"1" is handled differently here than in the other flags.
-            return Convert.ToBoolean(GetOption("COMPLEX_PASSWORDS", businessUnitGuid, bypassCache));
+            // Uses GetBoolOption, so an empty value or "0"/"1" is handled the same way as the
+            // other flags.
+            return GetBoolOption("COMPLEX_PASSWORDS", businessUnitGuid, bypassCache);
         }
 
         public static void UpdateComplexPasswords(bool enabled, Guid businessUnitGuid)
