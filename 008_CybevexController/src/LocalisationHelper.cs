@@ -99,9 +99,15 @@ namespace Cybevex.Controller
         {
             // new CultureInfo throws CultureNotFoundException for an unknown name instead of
             // returning null. The result is lowercased, so "EN-US" becomes "en-us".
-            if (!string.IsNullOrEmpty(lang) && SupportedUICultures.Contains(new CultureInfo(lang)))
+            try
             {
-                return lang.ToLowerInvariant();
+                if (!string.IsNullOrEmpty(lang) && SupportedUICultures.Contains(new CultureInfo(lang)))
+                {
+                    return lang.ToLowerInvariant();
+                }
+            }
+            catch (CultureNotFoundException)
+            {
             }
 
             return null;
