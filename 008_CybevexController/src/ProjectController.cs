@@ -781,7 +781,7 @@ namespace Cybevex.Controller
             }
 
             //Export data sources
-            foreach (var q in xtf.XPathSelectElements("//Question").Where(q => q.Attribute("DataServiceGuid") != null && Convert.ToString(q.Attribute("DataServiceGuid")) != "6a4af944-0563-4c95-aba1-ddf2da4337b1").Select(q => q.Attribute("DataServiceGuid"))) {
+            foreach (var q in xtf.XPathSelectElements("//Question").Where(q => q.Attribute("DataServiceGuid") != null && q.Attribute("DataServiceGuid").Value != "6a4af944-0563-4c95-aba1-ddf2da4337b1").Select(q => q.Attribute("DataServiceGuid"))) {
                 if (!processedDatasources.Contains(q.Value)) {
                     processedDatasources.Add(q.Value);
                     var datasource = DataServiceController.GetDataService(new Guid(q.Value), tenantKey);
@@ -1200,6 +1200,7 @@ namespace Cybevex.Controller
 
             // BinaryInfo must exist in the definition, or the loops below throw.
             XElement binaryInfo = importXml.Root.Element("BinaryInfo");
+            var originalDocumentGuids = binaryInfo.Elements().Select(e => e.Attribute("DocumentGuid")?.Value).ToList();
             //We need to make sure the root binary has the correct project guid
             //so that it appears correctly in design view, versions, etc.
             foreach (var binaryElement in binaryInfo.Elements())
@@ -1392,20 +1393,22 @@ namespace Cybevex.Controller
             // All existing binaries of the destination project are deleted before the imported
             // ones are written. Binaries the package does not contain are therefore dropped.
             ProjectController.RemoveBinaries(newProject.ProjectGuid);
+            var binaryIndex = -1;
             foreach (var binaryElement in binaryInfoClone.Elements()) {
+                binaryIndex++;
                 // Fragment-format binaries are never imported from the package.
                 if (binaryElement.Name == "TemplateBinary" && Convert.ToInt32(binaryElement.Attribute("FormatType").Value) != (int)TemplateFormatType.Fragment) {
                     if (archive != null) {
                         // Entries are looked up with forward slashes, as ExportProject writes
                         // them, then with backslashes as a fallback for archives whose entry names
                         // use that separator.
-                        var entry = archive.GetEntry("Templates/" + projectName.SourceProjectGuid.ToString() + "/" + binaryElement.Attribute("DocumentGuid").Value + FormatType.GetExtension((TemplateFormatType)Convert.ToInt32(binaryElement.Attribute("FormatType").Value)));
+                        var entry = archive.GetEntry("Templates/" + projectName.SourceProjectGuid.ToString() + "/" + originalDocumentGuids[binaryIndex] + FormatType.GetExtension((TemplateFormatType)Convert.ToInt32(binaryElement.Attribute("FormatType").Value)));
                         if (entry == null) {
-                            entry = archive.GetEntry("Templates\\" + projectName.SourceProjectGuid.ToString() + "\\" + binaryElement.Attribute("DocumentGuid").Value + FormatType.GetExtension((TemplateFormatType)Convert.ToInt32(binaryElement.Attribute("FormatType").Value)));
+                            entry = archive.GetEntry("Templates\\" + projectName.SourceProjectGuid.ToString() + "\\" + originalDocumentGuids[binaryIndex] + FormatType.GetExtension((TemplateFormatType)Convert.ToInt32(binaryElement.Attribute("FormatType").Value)));
                         }
                         // The entry name comes from the source project GUID and the DocumentGuid
-                        // after the change above. For a document project the two must still match
-                        // an archive entry, or ReadArchiveEntry receives a null entry.
+                        // as exported, before the change above. The two must match an archive
+                        // entry, or ReadArchiveEntry receives a null entry.
                         byte[] binary = ReadArchiveEntry(archive, entry);
                         ProjectController.UpdateBinary(newProject.ProjectGuid, new Guid(binaryElement.Attribute("DocumentGuid").Value), binary, Convert.ToInt32(binaryElement.Attribute("FormatType").Value));
 
@@ -2093,7 +2096,7 @@ namespace Cybevex.Controller
                     }
                 }
             } catch {
-                //Ignore stuff - admin needs to check what has happened though
+                throw;
             }
         }
         
