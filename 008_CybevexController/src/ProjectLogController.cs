@@ -238,8 +238,8 @@ namespace Cybevex.Controller
 
         /// <summary>
         /// Walks every tenant's logs and rewrites those that still hold a plain answer file, so the
-        /// current encryption setting applies to them. Failures on a single log, and on the whole
-        /// pass, are swallowed, so a partial run ends silently.
+        /// current encryption setting applies to them. Failures on a single log are swallowed;
+        /// a failure of the whole pass is passed on to the caller.
         /// </summary>
         public static async Task EncryptProjectLogAsync(decimal? latitude, decimal? longitude)
         {
@@ -277,7 +277,7 @@ namespace Cybevex.Controller
                     }
                 }
             }
-            catch { }
+            catch { throw; }
         }
 
         /// <summary>
