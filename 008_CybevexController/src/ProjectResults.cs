@@ -209,10 +209,10 @@ namespace Cybevex.Controller
         }
 
         /// <summary>
-        /// This is async void, so callers cannot await it. Any awaited fragment recursion inside it
-        /// may still be running after the caller continues.
+        /// This runs synchronously, so any fragment recursion inside it has finished before the
+        /// caller continues.
         /// </summary>
-        private static async void GetLayoutResultsSchemaRecursive(XElement questionsNode, XElement layoutNode, DataTable currentTable, List<DataTable> resultTableList, List<ResultFragment> resultFragmentList, string fragmentGuid, string fragmentName, string fragmentInstanceGuid, string fragmentInstanceName, SchemaType schemaType, byte[] tenantKey)
+        private static void GetLayoutResultsSchemaRecursive(XElement questionsNode, XElement layoutNode, DataTable currentTable, List<DataTable> resultTableList, List<ResultFragment> resultFragmentList, string fragmentGuid, string fragmentName, string fragmentInstanceGuid, string fragmentInstanceName, SchemaType schemaType, byte[] tenantKey)
         {
             if (layoutNode != null)
             {
@@ -312,7 +312,7 @@ namespace Cybevex.Controller
                                         fragmentPortionTable.ExtendedProperties.Add(INSTANCENAME, fragmentPortionInstanceName);
                                         fragmentPortionTable.ExtendedProperties.Add(INSTANCEGUID, fragmentPortionInstanceGuid);
 
-                                        await GetProjectResultsSchemaRecursive(fragment, fragmentPortionInstanceGuid, fragmentPortionInstanceName, fragmentPortionTable, resultTableList, resultFragmentList, schemaType, tenantKey);
+                                        GetProjectResultsSchemaRecursive(fragment, fragmentPortionInstanceGuid, fragmentPortionInstanceName, fragmentPortionTable, resultTableList, resultFragmentList, schemaType, tenantKey).GetAwaiter().GetResult();
                                         resultTableList.Add(fragmentPortionTable);
                                     }
                                     currentTable.Columns.Add(fragmentPortionInstanceGuid, typeof(DataTable));
@@ -614,7 +614,13 @@ namespace Cybevex.Controller
                 var log = ProjectLogController.GetProjectLog(new Guid(submission["Log_Guid"].ToString()), tenantKey);
                 if (log != null)
                 {
-                    ProcessSubmission(results, resultTableList, resultFragmentList, username, (DateTime)submission["_Completion_Time_UTC"], Convert.ToBoolean(submission["_Completed"]), Convert.ToBoolean(submission["_WorkflowInProgress"]), submission["_CurrentState"].ToString(), log.AnswerFile);
+                    var completionTime = submission["_Completion_Time_UTC"] as DateTime?;
+                    var rowCount = results.Rows.Count;
+                    ProcessSubmission(results, resultTableList, resultFragmentList, username, completionTime ?? default(DateTime), submission["_Completed"] != DBNull.Value && Convert.ToBoolean(submission["_Completed"]), submission["_WorkflowInProgress"] != DBNull.Value && Convert.ToBoolean(submission["_WorkflowInProgress"]), submission["_CurrentState"].ToString(), log.AnswerFile);
+                    if (completionTime == null && results.Rows.Count > rowCount)
+                    {
+                        results.Rows[results.Rows.Count - 1]["_Completion_Time_UTC"] = DBNull.Value;
+                    }
                 }
             }
             return results;
@@ -715,6 +721,7 @@ namespace Cybevex.Controller
                 }
             }
 
+            var submissionRow = currentRow;
             foreach (var labeledAnswerNode in answerLabelsNode.Elements("Label"))
             {
                 var answerLabel = labeledAnswerNode.Attribute(NAME);
@@ -724,6 +731,7 @@ namespace Cybevex.Controller
                     if (resultFragment != null)
                     {
                         var currentTable = results;
+                        currentRow = submissionRow;
                         if (!string.IsNullOrEmpty(resultFragment.ProjectGuid))
                         {
                             // A labelled answer inside a fragment is only allowed when that
