@@ -405,6 +405,8 @@ namespace Cybevex.Controller
                             safetyNet = (int)((pattern.StartDateUtc.AddDays(safetyNet).AddMonths(pattern.Interval - 1))
                                               - pattern.StartDateUtc).TotalDays;
                             tempDate = TimeZoneInfo.ConvertTimeFromUtc(pattern.StartDateUtc.AddDays(safetyNet), tz);
+                            // The skip already covers the interval, so the month reached is due.
+                            interval = pattern.Interval - 1;
                         }
 
                         interval++;
@@ -446,7 +448,7 @@ namespace Cybevex.Controller
                             // the start are dropped.
                             if (pattern.RepeatUntilUtc == DateTime.MinValue || dtutc <= pattern.RepeatUntilUtc)
                             {
-                                if (dtutc >= pattern.StartDateUtc)
+                                if (dtutc >= pattern.StartDateUtc && dt.Month == tempDate.Month)
                                 {
                                     dates.Add(dtutc);
                                 }
@@ -490,20 +492,23 @@ namespace Cybevex.Controller
                 tz = TimeZoneInfo.FindSystemTimeZoneById(timezone);
             }
             DateTime tempDate = TimeZoneInfo.ConvertTimeFromUtc(pattern.StartDateUtc, tz);
+            int startYear = tempDate.Year;
             int safetyNet = 0;
 
             if (pattern.ByDay.Count == 0)
             {
                 while (!breakOut)
                 {
-                    if (tempDate.Year != currentYear)
+                    if (tempDate.Year != currentYear
+                        && (pattern.Interval <= 1 || (tempDate.Year - startYear) % pattern.Interval == 0)
+                        && Convert.ToInt32(pattern.ByMonthDay[0]) <= DateTime.DaysInMonth(tempDate.Year, Convert.ToInt32(pattern.ByMonth[0])))
                     {
-                        // ByMonth[0] and ByMonthDay[0] must hold a valid month and day; for
-                        // example a month of 2 with day 30 throws.
+                        // ByMonth[0] and ByMonthDay[0] must hold a valid month and day; a year
+                        // whose month is too short for the day, such as 29 February, is skipped.
                         DateTime dt = TimeZoneInfo.ConvertTimeToUtc(new DateTime(tempDate.Year, Convert.ToInt32(pattern.ByMonth[0]), 
                             Convert.ToInt32(pattern.ByMonthDay[0]),
                             tempDate.Hour, tempDate.Minute, tempDate.Second), tz);
-                        if(pattern.StartDateUtc <= dt)
+                        if(pattern.StartDateUtc <= dt && (pattern.RepeatUntilUtc == DateTime.MinValue || dt <= pattern.RepeatUntilUtc))
                             dates.Add(dt);
                         currentYear = tempDate.Year;
                     }
@@ -517,8 +522,9 @@ namespace Cybevex.Controller
             {
                 while (!breakOut)
                 {
-                    // Works once per year, on the first day seen in a new year.
-                    if (tempDate.Year != currentYear)
+                    // Works once per due year, on the first day seen in a new year.
+                    if (tempDate.Year != currentYear
+                        && (pattern.Interval <= 1 || (tempDate.Year - startYear) % pattern.Interval == 0))
                     {
                         DateTime dt;
                         if (pattern.BySetPosition == -1)
@@ -536,7 +542,7 @@ namespace Cybevex.Controller
                         DateTime dtutc = TimeZoneInfo.ConvertTimeToUtc(dt, tz);
                         if (pattern.RepeatUntilUtc == DateTime.MinValue || dtutc <= pattern.RepeatUntilUtc)
                         {
-                            if (dtutc >= pattern.StartDateUtc)
+                            if (dtutc >= pattern.StartDateUtc && dt.Month == Convert.ToInt32(pattern.ByMonth[0]))
                             {
                                 dates.Add(dtutc);
                             }
@@ -638,7 +644,7 @@ namespace Cybevex.Controller
         {
             // Counts matching weekdays from the 1st and returns the count-th one. A count of 0 or
             // less never matches and the loop never ends, and a count that is too big moves on
-            // into later months.
+            // into later months, so callers drop a date outside the month asked for.
             int found = 0;
             DateTime dtCheck = new DateTime(year, month, 1);
             do
