@@ -17,8 +17,8 @@ namespace Cybevex.Upgrade.Packaging
     public class UpgradePackage
     {
         /// <summary>
-        /// Transforms are cached per resource path and shared by all callers. Writes happen under a
-        /// lock, but reads at the top of TransformDom and on the cached lookup are not locked.
+        /// Transforms are cached per resource path and shared by all callers. Reads and writes
+        /// happen under a lock.
         /// </summary>
         static Dictionary<string, IXmlTransform> m_TransformCache = new Dictionary<string, IXmlTransform>();
 
@@ -190,29 +190,29 @@ namespace Cybevex.Upgrade.Packaging
         private static void TransformDom(ref XDocument xmlDom, string transformPath)
         {
             IXmlTransform transformer;
-            if (!m_TransformCache.ContainsKey(transformPath))
+            lock (m_TransformCache)
             {
-                lock (m_TransformCache)
+                if (!m_TransformCache.ContainsKey(transformPath))
                 {
-                    if (!m_TransformCache.ContainsKey(transformPath))
+                    transformer = ServiceLocator.Current.GetInstance<IXmlTransform>();
+
+                    using (Stream transformstream = typeof(UpgradePackage).GetTypeInfo().Assembly.GetManifestResourceStream(transformPath))
                     {
-                        transformer = ServiceLocator.Current.GetInstance<IXmlTransform>();
-
-                        using (Stream transformstream = typeof(UpgradePackage).GetTypeInfo().Assembly.GetManifestResourceStream(transformPath))
-                        {
-                            transformer.LoadTemplate(transformstream);
-                        }
-
-                        m_TransformCache.Add(transformPath, transformer);
+                        transformer.LoadTemplate(transformstream);
                     }
+
+                    m_TransformCache.Add(transformPath, transformer);
                 }
+
+                // A cached transformer instance is shared, so concurrent calls on the same path use
+                // the same object, one at a time.
+                transformer = m_TransformCache[transformPath];
             }
 
-            // A cached transformer instance is shared, so concurrent calls on the same path use
-            // the same object.
-            transformer = m_TransformCache[transformPath];
-
-            transformer.Transform(ref xmlDom);
+            lock (transformer)
+            {
+                transformer.Transform(ref xmlDom);
+            }
         }
 
         /// <summary>
@@ -490,12 +490,12 @@ namespace Cybevex.Upgrade.Packaging
                     var dataObject = getDataObject(new Guid(dataObjectGuid));
                     if (dataObject != null && dataObject.MergeSource)
                     {
-                        // Every TemplateBinary in the document is linked, not only templates tied
-                        // to this question. If a second question qualifies, it adds the same
-                        // attributes again, and XElement.Add throws on the duplicate attribute.
+                        // Every TemplateBinary in the document that is not yet linked is linked to
+                        // this question, so the first qualifying question wins.
                         var linkedTemplates =
                             qaDom.Descendants("TemplateBinary")
-                                .Select(template => template);
+                                .Where(template => template.Attribute("RepeatSourceGuid") == null && template.Attribute("RepeatSourceType") == null)
+                                .ToList();
 
                         foreach (var template in linkedTemplates)
                         {
