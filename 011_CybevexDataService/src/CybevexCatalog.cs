@@ -195,7 +195,7 @@ namespace Cybevex.Data.Service
             modelBuilder.Entity<UserGroupSubscriptionAi>().ToTable("vwUserGroupSubscriptionAI");
             // A second HasKey call on the same entity replaces the key set by the one before it.
             modelBuilder.Entity<UserGroupSubscriptionAi>().HasKey(u => u.UserGuid);
-            modelBuilder.Entity<UserGroupSubscriptionAi>().HasKey(u => u.GroupGuid);
+            modelBuilder.Entity<UserGroupSubscriptionAi>().HasKey(u => new { u.UserGuid, u.GroupGuid });
 
 
             modelBuilder.Entity<BusinessUnit>().ToTable("Business_Unit");
