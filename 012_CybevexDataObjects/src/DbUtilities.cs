@@ -290,34 +290,39 @@ namespace Cybevex.DataObjects
         {
             using (SqlCommand Command = RequestSPCommand(Caller.SPName(Index), Index))
             {
-                Caller.SetParameters(Command.Parameters, Index);
-                Command.ExecuteNonQuery();
-
-                // If the current implementation did not specify a standard output parameter
-                // for the ID then it is likely that the member is being updated, but in which
-                // case the ID should not have changed anyway (though this allows for the possibility).
-                if (NewID == 0)
+                try
                 {
-                    // Takes the first output parameter whose name contains "id" in any case and
-                    // holds a positive int.
-                    for (int I = 0;I < Command.Parameters.Count;I++)
-                    {
-                        SqlParameter P = Command.Parameters[I];
+                    Caller.SetParameters(Command.Parameters, Index);
+                    Command.ExecuteNonQuery();
 
-                        if (P.Direction != ParameterDirection.Input
-                            && P.ParameterName.IndexOf("id", StringComparison.OrdinalIgnoreCase) > -1
-                            && P.Value is int
-                            && (int)P.Value > 0)
+                    // If the current implementation did not specify a standard output parameter
+                    // for the ID then it is likely that the member is being updated, but in which
+                    // case the ID should not have changed anyway (though this allows for the possibility).
+                    if (NewID == 0)
+                    {
+                        // Takes the first output parameter whose name contains "id" in any case and
+                        // holds a positive int.
+                        for (int I = 0;I < Command.Parameters.Count;I++)
                         {
-                            NewID = (int)P.Value;
-                            break;
+                            SqlParameter P = Command.Parameters[I];
+
+                            if (P.Direction != ParameterDirection.Input
+                                && P.ParameterName.IndexOf("id", StringComparison.OrdinalIgnoreCase) > -1
+                                && P.Value is int
+                                && (int)P.Value > 0)
+                            {
+                                NewID = (int)P.Value;
+                                break;
+                            }
                         }
                     }
                 }
-
-                // The connection is opened in RequestConnection and is not disposed with the
-                // command, so it has to be closed here.
-                Command.Connection.Close();
+                finally
+                {
+                    // The connection is opened in RequestConnection and is not disposed with the
+                    // command, so it has to be closed here.
+                    Command.Connection?.Close();
+                }
             }
         }
 
@@ -325,9 +330,15 @@ namespace Cybevex.DataObjects
         {
             using (SqlCommand Command = RequestSPCommand(Caller.SPName(Index), Index))
             {
-                Caller.SetParameters(Command.Parameters, Index);
-                Command.ExecuteNonQuery();
-                Command.Connection.Close();
+                try
+                {
+                    Caller.SetParameters(Command.Parameters, Index);
+                    Command.ExecuteNonQuery();
+                }
+                finally
+                {
+                    Command.Connection?.Close();
+                }
             }
         }
 
@@ -336,7 +347,7 @@ namespace Cybevex.DataObjects
         /// </summary>
         internal static SqlDataReader ExecuteRecordsetProcedure(DataMemberBase Caller, DataMemberBase.SPType Index)
         {
-            SqlCommand Command;
+            SqlCommand Command = null;
             SqlDataReader Result = null;
 
             try
@@ -349,6 +360,11 @@ namespace Cybevex.DataObjects
             }
             catch
             {
+                if (Command != null)
+                {
+                    Command.Connection?.Dispose();
+                    Command.Dispose();
+                }
             }
 
             return Result;
