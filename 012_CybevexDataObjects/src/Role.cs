@@ -211,9 +211,9 @@ namespace Cybevex.DataObjects
         {
             if (Index == SPType.spSelect)
             {
-                // Reading RoleGuid here goes through its getter. On an empty value, the getter
-                // assigns a new Guid before this test is made.
-                if (RoleGuid == Guid.Empty)
+                // The stored value is read directly, so the getter does not replace an empty value
+                // before this test is made.
+                if (DbUtilities.GetFieldValueGuid(m_FieldArray[(int)FieldEnums.fldRoleGuid]) == Guid.Empty)
                 {
                     Parameters.Add(DbUtilities.CreateParameter(DbPlatform.GetParameterName("RoleGuid"),
                         DbPlatform.GetDataType(DbPlatform.GenericDataTypeEnum.dtGuid), ParameterDirection.Input, -1,
@@ -282,11 +282,10 @@ namespace Cybevex.DataObjects
                 using (SqlDataReader DataReader = DbUtilities.ExecuteRecordsetProcedure(this, SPType.spSelect))
                 {
                     // Moves onto the first row before LoadData, which only reads the current row.
-                    // With no rows, LoadData still returns true and leaves every field at its
-                    // default.
+                    // With no rows, LoadData is not called and Load returns false.
                     bool EndOfRecords = !(DataReader.HasRows && DataReader.Read());
 
-                    Result = LoadData(DataReader, ref EndOfRecords);
+                    Result = !EndOfRecords && LoadData(DataReader, ref EndOfRecords);
                 }
             }
             catch
