@@ -113,7 +113,7 @@ namespace Cybevex.DataObjects
         {
             if (Index == DataMemberBase.SPType.spSelect)
             {
-                Parameters.Add(DbUtilities.CreateParameter(DbPlatform.GetParameterName("UserGroupID"), DbPlatform.GetDataType(DbPlatform.GenericDataTypeEnum.dtInt), System.Data.ParameterDirection.Input, -1, 0));
+                Parameters.Add(DbUtilities.CreateParameter(DbPlatform.GetParameterName("UserGroupID"), DbPlatform.GetDataType(DbPlatform.GenericDataTypeEnum.dtInt), System.Data.ParameterDirection.Input, -1, ID));
                 Parameters.Add(DbUtilities.CreateParameter(DbPlatform.GetParameterName("BusinessUnitGuid"), DbPlatform.GetDataType(DbPlatform.GenericDataTypeEnum.dtGuid), System.Data.ParameterDirection.Input, 40, Guid.Empty));
             }
             Parameters.Add(DbPlatform.CreateErrorCodeParameter());
@@ -149,7 +149,7 @@ namespace Cybevex.DataObjects
                     // The first row is read before LoadData is called, because LoadData expects
                     // the reader to be on a row. With no rows, EndOfRecords starts as true.
                     var tmpVar = DataReader.HasRows ? !DataReader.Read() : true;
-                    bReturn = LoadData(DataReader, ref tmpVar);
+                    bReturn = !tmpVar && LoadData(DataReader, ref tmpVar);
                 }
 
             }
