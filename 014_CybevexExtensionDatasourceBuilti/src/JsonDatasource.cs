@@ -356,6 +356,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch
             {
+                throw;
             }
         }
 
@@ -411,7 +412,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                             string filterSign = GetComparisonTypeSignVal(criteria, out fieldBefore);
                             if (fieldBefore)
                             {
-                                filter = EscapeFieldName(criteria.FieldName) + filterSign;
+                                filter = "(" + EscapeFieldName(criteria.FieldName) + filterSign + ")";
                             }
                             else
                             {
@@ -467,7 +468,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 case ComparisonType.NotEqualTo:
                     if (Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
-                        return " not between " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign + " and "
+                        return " < " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign + " OR " + EscapeFieldName(multiAnswer.FieldName) + " >= "
                                             + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign;
                     }
                     else
@@ -483,7 +484,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 default:
                     if (Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
-                        return " between " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign + " and "
+                        return " >= " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign + " AND " + EscapeFieldName(multiAnswer.FieldName) + " < "
                                             + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign;
                     }
                     else
