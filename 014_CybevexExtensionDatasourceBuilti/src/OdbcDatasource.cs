@@ -244,8 +244,9 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     }
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                throw new DatasourceException("Unable to apply data filter", ex);
             }
             return whereClause;
         }
@@ -376,7 +377,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
         /// <summary>
         /// Doubling single quotes keeps a value inside its quoted SQL literal; a null value throws
-        /// here and is swallowed by the caller's catch.
+        /// here and is reported by the caller's catch.
         /// </summary>
         private string EscapeText(string value)
         {
