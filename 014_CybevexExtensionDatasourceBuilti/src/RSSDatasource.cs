@@ -7,6 +7,8 @@ using System.Xml;
 using System.Threading.Tasks;
 using System.Collections.Generic;
 using System;
+using System.Text;
+using System.Text.RegularExpressions;
 
 namespace Cybevex.Extension.DatasourceBuiltin
 {
@@ -198,11 +200,16 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 {
                     using (var responseStream = responseObj.GetResponseStream())
                     {
-                        // The response body is decoded by StreamReader's default handling, not by
-                        // the charset the server declares.
-                        using (var reader = new StreamReader(responseStream))
+                        // The response body is decoded by the charset the server declares, else by
+                        // the XML encoding declaration; a byte-order mark takes precedence.
+                        using (var buffer = new MemoryStream())
                         {
-                            result = reader.ReadToEnd();
+                            responseStream.CopyTo(buffer);
+                            byte[] body = buffer.ToArray();
+                            using (var reader = new StreamReader(new MemoryStream(body), GetFeedEncoding(responseObj.ContentType, body), true))
+                            {
+                                result = reader.ReadToEnd();
+                            }
                         }
                     }
                 }
@@ -212,6 +219,27 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 throw ex;
             }
             return result;
+        }
+
+        private static Encoding GetFeedEncoding(string contentType, byte[] body)
+        {
+            Match match = Regex.Match(contentType ?? "", @"charset\s*=\s*""?([^"";\s]+)", RegexOptions.IgnoreCase);
+            if (!match.Success)
+            {
+                string prolog = Encoding.ASCII.GetString(body, 0, Math.Min(body.Length, 256));
+                match = Regex.Match(prolog, @"<\?xml[^>]*?encoding\s*=\s*[""']([^""']+)[""']");
+            }
+            if (match.Success)
+            {
+                try
+                {
+                    return Encoding.GetEncoding(match.Groups[1].Value);
+                }
+                catch (ArgumentException)
+                {
+                }
+            }
+            return new UTF8Encoding(false);
         }
 
         public override ObjectType[] ObjectTypes()
