@@ -327,7 +327,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 else
                 {
                     //Not swagger
-                    if (!string.IsNullOrEmpty(builder["schema"] as string))
+                    if (builder.ContainsKey("schema") && !string.IsNullOrEmpty(builder["schema"] as string))
                         return await m_JsonDb.GetSchemaAsync(connectionString, query, criteria, auth, properties);
                 }
             }
@@ -990,6 +990,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                                                 schema,
                                                 fields,
                                                 "$[]");
+                            return;
                         }
                     }
 
