@@ -207,7 +207,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             //Check cache
             CacheStore cached = (CacheStore)m_Cache[queryDefCacheKey];
 
-            query.DataObjectQuery = CleanXpath(query.DataObjectQuery);
+            string dataObjectQuery = CleanXpath(query.DataObjectQuery);
 
             //Query definition cached so can be returned
             if (cached != null)
@@ -355,15 +355,15 @@ namespace Cybevex.Extension.DatasourceBuiltin
             {
                 XmlField field = availableFields[i];
 
-                if (field.Name == query.DataObjectQuery)
+                if (field.Name == dataObjectQuery)
                 {
                     //Data directly into xml field
                     field.Name = TEXTNODE;
                 }
-                else if ((query.DataObjectQuery == "\\\\") || (field.Name.StartsWith(query.DataObjectQuery + "\\")) || (field.Name.StartsWith(query.DataObjectQuery + ".")))
+                else if ((dataObjectQuery == "\\\\") || (field.Name.StartsWith(dataObjectQuery + "\\")) || (field.Name.StartsWith(dataObjectQuery + ".")))
                 { //strip lead xpath
-                    field.Name = Strings.Replace(field.Name, query.DataObjectQuery + "\\", "", 1, 1, CompareMethod.Text);
-                    field.Name = Strings.Replace(field.Name, query.DataObjectQuery + ".", ".", 1, 1, CompareMethod.Text);
+                    field.Name = Strings.Replace(field.Name, dataObjectQuery + "\\", "", 1, 1, CompareMethod.Text);
+                    field.Name = Strings.Replace(field.Name, dataObjectQuery + ".", ".", 1, 1, CompareMethod.Text);
                 }
                 else
                 {
@@ -667,7 +667,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             //Read namespaces
             foreach (XmlAttribute whichAttribute in responseXml.DocumentElement.Attributes)
             {
-                if (whichAttribute.Name.StartsWith("xmlns"))
+                if (whichAttribute.Name.StartsWith("xmlns:"))
                 {
                     manager.AddNamespace(whichAttribute.LocalName, whichAttribute.Value);
                 }
