@@ -296,8 +296,8 @@ namespace Cybevex.Library
                     conn.Open();
                     cmd.ExecuteNonQuery();
                 }
-                //Swallow - may not be sql.
-                catch { }
+                //Errors propagate to the caller.
+                catch { throw; }
             }
         }
         /// <summary>
@@ -582,13 +582,13 @@ namespace Cybevex.Library
                     conn.Open();
                     cmd.ExecuteNonQuery();
                 }
-                //Swallow - may not be sql.
-                catch { }
+                //Errors propagate to the caller.
+                catch { throw; }
             }
         }
         /// <summary>
-        /// Text counterpart of the static UpdateBinary, with the same NULL mappings, but exceptions
-        /// propagate to the caller here.
+        /// Text counterpart of the static UpdateBinary, with the same NULL mappings; exceptions
+        /// propagate to the caller here too.
         /// </summary>
         public static void UpdateText(string connectionString, string uniqueId, string itemData, Guid userGuid, string comment, int? version, DateTime? importModifiedDate)
         {
