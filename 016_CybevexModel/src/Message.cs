@@ -48,17 +48,17 @@ namespace Cybevex.Model
         /// </summary>
         public bool Equals(Message other)
         {
-            return other.Description == this.Description;
+            return other != null && other.Description == this.Description;
         }
 
         public override bool Equals(object other)
         {
-            return ((Message)other).Description == this.Description;
+            return other is Message && ((Message)other).Description == this.Description;
         }
 
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            return Description == null ? 0 : Description.GetHashCode();
         }
     }
 }
