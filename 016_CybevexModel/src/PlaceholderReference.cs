@@ -153,7 +153,11 @@ namespace Cybevex.Model
 
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            unchecked
+            {
+                int nameHash = Name == null ? 0 : StringComparer.OrdinalIgnoreCase.GetHashCode(Name);
+                return (nameHash * 397) ^ Type.GetHashCode();
+            }
         }
     }   
 }
