@@ -178,9 +178,9 @@ namespace Cybevex.Extension.CustomQuestion
                     answerFileNode.Add(new XAttribute(XTF_ID + attribute.ToString(), value));
                     answerFileNode.Add(new XAttribute(XTF_ID + attribute.ToString() + OBJECT_TYPE, DATETIME));
                 }
-                else
+                else if (value != null)
                 {
-                    // Every other value is written as text and read back as a string, so numeric
+                    // Every other non-null value is written as text and read back as a string, so numeric
                     // or boolean attributes lose their type on a save and load round trip.
                     answerFileNode.Add(new XAttribute(XTF_ID + attribute.ToString(), value));
                 }
