@@ -444,7 +444,7 @@ namespace Cybevex.ViewModel.Core
             ShowAudioRecord = false;
             ShowAudioPlay = false;
             ContentName = null;
-            ContentText = null;
+            m_ContentText = null;
             AllowAddToContentLibrary = ContentLibraryQuestionModel.AllowAddToContentLibrary;
             ShowImage = false;
             ShowContentText = false;
