@@ -85,6 +85,7 @@ namespace Cybevex.ViewModel.Core
             // New instances are always appended at the end.
             Section.AddRepeatedInstance(Section.Rows.Count);
             RaisePropertyChanged("IsMaximumRepeatsReached");
+            RaisePropertyChanged("IsMinimumRepeatsReached");
             RaisePropertyChanged("ShowFillDownButton");
         }
 
@@ -100,6 +101,7 @@ namespace Cybevex.ViewModel.Core
                 Section.CopyRepeatedInstance(Section.Rows.Count - 1);
             }
             RaisePropertyChanged("IsMaximumRepeatsReached");
+            RaisePropertyChanged("IsMinimumRepeatsReached");
             RaisePropertyChanged("ShowFillDownButton");
         }
 
@@ -114,6 +116,7 @@ namespace Cybevex.ViewModel.Core
                 Section.RemoveRepeatedInstance(indexes[i]);
             }
             RaisePropertyChanged("IsMaximumRepeatsReached");
+            RaisePropertyChanged("IsMinimumRepeatsReached");
             RaisePropertyChanged("ShowFillDownButton");
         }
 
