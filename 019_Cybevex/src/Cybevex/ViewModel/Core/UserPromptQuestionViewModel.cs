@@ -22,7 +22,7 @@ namespace Cybevex.ViewModel.Core
                 // A non-empty password is replaced with a fixed mask, so the real value never
                 // reaches the view through this getter.
                 if (Question.UserPromptQuestionModel.ValidationType == Cybevex.Model.ValidationType.Password &&
-                    Question.Value.ToString() != "")
+                    Question.Value != null && Question.Value.ToString() != "")
                 {
                     return "######";
                 }
