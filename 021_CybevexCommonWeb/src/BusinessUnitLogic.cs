@@ -27,9 +27,9 @@ namespace Cybevex.Common.Web
 			int requestedBusinessUnit = 0;
 
 			if (!string.IsNullOrEmpty(GetCookieValue("IxBUIdentifier")))
-				requestedBusinessUnit = int.Parse(GetCookieValue("IxBUIdentifier"));
+				int.TryParse(GetCookieValue("IxBUIdentifier"), out requestedBusinessUnit);
 			else if (!string.IsNullOrEmpty(GetQueryStringValue("buIdentifier")))
-				requestedBusinessUnit = int.Parse(GetQueryStringValue("buIdentifier"));
+				int.TryParse(GetQueryStringValue("buIdentifier"), out requestedBusinessUnit);
 
 			if (requestedBusinessUnit > 0)
 			{
