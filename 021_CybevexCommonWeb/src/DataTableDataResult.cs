@@ -96,6 +96,7 @@ namespace Cybevex.Common.Web
 		{
 			DataColumn col = new DataColumn(name);
 			m_DataTable.Columns.Add(col);
+			if (m_DataColumns != null) m_DataColumns.Add(new DataTableDataColumn(col));
 		}
 
 		public void ReorderColumns(List<DisplayField> displayFields)
