@@ -122,7 +122,7 @@ namespace Cybevex.Common.Web
 					{
 						if (fieldNameBeforeComparison)
 						{
-							retval = FixFieldName(criteria.FieldName) + comparisonClause;
+							retval = "(" + FixFieldName(criteria.FieldName) + comparisonClause + ")";
 						}
 						else
 						{
@@ -198,7 +198,7 @@ namespace Cybevex.Common.Web
 				case ComparisonType.NotEqualTo:
 					if (!Functions.IsNumeric(multiAnswer.FieldValue) && Functions.IsDate(multiAnswer.FieldValue))
 					{
-						return " (not between " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign + " and " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign;
+						return " < " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign + " OR " + FixFieldName(multiAnswer.FieldName) + " >= " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign;
 					}
 					else
 					{
@@ -221,7 +221,7 @@ namespace Cybevex.Common.Web
 				default:
 					if (!Functions.IsNumeric(multiAnswer.FieldValue) && Functions.IsDate(multiAnswer.FieldValue))
 					{
-						return " between " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign + " and " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign;
+						return " >= " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign + " AND " + FixFieldName(multiAnswer.FieldName) + " < " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign;
 					}
 					else
 					{
