@@ -46,10 +46,9 @@ namespace Cybevex.Common.Web
 
         public DataService GetDataService(Guid dataServiceGuid, Guid businessUnitGuid)
         {
-            // Keyed on the data service Guid alone, so whichever business unit loads it first
-            // supplies the tenant key, and its cached value serves every unit for as long as the
-            // entry lives.
-            DataService ret = (DataService)(m_Cache[dataServiceGuid.ToString() + "DS"]);
+            // Keyed on the data service Guid and the business unit Guid, so each unit's entry is
+            // loaded with that unit's own tenant key.
+            DataService ret = (DataService)(m_Cache[dataServiceGuid.ToString() + businessUnitGuid.ToString() + "DS"]);
             if (ret == null)
             {
                 // Value does not exist in cache
@@ -60,7 +59,7 @@ namespace Cybevex.Common.Web
                 {
                     CacheItemPolicy policy = new CacheItemPolicy();
                     policy.SlidingExpiration = new TimeSpan(0, 0, 5);
-                    m_Cache.Set(dataServiceGuid.ToString() + "DS", ret, policy);
+                    m_Cache.Set(dataServiceGuid.ToString() + businessUnitGuid.ToString() + "DS", ret, policy);
                 }
                 else
                 {
