@@ -173,8 +173,8 @@ namespace Cybevex.QAWizard.Design
         public bool IsValidFormula(string formula, Wizard wizard, Answer currentAnswer, Guid stopQuestionGuid, Dictionary<Guid, List<SchemaField>> dataFields, bool checkActionRef, Dictionary<Guid, List<AvailableOutput>> fragmentOutputs)
         {
             // The result is ignored when ValidateReferences has set an error. The error field is
-            // never cleared here, so an error from an earlier call on the same builder makes every
-            // later formula fail.
+            // cleared first, so an error from an earlier call does not affect this formula.
+            m_ErrorDescription = "";
             string newFormula = ValidateReferences(formula, wizard, currentAnswer, stopQuestionGuid, dataFields, checkActionRef, fragmentOutputs);
             if (!string.IsNullOrEmpty(m_ErrorDescription))
             {
@@ -429,9 +429,9 @@ namespace Cybevex.QAWizard.Design
                                     break;
                                 }
 
-                                // If a RowNumber or RowCount field exists, it satisfies any answer
-                                // reference and ends the search, whatever answerRef is.
-                                if (field.Name.EqualsIgnoreCase("[RowNumber]") || field.Name.EqualsIgnoreCase("[RowCount]"))
+                                // A RowNumber or RowCount field satisfies an answer reference of
+                                // the same name and ends the search.
+                                if ((field.Name.EqualsIgnoreCase("[RowNumber]") || field.Name.EqualsIgnoreCase("[RowCount]")) && field.Name.Trim('[', ']').EqualsIgnoreCase(answerRef))
                                 {
                                     answerFound = field;
                                     break;
