@@ -348,6 +348,10 @@ namespace Cybevex.CalcEngine.Design
 
                         formula = Functions.Left(formula, bracketIndex) + ReplaceFirst(formula, "(" + parameterString + ")", "\"VALIDATED\"", bracketIndex);
                     }
+                    else if (!ValidateParameters(parameterString))
+                    {
+                        return false;
+                    }
 
                     // The loop stops as soon as a pass changes nothing, so a formula that cannot
                     // be reduced further cannot loop forever.
@@ -549,6 +553,22 @@ namespace Cybevex.CalcEngine.Design
             }
 
             return exactMatch;
+        }
+
+        /// <summary>
+        /// Check each comma-separated function parameter that holds arithmetic operators.
+        /// </summary>
+        private bool ValidateParameters(string parameterString)
+        {
+            foreach (string parameter in parameterString.Split(','))
+            {
+                if (Regex.IsMatch(parameter, @"[*+\-/\^]") && !IsValidFormula(parameter.Trim(), false))
+                {
+                    return false;
+                }
+            }
+
+            return true;
         }
 
         /// <summary>
