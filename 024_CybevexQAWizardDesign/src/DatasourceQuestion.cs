@@ -294,9 +294,8 @@ namespace Cybevex.QAWizard.Design
 
             if (Filters != null)
             {
-                // Clone(this) sets each copied filter's Question to this source question, not to
-                // the clone.
-                clone.Filters = (Filter)Filters.Clone(this);
+                // Clone(clone) sets each copied filter's Question to the clone.
+                clone.Filters = (Filter)Filters.Clone(clone);
             }
 
             return clone;
