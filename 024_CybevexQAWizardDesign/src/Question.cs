@@ -313,6 +313,11 @@ namespace Cybevex.QAWizard.Design
 
         public string KeywordValueToTranslation(string keywordValue)
         {
+            if (keywordValue == null)
+            {
+                return null;
+            }
+
             return keywordValue.Replace("rowcount]", Strings.RowCount + "]")
                         .Replace("rownumber]", Strings.RowNumber + "]")
                         .Replace("rowid]", Strings.RowId + "]")
