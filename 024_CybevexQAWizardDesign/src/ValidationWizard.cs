@@ -448,11 +448,11 @@ namespace Cybevex.QAWizard.Design
                             {
                                 actionFound = true;
 
-                                // Action-parent conditions are expected only on Actions. The cast
-                                // throws InvalidCastException for any other containing object.
+                                // The parent-action rules apply only when the containing object is
+                                // an Action. Other containing objects only need the action to exist.
                                 // Every matching action in foundActions is checked, so there is no
                                 // break.
-                                if (!IsValidParentAction(action, (Action)containingObject, projWizard))
+                                if (containingObject is Action && !IsValidParentAction(action, (Action)containingObject, projWizard))
                                 {
                                     RaiseValidationError(containingObject, ValidationErrorType.InvalidParentAction, 1);
                                 }
@@ -933,10 +933,10 @@ namespace Cybevex.QAWizard.Design
                     ValidateFormulaField(section.Description, projWizard, section, dataFields, ValidationErrorType.BadFormulaReferenceSectionDescription, ValidationErrorType.BadFormulaSectionDescription, nextQuestionGuid, fragmentOutputs);
 
                     // Maximum Repeats
-                    ValidateFormulaField(section.Description, projWizard, section, dataFields, ValidationErrorType.BadFormulaReferenceMaximumRepeats, ValidationErrorType.BadFormulaReferenceMaximumRepeats, nextQuestionGuid, fragmentOutputs);
+                    ValidateFormulaField(section.MaximumRepeats, projWizard, section, dataFields, ValidationErrorType.BadFormulaReferenceMaximumRepeats, ValidationErrorType.BadFormulaReferenceMaximumRepeats, nextQuestionGuid, fragmentOutputs);
 
                     // Minimum Repeats
-                    ValidateFormulaField(section.Description, projWizard, section, dataFields, ValidationErrorType.BadFormulaReferenceMinimumRepeats, ValidationErrorType.BadFormulaReferenceMinimumRepeats, nextQuestionGuid, fragmentOutputs);
+                    ValidateFormulaField(section.MinimumRepeats, projWizard, section, dataFields, ValidationErrorType.BadFormulaReferenceMinimumRepeats, ValidationErrorType.BadFormulaReferenceMinimumRepeats, nextQuestionGuid, fragmentOutputs);
 
                     ValidateCondition(section.ActiveConditions, projWizard, foundQuestions, section, fragmentOutputs);
                     ValidateCondition(section.VisibleConditions, projWizard, foundQuestions, section, fragmentOutputs);
