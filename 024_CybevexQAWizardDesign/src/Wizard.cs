@@ -290,7 +290,7 @@ namespace Cybevex.QAWizard.Design
             {
                 System.Guid docGuid = LayoutWizard.Documents[0].DocumentGuid;
                 // Only page-based forms key pages by ID, so clashes only matter at this level.
-                bool layoutIsPageBased = Compatibility == CompatibilityLevel.Version2001;
+                bool layoutIsPageBased = LayoutWizard.Compatibility == CompatibilityLevel.Version2001;
                 foreach (Page page in LayoutWizard.Pages)
                 {
                     if (layoutIsPageBased)
