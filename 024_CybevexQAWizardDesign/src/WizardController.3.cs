@@ -1086,6 +1086,7 @@ namespace Cybevex.QAWizard.Design
             }
             catch (Exception ex)
             {
+                throw;
             }
         }
         #endregion
