@@ -50,7 +50,7 @@ namespace Cybevex.QAWizard.Design
 
                         // Remove the question from whichever layout list directly holds it, which
                         // may be nested inside containers.
-                        FindLayout(thisPage.Children, thisQuestion).Remove(thisQuestion);
+                        FindLayout(thisPage.Children, thisQuestion)?.Remove(thisQuestion);
                     }
                 }
               
