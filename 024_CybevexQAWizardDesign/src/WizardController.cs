@@ -218,12 +218,14 @@ namespace Cybevex.QAWizard.Design
             }
             catch (Exception ex)
             {
-                // Only version and missing-fragment errors reach the caller; any other failure is
-                // swallowed, leaving the wizard with whatever had loaded before the error.
+                // Version and missing-fragment errors, like any other failure, reach the caller
+                // rather than leaving a partially loaded wizard.
                 if (ex is XtfVersionException || ex is FragmentMissingException)
                 {
                     throw;
                 }
+
+                throw;
             }
         }
     }
