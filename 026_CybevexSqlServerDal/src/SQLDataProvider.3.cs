@@ -31,8 +31,8 @@ namespace Cybevex.SqlServerDal
                 ansFileParam,
                 encryptedAnsFileParam,
                 new SqlParameter("@ActionListStateId", actionListStateId),
-                new SqlParameter("@Latitude", latitude),
-                new SqlParameter("@Longitude", longitude));
+                new SqlParameter("@Latitude", latitude ?? (object)DBNull.Value),
+                new SqlParameter("@Longitude", longitude ?? (object)DBNull.Value));
         }
 
         public override bool HasTaskCompleted(string connectionString, Guid actionListStateId)
