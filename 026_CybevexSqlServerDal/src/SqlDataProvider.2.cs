@@ -506,7 +506,7 @@ namespace Cybevex.SqlServerDal
             // first. A null stream becomes the empty placeholder document that is updated later,
             // as the summary describes.
             SqlParameter binaryParam = new SqlParameter("@DocumentBinary", SqlDbType.VarBinary, -1);
-            binaryParam.Value = documentBinary;
+            binaryParam.Value = documentBinary ?? (object)DBNull.Value;
 
             return SqlHelper.ExecuteNonQueryAsync(connectionString, "spDocument_InsertDocument",
                 new SqlParameter("@DocumentId", documentId),
@@ -803,10 +803,10 @@ namespace Cybevex.SqlServerDal
         /// <returns>System.Guid.</returns>
         public override Guid ProjectGroupIdToGuid(string connectionString, int id)
         {
-            // A DBNull result maps to Guid.Empty, meaning no project group has this id. Any other
-            // value must be a uniqueidentifier for the cast to succeed.
+            // A DBNull result or a missing row maps to Guid.Empty, meaning no project group has this
+            // id. Any other value must be a uniqueidentifier for the cast to succeed.
             var result = SqlHelper.ExecuteScalar(connectionString, "spProjectGrp_IdToGuid", new SqlParameter("@Id", id));
-            if (result == DBNull.Value) return Guid.Empty;
+            if (result == null || result == DBNull.Value) return Guid.Empty;
             return (Guid)result;
         }
 
@@ -894,8 +894,8 @@ namespace Cybevex.SqlServerDal
         /// <param name="completionState">1 = Complete</param>
         public override Task InsertProjectLogAsync(string connectionString, Guid logGuid, Guid projectGroupGuid, DateTime startTime, Guid userGuid, string answerFile, bool updateRecent, Guid actionListStateId, Guid runID, DateTime? loginTimeUtc, decimal? latitude, decimal? longitude, int completionState)
         {
-            // A null answer file is sent as SQL NULL. The nullable login time and coordinates are
-            // passed as they are, without a DBNull conversion.
+            // A null answer file and missing coordinates are sent as SQL NULL. The nullable login
+            // time is passed as it is, without a DBNull conversion.
             return SqlHelper.ExecuteNonQueryAsync(connectionString, "spLog_InsertTemplateLog",
                 new SqlParameter("@LogGuid", logGuid),
                 new SqlParameter("@UserGuid", userGuid),
@@ -906,8 +906,8 @@ namespace Cybevex.SqlServerDal
                 new SqlParameter("@ActionListStateId", actionListStateId),
                 new SqlParameter("@RunID", runID),
                 new SqlParameter("@LoginTimeUtc", loginTimeUtc),
-                new SqlParameter("@Latitude", latitude),
-                new SqlParameter("@Longitude", longitude),
+                new SqlParameter("@Latitude", latitude ?? (object)DBNull.Value),
+                new SqlParameter("@Longitude", longitude ?? (object)DBNull.Value),
                 new SqlParameter("@CompletionState", completionState));
         }
     }
