@@ -480,9 +480,9 @@ namespace Cybevex.SqlServerDal
                             new SqlParameter("@Id", id)
                         });
 
-	        // Only DBNull is mapped to Guid.Empty here. A null result, when no row comes back,
-	        // reaches the cast below, and unboxing null to Guid throws NullReferenceException.
-	        if (returnVal == DBNull.Value)
+	        // Both DBNull and a null result, when no row comes back, are mapped to Guid.Empty
+	        // here.
+	        if (returnVal == DBNull.Value || returnVal == null)
 	        {
 	            return Guid.Empty;
 	        }
@@ -498,9 +498,9 @@ namespace Cybevex.SqlServerDal
                             new SqlParameter("@Id", id)
                         });
 
-            // Only DBNull is mapped to Guid.Empty here. A null result, when no row comes back,
-            // reaches the cast below and throws.
-            if (returnVal == DBNull.Value)
+            // Both DBNull and a null result, when no row comes back, are mapped to Guid.Empty
+            // here.
+            if (returnVal == DBNull.Value || returnVal == null)
             {
                 return Guid.Empty;
             }
@@ -797,11 +797,9 @@ namespace Cybevex.SqlServerDal
 	    {
 	        // Collects the error report that is returned to the caller.
 	        string err = string.Empty;
-            // Splits the script into batches on "GO" followed by CRLF, ignoring case. A GO line
-            // that ends with a bare LF, or that is the last line with no line break, is not split
-            // on and stays in the batch text. The match has no anchor, so any text ending in "go"
-            // at the end of a line splits there too.
-            string[] scriptSplit = System.Text.RegularExpressions.Regex.Split(script, "GO\r\n", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            // Splits the script into batches on lines that hold only "GO", ignoring case and
+            // surrounding spaces or tabs, with CRLF or bare LF line endings.
+            string[] scriptSplit = System.Text.RegularExpressions.Regex.Split(script, @"^[ \t]*GO[ \t]*\r?$", System.Text.RegularExpressions.RegexOptions.IgnoreCase | System.Text.RegularExpressions.RegexOptions.Multiline);
             // One connection is opened for the whole script, so every batch runs in the same
             // session and sees session state set by earlier batches. The connection is closed only
             // after the loop ends normally.
