@@ -172,9 +172,9 @@ namespace Cybevex.SqlServerDal
                 "spGroups_IdToGuid",
                 new SqlParameter("@Id", id));
 
-            // A NULL id column maps to Guid.Empty, so callers test for Guid.Empty rather than
-            // catching an exception.
-            if (result == DBNull.Value)
+            // A NULL id column or a missing row maps to Guid.Empty, so callers test for
+            // Guid.Empty rather than catching an exception.
+            if (result == null || result == DBNull.Value)
             {
                 return Guid.Empty;
             }
