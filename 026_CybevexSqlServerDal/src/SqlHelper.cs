@@ -59,7 +59,15 @@ namespace Cybevex.SqlServerDal
 
             // The caller owns the returned reader; CloseConnection ties the connection's lifetime
             // to it, so disposing the reader is the only thing that closes the connection.
-            return command.ExecuteReader(CommandBehavior.CloseConnection);
+            try
+            {
+                return command.ExecuteReader(CommandBehavior.CloseConnection);
+            }
+            catch
+            {
+                conn.Dispose();
+                throw;
+            }
         }
 
         public static DbDataReader ExecuteReaderText(string connectionString, string sql, params SqlParameter[] parameterValues)
@@ -82,7 +90,15 @@ namespace Cybevex.SqlServerDal
             }
             conn.Open();
 
-            return command.ExecuteReader(CommandBehavior.CloseConnection);
+            try
+            {
+                return command.ExecuteReader(CommandBehavior.CloseConnection);
+            }
+            catch
+            {
+                conn.Dispose();
+                throw;
+            }
         }
 
         public static DbDataReader ExecuteSequentialReader(string connectionString, string procedure, params SqlParameter[] parameterValues)
@@ -105,7 +121,15 @@ namespace Cybevex.SqlServerDal
 
             // SequentialAccess streams each row, so columns must be read in ordinal order and a
             // column's value cannot be read again once the reader has moved past it.
-            return command.ExecuteReader(CommandBehavior.SequentialAccess | CommandBehavior.CloseConnection);
+            try
+            {
+                return command.ExecuteReader(CommandBehavior.SequentialAccess | CommandBehavior.CloseConnection);
+            }
+            catch
+            {
+                conn.Dispose();
+                throw;
+            }
         }
 
         public static DataTable ExecuteDatatable(string connectionString, string procedure, int timeout, params SqlParameter[] parameterValues)
@@ -250,10 +274,18 @@ namespace Cybevex.SqlServerDal
             }
             await conn.OpenAsync();
 
-            // This connection is not disposed here; it closes only when the caller disposes the
+            // On success this connection is not disposed here; it closes only when the caller disposes the
             // returned reader, because of CloseConnection.
-            var reader = await command.ExecuteReaderAsync(CommandBehavior.SequentialAccess | CommandBehavior.CloseConnection);
-            return reader;
+            try
+            {
+                var reader = await command.ExecuteReaderAsync(CommandBehavior.SequentialAccess | CommandBehavior.CloseConnection);
+                return reader;
+            }
+            catch
+            {
+                conn.Dispose();
+                throw;
+            }
         }
     }
 }
