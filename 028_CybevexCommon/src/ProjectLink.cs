@@ -104,7 +104,7 @@ namespace Cybevex.Common
             // URL already carries it in its path.
             if (!string.IsNullOrEmpty(linkUrl))
             {
-                url = url + "&projectGroupId=" + m_TemplateGroupGuid.ToString();
+                url = url + (url.Contains("?") ? "&" : "?") + "projectGroupId=" + m_TemplateGroupGuid.ToString();
             }
 
             // Only an absent LinkText falls back to the names. "LinkText=" with nothing after it
