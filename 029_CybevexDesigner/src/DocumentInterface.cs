@@ -77,9 +77,12 @@ namespace Cybevex.Designer
                     {
                         m_Log.Log(NLog.LogLevel.Error, ex, "Error accessing existing Word object, recreating...");
                         m_WordApp = null;
-                        // Every cached document belongs to the dead instance, so all entries are
-                        // dropped, including those held for the other Office applications.
-                        m_AutomationDocuments.Clear();
+                        // Every cached Word document belongs to the dead instance, so those entries
+                        // are dropped. Entries held for the other Office applications stay.
+                        foreach (Guid key in m_AutomationDocuments.Where(kv => !(kv.Value is Microsoft.Office.Interop.PowerPoint.Presentation) && !(kv.Value is Microsoft.Office.Interop.Excel.Workbook)).Select(kv => kv.Key).ToList())
+                        {
+                            m_AutomationDocuments.Remove(key);
+                        }
                         CreateWord();
                     }
                 }
@@ -107,7 +110,10 @@ namespace Cybevex.Designer
                     {
                         m_Log.Log(NLog.LogLevel.Error, ex, "Error accessing existing PowerPoint object, recreating...");
                         m_PowerPointApp = null;
-                        m_AutomationDocuments.Clear();
+                        foreach (Guid key in m_AutomationDocuments.Where(kv => kv.Value is Microsoft.Office.Interop.PowerPoint.Presentation).Select(kv => kv.Key).ToList())
+                        {
+                            m_AutomationDocuments.Remove(key);
+                        }
                         CreatePowerPoint();
                     }
                 }
@@ -135,7 +141,10 @@ namespace Cybevex.Designer
                     {
                         m_Log.Log(NLog.LogLevel.Error, ex, "Error accessing existing Excel object, recreating...");
                         m_ExcelApp = null;
-                        m_AutomationDocuments.Clear();
+                        foreach (Guid key in m_AutomationDocuments.Where(kv => kv.Value is Microsoft.Office.Interop.Excel.Workbook).Select(kv => kv.Key).ToList())
+                        {
+                            m_AutomationDocuments.Remove(key);
+                        }
                         CreateExcel();
                     }
                 }
@@ -374,6 +383,8 @@ namespace Cybevex.Designer
                 // Marks the close as ours, so the application's close and save handlers do not
                 // save again or raise DocumentClosedByUser.
                 m_DynamicClose = true;
+                try
+                {
                 if (m_AutomationDocuments[docGuid] is Microsoft.Office.Interop.PowerPoint.Presentation)
                 {
                     filename = ((Microsoft.Office.Interop.PowerPoint.Presentation)m_AutomationDocuments[docGuid]).FullName;
@@ -394,7 +405,11 @@ namespace Cybevex.Designer
                         doc.Close(false);
                     }
                 m_AutomationDocuments.Remove(docGuid);
-                m_DynamicClose = false;
+                }
+                finally
+                {
+                    m_DynamicClose = false;
+                }
 
                 // Collecting twice, with finalizers drained in between, releases the COM wrappers.
                 // That lets Office drop its lock on the file before it is deleted.
@@ -570,6 +585,7 @@ namespace Cybevex.Designer
             }
             catch(Exception ex)
             {
+                m_DynamicClose = false;
                 m_Log.Log(NLog.LogLevel.Error, ex, "Error hiding document");
             }
         }
