@@ -151,13 +151,15 @@ namespace Cybevex.QAWizard
                 if (wizardModel != null && inputModel.SourceType == RoutingSourceType.FixedValue)
                 {
                     var translations = wizardModel.LanguageTranslations.FindAll(t => t.Description == "ActionInput" && t.ControlGuid == inputModel.RoutingOptionGuid);
+                    var originalGuid = inputModel.RoutingOptionGuid;
+                    var originalFixedValue = inputModel.FixedValue;
+                    var originalLanguage = inputModel.Language;
 
                     foreach (var translation in translations)
                     {
                         // The shared design input is mutated and then copied for each translation.
-                        // The design model therefore ends up holding the last translation's Guid,
-                        // value and language. The first copy, made above, keeps the original
-                        // values.
+                        // The original Guid, value and language are put back after the loop. The
+                        // first copy, made above, keeps the original values.
                         inputModel.RoutingOptionGuid = Guid.NewGuid();
                         // Throws KeyNotFoundException if a translation lacks the
                         // "ActionAttributeFixedValue" entry.
@@ -165,6 +167,10 @@ namespace Cybevex.QAWizard
                         inputModel.Language = translation.Lang;
                         actionInputs.Add(new Cybevex.QAWizard.ActionInput(inputModel));
                     }
+
+                    inputModel.RoutingOptionGuid = originalGuid;
+                    inputModel.FixedValue = originalFixedValue;
+                    inputModel.Language = originalLanguage;
                 }
 
                 if (inputModel.ChildInputs?.Count > 0)
