@@ -440,18 +440,20 @@ namespace Cybevex.QAWizard
         public void UpdateActionInputs()
         {
             IRepeatSource oldRepeatSource = null;
+            bool repeatSourceSwitched = false;
             // For a repeated action driven by a datasource question, the session's repeat source
             // is switched to that repeater while inputs are evaluated and restored afterwards.
             if (this.Action.ActionModel.IsRepeated && this.Action.Repeater != null && this.Action.Repeater is DatasourceQuestion)
             {
                 oldRepeatSource = Context.Wizard.RepeatSource;
                 Context.Wizard.RepeatSource = this.Action.Repeater;
+                repeatSourceSwitched = true;
             }
 
             UpdateActionInputs(Action.ActionInputs, true);
 
             // If an exception escapes the evaluation, the old repeat source is not restored.
-            if (oldRepeatSource != null) Context.Wizard.RepeatSource = oldRepeatSource;
+            if (repeatSourceSwitched) Context.Wizard.RepeatSource = oldRepeatSource;
         }
 
         private void UpdateActionInputs(RoutingOptionCollection inputs, bool initialising)
