@@ -610,6 +610,9 @@ namespace Cybevex.QAWizard
 
                             if (refAnswer == null)
                             {
+                                if (refQuestion.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Variable || refQuestion.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Custom)
+                                    wizardFragment.ReferenceCallStack.Pop();
+
                                 if (forFormulaResolution)
                                 {
                                     ErrorDescription = string.Format(Resources.Strings.ReferenceError_CannotFindAnswer, expression.Trim(new char[] { '[', ']' }));
@@ -629,6 +632,8 @@ namespace Cybevex.QAWizard
                             if (wizardFragment.ReferenceCallStack.Contains(refAnswer))
                             {
                                 ErrorDescription = CircularReferenceError(wizardFragment, expression);
+                                if (refQuestion.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Variable || refQuestion.QuestionModel.QuestionTypeID == QuestionType.QuestionTypeEnum.Custom)
+                                    wizardFragment.ReferenceCallStack.Pop();
                                 return ProtectIfNecessary(value, thisExpression, protect, wizardFragment);
                             }
                             else
@@ -1208,6 +1213,12 @@ namespace Cybevex.QAWizard
                                             }
 
                                             byte[] data = thisQuestion.FlattenedImage;
+
+                                            if (data == null)
+                                            {
+                                                stringResult.Append('|');
+                                                return;
+                                            }
 
                                             if (exportInkBase64)
                                             {
