@@ -82,6 +82,7 @@ namespace Cybevex.QAWizard
         /// <summary>
         /// Event to allow consumers to know data has changed
         /// </summary>
+        [field: NonSerialized]
         public event PropertyChangedEventHandler PropertyChanged;
 
         private void NotifyPropertyChanged(string p)
