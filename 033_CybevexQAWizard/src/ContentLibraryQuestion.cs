@@ -108,10 +108,11 @@ namespace Cybevex.QAWizard
                         if (asset == null)
                             throw new Cybevex.Common.Extensions.AssetNotFoundException();
 
-                        // A single Read call fills the buffer. It can return fewer bytes than
-                        // assetSize, and the rest of the array then stays zero.
+                        // Read is repeated until the buffer is full or the stream ends.
                         byte[] output = new byte[assetSize];
-                        asset.Read(output, 0, assetSize);
+                        int offset = 0, read;
+                        while (offset < assetSize && (read = asset.Read(output, offset, assetSize - offset)) > 0)
+                            offset += read;
                         retVal = output;
                     }
                 }
