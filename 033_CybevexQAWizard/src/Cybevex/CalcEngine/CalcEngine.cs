@@ -91,8 +91,9 @@ namespace Cybevex.CalcEngine
                 }
 
                 // Cheap rejection of text with no operator and no bracket. Only an exact number
-                // passes without one.
-                if (!Functions.IsNumeric(calculateFormula) && !m_TestOperators.IsMatch(calculateFormula))
+                // or a single stack token passes without one.
+                if (!Functions.IsNumeric(calculateFormula) && !m_TestOperators.IsMatch(calculateFormula)
+                    && !(calculateFormula.StartsWith("{s", StringComparison.Ordinal) && calculateFormula.EndsWith('}')))
                 {
                     m_CalcError = "Invalid formula";
                     return 0;
