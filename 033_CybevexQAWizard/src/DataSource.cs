@@ -889,7 +889,7 @@ namespace Cybevex.QAWizard
                                             valueList += dr[currentfilter.ParentFieldName] + "|";
                                         }
 
-                                        if (valueList.Length > 0)
+                                        if (valueList.EndsWith("|"))
                                         {
                                             valueList = valueList.Remove(valueList.Length - 1);
                                         }
