@@ -354,7 +354,7 @@ namespace Cybevex.QAWizard
                                 {
                                     if (Convert.ToString(GetObjectDataValue(data, formulaPart.Substring(2))).Length > 1)
                                     {
-                                        concatenated += Functions.Left(Convert.ToString(GetObjectDataValue(data, formulaPart.Substring(2))), 1).ToUpper() + Convert.ToString(GetObjectDataValue(data, formulaPart.Substring(2))).Substring(1).ToUpper();
+                                        concatenated += Functions.Left(Convert.ToString(GetObjectDataValue(data, formulaPart.Substring(2))), 1).ToUpper() + Convert.ToString(GetObjectDataValue(data, formulaPart.Substring(2))).Substring(1).ToLower();
                                     }
                                     else
                                     {
@@ -441,7 +441,7 @@ namespace Cybevex.QAWizard
                 // A date with any time of day past midnight is written with its time. A pure date
                 // is written as yyyy-MM-dd only.
                 if (((DateTime)value).TimeOfDay.TotalSeconds > 0)
-                    return ((DateTime)value).ToString("yyyy-MM-dd hh:mm:ss.FFF", CultureInfo.InvariantCulture);
+                    return ((DateTime)value).ToString("yyyy-MM-dd HH:mm:ss.FFF", CultureInfo.InvariantCulture);
 
                 return ((DateTime)value).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture);
             }
@@ -459,7 +459,7 @@ namespace Cybevex.QAWizard
             }
             else
             {
-                return value.ToString();
+                return value == null ? string.Empty : value.ToString();
             }
         }
 
