@@ -1139,7 +1139,7 @@ namespace Cybevex.QAWizard
                                 joinedAggregate.Append(dataRow[currentFilter.FilterModel.ParentFieldName]);
                                 joinedAggregate.Append('|');
                             }
-                            if (joinedAggregate.Length > 0)
+                            if (joinedAggregate.Length > 0 && joinedAggregate[joinedAggregate.Length - 1] == '|')
                             {
                                 joinedAggregate.Length -= 1;
                             }
@@ -1790,7 +1790,7 @@ namespace Cybevex.QAWizard
                              String.IsNullOrEmpty(QuestionModel.DefaultValue) ||
                              QuestionModel.DefaultValue == "None") &&
                             ((QuestionModel.Visibility && SelectedIndex != -1) || (!QuestionModel.Visibility && SelectedIndex != 0)) ||
-                            (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Index && SelectedIndex != Convert.ToInt32(this.QuestionModel.DefaultValue) - 1) ||
+                            (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Index && Functions.IsInt(this.QuestionModel.DefaultValue) && SelectedIndex != Convert.ToInt32(this.QuestionModel.DefaultValue) - 1) ||
                             (DatasourceQuestionModel.DefaultType == Model.DefaultValueType.Value && QuestionModel.DefaultValue != DataSource.ColumnValue(DatasourceQuestionModel.ValueField).ToString()))
                         {
                             if (SelectedIndex == -1)
