@@ -127,6 +127,7 @@ namespace Cybevex.QAWizard.Extensions
                         catch
                         {
                             // Query can fail for at least one row being the None row, as QD_x column doesn't exist.
+                            presentValues = null;
                         }
                     }
                 }
@@ -301,12 +302,12 @@ namespace Cybevex.QAWizard.Extensions
 
                                 // Increment existing rows.
                                 presentValues[presentValueIndex].RowNumber = rowPosition;
-                                // The insert pushes every later row down by one, so each later
-                                // value that already has a row gets its RowNumber shifted to
-                                // match.
-                                for (int i = rowPosition + 1; i < presentValues.Count; i++)
+                                // The insert pushes every later row down by one, so each other
+                                // value whose row is at or after the insert position gets its
+                                // RowNumber shifted to match.
+                                for (int i = 0; i < presentValues.Count; i++)
                                 {
-                                    if (presentValues[i].RowNumber != -1)
+                                    if (i != presentValueIndex && presentValues[i].RowNumber >= rowPosition)
                                     {
                                         presentValues[i].RowNumber += 1;
                                     }
