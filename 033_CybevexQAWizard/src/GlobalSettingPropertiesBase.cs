@@ -9,6 +9,10 @@ namespace Cybevex.QAWizard
     public abstract class GlobalSettingPropertiesBase
     {
         private ConnectorSettingsElementTypeCollection m_GlobalSettings;
+        [NonSerialized]
+        private Guid m_LoadedBusinessUnitGuid;
+        [NonSerialized]
+        private Guid m_LoadedGlobalSettingsId;
 
         protected virtual void ClearCache()
         {
@@ -136,10 +140,12 @@ namespace Cybevex.QAWizard
 
         private void LoadSettingsElementTypes(Guid businessUnitGuid, Guid globalSettingsId)
         {
-            if (m_GlobalSettings == null)
+            if (m_GlobalSettings == null || m_LoadedBusinessUnitGuid != businessUnitGuid || m_LoadedGlobalSettingsId != globalSettingsId)
             {
                 var dataService = ServiceLocator.Current.GetInstance<Design.IDataService>();
                 m_GlobalSettings = dataService.GetGlobalSettingsByAttribute(businessUnitGuid, globalSettingsId, dataService.GetTenantKey(businessUnitGuid));
+                m_LoadedBusinessUnitGuid = businessUnitGuid;
+                m_LoadedGlobalSettingsId = globalSettingsId;
             }
         }
 
