@@ -171,9 +171,9 @@ namespace Cybevex.QAWizard
                 this.GroupLogicQuestion.QuestionModel.DisplayType == QuestionDisplayType.MultiSelect)
             {
 
-                // Applies only when the question's default is the all-zero GUID string and no
+                // Applies only when the question's default is not the all-zero GUID string and no
                 // answer file is being loaded.
-                if (this.GroupLogicQuestion.QuestionModel.DefaultValue == "00000000-0000-0000-0000-000000000000" &&
+                if (this.GroupLogicQuestion.QuestionModel.DefaultValue != "00000000-0000-0000-0000-000000000000" &&
                     !this.GroupLogicQuestion.WizardFragment.WizardSession.AnswerFileLoadMode)
                 {
                     // On deactivation the selection is cleared through the setter, which also
