@@ -84,8 +84,10 @@ namespace Cybevex.QAWizard
                     }
 
                     byte[] buffer = new byte[assetSize];
-                    // A single Read is trusted to fill the whole buffer of assetSize bytes.
-                    file.Read(buffer, 0, assetSize);
+                    // Read is repeated until the buffer is full or the stream ends.
+                    int offset = 0, read;
+                    while (offset < assetSize && (read = file.Read(buffer, offset, assetSize - offset)) > 0)
+                        offset += read;
 
                     return Convert.ToBase64String(buffer);
                 }
@@ -326,7 +328,7 @@ namespace Cybevex.QAWizard
 
                 // Without a background the sketch value is decoded from base64 directly, so a null
                 // or empty value gives null or an empty array; a malformed value throws.
-                return Convert.FromBase64String(Value as string);
+                return (Value as string) == null ? null : Convert.FromBase64String(Value as string);
             }
         }
 
