@@ -98,7 +98,10 @@ namespace Cybevex.QAWizard
         /// <returns>A 32-bit hash code of the current object.</returns>
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            unchecked
+            {
+                return (Latitude.GetHashCode() * 397) ^ Longitude.GetHashCode();
+            }
         }
 
         /// <summary>
