@@ -373,6 +373,7 @@ namespace Cybevex.QAWizard
                 case "BMD":
                 case "BND":
                 case "BSN":
+                case "BSD":
                 case "BZD":
                 case "FJD":
                 case "GYD":
