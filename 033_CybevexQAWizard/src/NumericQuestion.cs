@@ -55,7 +55,7 @@ namespace Cybevex.QAWizard
             }
 
             // Check maximum and minimum values
-            if (!string.IsNullOrEmpty(value as string) && retValue)
+            if (!string.IsNullOrEmpty(Convert.ToString(value)) && retValue)
             {
                 decimal decimalValue;
 
