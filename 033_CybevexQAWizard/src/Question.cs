@@ -268,13 +268,13 @@ namespace Cybevex.QAWizard {
 
         public virtual Answer FindSelectedAnswer() {
             //Check all answers and return the first one that matches
-            return this.Answers.FirstOrDefault(a => GeneralFunctions.ToBool(this.Value));
+            return this.Answers.FirstOrDefault(a => a.Selected);
         }
 
         public virtual List<Answer> FindSelectedAnswers() {
             //Check all answers and return all that match
             return (from a in this.Answers
-                    where GeneralFunctions.ToBool(this.Value)
+                    where a.Selected
                     select a).ToList();
         }
 
