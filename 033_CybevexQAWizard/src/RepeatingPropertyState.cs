@@ -254,12 +254,13 @@ namespace Cybevex.QAWizard
         public override PropertyState Clone()
         {
             RepeatingPropertyState clonedState = new RepeatingPropertyState(AssociatedQANode);
+            clonedState.ParentState = ParentState;
             List<InternalPropertyState> clonedList = null;
             List<InternalPropertyState> currentChildList = null;
             {
                 currentChildList = GetList();
                 clonedList = clonedState.GetList();
-                for (int i = clonedState.Count; i <= currentChildList.Count; i++)
+                for (int i = clonedState.Count; i < currentChildList.Count; i++)
                 {
                     clonedState.Count += 1;
                 }
