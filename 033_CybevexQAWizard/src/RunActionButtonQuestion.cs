@@ -115,6 +115,13 @@ namespace Cybevex.QAWizard
         {
             if (questionNode != null)
             {
+                XAttribute actionResultAttribute = questionNode.Attribute("ActionResult");
+                int actionResultValue;
+                if (actionResultAttribute != null && int.TryParse(actionResultAttribute.Value, out actionResultValue))
+                {
+                    m_ActionResult = (ActionResultType)actionResultValue;
+                }
+
                 foreach (var action in Actions)
                 {
                     action.DeserializeDataResults(questionNode);
