@@ -387,12 +387,12 @@ namespace Cybevex.QAWizard.Summary
                                     var datasourcequestion = ((DatasourceQuestion)q);
                                     string structuredresponse = string.Empty;
 
-                                    // A single-selection datasource shows
+                                    // A multi-selection datasource shows
                                     // GetDatasourceDisplayText, which is a "none selected" or "N
                                     // selected" string rather than the row value. A
-                                    // multi-selection datasource with an image display type
+                                    // single-selection datasource with an image display type
                                     // renders the selected row's first three columns.
-                                    if (((DatasourceQuestion)q).DatasourceQuestionModel.SelectionType == SelectionType.Single)
+                                    if (((DatasourceQuestion)q).DatasourceQuestionModel.SelectionType == SelectionType.Multiple)
                                     {
                                         string selectiontext = GetDatasourceDisplayText(datasourcequestion);
                                         if (selectiontext != "")
