@@ -498,7 +498,7 @@ namespace Cybevex.QAWizard
             // wanted.
             if (m_HasActiveDesiredChildren && IsActiveSelf && !m_IsActive)
             {
-                if (LayoutParent.TunnelActiveChanged(isChildActive))
+                if (LayoutParent.TunnelActiveChanged(true))
                 {
                     m_IsActive = true;
 
