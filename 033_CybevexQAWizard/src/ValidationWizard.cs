@@ -675,15 +675,15 @@ namespace Cybevex.QAWizard
                     else if (condition.ParentType == ConditionParentType.Action)
                     {
                         var actionFound = false;
-                        // Each matching action is tested with IsValidParentAction, which casts
-                        // containingObject to Action. The parent check therefore assumes the
-                        // condition belongs to an action.
+                        // Each matching action is tested with IsValidParentAction when
+                        // containingObject is an Action. Other containers only need the action
+                        // to exist.
                         foreach (var action in foundActions)
                         {
                             if (action.ID == condition.ActionGuid)
                             {
                                 actionFound = true;
-                                if (!IsValidParentAction(action, (Action)containingObject, projWizard))
+                                if (containingObject is Action && !IsValidParentAction(action, (Action)containingObject, projWizard))
                                 {
                                     RaiseValidationError(containingObject, ValidationErrorType.InvalidParentAction, 1);
                                 }
