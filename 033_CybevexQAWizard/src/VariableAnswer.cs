@@ -173,9 +173,9 @@ namespace Cybevex.QAWizard
             {
                 if (((DateTime)value).TimeOfDay.TotalSeconds > 0)
                 {
-                    // Uses "hh", a 12-hour clock with no AM/PM marker, so 1 pm and 1 am save
-                    // alike.
-                    return ((DateTime)value).ToString("yyyy-MM-dd hh:mm:ss.FFF", CultureInfo.InvariantCulture);
+                    // Uses "HH", a 24-hour clock, so 1 pm and 1 am save
+                    // differently.
+                    return ((DateTime)value).ToString("yyyy-MM-dd HH:mm:ss.FFF", CultureInfo.InvariantCulture);
                 }
                 else
                 {
