@@ -78,8 +78,9 @@ namespace Cybevex.QAWizard
                 {
                     m_CreatorId = value;
                     // Clears the cached name so "Creator Name" is fetched again for the new
-                    // creator ID. The cached creator address is not cleared here.
+                    // creator ID. The cached creator address is cleared the same way.
                     m_CreatorName = null;
+                    m_CreatorAddress = new AddressBookItem();
                     OnVariableChanged(new System.EventArgs());
                 }
             }
