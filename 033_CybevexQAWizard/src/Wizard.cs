@@ -1213,7 +1213,11 @@ namespace Cybevex.QAWizard
                                         }
                                         else
                                         {
-                                            ((Answer)wizardObject).Question.Value = Convert.ToDateTime(node.InnerText);
+                                            DateTime dt = new DateTime();
+                                            if (Common.DateHelper.TryParseDate(node.InnerText, ref dt, LocalTimezone, formatProvider))
+                                            {
+                                                ((Answer)wizardObject).Question.Value = dt;
+                                            }
                                         }
                                         break;
                                     case Cybevex.Model.ValidationType.Decimal:
@@ -1370,7 +1374,7 @@ namespace Cybevex.QAWizard
                         else
                         {
                             XmlElement contentNode = null;
-                            if (labelNode.HasChildNodes && labelNode.FirstChild.Name.ToLower() == "Content" && labelNode.FirstChild.HasChildNodes)
+                            if (labelNode.HasChildNodes && labelNode.FirstChild.Name.ToLower() == "content" && labelNode.FirstChild.HasChildNodes)
                             {
                                 contentNode = (XmlElement)labelNode.SelectSingleNode(".//ContentData").ParentNode;
                             }
@@ -1689,7 +1693,7 @@ namespace Cybevex.QAWizard
                         addressField = addressField.Replace("Custom_", "");
                         foreach (AddressCustomField customField in destAddress.CustomFields)
                         {
-                            if (customField.AddressId.ToString() == addressField)
+                            if (customField.CustomFieldId.ToString() == addressField)
                             {
                                 customField.Value = value;
                                 foundCustomField = true;
