@@ -219,8 +219,7 @@ namespace Cybevex.QAWizard
 
         /// <summary>
         /// Writes the model as indented UTF-8 XML text with no XML declaration. If
-        /// SerializeTemplate fails partway, the XmlDocument passed in is left without a root, and
-        /// the text that comes back does not hold the template.
+        /// SerializeTemplate fails partway, its exception is passed on to the caller.
         /// </summary>
         public string SerializeToXTF(Wizard source)
         {
@@ -319,13 +318,15 @@ namespace Cybevex.QAWizard
                 foreach (XmlAttribute attr_loopVariable in xmlNode.Attributes)
                 {
                     attr = attr_loopVariable;
+                    try
+                    {
                     switch (Strings.LCase(attr.Name))
                     {
                         #region Common
                         case "guid":
                             // For a Group, an empty Guid attribute gets a fresh Guid. For the
-                            // other types, an empty value makes new Guid throw, and the outer
-                            // catch stops reading the rest of this element.
+                            // other types, an empty value makes new Guid throw, and that
+                            // attribute is skipped.
                             if (templateObject is Group)
                             {
                                 if (string.IsNullOrEmpty(attr.InnerText))
@@ -1250,7 +1251,7 @@ namespace Cybevex.QAWizard
                             break;
                         case "repeated":
                             // Boolean.Parse accepts only "True" or "False" in any case. A value
-                            // such as "1" throws and ends reading this element, unlike the ToBool
+                            // such as "1" throws and that attribute is skipped, unlike the ToBool
                             // flags.
                             if (templateObject is Section)
                             {
@@ -1694,6 +1695,10 @@ namespace Cybevex.QAWizard
                                 ((Group)templateObject).MaximumRepeats = Convert.ToInt32(attr.InnerText);
                             }
                             break;
+                    }
+                    }
+                    catch (Exception)
+                    {
                     }
                 }
 
@@ -2583,7 +2588,7 @@ namespace Cybevex.QAWizard
         /// <summary>
         /// Builds the XTF tree. Optional attributes are written only when they differ from the
         /// defaults the loader assumes, so a load and save round trip keeps the file small. Any
-        /// exception returns null, leaving xmlDOM without a root.
+        /// exception is passed on to the caller.
         /// </summary>
         private XmlDocument SerializeTemplate(XmlDocument xmlDOM, Wizard source)
         {
@@ -3640,7 +3645,7 @@ namespace Cybevex.QAWizard
             }
             catch (Exception exc)
             {
-                return null;
+                throw;
             }
         }
 
@@ -3964,9 +3969,8 @@ namespace Cybevex.QAWizard
         }
 
         /// <summary>
-        /// Copies display settings from the data service and object. objDataObject is used
-        /// unchecked once a service is found, so a missing data object throws, and that is
-        /// swallowed by ExtractNode.
+        /// Copies display settings from the data service and object. The object's settings are
+        /// copied only when the data object is found.
         /// </summary>
         private void LoadDatasource(DatasourceQuestion source)
         {
@@ -3980,8 +3984,11 @@ namespace Cybevex.QAWizard
 
                 if (service != null)
                 {
-                    source.DataSource.DatabaseObject = objDataObject.Name;
-                    source.DataSource.MergeSource = objDataObject.MergeSource;
+                    if (objDataObject != null)
+                    {
+                        source.DataSource.DatabaseObject = objDataObject.Name;
+                        source.DataSource.MergeSource = objDataObject.MergeSource;
+                    }
                     source.DataSource.AllowWriteback = service.AllowUpdate;
                     source.DataSource.RequiresCredentials = service.CredentialMethod == CredentialMethodType.StaticInput;
                     source.DataSource.Name = service.Name;
