@@ -102,8 +102,8 @@ namespace Cybevex.QAWizard
             StateId = model.StateId;
             Actions = new List<Action>();
 
-            // Conditions stays null when the model has none, while AvailableNextStates calls
-            // CheckCondition on it without a null check.
+            // Conditions stays null when the model has none, and AvailableNextStates treats such a
+            // transition as always allowed.
             if (model.Conditions != null)
             {	
                 Conditions = new Condition(model.Conditions);
@@ -284,7 +284,7 @@ namespace Cybevex.QAWizard
                 {
                     // Transitions whose conditions fail are hidden; Single throws if a transition
                     // points at a state id missing from States or present twice.
-                    if (state.Conditions.CheckCondition(false))
+                    if (state.Conditions == null || state.Conditions.CheckCondition(false))
                     {
                         var stateId = state.StateId;
                         states.Add(States.Single(s => s.Id == stateId));
