@@ -980,10 +980,9 @@ namespace Cybevex.QAWizard
             }
 
             // Every "File" element under all "Files" elements is collected. A repeated
-            // DocumentGuid makes Add throw, and a missing HeaderInfo throws here even though the
-            // code below checks it for null.
+            // DocumentGuid makes Add throw, and a missing HeaderInfo yields no names.
             List<XElement> userEnteredDocNameNodes =
-                answerFile.Root.Element("HeaderInfo").Elements("Files").SelectMany(files => files.Elements("File"), (files, file) => file).ToList();
+                answerFile.Root.Element("HeaderInfo")?.Elements("Files").SelectMany(files => files.Elements("File"), (files, file) => file).ToList() ?? new List<XElement>();
             if (userEnteredDocNameNodes.Count > 0)
             {
                 // The dictionary is replaced only when the file has at least one name, so earlier
