@@ -314,6 +314,13 @@ namespace Cybevex.ApiControllers.Common
                     return StatusCode(HttpStatusCode.Forbidden);
                 }
 
+                if (user.IsDisabled)
+                {
+                    throw new HttpResponseException(
+                        new HttpResponseMessage(HttpStatusCode.Forbidden) { Content = new StringContent("Account is disabled") }
+                    );
+                }
+
                 var session = new UserSession()
                 {
                     SessionGuid = GeneralFunctions.GenerateCryptoGuid(),
