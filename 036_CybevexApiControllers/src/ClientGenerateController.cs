@@ -140,25 +140,25 @@ namespace Cybevex.ApiControllers
 
                 if (!string.IsNullOrEmpty(postGenerate.Workflow.Comment))
                 {
-                    // Adding an attribute that already exists on a Workflow node from the answer
-                    // file throws, so a supplied answer file should not already set these.
-                    workflowNode.Add(new XAttribute("Comment", postGenerate.Workflow.Comment));
+                    // Supplied workflow values replace any already set on a Workflow node from the
+                    // answer file.
+                    workflowNode.SetAttributeValue("Comment", postGenerate.Workflow.Comment);
                 }
 
                 if (!string.IsNullOrEmpty(postGenerate.Workflow.NextState))
                 {
-                    workflowNode.Add(new XAttribute("NextSelectedStateName", postGenerate.Workflow.NextState));
+                    workflowNode.SetAttributeValue("NextSelectedStateName", postGenerate.Workflow.NextState);
                 }
 
                 // Recipient precedence is user guid, then group guid, then user name, then group
                 // name; only the first one present is used.
                 if (postGenerate.Workflow.SendToUserGuid.HasValue)
                 {
-                    workflowNode.Add(new XAttribute("NextSelectedUser", postGenerate.Workflow.SendToUserGuid.Value));
+                    workflowNode.SetAttributeValue("NextSelectedUser", postGenerate.Workflow.SendToUserGuid.Value);
                 }
                 else if (postGenerate.Workflow.SendToGroupGuid.HasValue)
                 {
-                    workflowNode.Add(new XAttribute("NextSelectedGroup", postGenerate.Workflow.SendToGroupGuid.Value));
+                    workflowNode.SetAttributeValue("NextSelectedGroup", postGenerate.Workflow.SendToGroupGuid.Value);
                 }
                 else if (!string.IsNullOrEmpty(postGenerate.Workflow.SendToUserName))
                 {
@@ -168,7 +168,7 @@ namespace Cybevex.ApiControllers
                         return ErrorHelper.CreateBadArgument(this, "User not found", "workflow.sendToUserName");
                     }
 
-                    workflowNode.Add(new XAttribute("NextSelectedUser", user.UserGuid));
+                    workflowNode.SetAttributeValue("NextSelectedUser", user.UserGuid);
                 }
                 else if (!string.IsNullOrEmpty(postGenerate.Workflow.SendToGroupName))
                 {
@@ -180,7 +180,7 @@ namespace Cybevex.ApiControllers
                         return ErrorHelper.CreateBadArgument(this, "Group not found", "workflow.sendToGroupName");
                     }
 
-                    workflowNode.Add(new XAttribute("NextSelectedGroup", group.GroupGuid));
+                    workflowNode.SetAttributeValue("NextSelectedGroup", group.GroupGuid);
                 }
             }
 
