@@ -111,8 +111,9 @@ namespace Cybevex.Extension.EscalationBuiltin
                     ReassignWorkflowState(guidToSendTo, taskListStateAssignedType, assignedBy, properties.Context.CurrentStateGuid, comment, tenantKey);
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                return Task.FromException(ex);
             }
             return Task.FromResult(0);
         }
