@@ -407,8 +407,12 @@ namespace Cybevex.Extension.IdentityBuiltin
 
         private Guid UpdateTalrarixUser(StringBuilder log, string domain, string username)
         {
+            return UpdateTalrarixUser(log, domain, username, DetermineBusinessUnit());
+        }
+
+        private Guid UpdateTalrarixUser(StringBuilder log, string domain, string username, Guid businessUnitGuid)
+        {
             var ldapUser = GetLdapUserProfile(log, domain, username);
-            Guid businessUnitGuid = DetermineBusinessUnit();
             GroupCollection talrarixExternalGroups = GroupController.GetWindowsGroups(businessUnitGuid);
 
             if (m_Settings.RequiresDomain)
@@ -711,7 +715,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                         searcher.ReferralChasing = ReferralChasingOption.All;
                         searcher.Filter = "(&(objectCategory=Group)(objectSID=" + sb.ToString() + "))";
                         searcher.PropertiesToLoad.Add("cn");
-                        return searcher.FindOne().Properties["cn"][0].ToString();
+                        return searcher.FindOne()?.Properties["cn"][0].ToString();
                     }
                 }
             }
@@ -1309,7 +1313,7 @@ namespace Cybevex.Extension.IdentityBuiltin
 
             try
             {
-                UpdateTalrarixUser(log, ExtractDomain(userName), ExtractUsername(userName));
+                UpdateTalrarixUser(log, ExtractDomain(userName), ExtractUsername(userName), businessUnitGuid);
             }
             catch (Exception ex)
             {
