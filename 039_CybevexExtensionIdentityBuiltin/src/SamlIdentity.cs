@@ -189,6 +189,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 else
                 {
                     bu = BusinessUnitController.GetBusinessUnit(DetermineBusinessUnit());
+                    bunit = bu.BusinessUnitGuid;
                     redirectTo = relayState;
                 }
 
@@ -303,6 +304,10 @@ namespace Cybevex.Extension.IdentityBuiltin
                 }
 
                 XmlElement audience = assertionNode.SelectSingleNode("saml:Conditions/saml:AudienceRestriction/saml:Audience", ns) as XmlElement;
+                if (audience != null && !assertionNode.SelectNodes("saml:Conditions/saml:AudienceRestriction/saml:Audience", ns).Cast<XmlElement>().Any(a => string.Equals(a.InnerText.Trim(), GetIssuer(bu, m_Issuer), StringComparison.OrdinalIgnoreCase)))
+                {
+                    throw new Exception("Audience mismatch. Received \"" + audience.InnerText + "\"");
+                }
 
                 // Issuer check
                 if (logMode)
@@ -1309,8 +1314,14 @@ namespace Cybevex.Extension.IdentityBuiltin
             if (HttpContext.Current.Request.HttpMethod == "GET")
             {
                 message = GetQueryStringValue("SAMLRequest");
+                if (string.IsNullOrEmpty(message))
+                {
+                    message = GetQueryStringValue("SAMLResponse");
+                    request = false;
+                }
                 relayState = GetQueryStringValue("RelayState");
 
+                if (request)
                 using (var memoryStream = new System.IO.MemoryStream(Convert.FromBase64String(message)))
                 {
                     using (var zipStream = new DeflateStream(memoryStream, CompressionMode.Decompress))
@@ -1362,7 +1373,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                                 "IssueInstant=\"" + System.DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss.fffZ", CultureInfo.InvariantCulture) + "\" Destination=\"" + logoutUrl + "\" " +
                                 "InResponseTo=\"" + samlResponseId + "\">" +
                                 "<saml:Issuer>" + issuer + "</saml:Issuer>" +
-                                "<samlp:Status><samlp:StatusCode value=\"urn:oasis:names:tc:SAML:2.0:status:Success\" /></samlp:Status>" +
+                                "<samlp:Status><samlp:StatusCode Value=\"urn:oasis:names:tc:SAML:2.0:status:Success\" /></samlp:Status>" +
                                 "</samlp:LogoutResponse>");
                         }
                     }
