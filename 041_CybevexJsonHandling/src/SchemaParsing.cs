@@ -285,6 +285,17 @@ namespace Cybevex.JsonHandling
                     }
                 }
             }
+            else if (fieldType == typeof(long))
+            {
+                if (setText is string)
+                {
+                    long result;
+                    if (long.TryParse((string)setText, out result))
+                    {
+                        return new JValue(result);
+                    }
+                }
+            }
             else if (fieldType == typeof(decimal))
             {
                 if (setText is decimal)
