@@ -148,10 +148,11 @@ namespace Cybevex.Generation
             if (placeholder.Type == PlaceholderType.Json)
             {
                 // Only the last array item is cloned as the template for a repeat. An empty array,
-                // a null last item or a missing target yields a null node.
+                // a null last item, a missing target or a target that is no array yields a node
+                // with a null token.
                 var target = SchemaParsing.FindToken(ref m_Document, placeholder.Name);
 
-                JsonContentNode node = null;
+                JsonContentNode node = new JsonContentNode(null);
                 if (target == null)
                 {
                     node = new JsonContentNode(null);
