@@ -45,6 +45,9 @@ namespace Cybevex.Generation
             Paragraph beforeInsertPara = (Paragraph)origInsertBeforePara.Clone(false);
             afterInsertPara = (Paragraph)origInsertBeforePara.Clone(false);
 
+            int startIndex = StartParagraphs.IndexOf(origInsertBeforePara);
+            if (startIndex >= 0) StartParagraphs[startIndex] = afterInsertPara;
+
             StartParagraphs.Add(beforeInsertPara);
             EndParagraphs.Add(afterInsertPara);
 
