@@ -13,8 +13,7 @@ namespace Cybevex.Generation
 
         /// <summary>
         /// Loads a fresh copy of the template into m_PdfPrimary, fills its fields and saves it. If
-        /// loading fails, the error is only logged and m_PdfPrimary stays as it was, so filling and
-        /// saving then fail or act on a stale document.
+        /// loading fails, the error is logged and rethrown, so no document is filled or saved.
         /// </summary>
         protected override async Task<List<Model.GeneratedFile>> GenerateFilesInternalAsync(QAWizard.DocumentTemplate doc, Guid jobGuid, bool mergeDocuments, bool downloadable)
         {
@@ -82,6 +81,7 @@ namespace Cybevex.Generation
             catch (Exception ex)
             {
                 m_Wizard.WizardSession.AddMessage(new Model.Message("An error occurred loading a PDF template: " + ex.Message, Model.MessageLevel.Error));
+                throw;
             }
         }
 
