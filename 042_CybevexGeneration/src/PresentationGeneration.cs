@@ -596,6 +596,11 @@ namespace Cybevex.Generation
 
                 if (string.IsNullOrWhiteSpace(textValue))
                 {
+                    if (placeholder.HasCloseGap && placeholder.Reference.Equals(placeholder.CloseGapPlaceholder))
+                    {
+                        RemoveParagraph(placeholder.CloseGapPlaceholder);
+                    }
+
                     RemovePlaceholder(placeholder.Reference);
 
                     //supports close gap up paragraph
@@ -687,17 +692,16 @@ namespace Cybevex.Generation
                             portion.Text = portion.Text.Replace(searchText, replaceParts[0]);
 
                             // Loop through remaining paragraphs and add new paragraphs before the current one and set the text
-                            int paragraphLocation = 0;
+                            int paragraphLocation = frame.Paragraphs.OfType<IParagraph>().ToList().IndexOf(paragraph);
                             // Each added paragraph goes after the current one and after those
-                            // already added, so the lines keep their order. paraCount counts the
-                            // snapshot list, not the live collection.
+                            // already added, so the lines keep their order.
                             int paraAddCount = 1;
                             for (int counter = 1; counter < replaceParts.Length; counter++)
                             {
                                 // Add a paragraph based on the split text if it is not empty
                                 if (!string.IsNullOrEmpty(replaceParts[counter]))
                                 {
-                                    paragraphLocation = paraCount + paraAddCount;
+                                    paragraphLocation = frame.Paragraphs.OfType<IParagraph>().ToList().IndexOf(paragraph) + paraAddCount;
 
                                     // The paragraph clone carries over the paragraph formatting.
                                     // Its runs are then cleared and replaced by a copy of the
@@ -1150,16 +1154,14 @@ namespace Cybevex.Generation
                             PresentationContentNode location = GetRowFromTextFrame(targetFramePresentationNode.Frame);
 
                             // currentCounter points just after the marker row. Each clone of the
-                            // row above it is appended and then filled. This assumes the appended
-                            // row ends up at currentCounter, which holds only when the marker row
-                            // is the last row.
+                            // row above it is inserted at currentCounter and then filled.
                             int currentCounter = location.Table.Rows.OfType<IRow>().ToList().IndexOf(location.Row) + 1;
 
                             RemovePlaceholder(targetPlaceholder);
 
                             for (int rowCounter = 0; rowCounter <= sourceContentNodeList.Count - 1; rowCounter++)
                             {
-                                location.Table.Rows.AddClone(location.Table.Rows[currentCounter - 1], false);
+                                location.Table.Rows.InsertClone(currentCounter, location.Table.Rows[currentCounter - 1], false);
 
                                 for (int cellCounter = 0; cellCounter <= location.Table.Rows[currentCounter].Count - 1; cellCounter++)
                                 {
@@ -1303,7 +1305,7 @@ namespace Cybevex.Generation
             for (var shapeCounter = 0; shapeCounter <= shapes.Count - 1; shapeCounter++)
             {
                 shape = shapes[shapeCounter];
-                if (shape.Placeholder != null)
+                if (shape.Placeholder != null && shape is IAutoShape)
                 {
                     var autoShape = (IAutoShape)shape;
                     if (autoShape.TextFrame != null)
