@@ -551,11 +551,14 @@ namespace Cybevex.Generation
                 ContentItem ci = ContentItemController.GetContentItem(q.ContentItemGuid);
                 // The designer's attachment file name overrides the item name. The extension of
                 // the item is always appended, so the override should leave it out. If no item is
-                // found, ci is null here.
-                string name = string.IsNullOrEmpty(((Cybevex.QAWizard.Design.ContentLibraryQuestion)q.QuestionModel).AttachmentFileName) ? ci.Name : ((Cybevex.QAWizard.Design.ContentLibraryQuestion)q.QuestionModel).AttachmentFileName;
-                name += ci.Extension;
+                // found, no attachment is made.
+                if (ci != null)
+                {
+                    string name = string.IsNullOrEmpty(((Cybevex.QAWizard.Design.ContentLibraryQuestion)q.QuestionModel).AttachmentFileName) ? ci.Name : ((Cybevex.QAWizard.Design.ContentLibraryQuestion)q.QuestionModel).AttachmentFileName;
+                    name += ci.Extension;
 
-                await CreateContentLibraryAttachmentAsync(ci, name, q, downloadable, true);
+                    await CreateContentLibraryAttachmentAsync(ci, name, q, downloadable, true);
+                }
             }
         }
 
