@@ -430,7 +430,6 @@ namespace Cybevex.Generation
                 // contents.
                 if (string.IsNullOrWhiteSpace(replaceText))
                 {
-                    RemovePlaceholder(placeholder.Reference);
                     if (placeholder.HasCloseGap)
                     {
                         if (placeholder.Reference.Equals(placeholder.CloseGapPlaceholder))
@@ -442,6 +441,7 @@ namespace Cybevex.Generation
                             RemovePlaceholderContents(placeholder.CloseGapPlaceholder, false);
                         }
                     }
+                    RemovePlaceholder(placeholder.Reference);
                 }
                 else
                 {
@@ -783,7 +783,7 @@ namespace Cybevex.Generation
 
             // CopyRows also brings across named ranges from the source rows. They are cleared
             // first so that only the shifted names added below exist in the clone.
-            var names = targetSheet.Workbook.Worksheets.GetNamedRanges().ToList();
+            var names = (targetSheet.Workbook.Worksheets.GetNamedRanges() ?? new Range[0]).ToList();
 
             //Remove the named ranges copied with the rows. Doing this in a separate loop
             //to avoid modifying the collection as it is being iterated over.
