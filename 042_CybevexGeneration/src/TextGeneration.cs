@@ -457,8 +457,8 @@ namespace Cybevex.Generation
 
         /// <summary>
         /// Null passes through unchanged. In CSV, quotes are always doubled, and the value is
-        /// wrapped in quotes only if it contains a comma or a newline. For example, a,"b" becomes
-        /// "a,""b""" and say "hi" becomes say ""hi"". Excel escaping runs after quoting.
+        /// wrapped in quotes only if it contains a comma, a quote or a newline. For example, a,"b" becomes
+        /// "a,""b""" and say "hi" becomes "say ""hi""". Excel escaping runs after quoting.
         /// </summary>
         private string EncodeValue(string value)
         {
@@ -470,7 +470,7 @@ namespace Cybevex.Generation
                     return WebUtility.HtmlEncode(value);
                 case TemplateFormatType.Csv:
                     string paddedValue;
-                    if (value.IndexOf(',') > -1 || value.IndexOf('\n') > -1)
+                    if (value.IndexOf(',') > -1 || value.IndexOf('\n') > -1 || value.IndexOf('"') > -1)
                     {
                         paddedValue = "\"" + value.Replace("\"", "\"\"") + "\"";
                     }
