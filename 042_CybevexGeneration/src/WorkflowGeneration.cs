@@ -758,7 +758,7 @@ namespace Cybevex.Generation
 
                     stateNameFormatted = GetStateNameFormatted(
                         wizardResponses,
-                        GetTranslation(wizardResponses, wizardResponses.Workflow.CurrentState.Id, Guid.Empty, "Name", stateNameFormatted, assignedUserCultureInfo));
+                        GetTranslation(wizardResponses, state.WorkflowStateModel.Id, Guid.Empty, "Name", stateNameFormatted, assignedUserCultureInfo));
                     newTaskLink.StateName = stateNameFormatted;
                 }
             }
