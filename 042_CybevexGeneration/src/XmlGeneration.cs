@@ -372,7 +372,7 @@ namespace Cybevex.Generation
             for (XmlInstanceAttribute attr = element.FirstAttribute; attr != null; attr = attr.NextAttribute)
             {
                 // Add the attribute to the xElement
-                var el = new XAttribute(attr.QualifiedName.ToString(), attr.Path);
+                var el = new XAttribute(XName.Get(attr.QualifiedName.Name, attr.QualifiedName.Namespace), attr.Path);
                 xElement.Add(el);
                 var nodeContent = new XmlContentNode(attr.Path, el, attr.Attribute);
                 ContentNodes.Add(nodeContent);
@@ -768,8 +768,9 @@ namespace Cybevex.Generation
                     // The suffix marks the element for removal at the end instead of removing it
                     // now. The marked text is recorded so that RemoveMarkedCloseGaps can find it
                     // again by exact value.
-                    el.Value = el.Value + REMOVE;
-                    ClosegapRemovalNames_Elements.Add(el.Value);
+                    XText markerText = el.Nodes().OfType<XText>().First(x => x.Value.Equals(placeholderName.Name, StringComparison.OrdinalIgnoreCase));
+                    markerText.Value = markerText.Value + REMOVE;
+                    ClosegapRemovalNames_Elements.Add(markerText.Value);
                 }
                 else
                 {
@@ -916,17 +917,17 @@ namespace Cybevex.Generation
                     if (tc is DateTimeConverter || string.Compare(placeholderTypeName, "time", true) == 0)
                     {
                         // Date and time input is parsed in the current culture, then written in
-                        // fixed formats: "yyyy-MM-dd-HH:mm:ss" for datetime, "HH:mm:ss" for time,
+                        // fixed formats: "yyyy-MM-ddTHH:mm:ss" for datetime, "HH:mm:ss" for time,
                         // and "yyyy-MM-dd" for other date types.
                         DateTime dt = DateTime.Parse(setText.ToString(), CultureInfo.CurrentCulture);
 
                         if (string.Compare(placeholderTypeName, "datetime", true) == 0)
                         {
-                            setText = dt.ToString("yyyy-MM-dd-HH:mm:ss");
+                            setText = dt.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
                         }
                         else if (string.Compare(placeholderTypeName, "time", true) == 0)
                         {
-                            setText = dt.ToString("HH:mm:ss");
+                            setText = dt.ToString("HH:mm:ss", CultureInfo.InvariantCulture);
                         }
                         else
                         {
@@ -984,7 +985,7 @@ namespace Cybevex.Generation
                 m_Wizard.WizardSession.AddMessage(new Message($@"An error occurred with the xml type. Placeholder: {placeholderName}", MessageLevel.Error));
             }
 
-            return setText.ToString();
+            return setText?.ToString() ?? string.Empty;
         }
 
         /// <summary>
