@@ -212,6 +212,7 @@ namespace Cybevex.Extension.ActionBuiltin
                             // The document stream is copied into memory before loading so the
                             // message can still be read after the source stream is disposed.
                             stream.CopyTo(memoryStream);
+                            memoryStream.Position = 0;
 
                             msg = Aspose.Email.MailMessage.Load(memoryStream, loadOptions);
 
@@ -270,6 +271,7 @@ namespace Cybevex.Extension.ActionBuiltin
                                 {
                                     var stream = new MemoryStream();
                                     docStream.CopyTo(stream);
+                                    stream.Position = 0;
 
                                     // Display names are stripped of characters invalid in file
                                     // names before the extension is appended.
