@@ -241,7 +241,7 @@ namespace Cybevex.Extension.ActionBuiltin
                                         // Each repeat row holds its own upload question, and that
                                         // question's uploaded file name selects the document.
                                         var uploadQuestion = (ContentLibraryQuestion)row.FindChildObject(currentQuestion.QuestionGuid);
-                                        if (uploadQuestion != null)
+                                        if (uploadQuestion != null && !string.IsNullOrEmpty(uploadQuestion.UploadedFileName))
                                         {
                                             string nameToCheck = uploadQuestion.UploadedFileName;
                                             if (nameToCheck.IndexOf('.') > -1)
@@ -298,13 +298,16 @@ namespace Cybevex.Extension.ActionBuiltin
 
                     if (IsWordExtension(doc.Extension))
                     {
+                        inputData.Position = 0;
                         Aspose.Words.Document aDoc = new Aspose.Words.Document(inputData);
+                        inputData.SetLength(0);
                         aDoc.Save(inputData, Aspose.Words.SaveFormat.Pdf);
                     }
                     else if (IsImageExtension(doc.Extension))
                     {
                         ConvertImageToPDF(inputData);
                     }
+                    inputData.Position = 0;
                     docStreams.Add(inputData);
                 }
             }
@@ -327,7 +330,8 @@ namespace Cybevex.Extension.ActionBuiltin
             // PdfFileEditor concatenates the streams in array order, so the list order above is
             // the page order of the output.
             Stream[] streams = docStreams.ToArray();
-            editor.Concatenate(streams, outputStream);
+            if (!editor.Concatenate(streams, outputStream))
+                throw new Exception("PDF documents could not be concatenated.");
             // Rewound so that whoever consumes the result document reads it from the start.
             outputStream.Position = 0;
 
@@ -506,9 +510,10 @@ namespace Cybevex.Extension.ActionBuiltin
             Aspose.Pdf.Image imgStream = new Aspose.Pdf.Image();
             Aspose.Pdf.Page pdfPage = pdfDocument.Pages.Add();
 
-            imgStream.ImageStream = image;
+            MemoryStream imageData = new MemoryStream(image.ToArray());
+            imgStream.ImageStream = imageData;
 
-            using (System.Drawing.Image imgTemp = new System.Drawing.Bitmap(image))
+            using (System.Drawing.Image imgTemp = new System.Drawing.Bitmap(imageData))
             {
                 // A wider-than-tall image gets the default page with width and height swapped,
                 // giving a landscape page.
@@ -518,7 +523,8 @@ namespace Cybevex.Extension.ActionBuiltin
                     pdfPage.PageInfo.IsLandscape = true;
                 }
             }
-            pdfPage.AddImage(image, new Aspose.Pdf.Rectangle(
+            imageData.Position = 0;
+            pdfPage.AddImage(imageData, new Aspose.Pdf.Rectangle(
                    pdfPage.Rect.LLX + imageBorderPadding,
                    pdfPage.Rect.LLY + imageBorderPadding,
                    pdfPage.Rect.URX - imageBorderPadding,
@@ -526,6 +532,7 @@ namespace Cybevex.Extension.ActionBuiltin
 
             // The generated PDF is written back into the same stream that held the image, so the
             // caller keeps using that stream.
+            image.SetLength(0);
             pdfDocument.Save(image);
         }
 
