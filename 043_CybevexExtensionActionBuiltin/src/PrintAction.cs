@@ -25,6 +25,7 @@ namespace Cybevex.Extension.ActionBuiltin
     class PrintAction : ActionConnector
     {
         private static readonly Dictionary<string, string> m_PrintDetailCache = new Dictionary<string, string>();
+        private static readonly Dictionary<string, string> m_PrintTrayNameCache = new Dictionary<string, string>();
         private static readonly object m_PrintLock = new object();
 
         public override GlobalSettingIdentity GlobalSettingIdentity { get; protected set; } = new GlobalSettingIdentity()
@@ -225,7 +226,10 @@ namespace Cybevex.Extension.ActionBuiltin
                                 // Example: trayName "Tray2" gives the option name "ns0000:Tray2",
                                 // which resolves to the namespace URI read from the print
                                 // capabilities.
-                                jobBin.Element(psfNamespace + "Option").Attribute("name").Value = "ns0000:" + trayName;
+                                lock (m_PrintLock)
+                                {
+                                    jobBin.Element(psfNamespace + "Option").Attribute("name").Value = "ns0000:" + m_PrintTrayNameCache[printerName + trayName];
+                                }
                             }
 
                             using (var ms = new MemoryStream())
@@ -476,6 +480,8 @@ namespace Cybevex.Extension.ActionBuiltin
                             printNamespace = psfNamespaceDeclaration.Value;
 
                             m_PrintDetailCache.Add(cacheKey, printNamespace);
+                            var matchedOption = binNode.Elements(psfNamespace + "Option").Select(o => o.Attribute("name").Value).First(n => n.EndsWith(":" + trayName, StringComparison.OrdinalIgnoreCase));
+                            m_PrintTrayNameCache[cacheKey] = matchedOption.Substring(matchedOption.Length - trayName.Length);
                         }
                     }
                 }
