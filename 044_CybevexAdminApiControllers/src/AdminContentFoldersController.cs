@@ -242,8 +242,22 @@ namespace Cybevex.AdminApiControllers
                     return ErrorHelper.CreateBadArgument(this, "Null value", "name");
             }
 
-            // The folder and the audit entry are saved before the groups are validated, so an
-            // unknown group returns 400 after the name change has already been stored.
+            // Posted group names are validated before the folder and the audit entry are saved,
+            // so an unknown group returns 400 with nothing stored.
+            JArray postedGroups = patchFolder["groups"] as JArray;
+            if (postedGroups != null)
+            {
+                GroupCollection buGroups = GroupController.GetGroups(UserSettings.BusinessUnit);
+                for (int i = 0; i < postedGroups.Count; i++)
+                {
+                    var postedGroup = (string)postedGroups[i];
+                    if (!buGroups.Any(g => g.Name.Equals(postedGroup, StringComparison.OrdinalIgnoreCase)))
+                    {
+                        return ErrorHelper.CreateBadArgument(this, "Group not found", "groups[" + i.ToString() + "]");
+                    }
+                }
+            }
+
             ContentFolderController.Update(folder);
             await AuditController.LogEvent(UserSettings.UserGuid, "Edit Content Folder", "Folder Guid: " + folder.FolderGuid.ToString() + " | Folder Name: " + folder.Name + " | Old Folder Name: " + oldName, Request.GetClientIpAddress());
 
@@ -251,7 +265,6 @@ namespace Cybevex.AdminApiControllers
             // A posted "groups" array replaces the whole membership: links not listed are deleted
             // and new ones are added. An empty array removes every link, and leaving the field out
             // keeps them as they are.
-            JArray postedGroups = patchFolder["groups"] as JArray;
             if (postedGroups != null)
             {
                 var foldersToAdd = new System.Collections.Generic.List<Guid>();
