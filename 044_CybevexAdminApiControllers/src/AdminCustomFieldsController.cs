@@ -114,6 +114,10 @@ namespace Cybevex.AdminApiControllers
                 }
 
                 customField = ResponseMetadataController.GetResponseMetadataField(mguid);
+                if (customField != null && ((ResponseMetadataField)customField).BusinessUnitGuid != UserSettings.BusinessUnit)
+                {
+                    return NotFound();
+                }
                 if (customField == null)
                 {
                     if (Request.Headers.IfMatch.Any(head => head.Tag == "*"))
