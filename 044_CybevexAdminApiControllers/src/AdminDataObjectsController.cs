@@ -30,6 +30,12 @@ namespace Cybevex.AdminApiControllers
                 throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
             }
 
+            var dataService = DataServiceController.GetDataService(datasourceId, UserSettings.TenantKey);
+            if (dataService == null || dataService.BusinessUnitGuid != UserSettings.BusinessUnit)
+            {
+                throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.NotFound));
+            }
+
             var data = DataObjectController.GetDataObjects(datasourceId);
 
             return new Newtonsoft.Json.Linq.JObject
