@@ -87,9 +87,9 @@ namespace Cybevex.AdminApiControllers
 
                 skip += top;
 
-                // The link is built from the route without the id or the optional filters, and
-                // only $skip and $top are appended.
-                var routeUrl = Url.Link("GetAdminProjectResultsById", null);
+                // The link is built from the request path, which carries the id and the optional
+                // filters, and only $skip and $top are appended.
+                var routeUrl = Request.RequestUri.GetLeftPart(UriPartial.Path);
                 var next = new Uri(Request.RequestUri, routeUrl).AbsoluteUri;
                 next += "?$skip=" + skip.ToString() + "&$top=" + top.ToString();
 
