@@ -545,7 +545,7 @@ namespace Cybevex.AdminApiControllers {
                 Guid id = (Guid)contentFolders[i]["id"];
 
                 if (importOption == ImportOption.IfNotExists) {
-                    if (ContentFolderController.GetContentFolder(UserSettings.BusinessUnit, UserSettings.UserGuid) != null) {
+                    if (ContentFolderController.GetContentFolder(id, UserSettings.UserGuid) != null) {
                         continue;
                     }
                 }
