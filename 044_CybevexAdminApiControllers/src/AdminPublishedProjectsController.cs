@@ -605,13 +605,24 @@ namespace Cybevex.AdminApiControllers
             }
 
             group.FolderGuid = folderGuid;
+            if (projectVersion == null && projectGuid != group.ContentGuid)
+            {
+                projectVersion = "";
+            }
+
+            if (layoutVersion == null && layoutGuid != null && layoutGuid != group.LayoutGuid)
+            {
+                layoutVersion = "";
+            }
+
             group.ContentGuid = projectGuid;
             // A null layoutGuid means the layout key was absent, so the current layout is kept.
             // Guid.Empty, the explicit clear, is stored as given.
             group.LayoutGuid = layoutGuid == null ? group.LayoutGuid : layoutGuid;
 
-            // A null version means no change. The empty string set when a layout is cleared is
-            // stored and wipes the old layout version.
+            // A null version means no change. The empty string set when a layout is cleared, or
+            // when the project or layout changes without a version, is stored and wipes the old
+            // version.
             if (projectVersion != null)
             {
                 group.ContentVersion = projectVersion;
