@@ -485,6 +485,7 @@ namespace Cybevex.AdminApiControllers
                 // Unsaved custom-field rows get ids -1, -2, … so they stay distinct from one
                 // another and from stored rows until saved.
                 int newCustomFieldId = -1;
+                var pendingBinaries = new List<KeyValuePair<string, byte[]>>();
 
                 foreach (var postCustomField in cfs.Properties())
                 {
@@ -507,8 +508,7 @@ namespace Cybevex.AdminApiControllers
                         if (field.ValidationType == ValidationType.Image)
                         {
                             // Casting a non-string token such as a number succeeds as its text; an
-                            // invalid base64 string makes FromBase64String throw, which is not
-                            // turned into a bad-argument reply.
+                            // invalid base64 string is turned into a bad-argument reply.
                             string base64 = (string)postCustomField.Value;
                             if (string.IsNullOrEmpty(base64))
                             {
@@ -518,7 +518,15 @@ namespace Cybevex.AdminApiControllers
                             }
                             else
                             {
-                                byte[] toByteArray = Convert.FromBase64String(base64);
+                                byte[] toByteArray;
+                                try
+                                {
+                                    toByteArray = Convert.FromBase64String(base64);
+                                }
+                                catch (FormatException)
+                                {
+                                    return ErrorHelper.CreateBadArgument(this, "Invalid base64 value", "Custom Field: " + field.Title);
+                                }
                                 var fieldKey = fieldValue.Value;
                                 // An existing key is reused so the stored binary is overwritten in
                                 // place; a new key is only issued when none is set.
@@ -528,10 +536,10 @@ namespace Cybevex.AdminApiControllers
                                     fieldKey = newGuid.ToString();
                                     fieldValue.Value = fieldKey;
                                 }
-                                // The binary is written before any later validation; a failure
-                                // further down returns an error with this attachment already
-                                // saved.
-                                library.UpdateDataBinary(connectionString, fieldKey, toByteArray, "");
+                                // The binary is written once every custom field has been read; a
+                                // failure in roles or groups further down returns an error with
+                                // this attachment already saved.
+                                pendingBinaries.Add(new KeyValuePair<string, byte[]>(fieldKey, toByteArray));
                             }
                         }
                         else if (field.ValidationType == ValidationType.DateType)
@@ -560,6 +568,11 @@ namespace Cybevex.AdminApiControllers
                             fieldValue.Value = (string)postCustomField.Value;
                         }
                     }
+                }
+
+                foreach (var pending in pendingBinaries)
+                {
+                    library.UpdateDataBinary(connectionString, pending.Key, pending.Value, "");
                 }
             }
             
@@ -692,6 +705,8 @@ namespace Cybevex.AdminApiControllers
 
             // Address add/update
             bool limitReached = false;
+            if (postUser["lockedOut"]?.Type == JTokenType.Boolean && !(bool)postUser["lockedOut"])
+                user.InvalidLogonAttempts = 0;
             // The address has to be saved first so its new id can be put on the user before the
             // user row is written.
             AddressController.Update(userAddress);
@@ -791,8 +806,8 @@ namespace Cybevex.AdminApiControllers
                 else
                 {
                     // Unlocking also resets the failed-logon counter so the next wrong password
-                    // does not lock the user again straight away. The counter is changed on the
-                    // object after Update has run, so this line alone does not save it.
+                    // does not lock the user again straight away. The counter was also reset
+                    // before Update ran, so it is saved with the user.
                     user.InvalidLogonAttempts = 0;
                     UserController.SetLockedOutUtc(user.UserGuid, DateTime.MinValue);
                 }
