@@ -354,8 +354,8 @@ namespace Cybevex.AdminApiControllers
         private IHttpActionResult PostPatchApply(Access permission, Role role, JObject postRole)
         {
             // Each of these three strings stays empty unless something changed, and the audit
-            // entry below is written only when at least one of them is non-empty, so a request
-            // that changes nothing leaves no audit record.
+            // entry below is written on create, or when at least one of them is non-empty, so an
+            // update that changes nothing leaves no audit record.
             string oldRoleName = string.Empty;
             string addPermissions = string.Empty;
             string removePermissions = string.Empty;
@@ -465,7 +465,7 @@ namespace Cybevex.AdminApiControllers
                 }
             }
 
-            if (!string.IsNullOrEmpty(oldRoleName) || !string.IsNullOrEmpty(addPermissions) || !string.IsNullOrEmpty(removePermissions))
+            if (permission == Access.ModifyRole || !string.IsNullOrEmpty(oldRoleName) || !string.IsNullOrEmpty(addPermissions) || !string.IsNullOrEmpty(removePermissions))
             {
                 string clientIP = Request.GetClientIpAddress();
                 Cybevex.Controller.AuditController.LogEvent(UserSettings.UserGuid, permission == Access.ModifyRole ? "Create Role" : "Edit Role", "Role Guid: " + role.RoleGuid.ToString() + " | Role Name: " + role.Description + oldRoleName + addPermissions + removePermissions, clientIP);
