@@ -1014,7 +1014,7 @@ namespace Cybevex.DatasourceBuiltin
                         // Values outside the repeating group are filled once into a template row.
                         // Each repeated sibling then becomes a row cloned from that template, so
                         // shared values appear on every row.
-                        xmlResults = repeatingNode.ParentNode.ChildNodes;
+                        xmlResults = repeatingNode.ParentNode.SelectNodes("*[name()='" + repeatingNode.Name + "']");
                         FillNonRepeatingInfo(drRow, "", (XmlElement)(xmlData.SelectSingleNode("//env:Body/*[1]", ns)), repeatingNode.Name, namespaces);
                         childNode = true;
                     }
@@ -1450,10 +1450,11 @@ namespace Cybevex.DatasourceBuiltin
             fault = xmlData.SelectSingleNode("env:Body/env:Fault", ns);
             if ((fault != null))
             {
-                // Fault child elements are selected unqualified. A missing faultactor or
-                // faultstring element throws a NullReferenceException here, which the caller
-                // wraps.
-                throw new SoapException(fault.SelectSingleNode("faultstring", ns).InnerText, new XmlQualifiedName(fault.SelectSingleNode("faultcode", ns).InnerXml), fault.SelectSingleNode("faultactor", ns).InnerText, fault.SelectSingleNode("detail/*[1]", ns));
+                // Fault child elements are selected unqualified. A missing faultstring element
+                // throws a NullReferenceException here, which the caller wraps. The faultactor
+                // element is optional.
+                XmlNode faultActor = fault.SelectSingleNode("faultactor", ns);
+                throw new SoapException(fault.SelectSingleNode("faultstring", ns).InnerText, new XmlQualifiedName(fault.SelectSingleNode("faultcode", ns).InnerXml), faultActor != null ? faultActor.InnerText : null, fault.SelectSingleNode("detail/*[1]", ns));
             }
         }
 
