@@ -436,8 +436,8 @@ namespace Cybevex.Controller
         /// </summary>
         public static void EncryptAnswerFiles()
         {
-            // Errors are swallowed per file and per run, so one unreadable file does not stop the
-            // rest.
+            // Errors are swallowed per file, so one unreadable file does not stop the rest. A
+            // failure of the whole run is passed on to the caller.
             try
             {
                 foreach (BusinessUnitListItem businessUnit in BusinessUnitController.GetBusinessUnitsList())
@@ -469,6 +469,7 @@ namespace Cybevex.Controller
             }
             catch
             {
+                throw;
             }
         }
 
@@ -589,6 +590,7 @@ namespace Cybevex.Controller
             }
             catch
             {
+                throw;
             }
         }
 
