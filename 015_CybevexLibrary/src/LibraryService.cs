@@ -489,12 +489,16 @@ namespace Cybevex.Library
                     "DefaultConnection");
             }
 
-            // During a sync, a source-side caller reads from SourceDB instead of the default
-            // connection; every provider call in this class goes through here, so these flags
-            // redirect all of them.
+            // During a sync, a source-side caller reads from SourceDB, and a destination-side
+            // caller uses DestinationDB when it is set, instead of the default connection; every
+            // provider call in this class goes through here, so these flags redirect all of them.
             if (IsSyncing && m_IsSource)
             {
                 return SourceDB;
+            }
+            else if (IsSyncing && !string.IsNullOrEmpty(DestinationDB))
+            {
+                return DestinationDB;
             }
             
             return m_Conn;
@@ -513,7 +517,7 @@ namespace Cybevex.Library
         }
 
         /// <summary>
-        /// DestinationDB is stored here but never read by the code in this class.
+        /// DestinationDB is used only while IsSyncing is true and IsSource is false.
         /// </summary>
         private static string m_DestinationDB;
         public static string DestinationDB
