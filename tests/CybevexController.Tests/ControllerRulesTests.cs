@@ -117,5 +117,30 @@ namespace Cybevex.Controller.Tests
             Assert.Equal(Guid.Empty, broken.SourceProjectGuid);
             Assert.Equal(string.Empty, broken.Name);
         }
+
+        [Fact]
+        public void MonthlyPatternWithIntervalTwoRunsEverySecondMonth()
+        {
+            var pattern = new RecurrencePattern { Frequency = RecurrencePattern.FrequencyEnum.Monthly, Interval = 2, StartDateUtc = new DateTime(2020, 1, 15, 9, 0, 0), RepeatCount = 3 };
+            pattern.ByMonthDay.Add("15");
+
+            var dates = RecurrencePatternController.GeneratePattern(pattern, pattern.StartDateUtc);
+
+            Assert.Equal(new[] { new DateTime(2020, 1, 15, 9, 0, 0), new DateTime(2020, 3, 15, 9, 0, 0), new DateTime(2020, 5, 15, 9, 0, 0) }, dates);
+        }
+
+        [Fact]
+        public void YearlyPatternKeepsItsIntervalAndSkipsYearsWithoutTheDay()
+        {
+            var everyOtherYear = new RecurrencePattern { Frequency = RecurrencePattern.FrequencyEnum.Yearly, Interval = 2, StartDateUtc = new DateTime(2020, 6, 1), RepeatCount = 3 };
+            everyOtherYear.ByMonth.Add("6");
+            everyOtherYear.ByMonthDay.Add("1");
+            var leapDay = new RecurrencePattern { Frequency = RecurrencePattern.FrequencyEnum.Yearly, StartDateUtc = new DateTime(2020, 2, 29), RepeatCount = 2 };
+            leapDay.ByMonth.Add("2");
+            leapDay.ByMonthDay.Add("29");
+
+            Assert.Equal(new[] { new DateTime(2020, 6, 1), new DateTime(2022, 6, 1), new DateTime(2024, 6, 1) }, RecurrencePatternController.GeneratePattern(everyOtherYear, everyOtherYear.StartDateUtc));
+            Assert.Equal(new[] { new DateTime(2020, 2, 29), new DateTime(2024, 2, 29) }, RecurrencePatternController.GeneratePattern(leapDay, leapDay.StartDateUtc));
+        }
     }
 }
