@@ -128,6 +128,12 @@ Public Class LoginController
                 Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden))
             End If
 
+            If user.IsDisabled Then
+                Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden) With {
+                                                .Content = New StringContent("Account is disabled")
+                                                })
+            End If
+
             Dim session As New Model.UserSession
 
             session.SessionGuid = GeneralFunctions.GenerateCryptoGuid
