@@ -22,6 +22,9 @@ Public Class LoginController
             Dim userGuid As Guid = Talrarix.MvcControllers.UserSettings.UserGuid
             If userGuid <> Guid.Empty Then
                 Dim user = UserController.GetUser(userGuid)
+                If user.IsDisabled Then
+                    Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden) With {.Content = New StringContent("Account is disabled")})
+                End If
                 If Talrarix.MvcControllers.UserSettings.HasAccess(user.UserGuid, Permissions.Console) = False Then
                     Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden) With {.Content = New StringContent("Account is forbidden")})
                 End If
