@@ -914,7 +914,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         //bodyData has child nodes, we can fill the data into the templateRow or 
                         //the repeating nodes in the next step
-                        allDataNodesToBeAdded = repeatingNode.ParentNode.ChildNodes;
+                        allDataNodesToBeAdded = repeatingNode.ParentNode.SelectNodes("*[name()='" + repeatingNode.Name + "']");
 
                         //Fill the template row with the repeated sections
                         FillNonRepeatingInfo(templateRow, "", (XmlElement)xmlData.SelectSingleNode(@"//env:Body/*[1]", ns), repeatingNode.Name, namespaces);
