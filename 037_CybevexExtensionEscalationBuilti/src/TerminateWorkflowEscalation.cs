@@ -42,8 +42,9 @@ namespace Cybevex.Extension.EscalationBuiltin
                     taskListStateService.AbortTask(state.TaskListStateId, Controller.BusinessUnitController.GetTenantKey(properties.Context.BusinessUnitGuid));
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                return Task.FromException(ex);
             }
             return Task.FromResult(0);
         }
