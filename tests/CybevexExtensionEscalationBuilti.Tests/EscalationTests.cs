@@ -49,5 +49,15 @@ namespace Cybevex.Extension.EscalationBuiltin.Tests
 
             await Escalation("BD3FDECE-2111-48D3-A753-58AB27D819CB").RunAsync(properties);
         }
+
+        [Fact]
+        public async Task AReassignmentThatCannotBeMadeFails()
+        {
+            // The user is given by guid, but the task's business unit is in no database row.
+            var properties = new EscalationProperties(Guid.NewGuid()) { EscalationInputs = new RoutingOptionCollection() };
+            properties.EscalationInputs.Add(new RoutingOption { RoutingOptionGuid = Guid.NewGuid(), ElementTypeId = new Guid("34C22B91-22DD-41B9-A2D9-D729F56543E5"), OutputValue = Guid.NewGuid().ToString() });
+
+            await Assert.ThrowsAnyAsync<Exception>(() => Escalation("BD3FDECE-2111-48D3-A753-58AB27D819CB").RunAsync(properties));
+        }
     }
 }
