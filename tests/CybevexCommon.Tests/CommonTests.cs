@@ -68,5 +68,13 @@ namespace Cybevex.Common.Tests
             var link = new ProjectLink("http://h/", 3, group, "A & B", null, "", 7);
             Assert.Equal("<a href=\"http://h/b/3/wizard/" + group + "/?AnswerFileId=7\">A &amp; B</a>", link.ToString(""));
         }
+
+        [Fact]
+        public void ProjectLinkWithItsOwnUrlAddsTheGroupAsAQueryParameter()
+        {
+            var group = Guid.NewGuid();
+            var link = new ProjectLink("http://h/", 3, group, "Lease", null, "", null);
+            Assert.Equal("http://h/start?projectGroupId=" + group, link.ToString("LinkUrl=http://h/start|LinkText="));
+        }
     }
 }
