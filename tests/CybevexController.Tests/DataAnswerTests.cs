@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Linq;
 using Cybevex.QAWizard;
@@ -34,6 +35,12 @@ namespace Cybevex.Controller.Tests
             Assert.Equal("Steel bracket", product.Answers[0].OutputValue(false));
             Assert.Equal("P-300", product.Answers[1].OutputValue(false));
             Assert.Equal("Oak dowel|Brass hinge", extras.Answers[0].OutputValue(false));
+        }
+
+        [Fact]
+        public void DateWithAfternoonTimeKeepsItsHour()
+        {
+            Assert.Equal("2020-05-01 15:30:00", DatasourceAnswer.ConvertValueToString(new DateTime(2020, 5, 1, 15, 30, 0)));
         }
     }
 }

@@ -42,6 +42,27 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void CalculatesFunctionCallInItsOwnBrackets()
+        {
+            var session = FormEngine.Start(FormEngine.Xtf().Replace("Formula=\"=[2]*5\"", "Formula=\"=(abs([2]))*5\""));
+
+            FormEngine.Question(session, 2).Value = "4";
+
+            Assert.Equal("20", FormEngine.Question(session, 3).Answers[0].OutputValue(false).ToString());
+        }
+
+        [Fact]
+        public void ReferenceToMissingAnswerLeavesLaterReferencesWorking()
+        {
+            var session = FormEngine.Start();
+            FormEngine.Question(session, 2).Value = "4";
+
+            AnswerExpressionBuilder.EvaluateValidReferences("[3.Missing]", session);
+
+            Assert.Equal("20", AnswerExpressionBuilder.EvaluateValidReferences("[3]", session));
+        }
+
+        [Fact]
         public void RequiredAnswerLeftEmptyFailsValidation()
         {
             var session = FormEngine.Start();
