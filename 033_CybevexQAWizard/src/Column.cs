@@ -493,7 +493,7 @@ namespace Cybevex.QAWizard
             // the parent refused it.
             if (m_HasActiveDesiredChildren != false && IsActiveSelf && !m_IsActive)
             {
-                if (LayoutParent.TunnelActiveChanged(isChildActive))
+                if (LayoutParent.TunnelActiveChanged(true))
                 {
                     m_IsActive = true;
 
