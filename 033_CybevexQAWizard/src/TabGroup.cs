@@ -506,7 +506,7 @@
                     // to turn on could not take effect.
                     if (m_HasActiveDesiredChildren && IsActiveSelf && !m_IsActive)
                     {
-                        if (LayoutParent.TunnelActiveChanged(isChildActive))
+                        if (LayoutParent.TunnelActiveChanged(true))
                         {
                             m_IsActive = true;
                             if (IsVisibleSelf && !m_IsVisible && m_HasVisibleDesiredChildren)
