@@ -1160,7 +1160,7 @@ namespace Cybevex.QAWizard
             // are then restored in that order, each only if its parent accepts.
             if (m_HasActiveDesiredChildren && IsActiveSelf && !m_IsActive)
             {
-                if (LayoutParent.TunnelActiveChanged(isChildActive))
+                if (LayoutParent.TunnelActiveChanged(true))
                 {
                     m_IsActive = true;
                     if (IsVisibleSelf && !m_IsVisible && m_HasVisibleDesiredChildren)
