@@ -1041,7 +1041,7 @@ namespace Cybevex.QAWizard
             if (m_HasActiveDesiredChildren && IsActiveSelf && !m_IsActive)
             {
                 if (LayoutParent == null ||
-                    LayoutParent.TunnelActiveChanged(isChildActive))
+                    LayoutParent.TunnelActiveChanged(true))
                 {
                     m_IsActive = true;
                     
