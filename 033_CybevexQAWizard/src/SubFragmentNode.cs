@@ -273,7 +273,7 @@ namespace Cybevex.QAWizard
             {
                 // Activates only if the outer parent accepts the change, then tries visible and
                 // editable in turn, each also gated by the parent.
-                if (LayoutParent.TunnelActiveChanged(isChildActive))
+                if (LayoutParent.TunnelActiveChanged(true))
                 {
                     m_IsActive = true;
 
