@@ -90,6 +90,33 @@ namespace Cybevex.Generation.Tests
         }
 
         [Fact]
+        public void QuotesCsvValueHoldingQuotes()
+        {
+            var session = Run.Start(TemplateFormatType.Csv, "{{Name}}", PlaceholderType.Mustache);
+            Run.Question(session, 1).Value = "say \"hi\"";
+            var template = new TextDocument(new MemoryStream(Encoding.UTF8.GetBytes("{{Name}},1")));
+            template.IsolatePlaceholders();
+
+            var file = Run.Generate(new TextGeneration(), session, template, OutputType.Csv).Single();
+
+            Assert.Equal("\"say \"\"hi\"\"\",1", File.ReadAllText(file.FileName));
+        }
+
+        [Fact]
+        public void WritesXmlDateTimeAndNamespacedAttribute()
+        {
+            var session = Run.Start(TemplateFormatType.Xsd, @"Order\Due", PlaceholderType.Xml);
+            Run.Question(session, 1).Value = new System.DateTime(2024, 3, 1, 14, 5, 6).ToString(System.Globalization.CultureInfo.CurrentCulture);
+            var schema = System.Xml.Schema.XmlSchema.Read(new StringReader(
+                "<xs:schema xmlns:xs='http://www.w3.org/2001/XMLSchema'><xs:import namespace='http://www.w3.org/XML/1998/namespace'/><xs:element name='Order'><xs:complexType>" +
+                "<xs:sequence><xs:element name='Due' type='xs:dateTime'/></xs:sequence><xs:attribute ref='xml:lang'/></xs:complexType></xs:element></xs:schema>"), null);
+
+            var file = Run.Generate(new XmlGeneration(), session, schema, OutputType.Xml).Single();
+
+            Assert.Equal("<Order xml:lang=\"\"><Due>2024-03-01T14:05:06</Due></Order>", System.Xml.Linq.XDocument.Load(file.FileName).Root.ToString(System.Xml.Linq.SaveOptions.DisableFormatting));
+        }
+
+        [Fact]
         public void FillsWordPlaceholderAndRepeatsTableRow()
         {
             var session = Run.Start(TemplateFormatType.WordDocx, "{{Name}}", PlaceholderType.Mustache);
