@@ -105,6 +105,31 @@ namespace Cybevex.Extension.ActionBuiltin.Tests
         }
 
         [Fact]
+        public async Task PdfStitchActionTurnsAWordDocumentIntoPages()
+        {
+            var pdf = new MemoryStream();
+            var document = new Aspose.Pdf.Document();
+            document.Pages.Add();
+            document.Save(pdf);
+            var docx = new MemoryStream();
+            var word = new Aspose.Words.Document();
+            var builder = new Aspose.Words.DocumentBuilder(word);
+            for (int line = 1; line <= 60; line++)
+            {
+                builder.Write("Line " + line);
+                builder.InsertBreak(Aspose.Words.BreakType.ParagraphBreak);
+            }
+            word.Save(docx, Aspose.Words.SaveFormat.Docx);
+            var documents = new DocumentCollection { ActionRun.Document("A", ".pdf", pdf.ToArray()), ActionRun.Document("Letter", ".docx", docx.ToArray()) };
+
+            var result = await Action("9D0D80ED-BAF0-4C3B-AD95-6C7D680BEF9B").RunAsync(ActionRun.Properties(documents));
+
+            Assert.Equal(ActionResultType.Success, result.Result);
+            // The letter's 60 lines fill two pages after the PDF's one.
+            Assert.Equal(3, new Aspose.Pdf.Document(result.Documents.Single().Document).Pages.Count);
+        }
+
+        [Fact]
         public void DownloadPageMessageActionWritesItsMessage()
         {
             var writer = new StringWriter();
