@@ -152,6 +152,22 @@ namespace Cybevex.AdminApiControllers
 
             CheckAccess(minAccess, folder);
 
+            // Posted group names are resolved before the name is saved, so an unknown group
+            // returns 400 with nothing stored.
+            var postedGroups = patchFolder["groups"] as JArray;
+            if (postedGroups != null)
+            {
+                var buGroups = GroupController.GetGroups(UserSettings.BusinessUnit);
+                for (int i = 0; i < postedGroups.Count; i++)
+                {
+                    var postedGroup = (string)postedGroups[i];
+                    if (!buGroups.Any(g => g.Name.Equals(postedGroup, StringComparison.OrdinalIgnoreCase)))
+                    {
+                        return ErrorHelper.CreateBadArgument(this, "Group not found", "groups[" + i + "]");
+                    }
+                }
+            }
+
             // A blank or missing name leaves the current name alone on update, but is rejected
             // when creating, since a new folder needs a name.
             if (!string.IsNullOrWhiteSpace((string)patchFolder["name"]))
@@ -185,7 +201,6 @@ namespace Cybevex.AdminApiControllers
 
             // When "groups" is given it is the full new set: existing links not listed are deleted
             // and new ones are added. When it is missing, groups are left as they are.
-            var postedGroups = patchFolder["groups"] as JArray;
             if (postedGroups != null)
             {
                 var addGroupGuids = new List<Guid>();
@@ -242,7 +257,7 @@ namespace Cybevex.AdminApiControllers
 
                 // Removals and additions run only after every posted group has passed, so a failed
                 // lookup or licence check changes no links. A name change saved earlier in the
-                // request stays saved.
+                // request stays saved when a licence check fails.
                 foreach (var existingGroup in folderGroups.Except(matchedGroups))
                 {
                     FolderGroupController.Delete(existingGroup.FolderGuid, existingGroup.GroupGuid);
