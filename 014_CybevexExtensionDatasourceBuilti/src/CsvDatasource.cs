@@ -404,8 +404,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
             var where = "";
             try
             {
-                // With no criteria the table is returned unchanged; any filter error is swallowed
-                // and the data is left unfiltered.
+                // With no criteria the table is returned unchanged; a filter error reaches the
+                // caller.
                 if (criteria != null)
                 {
                     var foundRows = new DataView(data);
@@ -416,6 +416,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch
             {
+                throw;
             }
         }
 
