@@ -526,7 +526,7 @@ namespace Cybevex.DataObjects
                     // On an empty result lngEOF starts as true. Otherwise the first row is
                     // advanced to before LoadData reads it.
                     var lngEOF = (objReader.HasRows ? !(objReader.Read()) : true);
-                    return LoadData(objReader, ref lngEOF);
+                    return !lngEOF && LoadData(objReader, ref lngEOF);
                 }
             }
             catch
