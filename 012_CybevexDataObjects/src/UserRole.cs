@@ -128,7 +128,7 @@ namespace Cybevex.DataObjects
                 using (SqlDataReader DataReader = DbUtilities.ExecuteRecordsetProcedure(this, DataMemberBase.SPType.spSelect))
                 {
                     var tmpVar = DataReader.HasRows ? !DataReader.Read() : true;
-                    bReturn = LoadData(DataReader, ref tmpVar);
+                    bReturn = !tmpVar && LoadData(DataReader, ref tmpVar);
                 }
 
             }
