@@ -63,6 +63,10 @@ namespace CybevexDataService.Tests
             // A state belongs to its task list through the ActionListId column.
             var stateTable = XDocument.Parse(edmx.ToString()).Descendants(store + "EntityType").First(t => (string)t.Attribute("Name") == "TaskListState");
             Assert.Contains(stateTable.Elements(store + "Property"), p => (string)p.Attribute("Name") == "ActionListId");
+
+            // A group's subscriptions are told apart by their user: one row a user and group.
+            var subscription = XDocument.Parse(edmx.ToString()).Descendants(store + "EntityType").First(t => (string)t.Attribute("Name") == "UserGroupSubscriptionAi");
+            Assert.Equal(new[] { "GroupGuid", "UserGuid" }, subscription.Element(store + "Key").Elements(store + "PropertyRef").Select(p => (string)p.Attribute("Name")).OrderBy(n => n));
         }
     }
 }
