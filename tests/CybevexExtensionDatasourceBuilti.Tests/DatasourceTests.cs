@@ -44,6 +44,15 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         }
 
         [Fact]
+        public async Task CsvFilterThatCannotBeAppliedFailsInsteadOfReturningEveryRow()
+        {
+            var file = Path.Combine(TestSetup.TempFolder(), "people.csv");
+            File.WriteAllText(file, "Name,City\nAnn,Oslo\nBob,Bergen\n");
+
+            await Assert.ThrowsAsync<DatasourceException>(() => QueryAsync("CSV", "csv=" + file + ";hdr=1", "", Where("Name", ComparisonType.Contains, "B*b")));
+        }
+
+        [Fact]
         public async Task CsvWithoutItsFileSettingFailsAsAQueryError()
         {
             var error = await Assert.ThrowsAsync<DatasourceException>(() => QueryAsync("CSV", "hdr=1", ""));
@@ -67,6 +76,23 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
             var row = Assert.Single(table.Rows.Cast<DataRow>());
             Assert.Equal("Bob", row["name"]);
             Assert.Equal(41, row["age"]);
+        }
+
+        [Fact]
+        public async Task XmlQueryKeepsItsPredicate()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xsd"),
+                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
+                "</xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
+            File.WriteAllText(Path.Combine(folder, "people.xml"),
+                "<people><person><name>Ann</name></person><person><name>Bob</name></person></people>");
+
+            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+                "people\\person[name='Bob']", null, new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
+
+            Assert.Equal("Bob", Assert.Single(table.Rows.Cast<DataRow>())["name"]);
         }
 
         [Fact]
