@@ -283,10 +283,11 @@ Namespace Cybevex.DatasourceBuiltin
                     view.RowFilter = filterString
                     ' ToTable builds a new table, which is why data is ByRef. If the filter string
                     ' is empty, every row is kept. If building or applying the filter raises an
-                    ' error, the caller keeps the unfiltered table.
+                    ' error, it reaches the caller.
                     data = view.ToTable
                 End If
             Catch ex As Exception
+                Throw
             End Try
         End Sub
 
