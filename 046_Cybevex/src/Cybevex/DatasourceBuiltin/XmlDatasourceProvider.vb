@@ -414,7 +414,7 @@ Public Class XmlDatasourceProvider
         Dim ns As XmlNamespaceManager = New XmlNamespaceManager(responseXml.NameTable)
 
         For Each n As XmlAttribute In responseXml.DocumentElement.Attributes
-            If n.Name.StartsWith("xmlns") Then
+            If n.Name.StartsWith("xmlns:") Then
                 ns.AddNamespace(n.LocalName, n.Value)
             End If
         Next
