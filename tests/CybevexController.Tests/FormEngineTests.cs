@@ -19,6 +19,18 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void LoadsDesignWithEmptyQuestionLeftOutOfTheLayout()
+        {
+            // A question with no answers is pruned on load, also when the page layout does not hold it.
+            var xtf = FormEngine.Xtf().Replace("<Question ID=\"5\"",
+                "<Question ID=\"7\" Guid=\"c0000000-0000-0000-0000-000000000007\" Text=\"Note\" TypeId=\"7\" />\n      <Question ID=\"5\"");
+
+            var design = FormEngine.LoadDesign(xtf);
+
+            Assert.Equal(6, design.Questions.Count);
+        }
+
+        [Fact]
         public void MovesThroughPagesSkippingHiddenOne()
         {
             var session = FormEngine.Start();
