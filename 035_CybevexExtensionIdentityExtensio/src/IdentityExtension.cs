@@ -114,15 +114,14 @@ namespace Cybevex.Extension.IdentityExtension
         public Guid RequestedBusinessUnit()
         {
             int requestedBU = 0;
-            // The cookie takes priority over the query string, and int.Parse throws on a
-            // non-numeric value.
+            // The cookie takes priority over the query string; a non-numeric value leaves 0.
             if (!string.IsNullOrEmpty(GetCookieValue("IxBUIdentifier")))
             {
-                requestedBU = int.Parse(GetCookieValue("IxBUIdentifier"));
+                int.TryParse(GetCookieValue("IxBUIdentifier"), out requestedBU);
             }
             else if (!string.IsNullOrEmpty(GetQueryStringValue("buIdentifier")))
             {
-                requestedBU = int.Parse(GetQueryStringValue("buIdentifier"));
+                int.TryParse(GetQueryStringValue("buIdentifier"), out requestedBU);
             }
 
             Model.BusinessUnit businessUnit;
