@@ -326,7 +326,7 @@ Namespace Cybevex.DatasourceBuiltin
                         If criteria.FieldValue.ToString().IndexOf("%") > -1 Then
                             clause = "[" & criteria.FieldName & "] like '" & EscapeText(criteria.FieldValue) & "'"
                         Else
-                            clause = "[" & criteria.FieldName & "]" & GetComparisonTypeSignVal(criteria, "'")
+                            clause = "([" & criteria.FieldName & "]" & GetComparisonTypeSignVal(criteria, "'") & ")"
                         End If
                     End If
                 End If
@@ -388,7 +388,7 @@ Namespace Cybevex.DatasourceBuiltin
                 Case Cybevex.Model.ComparisonType.NotEqualTo
 
                     If IsDate(multiAnswer.FieldValue) Then
-                        myExpr = " (not between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        myExpr = " < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " OR [" & multiAnswer.FieldName & "] >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else
                         myExpr = " <> " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
@@ -398,7 +398,7 @@ Namespace Cybevex.DatasourceBuiltin
                     ' A date value for equality matches the whole calendar day, from midnight of
                     ' that day up to midnight of the next.
                     If IsDate(multiAnswer.FieldValue) Then
-                        myExpr = " between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        myExpr = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " AND [" & multiAnswer.FieldName & "] < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else
                         myExpr = " = " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
