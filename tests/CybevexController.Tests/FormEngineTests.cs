@@ -19,6 +19,18 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void LoadsDesignWithEmptyQuestionLeftOutOfTheLayout()
+        {
+            // A question with no answers is pruned on load, also when the page layout does not hold it.
+            var xtf = FormEngine.Xtf().Replace("<Question ID=\"5\"",
+                "<Question ID=\"7\" Guid=\"c0000000-0000-0000-0000-000000000007\" Text=\"Note\" TypeId=\"7\" />\n      <Question ID=\"5\"");
+
+            var design = FormEngine.LoadDesign(xtf);
+
+            Assert.Equal(6, design.Questions.Count);
+        }
+
+        [Fact]
         public void MovesThroughPagesSkippingHiddenOne()
         {
             var session = FormEngine.Start();
@@ -39,6 +51,27 @@ namespace Cybevex.Controller.Tests
 
             Assert.Equal("Ada", FormEngine.Question(session, 1).Value);
             Assert.Equal("20", FormEngine.Question(session, 3).Answers[0].OutputValue(false).ToString());
+        }
+
+        [Fact]
+        public void CalculatesFunctionCallInItsOwnBrackets()
+        {
+            var session = FormEngine.Start(FormEngine.Xtf().Replace("Formula=\"=[2]*5\"", "Formula=\"=(abs([2]))*5\""));
+
+            FormEngine.Question(session, 2).Value = "4";
+
+            Assert.Equal("20", FormEngine.Question(session, 3).Answers[0].OutputValue(false).ToString());
+        }
+
+        [Fact]
+        public void ReferenceToMissingAnswerLeavesLaterReferencesWorking()
+        {
+            var session = FormEngine.Start();
+            FormEngine.Question(session, 2).Value = "4";
+
+            AnswerExpressionBuilder.EvaluateValidReferences("[3.Missing]", session);
+
+            Assert.Equal("20", AnswerExpressionBuilder.EvaluateValidReferences("[3]", session));
         }
 
         [Fact]

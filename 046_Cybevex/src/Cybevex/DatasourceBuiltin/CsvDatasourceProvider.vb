@@ -283,10 +283,11 @@ Namespace Cybevex.DatasourceBuiltin
                     view.RowFilter = filterString
                     ' ToTable builds a new table, which is why data is ByRef. If the filter string
                     ' is empty, every row is kept. If building or applying the filter raises an
-                    ' error, the caller keeps the unfiltered table.
+                    ' error, it reaches the caller.
                     data = view.ToTable
                 End If
             Catch ex As Exception
+                Throw
             End Try
         End Sub
 
@@ -325,7 +326,7 @@ Namespace Cybevex.DatasourceBuiltin
                         If criteria.FieldValue.ToString().IndexOf("%") > -1 Then
                             clause = "[" & criteria.FieldName & "] like '" & EscapeText(criteria.FieldValue) & "'"
                         Else
-                            clause = "[" & criteria.FieldName & "]" & GetComparisonTypeSignVal(criteria, "'")
+                            clause = "([" & criteria.FieldName & "]" & GetComparisonTypeSignVal(criteria, "'") & ")"
                         End If
                     End If
                 End If
@@ -387,7 +388,7 @@ Namespace Cybevex.DatasourceBuiltin
                 Case Cybevex.Model.ComparisonType.NotEqualTo
 
                     If IsDate(multiAnswer.FieldValue) Then
-                        myExpr = " (not between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        myExpr = " < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " OR [" & multiAnswer.FieldName & "] >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else
                         myExpr = " <> " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
@@ -397,7 +398,7 @@ Namespace Cybevex.DatasourceBuiltin
                     ' A date value for equality matches the whole calendar day, from midnight of
                     ' that day up to midnight of the next.
                     If IsDate(multiAnswer.FieldValue) Then
-                        myExpr = " between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        myExpr = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " AND [" & multiAnswer.FieldName & "] < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
                     Else
                         myExpr = " = " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
