@@ -1245,7 +1245,7 @@ namespace Cybevex.QAWizard
                             {
                                 // DIRTY
                                 object originalValue = ((Answer)wizardObject).Question.Value;
-                                //#3822 set the over-loaded value from the a/ instead of d/
+                                //set the over-loaded value from the a/ instead of d/
                                 ((Answer)wizardObject).Question.Value = node.InnerText;
                             }
                             break;

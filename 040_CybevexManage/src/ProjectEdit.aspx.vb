@@ -73,7 +73,7 @@ Public Class ProjectEdit
             Else
                 lblProjectGUID.Text = HttpUtility.HtmlEncode(project.ProjectGuid.ToString)
 
-                'Ticket #31 - Only create a link to the web design page if we have a guid.
+                'Only create a link to the web design page if we have a guid.
                 btnWebDesign.Visible = True
                 ' The appended text closes a quoted argument and a call, so the attribute's
                 ' existing value must end with an open call and quote. Appending once is fine

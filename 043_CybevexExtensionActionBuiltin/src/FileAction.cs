@@ -162,7 +162,7 @@ namespace Cybevex.Extension.ActionBuiltin
                             }
                         }
 
-                        // Issue #1451, allow the log to store the time of when the Action is invoked.
+                        // Allow the log to store the time of when the Action is invoked.
                         if (storeWriteTime)
                         {
                             // The measured span covers fetching each document stream as well as
