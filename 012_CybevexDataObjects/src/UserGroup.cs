@@ -148,8 +148,8 @@ namespace Cybevex.DataObjects
                 {
                     // The first row is read before LoadData is called, because LoadData expects
                     // the reader to be on a row. With no rows, EndOfRecords starts as true.
-                    var tmpVar = DataReader.HasRows ? !DataReader.Read() : true;
-                    bReturn = !tmpVar && LoadData(DataReader, ref tmpVar);
+                    var EndOfRecords = DataReader.HasRows ? !DataReader.Read() : true;
+                    bReturn = !EndOfRecords && LoadData(DataReader, ref EndOfRecords);
                 }
 
             }

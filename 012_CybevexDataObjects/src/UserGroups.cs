@@ -217,8 +217,8 @@ namespace Cybevex.DataObjects
             // list.
             using (SqlDataReader DataReader = DbUtilities.ExecuteRecordsetProcedure(this, DataMemberBase.SPType.spSelect))
             {
-                var tmpVar = DataReader.HasRows ? !DataReader.Read() : true;
-                LoadData(DataReader, ref tmpVar);
+                var EndOfRecords = DataReader.HasRows ? !DataReader.Read() : true;
+                LoadData(DataReader, ref EndOfRecords);
             }
         }
 

@@ -127,8 +127,8 @@ namespace Cybevex.DataObjects
 
                 using (SqlDataReader DataReader = DbUtilities.ExecuteRecordsetProcedure(this, DataMemberBase.SPType.spSelect))
                 {
-                    var tmpVar = DataReader.HasRows ? !DataReader.Read() : true;
-                    bReturn = !tmpVar && LoadData(DataReader, ref tmpVar);
+                    var EndOfRecords = DataReader.HasRows ? !DataReader.Read() : true;
+                    bReturn = !EndOfRecords && LoadData(DataReader, ref EndOfRecords);
                 }
 
             }

@@ -121,8 +121,8 @@ namespace Cybevex.DataObjects
             m_UserGuid = userGuid;
             using (SqlDataReader DataReader = DbUtilities.ExecuteRecordsetProcedure(this, DataMemberBase.SPType.spSelect))
             {
-                var tmpVar = DataReader.HasRows ? !DataReader.Read() : true;
-                LoadData(DataReader, ref tmpVar);
+                var EndOfRecords = DataReader.HasRows ? !DataReader.Read() : true;
+                LoadData(DataReader, ref EndOfRecords);
             }
         }
 
@@ -131,8 +131,8 @@ namespace Cybevex.DataObjects
             m_UserGuid = userGuid;
             using (SqlDataReader DataReader = DbUtilities.ExecuteRecordsetProcedure(this, DataMemberBase.SPType.spSelect))
             {
-                var tmpVar = DataReader.HasRows ? !DataReader.Read() : true;
-                LoadData(DataReader, ref tmpVar);
+                var EndOfRecords = DataReader.HasRows ? !DataReader.Read() : true;
+                LoadData(DataReader, ref EndOfRecords);
             }
         }
         #endregion
