@@ -208,7 +208,7 @@ namespace Cybevex.Controller
 
         public static User FindUserByUsername(string username)
         {
-            return FindUser((DbDataReader)DataService.Instance().FindUserByUsername(DbUtils.Conn(), username));
+            return FindUser(DataService.Instance().FindUserByUsername(DbUtils.Conn(), username));
         }
 
         /// <summary>
@@ -216,7 +216,7 @@ namespace Cybevex.Controller
         /// </summary>
         public static User FindUserByUsername(Guid businessUnitGuid, string username)
         {
-            return FindUser((DbDataReader)DataService.Instance().FindUserByUsername(DbUtils.Conn(), businessUnitGuid, username));
+            return FindUser(DataService.Instance().FindUserByUsername(DbUtils.Conn(), businessUnitGuid, username));
         }
 
         private static User FindUser(DbDataReader reader)
@@ -517,7 +517,7 @@ namespace Cybevex.Controller
         /// </summary>
         public static bool ConfirmUniqueUsername(Guid businessUnitGuid, string userName, Guid userGuid)
         {
-            using (DbDataReader dr = (DbDataReader)DataService.Instance().FindUserByUsername(DbUtils.Conn(), businessUnitGuid, userName))
+            using (DbDataReader dr = DataService.Instance().FindUserByUsername(DbUtils.Conn(), businessUnitGuid, userName))
             {
                 return !dr.Read() || DbUtils.ToGuid(dr["User_Guid"]) == userGuid;
             }

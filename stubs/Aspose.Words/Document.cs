@@ -296,7 +296,7 @@ namespace Aspose.Words
                 Flush();
                 using (var copy = new MemoryStream())
                 {
-                    using (var clone = (WordprocessingDocument)Pkg.Clone(copy, true))
+                    using (var clone = Pkg.Clone(copy, true))
                     {
                         var type = format == SaveFormat.Docm ? WordprocessingDocumentType.MacroEnabledDocument : WordprocessingDocumentType.Document;
                         if (clone.DocumentType != type) clone.ChangeDocumentType(type);
