@@ -5,7 +5,7 @@ using Cybevex.Dal;
 using System.Xml;
 using System.Xml.Linq;
 using Cybevex.Model;
-using CardEngine = Cybevex.Library.LibraryService;
+using LibraryService = Cybevex.Library.LibraryService;
 using DataService = Cybevex.Dal.DataService;
 using ContentItem = Cybevex.Model.ContentItem;
 using ResponseMetadataField = Cybevex.Model.ResponseMetadataField;
@@ -911,7 +911,7 @@ namespace Cybevex.Controller
                             case ContentType.DocumentFragment:
                             case ContentType.Attachment:
                                 // DateTime.MaxValue asks for the latest content.
-                                var data = CardEngine.GetData(contentItem.ProviderName, contentItem.ContentItemGuid.ToString(), contentItem.ReferenceId,DateTime.MaxValue);
+                                var data = LibraryService.GetData(contentItem.ProviderName, contentItem.ContentItemGuid.ToString(), contentItem.ReferenceId,DateTime.MaxValue);
                                 entryName = "ContentLibrary/" + contentItem.ContentItemGuid.ToString() + contentItem.Extension;
                                 // Items whose data cannot be read are still listed, but without a
                                 // File attribute.
@@ -923,7 +923,7 @@ namespace Cybevex.Controller
                                 }
                                 break;
                             case ContentType.UnformattedText:
-                                var text = CardEngine.GetText(contentItem.ProviderName, contentItem.ContentItemGuid.ToString(), DateTime.MaxValue);
+                                var text = LibraryService.GetText(contentItem.ProviderName, contentItem.ContentItemGuid.ToString(), DateTime.MaxValue);
                                 entryName = "ContentLibrary/" + contentItem.ContentItemGuid.ToString() + ".txt";
                                 if (text != null) {
                                     // Text content is stored both as the element's value and as
@@ -1843,7 +1843,7 @@ namespace Cybevex.Controller
                                 ContentItemController.UpdateBinary(ci.ContentItemGuid.ToString(), data, ext, userGuid, comment, importVersion, intLastModified);
                             } else {
                                 //Library provider
-                                CardEngine.UpdateData(ci.ProviderName, ci.ContentItemGuid.ToString(), data, ext, userGuid, comment);
+                                LibraryService.UpdateData(ci.ProviderName, ci.ContentItemGuid.ToString(), data, ext, userGuid, comment);
                             }
                             break;
                         case ContentType.UnformattedText:
@@ -1867,7 +1867,7 @@ namespace Cybevex.Controller
                             }
                             else {
                                 //Library provider
-                                CardEngine.UpdateText(ci.ProviderName, ci.ContentItemGuid.ToString(), text, userGuid, comment);
+                                LibraryService.UpdateText(ci.ProviderName, ci.ContentItemGuid.ToString(), text, userGuid, comment);
                             }
                             break;
                     }
