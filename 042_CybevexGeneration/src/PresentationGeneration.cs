@@ -634,15 +634,13 @@ namespace Cybevex.Generation
         /// </summary>
         private void ReplaceText(string searchText, string replaceText)
         {
-            // These counters are reset for each frame and each paragraph, and they index the
-            // snapshots taken below.
-            int paraCount = -1;
+            // This counter is reset for each paragraph and indexes the snapshot of its runs
+            // taken below.
             int runCount = -1;
 
             foreach (var frame in IsolatePortions(searchText))
             {
                 var extraText = "";
-                paraCount = -1;
 
                 List<IParagraph> paragraphs = new List<IParagraph>();
                 foreach (var paragraph in frame.Paragraphs)
@@ -652,7 +650,6 @@ namespace Cybevex.Generation
 
                 foreach (var paragraph in paragraphs)
                 {
-                    paraCount += 1;
                     runCount = -1;
 
                     // Select and copy portions into a list to avoid EnumerationChange exception when removing them from collection during loop
