@@ -28,8 +28,8 @@ namespace Cybevex.Extension.BuiltinTests
             Thread.Sleep(300);
 
             var root = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
-            while (!Directory.Exists(Path.Combine(root.FullName, "032_CybevexProduce"))) root = root.Parent;
-            var produce = new ConfigurationBuilder().AddJsonFile(Path.Combine(root.FullName, "032_CybevexProduce", "src", "appsettings.json")).Build();
+            while (!Directory.Exists(Path.Combine(root.FullName, "Cybevex.Produce"))) root = root.Parent;
+            var produce = new ConfigurationBuilder().AddJsonFile(Path.Combine(root.FullName, "Cybevex.Produce", "src", "appsettings.json")).Build();
             var entries = produce.GetSection("Extensions").GetChildren().Where(e => e.Value.EndsWith(", " + assemblyName))
                 .Select(e => "\"" + e.Key + "\": \"" + e.Value + "\"");
             var folder = TempFolder();

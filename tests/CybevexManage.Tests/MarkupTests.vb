@@ -15,10 +15,10 @@ Public Class MarkupTests
 
     Private Shared Function FindWebRoot() As String
         Dim folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While folder IsNot Nothing AndAlso Not Directory.Exists(Path.Combine(folder.FullName, "040_CybevexManage", "src"))
+        While folder IsNot Nothing AndAlso Not Directory.Exists(Path.Combine(folder.FullName, "Cybevex.Manage", "src"))
             folder = folder.Parent
         End While
-        Return Path.Combine(folder.FullName, "040_CybevexManage", "src")
+        Return Path.Combine(folder.FullName, "Cybevex.Manage", "src")
     End Function
 
     Private Shared Function Markup(fileName As String) As String

@@ -16,7 +16,7 @@ Imports Microsoft.Practices.ServiceLocation
 ''' the service locator.
 ''' </summary>
 Public NotInheritable Class ProduceWebRoot
-    Public Shared ReadOnly Source As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../032_CybevexProduce/src"))
+    Public Shared ReadOnly Source As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../Cybevex.Produce/src"))
 
     ''' <summary>
     ''' A copy of the web root's bin, views and Web.config in the folder of this name beside the tests, with the tests'
