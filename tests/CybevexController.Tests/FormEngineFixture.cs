@@ -11,6 +11,11 @@ using Cybevex.QAWizard.Design;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Practices.ServiceLocation;
 using Moq;
+using Xunit;
+
+// The fixtures share the service locator and the SQL stand-in, and Mono's runtime crashed now and then while
+// test classes loaded types side by side: the classes run one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 namespace Cybevex.Controller.Tests
 {
