@@ -1,17 +1,13 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using System.Security.Claims;
 using System.Threading;
 using System.Web;
+using Cybevex.AdminApiControllers.Tests;
 using Cybevex.Common.Web;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.QAWizard.Design;
-using Microsoft.Extensions.Configuration;
-using Microsoft.Practices.ServiceLocation;
 using Xunit;
 using Mode = Cybevex.Extension.Datasource.AuthenticationMode;
 
@@ -61,49 +57,13 @@ namespace CybevexCommonWeb.Tests
         {
             // A cookie that is not a number is still the one used, though the query string holds a
             // valid id: the unit is then looked up by host, which the empty database does not know.
-            UseEmptyDatabase();
+            SqlStandIn.Clear();
             SetRequest("buIdentifier=5", "IxBUIdentifier", "x");
             Assert.Equal(Guid.Empty, BusinessUnitLogic.RequestedBusinessUnit());
 
             // An empty cookie falls back to the query string.
             SetRequest("buIdentifier=y", "IxBUIdentifier", "");
             Assert.Equal(Guid.Empty, BusinessUnitLogic.RequestedBusinessUnit());
-        }
-
-        private static void UseEmptyDatabase()
-        {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            new Thread(() => SqlServer.Program.Main(new[] { port.ToString() })) { IsBackground = true }.Start();
-            Thread.Sleep(300);
-            var configuration = new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string>
-            {
-                { "ConnectionStrings:DefaultConnection", "Server=127.0.0.1," + port + ";Database=Cybevex;User Id=sa;Password=x;" }
-            }).Build();
-            ServiceLocator.SetLocatorProvider(() => new ConfigLocator(configuration));
-        }
-
-        private class ConfigLocator : ServiceLocatorImplBase
-        {
-            private readonly IConfigurationRoot m_Configuration;
-
-            public ConfigLocator(IConfigurationRoot configuration)
-            {
-                m_Configuration = configuration;
-            }
-
-            protected override object DoGetInstance(Type serviceType, string key)
-            {
-                if (serviceType == typeof(IConfigurationRoot)) return m_Configuration;
-                throw new InvalidOperationException(serviceType.FullName);
-            }
-
-            protected override IEnumerable<object> DoGetAllInstances(Type serviceType)
-            {
-                yield return DoGetInstance(serviceType, null);
-            }
         }
 
         private static void SetRequest(string query, string cookie, string value)
