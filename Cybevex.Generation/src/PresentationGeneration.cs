@@ -689,7 +689,8 @@ namespace Cybevex.Generation
                             portion.Text = portion.Text.Replace(searchText, replaceParts[0]);
 
                             // Loop through remaining paragraphs and add new paragraphs before the current one and set the text
-                            int paragraphLocation = frame.Paragraphs.OfType<IParagraph>().ToList().IndexOf(paragraph);
+                            int paragraphIndex = frame.Paragraphs.OfType<IParagraph>().ToList().IndexOf(paragraph);
+                            int paragraphLocation = paragraphIndex;
                             // Each added paragraph goes after the current one and after those
                             // already added, so the lines keep their order.
                             int paraAddCount = 1;
@@ -698,7 +699,7 @@ namespace Cybevex.Generation
                                 // Add a paragraph based on the split text if it is not empty
                                 if (!string.IsNullOrEmpty(replaceParts[counter]))
                                 {
-                                    paragraphLocation = frame.Paragraphs.OfType<IParagraph>().ToList().IndexOf(paragraph) + paraAddCount;
+                                    paragraphLocation = paragraphIndex + paraAddCount;
 
                                     // The paragraph clone carries over the paragraph formatting.
                                     // Its runs are then cleared and replaced by a copy of the

@@ -216,15 +216,10 @@ namespace Cybevex.QAWizard.Design
                 ExtractNode(xmlProject, null, null, null);
 
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 // Version and missing-fragment errors, like any other failure, reach the caller
                 // rather than leaving a partially loaded wizard.
-                if (ex is XtfVersionException || ex is FragmentMissingException)
-                {
-                    throw;
-                }
-
                 throw;
             }
         }
