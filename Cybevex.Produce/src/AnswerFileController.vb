@@ -26,8 +26,10 @@ Public Class AnswerFileController
         Return RedirectToAction("Index", New With {.saved = 1})
     End Function
 
+    <HttpPost>
     <RestrictGuest>
     <DuplicateLoginCheck>
+    <ValidateAntiForgeryToken>
     Function Delete(deleteId As Guid(), Optional projectGroupId As Guid? = Nothing) As ActionResult
         If Not DoDelete(deleteId) Then
             If (IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty) Then
