@@ -33,7 +33,9 @@ Public Class AssetController
 
     <HttpPostOrRedirect()>
     Public Function NewRunIDForAsset(id As Guid, <FromBody()> data As Talrarix.Model.Apis.AssetRunIDCopy) As HttpResponseMessage
-        AssetStorageController.NewRunID(data.OldRunID, data.NewRunID)
+        If AssetStorageController.AssetsForRunID(BusinessUnitController.GetBusinessUnitForUser(HttpContext.Current.User.UserGuid()), data.OldRunID).Count > 0 Then
+            AssetStorageController.NewRunID(data.OldRunID, data.NewRunID)
+        End If
         Dim response As New HttpResponseMessage(HttpStatusCode.OK)
         Return response
     End Function
