@@ -77,6 +77,7 @@ Public Class DataController
 
         Dim filteredItems As New List(Of String)
         Dim dataSourceQuestion As DatasourceQuestion = GetCurrentDataSourceQuestion(fragmentGuid, questionId, logGuid, repeatPath)
+        If dataSourceQuestion Is Nothing Then Return Json(filteredItems, JsonRequestBehavior.AllowGet)
 
         For Each Item In dataSourceQuestion.OutputValues(dataSourceQuestion.DatasourceQuestionModel.DisplayField, False)
             ' Case-insensitive substring match on each value's string form.
@@ -95,6 +96,7 @@ Public Class DataController
         Dim filteredItems As New List(Of String)
 
         Dim dataSourceQuestion As DatasourceQuestion = GetCurrentDataSourceQuestion(fragmentGuid, questionId, logGuid, repeatPath)
+        If dataSourceQuestion Is Nothing Then Return Json(filteredItems, JsonRequestBehavior.AllowGet)
 
         'updating user entered value with current value in javascript variable so that the filter field apply with its latest value
         dataSourceQuestion.UserEntered = term

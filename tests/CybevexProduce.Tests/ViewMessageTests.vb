@@ -90,6 +90,14 @@ Public Class ViewMessageTests
     End Sub
 
     <Fact>
+    Public Sub AutoCompleteOfAFormNoLongerOpenListsNothing()
+        Form.Start()
+        Dim closed = Guid.NewGuid().ToString()
+
+        Assert.Equal("[]", Form.Page("Data/AutoComplete", "term=a&fragmentGuid=" & closed & "&questionId=" & closed & "&logGuid=" & closed))
+    End Sub
+
+    <Fact>
     Public Sub ProgressPageAsksForItsJobsStatus()
         Dim log = Form.Start()
         Dim job = Guid.NewGuid()
