@@ -27,7 +27,7 @@ Public Class DataFieldViewModel
         ' Expects KeyFieldValues as "id*value" entries joined by "|". For example "3*abc|7*x*y"
         ' gives (3,"abc") and (7,"x*y"), because the split happens at the first "*". Entries
         ' without "*" are skipped, and a non-numeric id makes Convert.ToInt32 throw.
-        Dim keyFieldValues() As String = HttpContext.Current.Request.QueryString("KeyFieldValues").Split("|"c)
+        Dim keyFieldValues() As String = If(HttpContext.Current.Request.QueryString("KeyFieldValues"), "").Split("|"c)
         For Each keyField In keyFieldValues
             If keyField.Contains("*") Then
                 Dim filterItem As New UserFilter
