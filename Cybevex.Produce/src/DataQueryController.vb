@@ -67,7 +67,8 @@ Public Class DataQueryController
 
             For Each dataSourceExtension In ExtensionService.ExtensionService.GetDatasources
                 If dataSourceExtension.Key = providerName Then
-                    Dim exDs = CType(dataSourceExtension.Value, IQueryProvidedData)
+                    Dim exDs = TryCast(dataSourceExtension.Value, IQueryProvidedData)
+                    If exDs Is Nothing Then Return ""
                     Return exDs.SupportedFileTypes()
                 End If
             Next
