@@ -14,7 +14,7 @@ Public Class DataSearchViewModel
         Dim keyFields As New List(Of KeyFieldValue)
         For Each queryKey In HttpContext.Current.Request.QueryString.AllKeys
             ' A key such as "KeyField_12" yields Id "12" and that parameter's value.
-            If queryKey.StartsWith("KeyField") Then
+            If queryKey IsNot Nothing AndAlso queryKey.StartsWith("KeyField") Then
                 Dim kfv As New KeyFieldValue
                 kfv.Id = queryKey.Replace("KeyField_", "")
                 kfv.Value = HttpContext.Current.Request.QueryString(queryKey)
