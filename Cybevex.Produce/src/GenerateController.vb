@@ -128,6 +128,7 @@ Public Class GenerateController
                                         & "GenID: " & generateId.Value.ToString() _
                                         & " LogGuid: " & logGuid.ToString() _
                                         & " ", ex)
+            Throw New HttpResponseException(HttpStatusCode.InternalServerError)
         End Try
         Return generateId.Value
     End Function
