@@ -217,7 +217,7 @@ Public Class HomeController
         Try
             EmailHelper.SendEmail("Temporary User Recovery", newUser.UserGuid, Resources.Strings.ResetPassword, email, GlobalOptionsController.GetFromEmailAddress(UserSettings.BusinessUnit, False), GlobalOptionsController.GetSystemName(UserSettings.BusinessUnit, False), emailContents, UserSettings.BusinessUnit, projectGroupGuid)
         Catch ex As Exception
-
+            AuditLogger.LogEvent("Temporary User Recovery Email Failed", "User Guid: " & newUser.UserGuid.ToString & " | Email: " & email & " | Task List State: " & id.ToString & " | Error: " & ex.Message)
         End Try
 
         If IsNothing(projectGroupId) OrElse projectGroupId = Guid.Empty Then
