@@ -48,9 +48,11 @@ Public Class PendingWorkflowController
             comment = Request.QueryString("comment")
         End If
 
-        ' Fire-and-forget: the view returns before the step is processed, and exceptions inside
-        ' the task never reach this request.
-        System.Threading.Tasks.Task.Run(Function() GenerateWorkflow(curState, tenantKey, pendingWorkflow, comment))
+        ' Fire-and-forget: the view returns before the step is processed. Exceptions inside the
+        ' task never reach this request; they are written to the event log.
+        System.Threading.Tasks.Task.Run(Function() GenerateWorkflow(curState, tenantKey, pendingWorkflow, comment)).ContinueWith(
+            Sub(t) EventLogController.Log("Quick transition failed: " & t.Exception.ToString(), EventLevel.Errored),
+            System.Threading.Tasks.TaskContinuationOptions.OnlyOnFaulted)
 
         Return View()
     End Function
