@@ -62,9 +62,12 @@ Public Class PublishedProjectsController
     Public Function DetailedVersion(projectGroupGuid As Guid, publishedBy As DateTime) As Apis.ProjectGroupDetailed
         Dim projectGroupService As New Cybevex.Data.Service.ProjectGroupService(db)
         ' Only groups available to the current user are matched. For any other GUID this is
-        ' Nothing and the mapping below throws.
+        ' Nothing and a not-found response is returned.
         Dim emToMapDetailed = (From folderProjectsVersion In projectGroupService.Available(HttpContext.Current.User.UserGuid())
                     Where folderProjectsVersion.ProjectGroupGuid = projectGroupGuid).FirstOrDefault()
+        If emToMapDetailed Is Nothing Then
+            Throw New HttpResponseException(System.Net.HttpStatusCode.NotFound)
+        End If
         ' A missing skin date becomes DateTime.MinValue, so the model always carries a date.
         Dim detailedModel = New Apis.ProjectGroupDetailed() With {
             .ProjectGroupGuid = emToMapDetailed.ProjectGroupGuid,
@@ -90,7 +93,7 @@ Public Class PublishedProjectsController
         detailedModel.Layout = If(Not emToMapDetailed.LayoutGuid Is Nothing,
             New Apis.ProjectReference() With {
                 .ProjectGuid = emToMapDetailed.LayoutGuid.Value,
-                .Name = emToMapDetailed.Content.Name,
+                .Name = emToMapDetailed.Layout.Name,
                 .Version = ProjectController.GetVersionByPublishedBy(emToMapDetailed.ProjectGroupGuid,
                                                                      emToMapDetailed.LayoutGuid.Value, publishedBy)
             },

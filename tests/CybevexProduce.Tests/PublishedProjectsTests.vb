@@ -35,6 +35,17 @@ Public Class PublishedProjectsTests
         Assert.Equal({"Leave request", "Order form"}, folder.ProjectGroups.Select(Function(g) g.Name).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub AFormTheUserMayNotOpenIsNotFound()
+        Dim controller = New PublishedProjectsController()
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/api/v1/publishedprojects", ""), New HttpResponse(New IO.StringWriter())) With {
+            .User = New GenericPrincipal(New GenericIdentity(UserGuid.ToString()), Nothing)}
+
+        Dim answer = Assert.Throws(Of Web.Http.HttpResponseException)(Function() controller.DetailedVersion(New Guid("e0000000-0000-0000-0000-0000000000e9"), Date.UtcNow))
+
+        Assert.Equal(Net.HttpStatusCode.NotFound, answer.Response.StatusCode)
+    End Sub
+
     Private Shared Function Form(groupGuid As String, projectGuid As String) As Dictionary(Of String, Object)
         Dim row = New Dictionary(Of String, Object) From {{"Template_Group_Guid", New Guid(groupGuid)}, {"Template_Guid", New Guid(projectGuid)},
             {"Folder_Guid", FolderGuid}, {"Template_Group_ID", 1}, {"FeatureFlags", 0}, {"TroubleshootingMode", 0}}
