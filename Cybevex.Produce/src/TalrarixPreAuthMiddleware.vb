@@ -45,7 +45,7 @@ Public Class TalrarixPreAuthMiddleware
 
         ' After the rest of the pipeline has run, an Ajax request that ended in a 302 becomes an
         ' empty 401 for the script to handle.
-        If Not TypeOf httpContext.User Is System.Security.Principal.WindowsIdentity AndAlso httpContext.Response.StatusCode = 302 AndAlso
+        If Not TypeOf httpContext.User Is System.Security.Principal.WindowsPrincipal AndAlso httpContext.Response.StatusCode = 302 AndAlso
                 System.Web.Mvc.AjaxRequestExtensions.IsAjaxRequest(httpContext.Request) Then
             httpContext.Response.Clear()
             httpContext.Response.StatusCode = 401
