@@ -23,9 +23,15 @@ Public Class TokenAuthorizeAttribute
             Return
         End Try
 
-        Dim currentUserSession As UserSession = UserSessionController.GetUserSession(New Guid(token))
-        ' A session whose UserGuid is empty is refused with 403 and no principal is set.
-        If currentUserSession.UserGuid = Guid.Empty Then
+        Dim tokenGuid As Guid
+        If Not Guid.TryParse(token, tokenGuid) Then
+            actionContext.Response = New HttpResponseMessage(System.Net.HttpStatusCode.BadRequest) With {.Content = New StringContent("Invalid Authorization-Token")}
+            Return
+        End If
+
+        Dim currentUserSession As UserSession = UserSessionController.GetUserSession(tokenGuid)
+        ' A session whose UserGuid is empty, or whose user is disabled, is refused with 403 and no principal is set.
+        If currentUserSession.UserGuid = Guid.Empty OrElse UserController.GetUser(currentUserSession.UserGuid)?.IsDisabled Then
             actionContext.Response = New HttpResponseMessage(HttpStatusCode.Forbidden) With {.Content = New StringContent("Unauthorized User")}
             Return
         End If
