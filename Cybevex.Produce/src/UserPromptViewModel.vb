@@ -15,7 +15,7 @@ Public Class UserPromptViewModel
     ''' </summary>
     Public Overloads Property Value As String
         Get
-            If Question.UserPromptQuestionModel.ValidationType = ValidationType.Password AndAlso Not MyBase.Question.Value.ToString() = "" Then
+            If Question.UserPromptQuestionModel.ValidationType = ValidationType.Password AndAlso MyBase.Question.Value IsNot Nothing AndAlso Not MyBase.Question.Value.ToString() = "" Then
                 ' A non-empty password answer reads back masked, while an empty one stays empty.
                 Return "######"
             Else
