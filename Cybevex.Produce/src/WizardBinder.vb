@@ -243,7 +243,9 @@ Public Class WizardBinder
                 ' the row so siblings see the outer path again.
                 repeatStack.Push(rowStructure.Index)
                 For Each node As ILayoutNode In item.Rows(i).Children
-                    BindNode(bindingContext, node, rowStructure.Children, repeatStack, controllerContext)
+                    If rowStructure.Children.ContainsKey(node) Then
+                        BindNode(bindingContext, node, rowStructure.Children, repeatStack, controllerContext)
+                    End If
                 Next
                 repeatStack.Pop()
             End If
