@@ -137,7 +137,7 @@ Partial Public Class WizardController
             ' that page is repeated.
             If pageIndex < wizard.Pages.Count AndAlso wizard.Pages(pageIndex).PageModel.IsRepeated AndAlso wizard.CurrentPageRepeatIndex > 0 Then
                 NotifiyStateProviderPrePageNav(wizard, pageIndex, wizard.CurrentPageRepeatIndex - 1)
-            Else
+            ElseIf newPageIndex > -1 Then
                 Dim toPage = wizard.Pages(newPageIndex)
                 If toPage.PageModel.IsRepeated Then
                     NotifiyStateProviderPrePageNav(wizard, newPageIndex, toPage.Rows.Count - 1)
