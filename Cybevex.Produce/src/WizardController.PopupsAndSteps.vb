@@ -130,6 +130,10 @@ Partial Public Class WizardController
     Public Function CommentKeep(id As Guid, fragmentGuid As Guid, repeatPath As String, logGuid As String, commentId As String) As ActionResult
         Dim wizard As WizardSession = GetWizardSession(Session, logGuid)
 
+        If wizard Is Nothing Then
+            Return Content("False")
+        End If
+
         Dim q = wizard.Pages(wizard.CurrentPageIndex).FindQuestionDeep(fragmentGuid, id, Nothing)
 
         If q.LayoutRepeatParent IsNot Nothing Then
@@ -152,6 +156,10 @@ Partial Public Class WizardController
     <HttpGet, DuplicateLoginCheck, AdHocLoginCheck>
     Public Function CommentViewUpdate(id As Guid, fragmentGuid As Guid, repeatPath As String, logGuid As String, userGuid As Guid) As ActionResult
         Dim wizard As WizardSession = GetWizardSession(Session, logGuid)
+
+        If wizard Is Nothing Then
+            Return Content("False")
+        End If
 
         Dim q = wizard.Pages(wizard.CurrentPageIndex).FindQuestionDeep(fragmentGuid, id, Nothing)
 
@@ -455,6 +463,8 @@ Partial Public Class WizardController
                             If p.HasValidated Then
                                 pageValid = p.Validate(False)
                                 p.ClearValidation()
+                            Else
+                                pageValid = True
                             End If
                         End If
                     Else
