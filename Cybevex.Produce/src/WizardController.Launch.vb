@@ -61,7 +61,7 @@ Partial Public Class WizardController
         Try
             If prepared IsNot Nothing AndAlso prepared.Value Then
                 ' Launching a public form and logGuid is the share guid
-                If Not CheckHasAccess(id) AndAlso Not UserSettings.IsGuest AndAlso Not CheckHasAccessGuest(id) Then
+                If Not CheckHasAccess(id) AndAlso Not CheckHasAccessGuest(id) Then
                     Trace.TraceWarning("Form access check failed, redirect to home")
                     Return ApplicationSettings.HomePageResultScript(Url.Content("~/"))
                 End If
@@ -372,8 +372,8 @@ Partial Public Class WizardController
                 ' This flag is passed to InsertAsync when the log is created below.
                 isAuthenticatedUser = False
             Else
-                ' Same access rule as the prepared launch: guests are never refused here.
-                If Not CheckHasAccess(id) AndAlso Not UserSettings.IsGuest AndAlso Not CheckHasAccessGuest(id) Then
+                ' Same access rule as the prepared launch.
+                If Not CheckHasAccess(id) AndAlso Not CheckHasAccessGuest(id) Then
                     Trace.TraceWarning("Form access check failed, redirect to home")
                     Return ApplicationSettings.HomePageResultScript(Url.Content("~/"))
                 End If
@@ -463,7 +463,7 @@ Partial Public Class WizardController
         Else
             wizardSession.ProjectLog = logGuid.Value
         End If
-        wizardSession.AllowTimeout = ApplicationSettings.AllowTimeout AndAlso Not UserSettings.IsGuest AndAlso Not TypeOf User Is System.Security.Principal.WindowsIdentity
+        wizardSession.AllowTimeout = ApplicationSettings.AllowTimeout AndAlso Not UserSettings.IsGuest AndAlso Not TypeOf User.Identity Is System.Security.Principal.WindowsIdentity
         ' Uses the shorter of the forms and session timeouts, in milliseconds. For example, a
         ' 30-minute forms timeout and a 20-minute session timeout give 20 × 60000 = 1,200,000.
         wizardSession.TimeoutPeriod = Math.Min(CInt(Math.Round(FormsAuthentication.Timeout.TotalMinutes)), Session.Timeout) * 60000
