@@ -286,7 +286,7 @@ Partial Public Class WizardController
                                     Controller.AnswerFileController.Delete(oldAnswerFileGuid)
                                 End If
                             Else
-                                UserController.Delete(userGuid)
+                                If userGuid <> wizard.UserGuid Then UserController.Delete(userGuid)
                                 wizard.LastValidationMessage = Strings.FailedToReassignTask
                                 Return RenderCurrentPage(wizard, False, False, True, False, False, False, False)
                             End If
