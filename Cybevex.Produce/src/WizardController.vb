@@ -127,10 +127,10 @@ Partial Public Class WizardController
                 End If
             End If
 
-            ' The guest access check is skipped whenever a WorkflowId is present. When the
-            ' check fails, the OWIN sign-in and the session are both dropped before the 401 is
-            ' returned.
-            If String.IsNullOrEmpty(Request.QueryString("WorkflowId")) AndAlso Not CheckHasAccessGuest(id) Then
+            ' The guest access check is passed over only when the WorkflowId names a task of
+            ' the current user. When the check fails, the OWIN sign-in and the session are both
+            ' dropped before the 401 is returned.
+            If Not CheckHasAccessGuest(id) AndAlso (String.IsNullOrEmpty(Request.QueryString("WorkflowId")) OrElse Controller.WorkflowController.WorkflowUserByTaskListStateGuid(Guid.Parse(Request.QueryString("WorkflowId"))) <> UserSettings.UserGuid) Then
                 Request.GetOwinContext.Authentication.SignOut()
                 Session.Abandon()
                 Return New HttpUnauthorizedResult()
@@ -161,11 +161,9 @@ Partial Public Class WizardController
                                  .Description = af.Description}).ToList()
         End If
 
-        ' The Select yields one Boolean per listed answer file and ElementAtOrDefault(0) takes
-        ' the first of them, or False when the list is empty. So this branch runs when the
-        ' list is empty or when the first listed file's Id differs from the AnswerFileId in
-        ' the query.
-        If UserSettings.IsTemporaryUser AndAlso Request.QueryString("AnswerFileId") <> "" AndAlso Not vm.AnswerFiles.Select(Function(af) af.Id = Request.QueryString("AnswerFileId")).ElementAtOrDefault(0) Then
+        ' This branch runs when no listed answer file has the AnswerFileId given in the
+        ' query.
+        If UserSettings.IsTemporaryUser AndAlso Request.QueryString("AnswerFileId") <> "" AndAlso Not vm.AnswerFiles.Any(Function(af) af.Id = Request.QueryString("AnswerFileId")) Then
             ' This statement checks that the AnswerFileId passed does not exist if that is case the temp user will be logged out and logged into the 
             ' business unit of the Answerfile if the temp user is assigned to it
             Dim bu As Guid = UserSettings.BusinessUnit
@@ -180,7 +178,7 @@ Partial Public Class WizardController
                 If tUser.IsTemporaryUser Then
                     ' Reissues the same path under /b/{buId}/ with the original query string,
                     ' so the request runs again in the answer file's business unit.
-                    Return ApplicationSettings.RedirectScript(Url.Content($"{Request.Path}/b/{buId}/?{Request.QueryString}"), "")
+                    Return ApplicationSettings.RedirectScript(Url.Content($"~/b/{buId}/{Request.AppRelativeCurrentExecutionFilePath.TrimStart("~"c, "/"c)}?{Request.QueryString}"), "")
                 End If
             Else
                 Return ApplicationSettings.RedirectScript(Url.Content($"~/b/{buId}/wizard/Finish?hasError=nle"), "")
@@ -269,7 +267,7 @@ Partial Public Class WizardController
         Dim hasSaveProvider = False
 
         ' states starts empty, so states.Count below is still usable when GetStates throws and
-        ' the outer Catch swallows the error.
+        ' the outer Catch handles the error.
         Dim states As New List(Of StateExtension)
         Try
             states = Cybevex.ExtensionService.ExtensionService.GetStates(wizard.BusinessUnitGuid)
@@ -299,6 +297,8 @@ Partial Public Class WizardController
                 vm.StateProviderCustomUI = "''"
             End If
         Catch ex As Exception
+            wizard.AddMessage(New Message(ex.Message, MessageLevel.Error))
+            vm.StateProviderCustomUI = "''"
         End Try
 
         vm.ShowSavedMessage = showSavedMessage
