@@ -25,9 +25,8 @@ Public Class WizardPreparer
     End Function
 
     Public Shared Function PrepareWizard(projectGroupGuid As Guid, queryStringValues As NameValueCollection, formValues As NameValueCollection) As QAWizard.WizardSession
-        ' Throws only when all three fail: no direct access, not a guest, and no guest access for
-        ' the business unit.
-        If Not ProjectGroupController.HasAccess(projectGroupGuid, UserSettings.UserGuid) AndAlso Not UserSettings.IsGuest AndAlso Not ProjectGroupController.HasAccessGuest(projectGroupGuid, UserSettings.BusinessUnit) Then
+        ' Throws unless the user has direct access or the business unit has guest access.
+        If Not ProjectGroupController.HasAccess(projectGroupGuid, UserSettings.UserGuid) AndAlso Not ProjectGroupController.HasAccessGuest(projectGroupGuid, UserSettings.BusinessUnit) Then
             Throw New ArgumentException("The provided ID does not exist or you don't have permission to use this document")
         End If
 
@@ -39,6 +38,7 @@ Public Class WizardPreparer
         ' Query-string labels are added before form labels. A key present in both yields two Label
         ' elements, query-string one first.
         For Each key As String In queryStringValues.AllKeys
+            If key Is Nothing Then Continue For
             ' Returns before any session is built, even if earlier keys already produced labels.
             If SkipLabelLoadKeys.Contains(key.ToLowerInvariant) Then
                 Return Nothing
@@ -49,6 +49,7 @@ Public Class WizardPreparer
         Next
 
         For Each key As String In formValues.AllKeys
+            If key Is Nothing Then Continue For
             If Not ExcludedKeys().Contains(key.ToLowerInvariant) Then
                 CreateLabel(answerLabels, key, formValues(key))
             End If
