@@ -442,11 +442,13 @@ Public Class WizardSupportController
             If ex.WebEventCode = 3004 Then
                 Return New HttpStatusCodeResult(HttpStatusCode.RequestEntityTooLarge)
             End If
+            Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
         Catch ex As Exception
+            Return New HttpStatusCodeResult(HttpStatusCode.InternalServerError)
         End Try
 
-        ' Every other exception is swallowed and the request still ends with 200 OK, as does an
-        ' upload whose extension did not match.
+        ' Every other exception ends with 500. An upload whose extension did not match still
+        ' ends with 200 OK.
         Return New HttpStatusCodeResult(HttpStatusCode.OK)
 
     End Function
@@ -458,14 +460,14 @@ Public Class WizardSupportController
         If TypeOf value Is String Then
             result = CStr(value).Replace("""", """""")
         Else
-            result = value.ToString
+            result = value.ToString.Replace("""", """""")
         End If
 
         ' Escaping runs after quote doubling and only when the business unit's global option read
         ' in ExportItems is on.
         If escapeExcelFormula Then result = Functions.GetEscapedExcelFormula(result)
 
-        Return result
+        Return """" & result & """"
     End Function
 
     ''' <summary>

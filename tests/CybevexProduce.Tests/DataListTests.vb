@@ -25,6 +25,12 @@ Public Class DataListTests
         Assert.Equal("Copper pipe", Form.Answers(5)(0))
     End Sub
 
+    <Fact>
+    Public Sub ExportedLineItemsKeepACommaInsideItsField()
+        Form.StartProducts()
+        Assert.Contains("""P-100"",""Pipe, copper""", Form.ExportProducts("Pipe, copper"))
+    End Sub
+
     Private Shared Function Picks(page As String, ParamArray extras As String()) As String
         Dim fields = Regex.Matches(page, "<input type=""hidden"" name=""([^""]*)"" value=""([^""]*)""").Cast(Of Match)().
             Select(Function(m) m.Groups(1).Value & "=" & Uri.EscapeDataString(m.Groups(2).Value)).ToList()
@@ -57,6 +63,20 @@ Public Class DataFormHost
         Wizard.CurrentPageIndex = 1
         Cybevex.Produce.General.SetWizardSession(New HttpSessionStateWrapper(HttpContext.Current.Session), log, Wizard)
         Return log
+    End Function
+
+    ''' <summary>The line items that WizardSupport's ExportItems gives for the products section, its first name set to this.</summary>
+    Public Function ExportProducts(firstName As String) As String
+        Dim products = Wizard.Pages(0).Children.OfType(Of Cybevex.QAWizard.Section)().Single()
+        products.Rows(0).GetAllNonRepeatingQuestions()(1).Value = firstName
+        Wizard.CurrentPageIndex = 0
+        Dim output As New IO.StringWriter()
+        Dim http = Request("WizardSupport/ExportItems", Nothing, output)
+        Dim controller As New Cybevex.Produce.WizardSupportController()
+        controller.ControllerContext = New Mvc.ControllerContext(New HttpContextWrapper(http), New Routing.RouteData(), controller)
+        controller.ExportItems(Wizard.ProjectLog.ToString(), products.WizardFragment.InstanceId, products.SectionGuid, Nothing)
+        http.Response.Flush()
+        Return output.ToString()
     End Function
 
     ''' <summary>The values the answers of these ids give the document.</summary>

@@ -83,7 +83,7 @@ Public Class FormHost
         Return output.ToString()
     End Function
 
-    Private Function Request(page As String, form As String, output As StringWriter) As HttpContext
+    Protected Function Request(page As String, form As String, output As StringWriter) As HttpContext
         Dim http As New HttpContext(New PostRequest(page, form, output))
         SignIn(http)
         SessionStateUtility.AddHttpSessionStateToContext(http, New HttpSessionStateContainer("s", Items, New HttpStaticObjectsCollection(), 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
