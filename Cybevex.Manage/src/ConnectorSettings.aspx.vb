@@ -107,11 +107,11 @@ Public Class ConnectorSettings
             For Each cst As Cybevex.Model.ConnectorSettingsElementType In setTypes
                 If New Guid(txt.Attributes(ELEMENT_TYPE_ID)) = cst.ConnectorSettingsElementTypeId Then
                     ' The value is saved before the check for changes. The audit entry is skipped
-                    ' only when the text equals the stored value.
+                    ' when the text equals the stored value or the placeholder.
                     If Not txt.Text = DUMMY_PASSWORD Then
                         Cybevex.Controller.ConnectorSettingsElementTypeController.UpdateGlobalElementTypeValue(businessUnitGuid, New Guid(txt.Attributes(ELEMENT_TYPE_ID)), txt.Text, UserSettings.TenantKey, cst.Encrypt)
                     End If
-                    If String.Equals(txt.Text, cst.ElementValue) Then Exit For
+                    If txt.Text = DUMMY_PASSWORD OrElse String.Equals(txt.Text, cst.ElementValue) Then Exit For
                     If cst.ObfuscateDisplay Then
                         ' Hidden values are never written to the audit log.
                         sbAudit &= cst.Description & ": (value not displayed) | "
