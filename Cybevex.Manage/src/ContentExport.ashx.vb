@@ -31,7 +31,10 @@ Public Class ContentExport
             End If
 
             AuditLogger.LogEvent("Export Content Item", "Content Item Guid: " & contentItemID & " | Content Item Version: #" & context.Request.QueryString("version"))
-        Catch
+        Catch ex As Exception
+            EventLogController.LogException("Export Content Item error: ", ex)
+            context.Response.Clear()
+            context.Response.StatusCode = 500
         End Try
     End Sub
 
