@@ -345,6 +345,8 @@ Public Class ContentItemEdit
             If txtLink.Text <> "" Then
                 Return False
             End If
+            DisplayMessage(Resources.Strings.MsgNoImage, True)
+            Return True
         End If
 
         Return False
