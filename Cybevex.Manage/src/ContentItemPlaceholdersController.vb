@@ -44,12 +44,12 @@ Public Class ContentItemPlaceholdersController
                     End If
 
                 Catch
-
+                    Throw
                 End Try
             End If
 
-            ' If GetContentItem threw, placeholders is still Nothing here; if a later step
-            ' threw, it is the empty list or the read list.
+            ' A failure above is passed on to the caller, so placeholders here is the stored
+            ' list, the read list, or the empty list of an item that was not found.
             result.Add(New ContentPlaceholderResult With {.ContentItemGuid = ciGuid, .Placeholders = placeholders})
         Next
 
