@@ -354,7 +354,7 @@ Public Class ContentLibrary
 
             Next
 
-            AuditLogger.LogEvent("Delete Content Item(s)", auditDeleteString.Substring(0, Len(auditDeleteString) - 2))
+            If auditDeleteString <> "" Then AuditLogger.LogEvent("Delete Content Item(s)", auditDeleteString.Substring(0, Len(auditDeleteString) - 2))
         Else
             'Do not post bad data to the Audit log
             Page.ClientScript.RegisterStartupScript(Me.GetType(), "NothingSelected", "<script type=""text/javascript"">alert('" + Resources.Strings.ContentItemDeleteMessage + "');</script>")
