@@ -40,8 +40,6 @@ Public Class ContentVersionController
         ' and date of version2.
         doc1.Compare(doc2, latestContentVersion.ModifiedBy, latestContentVersion.ModifiedDateUtc)
 
-        Response.AddHeader("Content-Disposition", "attachment;")
-
         ' The stream is not disposed here because the File result streams it to the response after
         ' this method returns.
         Dim ms = New MemoryStream()
