@@ -90,6 +90,11 @@ Partial Public Class ContentVersions
         Dim content As ContentItem = ContentItemController.GetContentItem(New Guid(Request.QueryString("ID")), False)
 
         If e.CommandName = "Restore" Then
+            ' Content from another business unit is refused before any version is restored.
+            If content.BusinessUnitGuid <> UserSettings.BusinessUnit Then
+                CType(Master, ManageMaster).AccessDenied()
+                Exit Sub
+            End If
             ' The command argument is the version number; CInt throws if it is not numeric.
             LibraryService.RestoreVersion(content.ProviderName, New Guid(Request.QueryString("id")), CInt(e.CommandArgument), UserSettings.UserGuid, String.Format(Resources.Strings.RestoreVersionComment, e.CommandArgument))
             ' Rebinding makes the grid reflect the restore before the message is shown.
