@@ -144,11 +144,11 @@ Public Class CustomFieldEdit
                 CustomFieldController.Update(field)
                 oldFieldName = IIf(String.IsNullOrEmpty(oldFieldName) OrElse String.Equals(oldFieldName, field.Title), "", " | Old Custom Field Title: " & oldFieldName)
 
-                ' Finds the stored field by exact title to get the Id that the audit entry and
-                ' redirect need. This relies on the uniqueness check above.
+                ' Finds the stored field by exact title and location to get the Id that the audit
+                ' entry and redirect need. This relies on the uniqueness check above.
                 Dim allFields = CustomFieldController.GetCustomFields(0, UserSettings.BusinessUnit)
                 For Each iter In allFields
-                    If iter.Title = field.Title Then
+                    If iter.Title = field.Title AndAlso iter.Location = field.Location Then
                         field = iter
                         Exit For
                     End If
