@@ -42,9 +42,9 @@ Public Class DataFieldsController
                                      Guid.Empty,
                                      DataServiceController.GetDataServiceSchema(dataService, True)))
         Catch
-            ' Any failure reading the schema returns an empty list, so callers cannot tell a
-            ' failure from an object with no fields.
-            Return result
+            ' Any failure reading the schema is passed on to the caller, so it is not taken
+            ' for an object with no fields.
+            Throw
         End Try
 
         ' Marker prefixes are parsed only when the provider reports child table fields;
