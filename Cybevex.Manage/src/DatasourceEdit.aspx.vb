@@ -85,6 +85,8 @@ Public Class DatasourceEdit
         ' connector. It also moves a newly chosen file into session before any click handler reads
         ' it.
         UpdateProperties()
+        ' A password box posts back empty, so each postback puts back what it held.
+        If Page.IsPostBack Then SetPassword(txtPassword.Text)
     End Sub
 
     Private Sub UpdateProperties()
