@@ -34,6 +34,7 @@ Public Class DefinitionDetails
     End Sub
 
     Protected Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
+        If Not Page.IsValid Then Return
         ' The stored definition is reloaded so only the name and enabled flag change. A missing or
         ' malformed JobDefinitionId makes New Guid throw.
         Dim jd As JobDefinition = JobController.GetJobDefinition(New Guid(Request.QueryString("JobDefinitionId")))
@@ -108,7 +109,7 @@ Public Class DefinitionDetails
             litNextRunDate.Text = HttpUtility.HtmlEncode(UserSettings.FormatLocalDate(jd.NextRunDateUtc, "", False))
         End If
 
-        litOwner.Text = HttpUtility.HtmlEncode(GetUserName(jd.OwnerGuid))
+        litOwner.Text = GetUserName(jd.OwnerGuid)
 
         chkEnabled.Checked = jd.IsEnabled
 
