@@ -74,7 +74,7 @@ Public Class DocumentInterfaceController
 
             Return GetPlaceholdersFromBinary(formatType, binary)
         Catch
-            Return New List(Of PlaceholderReference)
+            Throw
         End Try
     End Function
 
@@ -174,7 +174,7 @@ Public Class DocumentInterfaceController
             Dim binary = Await TemplateEditController.GetBinaryAsync(templateEditGuid)
             Return GetPlaceholdersFromBinary(templateEdit.TemplateFormatType, binary)
         Catch
-            Return New List(Of PlaceholderReference)
+            Throw
         End Try
     End Function
 
