@@ -14,12 +14,12 @@ Public Class DocumentWebDAVController
 
     <AcceptVerbs("PROPPATCH")>
     Public Function PropPatch() As IHttpActionResult
-        Return Nothing
+        Return Ok()
     End Function
 
     <AcceptVerbs("COPY")>
     Public Function Copy() As IHttpActionResult
-        Return Nothing
+        Return Ok()
     End Function
 
     Public Function Delete(ByVal id As String,
@@ -29,12 +29,12 @@ Public Class DocumentWebDAVController
 
     <AcceptVerbs("MKCOL")>
     Public Function MkCol() As IHttpActionResult
-        Return Nothing
+        Return Ok()
     End Function
 
     <AcceptVerbs("MOVE")>
     Public Function Move() As IHttpActionResult
-        Return Nothing
+        Return Ok()
     End Function
 
     Public Function Options() As IHttpActionResult
@@ -117,7 +117,7 @@ Public Class DocumentWebDAVController
 
             Dim replyPropNode = xmlReply.CreateElement("prop", "DAV:")
             Dim replyMissingPropNode = xmlReply.CreateElement("prop", "DAV:")
-            For Each propNode As XmlNode In xmlDoc.SelectSingleNode("d:propfind/d:prop", nsmgr).ChildNodes
+            For Each propNode As XmlNode In If(xmlDoc.SelectSingleNode("d:propfind/d:prop", nsmgr), xmlDoc.CreateElement("prop", "DAV:")).ChildNodes
                 If TypeOf propNode Is XmlElement Then
                     Dim propElement As XmlElement = DirectCast(propNode, XmlElement)
                     Dim replyNode = xmlReply.ImportNode(propNode, True)
@@ -235,8 +235,8 @@ Public Class DocumentWebDAVController
                                       "<d:depth>Infinity</d:depth>" +
                                       "<d:locktoken><d:href>opaquelocktoken:" + id.ToString + "</d:href></d:locktoken>" +
                                       "<d:timeout>Second-3600</d:timeout>" +
-                                      "<d:owner>" + ownerName + "</d:owner>" +
-                                      "<d:lockroot><d:href>" + HttpContext.Current.Request.Url.AbsoluteUri + "</d:href></d:lockroot>" +
+                                      "<d:owner>" + System.Security.SecurityElement.Escape(ownerName) + "</d:owner>" +
+                                      "<d:lockroot><d:href>" + System.Security.SecurityElement.Escape(HttpContext.Current.Request.Url.AbsoluteUri) + "</d:href></d:lockroot>" +
                                       "</d:activelock>" +
                                       "</d:lockdiscovery>" +
                                       "</d:prop>"

@@ -25,6 +25,20 @@ Public Class SoapProxyTests
         Assert.Contains("Invalid session id", Assert.Throws(Of SoapException)(Function() proxy.GetContentItemList(New ContentItemSearchOptions())).Message)
     End Sub
 
+    <Fact>
+    Public Sub WebDavStepsOfAnOfficeSaveAreAnswered()
+        Dim url = StartManage() & "api/v1/documentwebdav/" & Guid.NewGuid().ToString() & "/a.docx"
+        Using client As New Net.Http.HttpClient()
+            Assert.Equal(Net.HttpStatusCode.OK, client.SendAsync(New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod("PROPPATCH"), url)).Result.StatusCode)
+            Dim propFind As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod("PROPFIND"), url) With {
+                .Content = New Net.Http.StringContent("<propfind xmlns=""DAV:""><allprop/></propfind>")}
+            Assert.Equal(207, CInt(client.SendAsync(propFind).Result.StatusCode))
+            Dim lock As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod("LOCK"), url) With {
+                .Content = New Net.Http.StringContent("<lockinfo xmlns=""DAV:""><owner><href>Smith &amp; Jones</href></owner></lockinfo>")}
+            Assert.Equal("Smith & Jones", XDocument.Parse(client.SendAsync(lock).Result.Content.ReadAsStringAsync().Result).Descendants(XNamespace.Get("DAV:") + "owner").Single().Value)
+        End Using
+    End Sub
+
     Private Shared Function StartManage() As String
         Dim sqlPort = PageHost.StartSqlStandIn()
 
