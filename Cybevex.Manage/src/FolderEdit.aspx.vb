@@ -56,6 +56,10 @@ Partial Public Class FolderEdit
             content.BusinessUnitGuid = BusinessUnit
         Else
             content = FolderController.GetFolder(New Guid(Request.QueryString("ID")))
+            If content.BusinessUnitGuid <> BusinessUnit Then
+                DirectCast(Master, ManageMaster).AccessDenied()
+                Exit Sub
+            End If
         End If
 
         Dim oldName As String = content.Name
@@ -143,6 +147,11 @@ Partial Public Class FolderEdit
     End Sub
 
     Protected Sub btnDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDelete.Click
+        Dim content As Folder = FolderController.GetFolder(New Guid(Request.QueryString("ID")))
+        If content.BusinessUnitGuid <> UserSettings.BusinessUnit Then
+            DirectCast(Master, ManageMaster).AccessDenied()
+            Exit Sub
+        End If
         FolderController.Delete(New Guid(Request.QueryString("ID")))
         AuditLogger.LogEvent("Delete Folder", $"Folder Guid: {Request.QueryString("ID")} | Folder Name: {txtName.Text.Trim}")
         Response.Redirect("Folders.aspx")
