@@ -31,7 +31,7 @@ Public Class Groups
     Protected Sub grdGroups_RowCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles grdGroups.RowCreated
         Dim group As Model.Group
 
-        If e.Row.RowType = DataControlRowType.DataRow Then
+        If e.Row.RowType = DataControlRowType.DataRow AndAlso e.Row.DataItem IsNot Nothing Then
             group = DirectCast(e.Row.DataItem, Model.Group)
             ' System groups show a localised name. It is encoded because cell Text is rendered as
             ' HTML.
