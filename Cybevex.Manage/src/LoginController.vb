@@ -90,7 +90,11 @@ Public Class LoginController
         Else
             Dim sessionId As String = Me.Request.Headers.GetValues("Authorization-Token").First
             ' Load user from session
-            us = UserSessionController.GetUserSession(New Guid(sessionId))
+            Dim sessionGuid As Guid
+            If Not Guid.TryParse(sessionId, sessionGuid) Then
+                Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden) With {.Content = New StringContent("Invalid session id")})
+            End If
+            us = UserSessionController.GetUserSession(sessionGuid)
             If us.UserGuid = Guid.Empty Then
                 Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden) With {.Content = New StringContent("Invalid session id")})
             End If
@@ -100,6 +104,9 @@ Public Class LoginController
             End If
 
             u = UserController.GetUser(us.UserGuid)
+            If u.IsDisabled Then
+                Throw New HttpResponseException(New HttpResponseMessage(HttpStatusCode.Forbidden) With {.Content = New StringContent("Account is disabled")})
+            End If
         End If
         result.SessionID = us.SessionGuid
         result.UserId = u.UserId
