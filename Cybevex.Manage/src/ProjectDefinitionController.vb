@@ -52,7 +52,7 @@ Public Class ProjectDefinitionController
         Dim existingProject = Controller.ProjectController.GetProject(projectGuid)
 
         If Not existingProject Is Nothing AndAlso existingProject.BusinessUnitGuid <> businessUnitGuid _
-            OrElse Not Controller.ContentFolderController.UserCanEdit(updateRequest.FolderGuid, UserGuid(HttpContext.Current.User)) Then
+            OrElse Not Controller.ContentFolderController.UserCanEdit(If(existingProject Is Nothing OrElse existingProject.IsProjectFragment, updateRequest.FolderGuid, existingProject.FolderGuid), UserGuid(HttpContext.Current.User)) Then
             Throw New Web.Http.HttpResponseException(HttpStatusCode.Forbidden)
         End If
 
