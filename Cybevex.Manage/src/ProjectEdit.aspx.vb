@@ -213,7 +213,7 @@ Public Class ProjectEdit
         Dim lockedBy = ProjectController.GetProject(New Guid(Request.QueryString("ID"))).LockedBy
         If Not String.IsNullOrEmpty(lockedBy) Then
             Dim lockingUser = UserController.FindUserByUsername(UserSettings.BusinessUnit, lockedBy)
-            If lockingUser.UserGuid <> UserSettings.UserGuid Then
+            If lockingUser?.UserGuid <> UserSettings.UserGuid Then
                 'Cannot delete, Project is locked by another User
                 DisplayMessage(String.Format(Resources.Strings.ProjectLockedMsg, lockedBy), True)
                 Exit Sub
