@@ -32,7 +32,7 @@ Public Class ProjectExport : Implements System.Web.IHttpHandler, System.Web.Sess
             AuditLogger.LogEvent("Export Project", "Project Guid: " & context.Request.QueryString("ID") & " | Project Name: " & myProject.Name.Trim & " | Project Version: " & If(String.IsNullOrEmpty(context.Request.QueryString("version")), "latest version", "#" & context.Request.QueryString("version")))
 
         Catch ex As Exception
-            'Do nothing
+            Throw
         End Try
 
 
