@@ -105,6 +105,10 @@ Partial Public Class ProjectImportDetail
 
         ' QueryString lookups ignore case, so "Id" reads the same value as "ID".
         If Request.QueryString("Id") <> "" Then
+            If Not ContentFolderController.UserCanEdit(ProjectController.GetProject(m_EditProjectGuid).FolderGuid, UserSettings.UserGuid) Then
+                CType(Master, ManageMaster).AccessDenied()
+                Exit Sub
+            End If
             settings.ProjectGuid = New Guid(Request.QueryString("Id"))
         End If
 
