@@ -66,9 +66,14 @@ Public Class ProjectVersions
         Dim projectId = New Guid(Request.QueryString("id"))
         Dim proj = ProjectController.GetProject(projectId)
         If e.CommandName = "Restore" Then
+            If Not ContentFolderController.UserCanEdit(proj.FolderGuid, UserSettings.UserGuid) Then
+                CType(Master, ManageMaster).AccessDenied()
+                Exit Sub
+            End If
+
             ' Restore is refused only when another user holds the lock. A lock held by the current
             ' user does not block it.
-            If Not String.IsNullOrEmpty(proj.LockedBy) AndAlso UserController.FindUserByUsername(UserSettings.BusinessUnit, proj.LockedBy).UserGuid <> UserSettings.UserGuid Then
+            If Not String.IsNullOrEmpty(proj.LockedBy) AndAlso UserController.FindUserByUsername(UserSettings.BusinessUnit, proj.LockedBy)?.UserGuid <> UserSettings.UserGuid Then
                 DisplayMessage(String.Format(Cybevex.Manage.Resources.Strings.ProjectLockedMsg, proj.LockedBy), True)
                 Exit Sub
             End If
