@@ -135,6 +135,7 @@ Partial Public Class Projects
     Protected Sub grdProjects_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles grdProjects.RowDataBound
         If e.Row.DataItem IsNot Nothing Then
             Dim _item = DirectCast(e.Row.DataItem, Project)
+            If m_Folders Is Nothing Then m_Folders = Controller.ContentFolderController.GetContentFolders(UserSettings.BusinessUnit, UserSettings.UserGuid)
             If Not _item.FolderGuid.HasValue OrElse (m_SelectedFolder IsNot Nothing AndAlso m_SelectedFolder.CanEdit) OrElse m_Folders.First(Function(x) x.FolderGuid = _item.FolderGuid).CanEdit Then
                 e.Row.Cells(0).Text = "<a href=""ProjectEdit.aspx?id=" & _item.ProjectGuid.ToString & """>" & System.Web.HttpUtility.HtmlEncode(_item.Name) & "</a>"
             Else
@@ -186,6 +187,10 @@ Partial Public Class Projects
 
     Protected Sub btnDeleteFolder_Click(sender As Object, e As EventArgs) Handles btnDeleteFolder.Click
         Dim _folder = Controller.ContentFolderController.GetContentFolder(New Guid(Request.QueryString("FolderGuid")), UserSettings.UserGuid)
+        If Not _folder.CanEdit Then
+            Response.Redirect("Projects.aspx")
+            Return
+        End If
         Controller.ContentFolderController.Delete(New Guid(Request.QueryString("FolderGuid")))
         AuditLogger.LogEvent("Delete Content Folder", "Content Folder Guid: " & Request.QueryString("FolderGuid") & " | Content Folder Name: " & _folder.Name)
         Response.Redirect("Projects.aspx")
