@@ -181,6 +181,11 @@ Public Class PublishProject
             If Request.Form("hidLayoutId") <> "" Then
                 layoutID = New Guid(Request.Form("hidLayoutId"))
                 layout = ProjectController.GetProject(layoutID)
+
+                If layout.BusinessUnitGuid <> UserSettings.BusinessUnit Then
+                    CType(Master, ManageMaster).AccessDenied()
+                End If
+
                 SetLayout(layout.ProjectGuid, layout.Name)
 
                 If Request.Form("hidUpdateLayout") = "1" Then
@@ -282,6 +287,9 @@ Public Class PublishProject
             If Request.QueryString("ID") <> "" Then
                 ' Editing, so load back information for this published version
                 Dim group As Model.ProjectGroup = ProjectGroupController.GetProjectGroup(New Guid(Request.QueryString("ID")), True, Nothing)
+                If group IsNot Nothing AndAlso ProjectController.GetProject(group.ContentGuid).BusinessUnitGuid <> UserSettings.BusinessUnit Then
+                    CType(Master, ManageMaster).AccessDenied()
+                End If
                 Dim troubleshooting = New TroubleshootingMode(group.TroubleshootingMode)
 
                 txtHelpText.Text = group.HelpText
@@ -373,6 +381,11 @@ Public Class PublishProject
     End Sub
 
     Protected Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click
+        Dim deleteGroup As Model.ProjectGroup = ProjectGroupController.GetProjectGroup(New Guid(Request.QueryString("ID")), True, Nothing)
+        If deleteGroup IsNot Nothing AndAlso ProjectController.GetProject(deleteGroup.ContentGuid).BusinessUnitGuid <> UserSettings.BusinessUnit Then
+            CType(Master, ManageMaster).AccessDenied()
+            Exit Sub
+        End If
         ProjectGroupController.Delete(New Guid(Request.QueryString("ID")))
         AuditLogger.LogEvent("UnPublish Project", "Project Guid: " & Request.QueryString("ProjectID") & " | Project Group Guid: " & Request.QueryString("ID") & " | UnPublished Folder Guid: " & Request.QueryString("FolderID"))
         Response.Redirect("Folders.aspx?ID=" & HttpUtility.UrlEncode(Request.QueryString("FolderID")))
@@ -435,6 +448,10 @@ Public Class PublishProject
 
             If Request.QueryString("ID") <> "" Then
                 group = ProjectGroupController.GetProjectGroup(New Guid(Request.QueryString("ID")), True, Nothing)
+                If group IsNot Nothing AndAlso ProjectController.GetProject(group.ContentGuid).BusinessUnitGuid <> UserSettings.BusinessUnit Then
+                    CType(Master, ManageMaster).AccessDenied()
+                    Exit Sub
+                End If
             Else
                 If ProjectGroupController.GetProjectGroup(projectID, False, Nothing) Is Nothing Then
                     group.ProjectGroupGuid = projectID
