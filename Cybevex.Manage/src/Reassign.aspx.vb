@@ -25,7 +25,7 @@ Public Class Reassign
         Dim usernameText As String = General.GetUsernameText()
         Form.DefaultButton = btnSearch.UniqueID
 
-        If Not String.IsNullOrEmpty(Request("ID")) AndAlso Not Guid.TryParse(Request("ID"), m_StateGuid) Then
+        If String.IsNullOrEmpty(Request("ID")) OrElse Not Guid.TryParse(Request("ID"), m_StateGuid) Then
             Response.Redirect("Tasks.aspx")
         End If
 
@@ -118,6 +118,7 @@ Public Class Reassign
                 Order By u.LastName, u.FirstName
 
         Dim assignment As TaskListState = sTaskList.GetTaskListStateNoXml(m_StateGuid)
+        If assignment Is Nothing Then Return
 
         ' A null or Guid.Empty group both mean no restriction, and every user found is kept.
         If assignment.RestrictToGroupGuid.HasValue AndAlso assignment.RestrictToGroupGuid <> Guid.Empty Then
