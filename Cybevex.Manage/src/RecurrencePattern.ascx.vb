@@ -96,7 +96,7 @@ Partial Public Class ctlRecurrencePattern
 
             Case optHourly.Checked
                 sPattern.Frequency = RecurrencePattern.FrequencyEnum.Hourly
-                If Not IsNumeric(txtHourlyEvery.Text) Then
+                If Not IsNumeric(txtHourlyEvery.Text) OrElse CInt(txtHourlyEvery.Text) < 1 Then
                     Throw New Exception(Resources.Strings.InvalidPattern)
                 End If
 
@@ -201,7 +201,7 @@ Partial Public Class ctlRecurrencePattern
         ' having neither is rejected.
         If optRepeatUntil.Checked Then
             If Not dteEndBy.IsValidDate Then Throw New Exception(Resources.Strings.InvalidPattern)
-            ' The end date is stored in UTC. Loading converts it back with ToLocalTime.
+            ' The end date is stored in UTC. Loading converts it back to the user's time zone.
             sPattern.RepeatUntilUtc = UserSettings.ToUniversalTime(dteEndBy.Value)
         ElseIf optRepeatCount.Checked Then
             If Not IsNumeric(txtRepeatCount.Text) Then
@@ -351,7 +351,7 @@ Partial Public Class ctlRecurrencePattern
             Else
                 optRepeatCount.Checked = False
                 optRepeatUntil.Checked = True
-                dteEndBy.Value = .RepeatUntilUtc.ToLocalTime
+                dteEndBy.Value = Cybevex.Common.DateHelper.UtcToTimezone(.RepeatUntilUtc, UserSettings.GetTimezone())
             End If
         End With
     End Sub
@@ -368,12 +368,12 @@ Partial Public Class ctlRecurrencePattern
         txtMonthEveryDay.Text = Today.Day
         txtYearlyEveryDay.Text = Today.Day
 
-        Dim tmp As ListItem = lstYearlyEveryMonth.Items.FindByValue(Today.ToString("M", Threading.Thread.CurrentThread.CurrentCulture))
+        Dim tmp As ListItem = lstYearlyEveryMonth.Items.FindByValue(Today.ToString("%M", Threading.Thread.CurrentThread.CurrentCulture))
         If Not tmp Is Nothing Then
             tmp.Selected = True
         End If
 
-        tmp = lstYearlyTheMonth.Items.FindByValue(Today.ToString("M", Threading.Thread.CurrentThread.CurrentCulture))
+        tmp = lstYearlyTheMonth.Items.FindByValue(Today.ToString("%M", Threading.Thread.CurrentThread.CurrentCulture))
         If Not tmp Is Nothing Then
             tmp.Selected = True
         End If
