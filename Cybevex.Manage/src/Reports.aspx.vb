@@ -81,6 +81,12 @@ Public Class Reports
         Dim oldSessionTimeOut As Integer = Session.Timeout
         Dim oldScriptTimeout As Integer = Server.ScriptTimeout
 
+        ' Restores the limits captured above once the page has rendered, even if a fetch throws.
+        AddHandler Me.Unload, Sub(s As Object, ev As EventArgs)
+                                  Session.Timeout = oldSessionTimeOut
+                                  Server.ScriptTimeout = oldScriptTimeout
+                              End Sub
+
         Dim startDate As DateTime
         Dim finishDate As DateTime
 
@@ -123,8 +129,7 @@ Public Class Reports
         End If
 
         Dim DS As ReportDataSource
-        ' CSV returns before Refresh and before the restore below; no timeout is changed on this
-        ' path.
+        ' CSV returns before Refresh; no timeout is changed on this path.
         If (cboReport.Text = Resources.Strings.Report_ResultsCSV) Then
             GenerateCSV(startDate, finishDate)
             Return
@@ -159,13 +164,11 @@ Public Class Reports
         End If
 
         ' The last source built is added here; for the usage report that is the top-users table.
-        ReportViewer1.LocalReport.DataSources.Add(DS)
+        If DS IsNot Nothing Then
+            ReportViewer1.LocalReport.DataSources.Add(DS)
+        End If
 
         ReportViewer1.LocalReport.Refresh()
-
-        ' Restores the limits captured at the start.
-        Session.Timeout = oldSessionTimeOut
-        Server.ScriptTimeout = oldScriptTimeout
     End Sub
 
     Protected Sub btnView_Click(sender As Object, e As EventArgs) Handles btnView.Click
