@@ -30,7 +30,7 @@ Public Class ResultsCSV
         Response.BinaryWrite(System.Text.Encoding.UTF8.GetPreamble())
 
         For i As Integer = 0 To dt.Columns.Count - 1
-            Response.Write(CSVString(dt.Columns(i).ColumnName, escapeExcelFormula))
+            Response.Write("""" & CSVString(dt.Columns(i).ColumnName, escapeExcelFormula) & """")
             If i <> dt.Columns.Count - 1 Then Response.Write(",")
         Next
         Response.Write(vbNewLine)
