@@ -213,7 +213,7 @@ Public Class ScheduleProject
         txtDeleteAfterWait.Text = If(jobDef.DeleteAfterDays > 0, jobDef.DeleteAfterDays.ToString, "")
 
         If recurrences.Count > 0 Then
-            Dim localStartTime As DateTime = recurrences(0).StartDateUtc.ToLocalTime
+            Dim localStartTime As DateTime = Cybevex.Common.DateHelper.UtcToTimezone(recurrences(0).StartDateUtc, UserSettings.GetTimezone())
             chkRecurrence.Checked = True
             trRecurPattern.Visible = True
             RecurPattern.RecurrencePattern = recurrences(0)
