@@ -219,7 +219,7 @@ Partial Public Class Tasks
 
     Private Sub grdTaskList_RowCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles grdTaskList.RowCreated
         If e.Row.RowType = DataControlRowType.DataRow Then
-            If CBool(DataBinder.Eval(e.Row.DataItem, "IsAborted")) Then
+            If e.Row.DataItem IsNot Nothing AndAlso CBool(DataBinder.Eval(e.Row.DataItem, "IsAborted")) Then
                 e.Row.Style.Add("text-decoration", "line-through")
             End If
         End If
