@@ -24,10 +24,18 @@ Public Class TokenAuthorizeAttribute
         End Try
 
         ' The token must be a Guid string.
-        Dim session As Model.UserSession = UserSessionController.GetUserSession(New Guid(tokenString))
+        Dim tokenGuid As Guid
+        If Not Guid.TryParse(tokenString, tokenGuid) Then
+            actionContext.Response = New System.Net.Http.HttpResponseMessage(Net.HttpStatusCode.BadRequest) With
+                {
+                    .Content = New StringContent("Invalid Authorization-Token")
+                }
+            Exit Sub
+        End If
+        Dim session As Model.UserSession = UserSessionController.GetUserSession(tokenGuid)
 
-        ' A session without a user is answered with 403.
-        If session.UserGuid = Guid.Empty Then
+        ' A session without a user, or whose user is disabled, is answered with 403.
+        If session.UserGuid = Guid.Empty OrElse UserController.GetUser(session.UserGuid)?.IsDisabled Then
             actionContext.Response = New System.Net.Http.HttpResponseMessage(Net.HttpStatusCode.Forbidden) With
                 {
                     .Content = New StringContent("Unauthorized User")

@@ -10,10 +10,11 @@ Imports Cybevex.Model
 ''' (an empty database).
 ''' </summary>
 Public Class SoapProxyTests
+    Private Shared ReadOnly ManageUrl As New Lazy(Of String)(AddressOf StartManage)
 
     <Fact>
     Public Sub SoapProxyReachesManagesServices()
-        Dim baseUrl = StartManage()
+        Dim baseUrl = ManageUrl.Value
         Dim proxy As New AdminServiceProxy() With {.Url = baseUrl & "authenticationService.asmx"}
 
         Assert.Equal("forms", proxy.AuthMode())
@@ -26,8 +27,16 @@ Public Class SoapProxyTests
     End Sub
 
     <Fact>
+    Public Sub TheApiAnswersATokenThatIsNoSessionIdWithBadRequest()
+        Using client As New Net.Http.HttpClient()
+            client.DefaultRequestHeaders.Add("Authorization-Token", "not-a-session-id")
+            Assert.Equal(Net.HttpStatusCode.BadRequest, client.GetAsync(ManageUrl.Value & "api/v1/CurrencySymbols").Result.StatusCode)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WebDavStepsOfAnOfficeSaveAreAnswered()
-        Dim url = StartManage() & "api/v1/documentwebdav/" & Guid.NewGuid().ToString() & "/a.docx"
+        Dim url = ManageUrl.Value & "api/v1/documentwebdav/" & Guid.NewGuid().ToString() & "/a.docx"
         Using client As New Net.Http.HttpClient()
             Assert.Equal(Net.HttpStatusCode.OK, client.SendAsync(New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod("PROPPATCH"), url)).Result.StatusCode)
             Dim propFind As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod("PROPFIND"), url) With {
