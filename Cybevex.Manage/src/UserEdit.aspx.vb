@@ -201,7 +201,7 @@ Public Class UserEdit
             If txtAccountPassword.Visible Then
                 Dim validation As PasswordValidationError
                 selUser.Password = txtAccountPassword.Text
-                selUser.Username = txtAccountUsername.Text
+                selUser.Username = txtAccountUsername.Text.Trim()
                 If Not selUser.ValidatePasswordAgainstSecuritySettings(txtAccountPassword.Text, selUser.Password, validation) Then
                     Dim message As String = String.Empty
 
