@@ -42,6 +42,12 @@ Partial Public Class Users
             BindUserGroups()
             BindShowActive()
             RememberSearchOptions()
+            If lstShowActive.SelectedValue = "3" Then
+                grdUsers.Columns(0).HeaderText = Resources.Strings.Email
+                grdUsers.Columns(1).HeaderText = Resources.Strings.Name
+                grdUsers.Columns(2).Visible = False
+                grdUsers.Columns(3).Visible = False
+            End If
             BindUsers()
         End If
     End Sub
@@ -56,7 +62,7 @@ Partial Public Class Users
             grdUsers.Columns(2).Visible = False
             grdUsers.Columns(3).Visible = False
         Else
-            grdUsers.Columns(0).HeaderText = Resources.Strings.Username
+            grdUsers.Columns(0).HeaderText = General.GetUsernameText()
             grdUsers.Columns(1).HeaderText = Resources.Strings.FirstName
             grdUsers.Columns(2).Visible = True
             grdUsers.Columns(3).Visible = True
