@@ -90,9 +90,9 @@ Partial Public Class ctlDate
             If Value = Nothing Then
                 Return String.Empty
             Else
-                ' The slash is the culture's date separator, so 5 March 2024 gives "2024/03/05"
-                ' only where that separator is "/".
-                Return Value.ToString("yyyy/MM/dd", System.Threading.Thread.CurrentThread.CurrentCulture)
+                ' The invariant culture keeps the slash literal, so 5 March 2024 gives "2024/03/05"
+                ' whatever the user's date separator.
+                Return Value.ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
             End If
         End Get
     End Property
