@@ -126,6 +126,7 @@ Namespace Cybevex.DatasourceBuiltin
                 dataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 Return dataReader
             Catch ex As Exception
+                odbcconn.Close()
                 DatasourceProvider.LogEvent(ex.ToString(), "1")
 
                 Throw New CybevexDatasourceException("Unable to retrieve query data source", ex)
@@ -209,7 +210,7 @@ Namespace Cybevex.DatasourceBuiltin
                         If IsNumeric(criteria.FieldValue) Then
                             filter = FixFieldName(criteria.FieldName) & GetComparisonTypeSignVal(criteria, )
                         ElseIf IsDate(criteria.FieldValue) Then
-                            criteria.FieldValue = CDate(criteria.FieldValue).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)
+                            criteria.FieldValue = CDate(criteria.FieldValue).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
                             filter = FixFieldName(criteria.FieldName) & GetComparisonTypeSignVal(criteria, "'")
                         ElseIf criteria.FieldValue.ToString.IndexOf("%") > -1 Then
                             filter = FixFieldName(criteria.FieldName) & " like '" & EscapeText(criteria.FieldValue) & "'"
@@ -220,7 +221,7 @@ Namespace Cybevex.DatasourceBuiltin
 
                 End If
             Catch
-
+                Throw
             End Try
 
             Return filter
@@ -244,7 +245,7 @@ Namespace Cybevex.DatasourceBuiltin
                     result = " like " & quoteSign & wildcardSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                 Case ComparisonType.GreaterThan
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
-                        result = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        result = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         result = " > " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
@@ -254,19 +255,19 @@ Namespace Cybevex.DatasourceBuiltin
                     result = " < " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                 Case ComparisonType.LessThanOrEquals
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
-                        result = " <= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        result = " < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         result = " <= " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
                 Case ComparisonType.NotEqualTo
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
-                        result = " not between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        result = " not between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         result = " <> " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
                 Case Else
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
-                        result = " between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        result = " between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         result = " = " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
