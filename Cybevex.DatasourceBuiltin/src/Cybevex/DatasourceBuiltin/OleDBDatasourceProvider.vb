@@ -164,6 +164,7 @@ Namespace Cybevex.DatasourceBuiltin
                 End If
                 Throw New CybevexDatasourceException("Object Type doesn't support multiple rows")
             Catch ex As Exception
+                cnConn.Close()
                 LogEvent(ex.ToString, "1")
                 Throw New CybevexDatasourceException("Unable to retrieve query data source", ex)
             End Try
@@ -193,6 +194,7 @@ Namespace Cybevex.DatasourceBuiltin
                 cnConn.Close()
                 Return True
             Catch ex As Exception
+                cnConn.Close()
                 LogEvent(ex.ToString, "1")
                 Return False
             End Try
@@ -240,7 +242,7 @@ Namespace Cybevex.DatasourceBuiltin
                             If column.DataType Is GetType(Int32) AndAlso IsNumeric(criteria.FieldValue) Then
                                 result = FixFieldName(criteria.FieldName) & GetComparisonTypeSignVal(criteria, "", "%")
                             ElseIf column.DataType Is GetType(DateTime) AndAlso IsDate(criteria.FieldValue) Then
-                                criteria.FieldValue = CDate(criteria.FieldValue).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)
+                                criteria.FieldValue = CDate(criteria.FieldValue).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                                 result = FixFieldName(criteria.FieldName) & GetComparisonTypeSignVal(criteria, "'", "%")
                             ElseIf criteria.FieldValue.ToString.IndexOf("%") > -1 Then
                                 result = FixFieldName(criteria.FieldName) & " like '" & EscapeText(criteria.FieldValue) & "'"
@@ -251,7 +253,7 @@ Namespace Cybevex.DatasourceBuiltin
                             If IsNumeric(criteria.FieldValue) Then
                                 result = FixFieldName(criteria.FieldName) & GetComparisonTypeSignVal(criteria, "", "%")
                             ElseIf IsDate(criteria.FieldValue) Then
-                                criteria.FieldValue = CDate(criteria.FieldValue).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)
+                                criteria.FieldValue = CDate(criteria.FieldValue).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                                 result = FixFieldName(criteria.FieldName) & GetComparisonTypeSignVal(criteria, "'", "%")
                             ElseIf criteria.FieldValue.ToString.IndexOf("%") > -1 Then
                                 result = FixFieldName(criteria.FieldName) & " like '" & EscapeText(criteria.FieldValue) & "'"
@@ -263,6 +265,7 @@ Namespace Cybevex.DatasourceBuiltin
                 End If
             Catch ex As Exception
                 LogEvent(ex.ToString, "1")
+                Throw
             End Try
 
             Return result
@@ -280,7 +283,7 @@ Namespace Cybevex.DatasourceBuiltin
                         If Not param Is Nothing Then
                             If Not param.FieldValue Is Nothing Then
                                 If col.DataType Is t AndAlso IsDate(param.FieldValue) Then
-                                    param.FieldValue = CDate(param.FieldValue).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)
+                                    param.FieldValue = CDate(param.FieldValue).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                                     command.Parameters.AddWithValue(col.ColumnName, param.FieldValue)
                                 Else
                                     command.Parameters.AddWithValue(col.ColumnName, param.FieldValue)
@@ -322,7 +325,7 @@ Namespace Cybevex.DatasourceBuiltin
                     Return " like " & quoteSign & wildcardSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                 Case ComparisonType.GreaterThan
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
-                        Return " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        Return " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         Return " > " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
                     End If
@@ -332,19 +335,19 @@ Namespace Cybevex.DatasourceBuiltin
                     Return " < " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
                 Case ComparisonType.LessThanOrEquals
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
-                        Return " <= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        Return " < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         Return " <= " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
                     End If
                 Case ComparisonType.NotEqualTo
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
-                        Return " (not between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        Return " not between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         Return " <> " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
                     End If
                 Case Else
                     If Not IsNumeric(multiAnswer.FieldValue) AndAlso IsDate(multiAnswer.FieldValue) Then
-                        Return " between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        Return " between " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)) & quoteSign & " and " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         Return " = " & quoteSign & FormatValue(multiAnswer.FieldValue, quoteSign) & quoteSign
                     End If
@@ -443,7 +446,7 @@ Namespace Cybevex.DatasourceBuiltin
                 End Try
 
                 Try
-                    Dim sqlCommand As String = "SELECT Parameter_Name, DATA_TYPE FROM INFORMATION_SCHEMA.PARAMETERS WHERE SPECIFIC_NAME = ?;"
+                    Dim sqlCommand As String = "SELECT Parameter_Name, DATA_TYPE FROM INFORMATION_SCHEMA.PARAMETERS WHERE SPECIFIC_NAME = ? ORDER BY ORDINAL_POSITION;"
                     Dim cmdCommand As OleDbCommand = New OleDbCommand(sqlCommand, cnConn)
                     cmdCommand.CommandTimeout = 60
                     cmdCommand.CommandType = CommandType.Text
