@@ -419,8 +419,8 @@ Namespace Cybevex.DatasourceBuiltin
                 sql = "SELECT OBJECT_NAME FROM SYS.USER_PROCEDURES WHERE OBJECT_TYPE = 'FUNCTION' AND OBJECT_NAME LIKE ? || '%' ORDER BY OBJECT_NAME"
                 ignoredColumn = "OBJECT_NAME"
             Else
-                ' Only tables owned by the connected user are listed.
-                sql = "SELECT TABLE_NAME FROM SYS.USER_TABLES WHERE TABLE_NAME LIKE ? || '%' ORDER BY TABLE_NAME"
+                ' Only tables and views owned by the connected user are listed.
+                sql = "SELECT TABLE_NAME FROM SYS.USER_CATALOG WHERE TABLE_TYPE IN ('TABLE', 'VIEW') AND TABLE_NAME LIKE ? || '%' ORDER BY TABLE_NAME"
                 ignoredColumn = "TABLE_NAME"
             End If
 
