@@ -180,11 +180,11 @@ Namespace Cybevex.DatasourceBuiltin
             ElseIf windowsAuthentication Then
                 req.Credentials = CredentialCache.DefaultCredentials
             Else
-                req.Credentials = CredentialCache.DefaultCredentials
+                req.Credentials = Nothing
             End If
 
             Dim strResult As String
-            Dim resp As HttpWebResponse
+            Dim resp As HttpWebResponse = Nothing
             Try
                 ' GetResponse throws on HTTP error statuses, so those also surface as a connection
                 ' failure.
@@ -197,6 +197,10 @@ Namespace Cybevex.DatasourceBuiltin
                 s.Close()
             Catch ex As Exception
                 Throw New CybevexDatasourceException("Unable to connect to RSS Feed", ex)
+            Finally
+                If resp IsNot Nothing Then
+                    resp.Close()
+                End If
             End Try
 
             Return strResult
