@@ -353,7 +353,10 @@ namespace Cybevex.Produce
                     repeatStack.Push(row.Index);
                     foreach (ILayoutNode rowItem in item.Rows[j].Children)
                     {
-                        BindNode(bindingContext, rowItem, row.Children, repeatStack, controllerContext);
+                        if (row.Children.ContainsKey(rowItem))
+                        {
+                            BindNode(bindingContext, rowItem, row.Children, repeatStack, controllerContext);
+                        }
                     }
                     repeatStack.Pop();
                 }
