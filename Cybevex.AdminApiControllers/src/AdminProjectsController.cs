@@ -1740,7 +1740,7 @@ namespace Cybevex.AdminApiControllers {
             // A lock is held by username, so the name is resolved to a guid before comparing it
             // with the caller.
             if (permission == Access.Delete || permission == Access.Write) {
-                if (!string.IsNullOrEmpty(project.LockedBy) && UserController.FindUserByUsername(project.BusinessUnitGuid, project.LockedBy).UserGuid != UserSettings.UserGuid) {
+                if (!string.IsNullOrEmpty(project.LockedBy) && UserController.FindUserByUsername(project.BusinessUnitGuid, project.LockedBy)?.UserGuid is Guid lockedByGuid && lockedByGuid != UserSettings.UserGuid) {
                     throw new HttpResponseException(new HttpResponseMessage(HttpStatusCode.Forbidden));
                 }
             }
