@@ -105,7 +105,7 @@ namespace Cybevex.Controller
                 // lockedByName is not reset per detail, so a lock found on an earlier project is
                 // checked again for later ones. A lock held by the importing user does not block
                 // the import.
-                if (settings.OverwriteProject && !string.IsNullOrEmpty(lockedByName) && UserController.FindUserByUsername(lockedByName).UserGuid != settings.UserGuid)
+                if (settings.OverwriteProject && !string.IsNullOrEmpty(lockedByName) && UserController.FindUserByUsername(lockedByName)?.UserGuid is Guid lockedByGuid && lockedByGuid != settings.UserGuid)
                 {
                     results.FailureType = ImportFailure.ProjectLockedByAnotherUser;
                     results.FailureMsgParameters = new[] { lockedProject.IsProjectFragment.ToString(), lockedProject.Name, lockedByName };
