@@ -65,6 +65,17 @@ Namespace Cybevex.DatasourceBuiltin.Tests
         End Sub
 
         <Fact>
+        Public Sub CsvDateUpToADayLeavesOutTheNextMidnight()
+            Dim file = Path.Combine(Folder, "visits.csv")
+            IO.File.WriteAllText(file, "Name,Seen" & vbLf & "Ann,2024-03-05 10:00:00" & vbLf & "Bob,2024-03-06 00:00:00" & vbLf)
+
+            Dim table = Query("Legacy CSV", "csv=" & file & ";hdr=1", "",
+                New DataFilter With {.DataFilterType = ClauseType.Comparison, .FieldName = "Seen", .CompareType = ComparisonType.LessThanOrEquals, .FieldValue = "2024-03-05"})
+
+            Assert.Equal({"Ann"}, table.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))))
+        End Sub
+
+        <Fact>
         Public Sub XmlElementsAreReadThroughTheirSchema()
             IO.File.WriteAllText(Path.Combine(Folder, "people.xsd"),
                 "<xs:schema xmlns:xs=""http://www.w3.org/2001/XMLSchema""><xs:element name=""people""><xs:complexType><xs:sequence>" &

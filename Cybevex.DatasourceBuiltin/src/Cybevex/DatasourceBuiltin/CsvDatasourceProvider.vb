@@ -364,7 +364,7 @@ Namespace Cybevex.DatasourceBuiltin
                     ' A date value for greater-than means any time on a later day. The bound is
                     ' midnight of the following day, compared with >=.
                     If IsDate(multiAnswer.FieldValue) Then
-                        myExpr = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        myExpr = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         myExpr = " > " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
@@ -380,7 +380,7 @@ Namespace Cybevex.DatasourceBuiltin
                     ' A date value for less-than-or-equal includes the whole given day by using
                     ' midnight of the following day as the bound.
                     If IsDate(multiAnswer.FieldValue) Then
-                        myExpr = " <= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        myExpr = " < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         myExpr = " <= " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
@@ -388,7 +388,7 @@ Namespace Cybevex.DatasourceBuiltin
                 Case Cybevex.Model.ComparisonType.NotEqualTo
 
                     If IsDate(multiAnswer.FieldValue) Then
-                        myExpr = " < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " OR [" & multiAnswer.FieldName & "] >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        myExpr = " < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign & " OR [" & multiAnswer.FieldName & "] >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         myExpr = " <> " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
@@ -398,7 +398,7 @@ Namespace Cybevex.DatasourceBuiltin
                     ' A date value for equality matches the whole calendar day, from midnight of
                     ' that day up to midnight of the next.
                     If IsDate(multiAnswer.FieldValue) Then
-                        myExpr = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign & " AND [" & multiAnswer.FieldName & "] < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) & quoteSign
+                        myExpr = " >= " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign & " AND [" & multiAnswer.FieldName & "] < " & quoteSign & EscapeText(CDate(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & quoteSign
                     Else
                         myExpr = " = " & quoteSign & EscapeText(multiAnswer.FieldValue) & quoteSign
                     End If
