@@ -207,7 +207,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                             // yyyy-MM-dd HH:mm:ss, so the caller's DataFilter is changed, and
                             // later comparisons see the normalised text, not the input.
                             criteria.FieldValue = DateTime.Parse(criteria.FieldValue, CultureInfo.CurrentCulture)
-                                .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.CurrentCulture);
+                                .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
                             comparisonStr = GetComparisonTypeSignVal(criteria, out fieldBeforeClause, "'");
                         }
                         else
@@ -312,7 +312,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     {
                         // Less-or-equal on a date also uses the next midnight, so all times on the
                         // given day are included.
-                        return " <= " + quoteSign + EscapeText(GetDateValueFromText(multiAnswer.FieldValue, true)) + quoteSign;
+                        return " < " + quoteSign + EscapeText(GetDateValueFromText(multiAnswer.FieldValue, true)) + quoteSign;
                     }
                     else
                     {
@@ -366,13 +366,13 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
         private static string GetDateValueFromText(string value, bool nextDay = false)
         {
-            DateTime date = Convert.ToDateTime(value).Date;
+            DateTime date = Convert.ToDateTime(value, CultureInfo.InvariantCulture).Date;
             if (nextDay)
             {
                 date = date.AddDays(1);
             }
 
-            return date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture);
+            return date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
         }
 
         /// <summary>
