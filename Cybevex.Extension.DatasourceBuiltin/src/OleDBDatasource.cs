@@ -206,6 +206,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
+                conn.Close();
                 LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
@@ -277,6 +278,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 LogEvent(ex.ToString(), EventLevel.Errored);
+                throw;
             }
 
             return strWhereClause;
@@ -462,7 +464,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
                         return " >= '" + Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1)
-                                .ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                                .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else if (isQuoted)
                     {
@@ -485,7 +487,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
                         return " >= '" + Convert.ToDateTime(multiAnswer.FieldValue).Date
-                                .ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                                .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else if (isQuoted)
                     {
@@ -508,7 +510,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
                         return " < '" + Convert.ToDateTime(multiAnswer.FieldValue).Date
-                                .ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                                .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else if (isQuoted)
                     {
@@ -531,7 +533,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
                         return " < '" + Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1)
-                                .ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                                .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else if (isQuoted)
                     {
@@ -554,9 +556,9 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
                         return " not between '" + Convert.ToDateTime(multiAnswer.FieldValue).Date
-                                   .ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) +
+                                   .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) +
                                "' and '" + Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).AddSeconds(-1)
-                                   .ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                                   .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else if (isQuoted)
                     {
@@ -601,9 +603,9 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         && Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
                         return " between '" + Convert.ToDateTime(multiAnswer.FieldValue).Date
-                                   .ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) +
+                                   .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) +
                                "' and '" + Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).AddSeconds(-1)
-                                   .ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                                   .ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else if (isQuoted)
                     {
@@ -787,7 +789,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 {
                     strProcName = GetSpName(query.DataObjectQuery, true);
 
-                    OleDbCommand command = new OleDbCommand("SELECT Parameter_Name, DATA_TYPE FROM INFORMATION_SCHEMA.PARAMETERS WHERE SPECIFIC_NAME = ?;", conn);
+                    OleDbCommand command = new OleDbCommand("SELECT Parameter_Name, DATA_TYPE FROM INFORMATION_SCHEMA.PARAMETERS WHERE SPECIFIC_NAME = ? ORDER BY ORDINAL_POSITION;", conn);
                     command.CommandTimeout = 60;
                     command.CommandType = CommandType.Text;
                     command.Parameters.AddWithValue("@Name", strProcName);
