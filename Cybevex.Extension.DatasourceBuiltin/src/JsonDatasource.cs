@@ -424,6 +424,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch
             {
+                throw;
             }
 
             return filter;
@@ -446,7 +447,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                     if (Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
                         //if the value is a date, then return the criteria with a time included
-                        return " >= " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign;
+                        return " >= " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + m_QuoteSign;
                     }
                     else
                     {
@@ -459,7 +460,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 case ComparisonType.LessThanOrEquals:
                     if (Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
-                        return " <= " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign;
+                        return " < " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + m_QuoteSign;
                     }
                     else
                     {
@@ -468,8 +469,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 case ComparisonType.NotEqualTo:
                     if (Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
-                        return " < " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign + " OR " + EscapeFieldName(multiAnswer.FieldName) + " >= "
-                                            + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign;
+                        return " < " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + m_QuoteSign + " OR " + EscapeFieldName(multiAnswer.FieldName) + " >= "
+                                            + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + m_QuoteSign;
                     }
                     else
                     {
@@ -484,8 +485,8 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 default:
                     if (Microsoft.VisualBasic.Information.IsDate(multiAnswer.FieldValue))
                     {
-                        return " >= " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign + " AND " + EscapeFieldName(multiAnswer.FieldName) + " < "
-                                            + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture)) + m_QuoteSign;
+                        return " >= " + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + m_QuoteSign + " AND " + EscapeFieldName(multiAnswer.FieldName) + " < "
+                                            + m_QuoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + m_QuoteSign;
                     }
                     else
                     {

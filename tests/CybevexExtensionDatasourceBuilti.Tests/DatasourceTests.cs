@@ -59,6 +59,30 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
             Assert.Equal("Error querying CSV", error.Message);
         }
 
+        private static string JsonVisits()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "visits.schema.json"),
+                "{\"type\":\"array\",\"items\":{\"type\":\"object\",\"properties\":{\"name\":{\"type\":\"string\"},\"seen\":{\"type\":\"string\"}}}}");
+            File.WriteAllText(Path.Combine(folder, "visits.json"),
+                "[{\"name\":\"Ann\",\"seen\":\"2024-03-05 10:00:00\"},{\"name\":\"Bob\",\"seen\":\"2024-03-06 00:00:00\"}]");
+            return "json=" + Path.Combine(folder, "visits.json") + ";schema=" + Path.Combine(folder, "visits.schema.json");
+        }
+
+        [Fact]
+        public async Task JsonDateUpToADayLeavesOutTheNextMidnight()
+        {
+            var table = await QueryAsync("JSON", JsonVisits(), "", Where("$[].seen", ComparisonType.LessThanOrEquals, "2024-03-05"));
+
+            Assert.Equal(new[] { "Ann" }, table.Rows.Cast<DataRow>().Select(r => (string)r["$[].name"]));
+        }
+
+        [Fact]
+        public async Task JsonFilterThatCannotBeBuiltFailsInsteadOfReturningEveryRow()
+        {
+            await Assert.ThrowsAsync<DatasourceException>(() => QueryAsync("JSON", JsonVisits(), "", Where(null, ComparisonType.Equals, "Ann")));
+        }
+
         [Fact]
         public async Task XmlElementsAreReadThroughTheirSchema()
         {
