@@ -182,6 +182,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
+                conn.Close();
                 LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
@@ -271,6 +272,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception ex)
             {
                 LogEvent(ex.ToString(), EventLevel.Errored);
+                throw;
             }
             return strWhereClause;
         }
@@ -447,11 +449,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         {
                             if (dateValue - dateValue.Date != TimeSpan.Zero)
                             {
-                                return " > '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", Thread.CurrentThread.CurrentCulture) + "'";
+                                return " > '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "'";
                             }
                         }
 
-                        return " >= '" + dateValue.Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                        return " >= '" + dateValue.Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     if (isQuoted)
                     {
@@ -473,11 +475,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         {
                             if (dateValue - dateValue.Date != TimeSpan.Zero)
                             {
-                                return " >= '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", Thread.CurrentThread.CurrentCulture) + "'";
+                                return " >= '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "'";
                             }
                         }
 
-                        return " >= '" + dateValue.Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                        return " >= '" + dateValue.Date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     if (isQuoted)
                     {
@@ -499,11 +501,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         {
                             if (dateValue - dateValue.Date != TimeSpan.Zero)
                             {
-                                return " < '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", Thread.CurrentThread.CurrentCulture) + "'";
+                                return " < '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "'";
                             }
                         }
 
-                        return " < '" + dateValue.Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                        return " < '" + dateValue.Date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     if (isQuoted)
                     {
@@ -524,11 +526,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         {
                             if (dateValue - dateValue.Date != TimeSpan.Zero)
                             {
-                                return " <= '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", Thread.CurrentThread.CurrentCulture) + "'";
+                                return " <= '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "'";
                             }
                         }
 
-                        return " < '" + dateValue.Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                        return " < '" + dateValue.Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     if (isQuoted)
                     {
@@ -550,11 +552,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         {
                             if (dateValue - dateValue.Date != TimeSpan.Zero)
                             {
-                                return " <> '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", Thread.CurrentThread.CurrentCulture) + "'";
+                                return " <> '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "'";
                             }
                         }
 
-                        return " not between '" + dateValue.Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "' and '" + dateValue.Date.AddDays(1).AddSeconds(-1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                        return " not between '" + dateValue.Date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "' and '" + dateValue.Date.AddDays(1).AddSeconds(-1).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     if (isQuoted)
                     {
@@ -591,11 +593,11 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         {
                             if (dateValue - dateValue.Date != TimeSpan.Zero)
                             {
-                                return " = '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", Thread.CurrentThread.CurrentCulture) + "'";
+                                return " = '" + dateValue.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "'";
                             }
                         }
 
-                        return " between '" + dateValue.Date.ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "' and '" + dateValue.Date.AddDays(1).AddSeconds(-1).ToString("yyyy-MM-dd HH:mm:ss", Thread.CurrentThread.CurrentCulture) + "'";
+                        return " between '" + dateValue.Date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "' and '" + dateValue.Date.AddDays(1).AddSeconds(-1).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     if (isQuoted)
                     {
