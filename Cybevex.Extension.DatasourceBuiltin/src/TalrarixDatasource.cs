@@ -381,7 +381,9 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                     int index = 0;
                     // The same criteria are re-applied in memory as a DataView RowFilter over the
-                    // computed results table.
+                    // computed results table. Its date literals are invariant text, so the table
+                    // reads them with the invariant culture.
+                    dt.Locale = CultureInfo.InvariantCulture;
                     dt.DefaultView.RowFilter = ApplyWhereClauseRecursive(criteria, null, dt, ref index);
 
                     dt = dt.DefaultView.ToTable();
@@ -856,6 +858,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             catch (Exception e)
             {
                 LogEvent(e.ToString(), EventLevel.Errored);
+                throw;
             }
 
             return result;
@@ -938,6 +941,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch (Exception ex)
             {
+                conn.Close();
                 LogEvent(ex.ToString(), EventLevel.Errored);
                 throw new DatasourceException("Unable to retrieve query data source", ex);
             }
