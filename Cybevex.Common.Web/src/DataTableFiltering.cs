@@ -133,7 +133,7 @@ namespace Cybevex.Common.Web
 			}
 			catch
 			{
-				// Do nothing
+				throw;
 			}
 
 			return retval;
@@ -191,7 +191,7 @@ namespace Cybevex.Common.Web
 				case ComparisonType.LessThanOrEquals:
 					if (!Functions.IsNumeric(multiAnswer.FieldValue) && Functions.IsDate(multiAnswer.FieldValue))
 					{
-						return " <= " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign;
+						return " < " + quoteSign + EscapeText(Convert.ToDateTime(multiAnswer.FieldValue).Date.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss", System.Threading.Thread.CurrentThread.CurrentCulture)) + quoteSign;
 					}
 
 					return " <= " + quoteSign + EscapeText(multiAnswer.FieldValue) + quoteSign;
