@@ -77,6 +77,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch
             {
+                throw;
             }
 
             return strfinalQuery + strClause;
@@ -157,6 +158,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
             catch
             {
+                throw;
             }
 
             return strClause;
