@@ -10,10 +10,11 @@ Imports Cybevex.Model
 ''' (an empty database).
 ''' </summary>
 Public Class SoapProxyTests
+    Private Shared ReadOnly ManageUrl As New Lazy(Of String)(AddressOf StartManage)
 
     <Fact>
     Public Sub SoapProxyReachesManagesServices()
-        Dim baseUrl = StartManage()
+        Dim baseUrl = ManageUrl.Value
         Dim proxy As New AdminServiceProxy() With {.Url = baseUrl & "authenticationService.asmx"}
 
         Assert.Equal("forms", proxy.AuthMode())
@@ -23,6 +24,28 @@ Public Class SoapProxyTests
         proxy.Url = baseUrl & "adminService.asmx"
         proxy.SessionHeaderValue = New SessionHeader() With {.SessionId = Guid.NewGuid()}
         Assert.Contains("Invalid session id", Assert.Throws(Of SoapException)(Function() proxy.GetContentItemList(New ContentItemSearchOptions())).Message)
+    End Sub
+
+    <Fact>
+    Public Sub TheApiAnswersATokenThatIsNoSessionIdWithBadRequest()
+        Using client As New Net.Http.HttpClient()
+            client.DefaultRequestHeaders.Add("Authorization-Token", "not-a-session-id")
+            Assert.Equal(Net.HttpStatusCode.BadRequest, client.GetAsync(ManageUrl.Value & "api/v1/CurrencySymbols").Result.StatusCode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WebDavStepsOfAnOfficeSaveAreAnswered()
+        Dim url = ManageUrl.Value & "api/v1/documentwebdav/" & Guid.NewGuid().ToString() & "/a.docx"
+        Using client As New Net.Http.HttpClient()
+            Assert.Equal(Net.HttpStatusCode.OK, client.SendAsync(New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod("PROPPATCH"), url)).Result.StatusCode)
+            Dim propFind As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod("PROPFIND"), url) With {
+                .Content = New Net.Http.StringContent("<propfind xmlns=""DAV:""><allprop/></propfind>")}
+            Assert.Equal(207, CInt(client.SendAsync(propFind).Result.StatusCode))
+            Dim lock As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod("LOCK"), url) With {
+                .Content = New Net.Http.StringContent("<lockinfo xmlns=""DAV:""><owner><href>Smith &amp; Jones</href></owner></lockinfo>")}
+            Assert.Equal("Smith & Jones", XDocument.Parse(client.SendAsync(lock).Result.Content.ReadAsStringAsync().Result).Descendants(XNamespace.Get("DAV:") + "owner").Single().Value)
+        End Using
     End Sub
 
     Private Shared Function StartManage() As String
