@@ -21,12 +21,15 @@ Public Module ControlHtmlHelper
             ' Each case casts the node to the subclass that goes with its type id, so a node
             ' whose type id and class disagree throws InvalidCastException.
             Select Case wizardQuestion.QuestionModel.QuestionTypeID
-                Case 1
+                Case Design.QuestionType.QuestionTypeEnum.AddressPrompt
                     helper.RenderPartial("~/Views/Wizard/Address.cshtml", New AddressViewModel(CType(wizardNode, AddressQuestion)))
                 ' These type ids render no markup here, and neither does any id missing from
                 ' every case.
-                Case 2, 4, 5, 9, 10, 12, 13, 16, 17, 18
-                Case 14
+                Case Design.QuestionType.QuestionTypeEnum.DataField, Design.QuestionType.QuestionTypeEnum.Image, Design.QuestionType.QuestionTypeEnum.SignOff,
+                     Design.QuestionType.QuestionTypeEnum.DataTable, Design.QuestionType.QuestionTypeEnum.ExternalDocument, Design.QuestionType.QuestionTypeEnum.DataList,
+                     Design.QuestionType.QuestionTypeEnum.ConstantValue, Design.QuestionType.QuestionTypeEnum.AutoLogic, Design.QuestionType.QuestionTypeEnum.Chart,
+                     Design.QuestionType.QuestionTypeEnum.Barcode
+                Case Design.QuestionType.QuestionTypeEnum.Datasource
                     ' A troubleshooting-only question renders only as a plain data field, and
                     ' only when the session has troubleshooting on. Other questions
                     ' pick a partial by DisplayType, and display types not listed render
@@ -46,7 +49,7 @@ Public Module ControlHtmlHelper
                     ElseIf wizardQuestion.WizardFragment.WizardSession.Troubleshooting.HasTroubleshooting Then
                         helper.RenderPartial("~/Views/Wizard/DataField.cshtml", New DataFieldViewModel(CType(wizardNode, DatasourceQuestion)))
                     End If
-                Case 3
+                Case Design.QuestionType.QuestionTypeEnum.GroupLogic
                     ' DropDown, Likert and both toggle styles have their own partials. Any
                     ' other display type falls back to GroupLogic.cshtml.
                     Select Case wizardQuestion.QuestionModel.DisplayType
@@ -59,34 +62,34 @@ Public Module ControlHtmlHelper
                         Case Else
                             helper.RenderPartial("~/Views/Wizard/GroupLogic.cshtml", New ViewModel.Core.QuestionViewModel(Of GroupLogicQuestion)(CType(wizardNode, GroupLogicQuestion)))
                     End Select
-                Case 6
+                Case Design.QuestionType.QuestionTypeEnum.SimpleLogic
                     helper.RenderPartial("~/Views/Wizard/SimpleLogic.cshtml", New ViewModel.Core.QuestionViewModel(Of SimpleLogicQuestion)(CType(wizardNode, SimpleLogicQuestion)))
-                Case 7
+                Case Design.QuestionType.QuestionTypeEnum.UserPrompt
                     ' Date-validated prompts get a separate partial and view model.
                     If CType(wizardNode, UserPromptQuestion).UserPromptQuestionModel.ValidationType = Model.ValidationType.DateType Then
                         helper.RenderPartial("~/Views/Wizard/UserPromptDate.cshtml", New UserPromptDateViewModel(CType(wizardNode, UserPromptQuestion)))
                     Else
                         helper.RenderPartial("~/Views/Wizard/UserPrompt.cshtml", New UserPromptViewModel(CType(wizardNode, UserPromptQuestion)))
                     End If
-                Case 15
+                Case Design.QuestionType.QuestionTypeEnum.Label
                     helper.RenderPartial("~/Views/Wizard/Label.cshtml", New ViewModel.Core.QuestionViewModel(Of LabelQuestion)(CType(wizardNode, LabelQuestion)))
-                Case 11
+                Case Design.QuestionType.QuestionTypeEnum.ContentLibrary
                     helper.RenderPartial("~/Views/Wizard/ContentLibrary.cshtml", New ContentLibraryViewModel(CType(wizardNode, ContentLibraryQuestion)))
-                Case 19
+                Case Design.QuestionType.QuestionTypeEnum.RichText
                     helper.RenderPartial("~/Views/Wizard/RichText.cshtml", New RichTextViewModel(CType(wizardNode, RichTextQuestion)))
-                Case 20
+                Case Design.QuestionType.QuestionTypeEnum.Ink
                     helper.RenderPartial("~/Views/Wizard/Ink.cshtml", New InkViewModel(CType(wizardNode, InkQuestion)))
-                Case 21
+                Case Design.QuestionType.QuestionTypeEnum.Validator
                     helper.RenderPartial("~/Views/Wizard/Validation.cshtml", New ValidationViewModel(CType(wizardNode, ValidationQuestion)))
-                Case 22
+                Case Design.QuestionType.QuestionTypeEnum.Custom
                     helper.RenderPartial("~/Views/Wizard/Custom.cshtml", New ViewModel.Core.CustomQuestionViewModel(CType(wizardNode, CustomQuestion)))
-                Case 23
+                Case Design.QuestionType.QuestionTypeEnum.Geolocation
                     helper.RenderPartial("~/Views/Wizard/Geolocation.cshtml", New ViewModel.Core.GeolocationQuestionViewModel(CType(wizardNode, GeolocationQuestion)))
-                Case 24
+                Case Design.QuestionType.QuestionTypeEnum.Numeric
                     helper.RenderPartial("~/Views/Wizard/Numeric.cshtml", New ViewModel.Core.NumericQuestionViewModel(CType(wizardNode, NumericQuestion)))
-                Case 25
+                Case Design.QuestionType.QuestionTypeEnum.Button
                     helper.RenderPartial("~/Views/Wizard/Button.cshtml", New ViewModel.Core.ButtonQuestionViewModel(CType(wizardNode, ButtonQuestion)))
-                Case 8
+                Case Design.QuestionType.QuestionTypeEnum.Variable
                     helper.RenderPartial("~/Views/Wizard/Variable.cshtml", New ViewModel.Core.QuestionViewModel(Of VariableQuestion)(CType(wizardNode, VariableQuestion)))
             End Select
         ElseIf TypeOf wizardNode Is Section Then
