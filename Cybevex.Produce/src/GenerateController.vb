@@ -71,10 +71,10 @@ Public Class GenerateController
             If taskListState IsNot Nothing Then
                 'Check if taskListState is finished or locked by another user
                 If taskListState.IsComplete OrElse
-                    (taskListState.AssignedType = 1 AndAlso
+                    (taskListState.AssignedType = Model.TaskListStateAssignedType.Group AndAlso
                     taskListState.LockedByUserGuid <> user AndAlso
                     taskListState.LockedByUserGuid <> Guid.Empty) Then
-                    ' A complete task list, or one with AssignedType 1 locked by a different
+                    ' A complete task list, or one assigned to a group and locked by a different
                     ' non-empty user, returns the fixed finish workflow id instead of a job
                     ' id. No job is started and no project log is written.
                     Return QAWizard.Design.FinishWorkflowState.FixedId

@@ -102,9 +102,9 @@ Public Class PendingWorkflowController
                     ' selects the answer.
                     Dim value = True
                     Boolean.TryParse(answer.Value, value)
-                    ' With SelectionType 0, selecting one answer first clears all the others in
+                    ' With single selection, selecting one answer first clears all the others in
                     ' the question.
-                    If value AndAlso TryCast(foundQuestion, GroupLogicQuestion).GroupLogicQuestionModel.SelectionType = 0 Then
+                    If value AndAlso TryCast(foundQuestion, GroupLogicQuestion).GroupLogicQuestionModel.SelectionType = Model.SelectionType.Single Then
                         'Reset previous answers
                         For Each prevAnswer As GroupLogicAnswer In foundQuestion.Answers
                             prevAnswer.Selected = False

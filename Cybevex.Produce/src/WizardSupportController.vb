@@ -736,9 +736,9 @@ Public Class WizardSupportController
 
         ' Format dates for display
         For Each field In address.CustomFields
-            ' Fields with ValidationType 1 are reformatted through CDate in the current culture.
+            ' Date fields are reformatted through CDate in the current culture.
             ' Values that do not parse are left as they were.
-            If field.ValidationType = 1 AndAlso Not String.IsNullOrEmpty(field.Value) Then
+            If field.ValidationType = Model.ValidationType.DateType AndAlso Not String.IsNullOrEmpty(field.Value) Then
                 Try
                     field.Value = CDate(field.Value)
                 Catch
