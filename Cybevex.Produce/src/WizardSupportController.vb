@@ -457,11 +457,7 @@ Public Class WizardSupportController
         Dim result As String = String.Empty
 
         If value Is DBNull.Value Then Return String.Empty
-        If TypeOf value Is String Then
-            result = CStr(value).Replace("""", """""")
-        Else
-            result = value.ToString.Replace("""", """""")
-        End If
+        result = value.ToString.Replace("""", """""")
 
         ' Escaping runs after quote doubling and only when the business unit's global option read
         ' in ExportItems is on.
