@@ -42,17 +42,20 @@ Partial Public Class Users
             BindUserGroups()
             BindShowActive()
             RememberSearchOptions()
-            If lstShowActive.SelectedValue = "3" Then
-                grdUsers.Columns(0).HeaderText = Resources.Strings.Email
-                grdUsers.Columns(1).HeaderText = Resources.Strings.Name
-                grdUsers.Columns(2).Visible = False
-                grdUsers.Columns(3).Visible = False
-            End If
+            SetUserColumns()
             BindUsers()
         End If
     End Sub
 
     Protected Sub btnSearch_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSearch.Click
+        SetUserColumns()
+
+        ' Saved before binding so the export handler and later first loads see the same filters.
+        StoreSearchOptions()
+        BindUsers()
+    End Sub
+
+    Private Sub SetUserColumns()
         ' 3 is the anonymous-users option from BindShowActive. Those temporary users show their
         ' email and full name (see DisplayUserName and DisplayFirstName), so the first two headers
         ' change and the next two columns are hidden.
@@ -67,10 +70,6 @@ Partial Public Class Users
             grdUsers.Columns(2).Visible = True
             grdUsers.Columns(3).Visible = True
         End If
-
-        ' Saved before binding so the export handler and later first loads see the same filters.
-        StoreSearchOptions()
-        BindUsers()
     End Sub
 
 #Region "Private Methods"
