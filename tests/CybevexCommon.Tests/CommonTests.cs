@@ -4,6 +4,9 @@ using Cybevex.Common;
 using Cybevex.Common.Extensions;
 using Xunit;
 
+// One class at a time: Mono 6.8 can crash the test host (SIGSEGV in g_str_hash) when these classes run side by side.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Cybevex.Common.Tests
 {
     public class CommonTests
