@@ -17,6 +17,10 @@ Public Class ContentVersionController
         LicenseOptions.SetLicense()
 
         Dim item = ContentItemController.GetContentItem(id)
+        ' Content from another business unit is refused, as on the versions page.
+        If item.BusinessUnitGuid <> Talrarix.MvcControllers.UserSettings.BusinessUnit Then
+            Return Redirect("~/AccessDenied.aspx")
+        End If
         Dim latestContentVersion = LibraryService.GetContentVersions(item.ProviderName, id).FirstOrDefault(Function(cv) cv.Version = version2)
         Dim doc1Data = LibraryService.GetData(item.ProviderName, id.ToString, item.ReferenceId, version1)
 
