@@ -12,9 +12,9 @@ Public Class FragmentProjects
         CType(Master, ManageMaster).ConfirmAccess(Permissions.ContentLibrary)
         CType(Master, ManageMaster).SetPageContext(PageContexts.FragmentProjects, "")
 
+        ' Folders are loaded on every load: a postback that changes page rebinds the grid too.
+        m_Folders = ContentFolderController.GetContentFolders(UserSettings.BusinessUnit, UserSettings.UserGuid)
         If Not Page.IsPostBack Then
-            ' Folders are loaded only on the first load, when the grid is bound.
-            m_Folders = ContentFolderController.GetContentFolders(UserSettings.BusinessUnit, UserSettings.UserGuid)
             BindProjects()
         End If
     End Sub
