@@ -20,8 +20,8 @@
 <asp:BoundField DataField="ProjectName" />
 <asp:TemplateField><ItemTemplate><asp:HyperLink runat="server" NavigateUrl='<%# "~/TaskHistory.aspx?ID=" + Eval("TaskListId") %>' Text="<%$ Resources:Strings, History %>" /><asp:PlaceHolder runat="server" Visible='<%# (bool)Eval("IsOpen") %>'> |
 <asp:HyperLink runat="server" NavigateUrl='<%# "~/Reassign.aspx?ID=" + Eval("TaskListStateId") %>' Text="<%$ Resources:Strings, Reassign %>" /> |
-<asp:HyperLink runat="server" NavigateUrl='<%# "~/Tasks.aspx?unlock=" + Eval("TaskListStateId") %>' Text="<%$ Resources:Strings, Unlock %>" /> |
-<asp:HyperLink runat="server" NavigateUrl='<%# "~/Tasks.aspx?abort=" + Eval("TaskListStateId") %>' Text="<%$ Resources:Strings, Terminate %>" onclick='<%# "return confirm(" + System.Web.HttpUtility.JavaScriptStringEncode((string)GetGlobalResourceObject("Strings", "ConfirmTerminate"), true) + ");" %>' /></asp:PlaceHolder></ItemTemplate></asp:TemplateField>
+<asp:LinkButton runat="server" CommandName="Unlock" CommandArgument='<%# Eval("TaskListStateId") %>' Text="<%$ Resources:Strings, Unlock %>" /> |
+<asp:LinkButton runat="server" CommandName="Abort" CommandArgument='<%# Eval("TaskListStateId") %>' Text="<%$ Resources:Strings, Terminate %>" OnClientClick='<%# "return confirm(" + System.Web.HttpUtility.JavaScriptStringEncode((string)GetGlobalResourceObject("Strings", "ConfirmTerminate"), true) + ");" %>' /></asp:PlaceHolder></ItemTemplate></asp:TemplateField>
 </Columns>
 </asp:GridView>
 </asp:Content>

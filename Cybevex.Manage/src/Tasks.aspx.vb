@@ -22,48 +22,13 @@ Partial Public Class Tasks
     End Sub
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        ' Access is checked before anything else, because the unlock and abort actions below run
-        ' on a plain request and must not be reached without permission.
+        ' Access is checked before anything else, also on the postbacks that unlock and abort.
         CType(Master, ManageMaster).ConfirmAccess(Permissions.Workflow)
         CType(Master, ManageMaster).SetPageContext(PageContexts.Tasks, "")
         ' Pressing Enter runs the search.
         Form.DefaultButton = btnSearch.UniqueID
 
         litUser.Text = String.Format(Resources.Strings.AssignedToUserName, General.GetUsernameText())
-
-        If Not Page.IsPostBack Then
-            ' Unlock and abort run only on the first request, not on postbacks. When both
-            ' parameters are present, only unlock runs. A value that is not a GUID is ignored.
-            If Not String.IsNullOrEmpty(Request("unlock")) Then
-                Dim taskState As Guid
-                If Guid.TryParse(Request("unlock"), taskState) Then
-                    Dim taskService As TaskListStateService = New TaskListStateService()
-                    Dim userGuid As Guid
-                    ' The audit description is read before the task is unlocked, so it is captured
-                    ' before the change.
-                    Dim description As String = taskService.GetAuditParameters("unlock", taskState, userGuid)
-
-                    taskService.UnlockTask(taskState, userGuid, UserSettings.TenantKey)
-                    AuditLogger.LogEvent("Unlock Workflow Task", description)
-                End If
-
-            ElseIf Not String.IsNullOrEmpty(Request("abort")) Then
-                Dim taskState As Guid
-                If Guid.TryParse(Request("abort"), taskState) Then
-                    Dim userGuid As Guid
-                    Dim taskService As TaskListStateService = New TaskListStateService()
-
-                    ' Terminating one task ends every active parallel state, and each is logged
-                    ' and has its recurrences cleared separately.
-                    For Each activeTask As Model.TaskListState In taskService.ActiveParallelStates(taskState)
-                        Dim description As String = taskService.GetAuditParameters("abort", activeTask.TaskListStateId, userGuid)
-                        taskService.AbortTask(activeTask.TaskListStateId, UserSettings.TenantKey)
-                        AuditLogger.LogEvent("Terminate Workflow Task", description)
-                        WorkflowEscalationService.ClearWorkflowRecurrences(activeTask.TaskListStateId, False)
-                    Next
-                End If
-            End If
-        End If
 
         If Not Page.IsPostBack Then
             ' The date range defaults to today for both ends on the first visit of the session.
@@ -105,8 +70,11 @@ Partial Public Class Tasks
         grdTaskList.Columns(2).HeaderText = Cybevex.Manage.Resources.Strings.Project
         grdTaskList.Columns(3).HeaderText = Cybevex.Manage.Resources.Strings.History
 
-        BindTaskList()
+    End Sub
 
+    Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
+        ' Bound after the row commands, so they act on the rows as rendered and the list shows their result.
+        BindTaskList()
     End Sub
 
     ''' <summary>
@@ -216,6 +184,42 @@ Partial Public Class Tasks
     Private Shared Function Matches(value As String, filter As String) As Boolean
         Return String.IsNullOrWhiteSpace(filter) OrElse (value IsNot Nothing AndAlso value.IndexOf(filter.Trim(), StringComparison.CurrentCultureIgnoreCase) >= 0)
     End Function
+
+    ''' <summary>
+    ''' Unlock and Terminate post the page back (its view state is bound to the session), and the task state
+    ''' is the one the row was rendered with. A value that is not a GUID is ignored.
+    ''' </summary>
+    Private Sub grdTaskList_RowCommand(sender As Object, e As GridViewCommandEventArgs) Handles grdTaskList.RowCommand
+        If e.CommandName = "Unlock" Then
+            Dim taskState As Guid
+            If Guid.TryParse(CStr(e.CommandArgument), taskState) Then
+                Dim taskService As TaskListStateService = New TaskListStateService()
+                Dim userGuid As Guid
+                ' The audit description is read before the task is unlocked, so it is captured
+                ' before the change.
+                Dim description As String = taskService.GetAuditParameters("unlock", taskState, userGuid)
+
+                taskService.UnlockTask(taskState, userGuid, UserSettings.TenantKey)
+                AuditLogger.LogEvent("Unlock Workflow Task", description)
+            End If
+
+        ElseIf e.CommandName = "Abort" Then
+            Dim taskState As Guid
+            If Guid.TryParse(CStr(e.CommandArgument), taskState) Then
+                Dim userGuid As Guid
+                Dim taskService As TaskListStateService = New TaskListStateService()
+
+                ' Terminating one task ends every active parallel state, and each is logged
+                ' and has its recurrences cleared separately.
+                For Each activeTask As Model.TaskListState In taskService.ActiveParallelStates(taskState)
+                    Dim description As String = taskService.GetAuditParameters("abort", activeTask.TaskListStateId, userGuid)
+                    taskService.AbortTask(activeTask.TaskListStateId, UserSettings.TenantKey)
+                    AuditLogger.LogEvent("Terminate Workflow Task", description)
+                    WorkflowEscalationService.ClearWorkflowRecurrences(activeTask.TaskListStateId, False)
+                Next
+            End If
+        End If
+    End Sub
 
     Private Sub grdTaskList_RowCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles grdTaskList.RowCreated
         If e.Row.RowType = DataControlRowType.DataRow Then
