@@ -66,7 +66,11 @@ Public Class AdminService
     Public Function GetContentItem(contentItemGuid As Guid) As ContentItem
         Dim usr As Cybevex.Model.UserSession = ValidateSession()
 
-        Return ContentItemController.GetContentItem(contentItemGuid)
+        Dim item As ContentItem = ContentItemController.GetContentItem(contentItemGuid)
+        If item IsNot Nothing AndAlso item.BusinessUnitGuid <> usr.BusinessUnitGuid Then
+            Throw New ArgumentException("Unauthorized session id")
+        End If
+        Return item
     End Function
 
     <WebMethod()>
@@ -92,6 +96,9 @@ Public Class AdminService
     Public Function GetContentItemData(contentItemGuid As Guid, contentTypeId As Integer) As Object
         Dim usr As Cybevex.Model.UserSession = ValidateSession()
         Dim content = Cybevex.Controller.ContentItemController.GetContentItem(contentItemGuid, True)
+        If content.BusinessUnitGuid <> usr.BusinessUnitGuid Then
+            Throw New ArgumentException("Unauthorized session id")
+        End If
 
         If content.ContentTypeId = ContentType.UnformattedText Then
             Return LibraryService.GetText(content.ProviderName, contentItemGuid.ToString(), DateTime.MaxValue)
@@ -105,6 +112,9 @@ Public Class AdminService
     Public Function GetContentItemVersionData(contentItemGuid As Guid, version As String) As Object
         Dim usr As Cybevex.Model.UserSession = ValidateSession()
         Dim content = Cybevex.Controller.ContentItemController.GetContentItem(contentItemGuid, True)
+        If content.BusinessUnitGuid <> usr.BusinessUnitGuid Then
+            Throw New ArgumentException("Unauthorized session id")
+        End If
 
         If content.ContentTypeId = ContentType.UnformattedText Then
             Return LibraryService.GetText(content.ProviderName, contentItemGuid.ToString(), version)
