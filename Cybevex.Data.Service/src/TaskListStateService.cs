@@ -208,13 +208,15 @@ namespace Cybevex.Data.Service
         {
             TaskListState state = All().Where(als => als.TaskListStateId == taskListStateId).FirstOrDefault();
 
-            // Decrypts in place on the tracked entity and clears the encrypted copy. A later
-            // Update runs SaveTaskListState, which encrypts the answers again before saving, as
-            // long as data encryption is still switched on.
+            // Decrypts in place on the tracked entity and clears the encrypted copy, marked as
+            // unchanged so that a save writes it only after an Update. Update runs
+            // SaveTaskListState, which encrypts the answers again before saving, as long as data
+            // encryption is still switched on.
             if (state != null && state.EncryptedAnswerFileXml != null)
             {
                 state.AnswerFileXml = Talrarix.Encryption.Security.Decrypt(state.EncryptedAnswerFileXml, Talrarix.Encryption.Security.AppDecrypt(tenantKey));
                 state.EncryptedAnswerFileXml = null;
+                db.Entry(state).State = EntityState.Unchanged;
             }
 
             return state;
@@ -293,6 +295,7 @@ namespace Cybevex.Data.Service
                 {
                     state.AnswerFileXml = Talrarix.Encryption.Security.Decrypt(state.EncryptedAnswerFileXml, Talrarix.Encryption.Security.AppDecrypt(tenantKey));
                     state.EncryptedAnswerFileXml = null;
+                    db.Entry(state).State = EntityState.Unchanged;
                 }
 
                 taskStates.Add(state);
