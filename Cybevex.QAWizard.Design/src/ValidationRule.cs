@@ -58,8 +58,8 @@ namespace Cybevex.QAWizard.Design
         /// </summary>
         public ValidationRule()
         {
-            // A new rule starts as a bare CLAUSE, which the first Add fills in place instead of
-            // nesting.
+            // A new rule starts as a comparison, which the first Add nests under an AND with the
+            // added rule. Only a Basic rule takes the added rule over in place.
             Type = ClauseType.Comparison;
             Expression = "";
         }
@@ -113,7 +113,7 @@ namespace Cybevex.QAWizard.Design
 
             switch (Type)
             {
-                case ClauseType.Comparison:
+                case ClauseType.Basic:
                     //We have found a match
                     this.Type = newClause.Type;
                     this.RuleType = validationClause.RuleType;
@@ -126,7 +126,7 @@ namespace Cybevex.QAWizard.Design
                     this.AnswerGuid = validationClause.AnswerGuid;
                     this.Message = validationClause.Message;
                     return this;
-                case ClauseType.AnyOf:
+                case ClauseType.Comparison:
                     //We need to move our current object and change the type to AND
                     SubClauses = new List<Clause>();
                     // The clone is made after SubClauses is reset, so the moved copy carries this
@@ -134,7 +134,7 @@ namespace Cybevex.QAWizard.Design
                     ValidationRule moveClause = (ValidationRule)this.Clone();
                     SubClauses.Add(moveClause);
                     SubClauses.Add(validationClause);
-                    // An OR node becomes an AND over its former self and the new rule, and the new
+                    // A comparison becomes an AND over its former self and the new rule, and the new
                     // rule is returned as the current node.
                     this.Type = ClauseType.AllOf;
                     return validationClause;

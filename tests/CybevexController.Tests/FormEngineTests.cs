@@ -87,6 +87,21 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void ValidationQuestionPassesWhenOneOfItsOrRulesHolds()
+        {
+            var session = FormEngine.Start(FormEngine.Xtf()
+                .Replace("<Question ID=\"4\"", "<Question ID=\"7\" Guid=\"c0000000-0000-0000-0000-000000000007\" Text=\"Name starts with A or B\" TypeId=\"21\"><Answer ID=\"7\" Guid=\"d0000000-0000-0000-0000-000000000007\" Name=\"Check\" /><ValidationRules><Or>"
+                    + "<vqRule RuleType=\"2\" ComparisonType=\"0\" Expression=\"A.*\" QID=\"c0000000-0000-0000-0000-000000000001\" />"
+                    + "<vqRule RuleType=\"2\" ComparisonType=\"0\" Expression=\"B.*\" QID=\"c0000000-0000-0000-0000-000000000001\" />"
+                    + "</Or></ValidationRules></Question>\n      <Question ID=\"4\"")
+                .Replace("<Control Guid=\"c0000000-0000-0000-0000-000000000004\" />", "<Control Guid=\"c0000000-0000-0000-0000-000000000004\" /><Control Guid=\"c0000000-0000-0000-0000-000000000007\" />"));
+
+            FormEngine.Question(session, 1).Value = "Bob";
+
+            Assert.True(FormEngine.Question(session, 7).Validate());
+        }
+
+        [Fact]
         public void RepeatsSection()
         {
             var session = FormEngine.Start();
