@@ -127,10 +127,17 @@ namespace Cybevex.QAWizard
                     break;
 
                 case ValidationType.Password:
-                    IDataProtect dataProtect = ServiceLocator.Current.GetInstance<IDataProtect>();
-                    // The saved text is decrypted from Base64, using the question GUID as the
-                    // second argument. A null value makes FromBase64String throw.
-                    this.Question.Value = dataProtect.Decrypt(Convert.FromBase64String(value), this.Question.QuestionGuid.ToString());
+                    if (string.IsNullOrEmpty(value))
+                    {
+                        this.Question.Value = string.Empty;
+                    }
+                    else
+                    {
+                        IDataProtect dataProtect = ServiceLocator.Current.GetInstance<IDataProtect>();
+                        // The saved text is decrypted from Base64, using the question GUID as the
+                        // second argument.
+                        this.Question.Value = dataProtect.Decrypt(Convert.FromBase64String(value), this.Question.QuestionGuid.ToString());
+                    }
                     break;
 
                 default:

@@ -52,6 +52,23 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void ClearedPasswordIsRestoredEmpty()
+        {
+            string xtf = FormEngine.Xtf("DataForm.xtf")
+                .Replace("<Question ID=\"6\"", "<Question ID=\"7\" Guid=\"c3000000-0000-0000-0000-000000000007\" Text=\"PIN\" TypeId=\"7\" ValidationType=\"5\" DefaultValue=\"1234\">"
+                    + "<Answer ID=\"8\" Guid=\"d3000000-0000-0000-0000-000000000008\" Name=\"PIN\" SaveToAnswerFile=\"True\" /></Question>\n      <Question ID=\"6\"")
+                .Replace("<Control Guid=\"c3000000-0000-0000-0000-000000000006\" />", "<Control Guid=\"c3000000-0000-0000-0000-000000000006\" /><Control Guid=\"c3000000-0000-0000-0000-000000000007\" />");
+            var saved = FormEngine.Start(xtf);
+            FormEngine.Question(saved, 7).Value = "";
+
+#pragma warning disable 618
+            var session = new WizardSession(FormEngine.LoadDesign(xtf), new WizardLoadProperties { AnswerXml = XDocument.Parse(saved.WizardToString()) });
+#pragma warning restore 618
+
+            Assert.Equal("", FormEngine.Question(session, 7).Value);
+        }
+
+        [Fact]
         public void SummaryShowsTheRowOfASinglePickAndTheCountOfAMultiplePick()
         {
             var session = FormEngine.Start(FormEngine.Xtf("DataForm.xtf"));
