@@ -107,7 +107,7 @@ namespace Cybevex.QAWizard.Design
         /// <summary>
         /// ITF14
         /// </summary>
-        ITF14 = 17,
+        ITF14 = 14,
         /// <summary>
         /// Pdf417
         /// </summary>

@@ -102,6 +102,18 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void BarcodeKeepsItsTypeWhenTheDesignIsSavedAndLoaded()
+        {
+            var design = FormEngine.LoadDesign(FormEngine.Xtf().Replace("<Question ID=\"5\"",
+                "<Question ID=\"7\" Guid=\"c0000000-0000-0000-0000-000000000007\" Text=\"Code\" TypeId=\"18\"><Answer ID=\"7\" Guid=\"d0000000-0000-0000-0000-000000000007\" Name=\"Code\" /></Question>\n      <Question ID=\"5\""));
+            design.Questions.OfType<Cybevex.QAWizard.Design.BarcodeQuestion>().Single().BarcodeType = Cybevex.QAWizard.Design.BarcodeType.ITF14;
+
+            var reloaded = FormEngine.LoadDesign(new Cybevex.QAWizard.Design.WizardController(System.Guid.Empty).SerializeToXTF(design));
+
+            Assert.Equal("ITF14", reloaded.Questions.OfType<Cybevex.QAWizard.Design.BarcodeQuestion>().Single().BarcodeType.ToString());
+        }
+
+        [Fact]
         public void RepeatsSection()
         {
             var session = FormEngine.Start();
