@@ -74,15 +74,15 @@ namespace Cybevex.QAWizard
 
         internal void RefreshValue()
         {
+            // A nested call made while the expression is being evaluated returns at once,
+            // leaving Value and the guard to the outer call.
+            if (m_RefreshingValue)
+            {
+                return;
+            }
+
             try
             {
-                // A nested call made while the expression is being evaluated returns at once,
-                // leaving Value to the outer call.
-                if (m_RefreshingValue)
-                {
-                    return;
-                }
-
                 m_RefreshingValue = true;
                 var expressionResult = AnswerExpressionBuilder.RoutingOptionValue(InputModel, m_ParentQuestion.WizardFragment, m_ParentQuestion.LayoutRepeatParent);
                 // An array result takes its first element, and an empty array throws. Any other
