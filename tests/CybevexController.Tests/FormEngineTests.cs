@@ -87,6 +87,33 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void ValidationQuestionPassesWhenOneOfItsOrRulesHolds()
+        {
+            var session = FormEngine.Start(FormEngine.Xtf()
+                .Replace("<Question ID=\"4\"", "<Question ID=\"7\" Guid=\"c0000000-0000-0000-0000-000000000007\" Text=\"Name starts with A or B\" TypeId=\"21\"><Answer ID=\"7\" Guid=\"d0000000-0000-0000-0000-000000000007\" Name=\"Check\" /><ValidationRules><Or>"
+                    + "<vqRule RuleType=\"2\" ComparisonType=\"0\" Expression=\"A.*\" QID=\"c0000000-0000-0000-0000-000000000001\" />"
+                    + "<vqRule RuleType=\"2\" ComparisonType=\"0\" Expression=\"B.*\" QID=\"c0000000-0000-0000-0000-000000000001\" />"
+                    + "</Or></ValidationRules></Question>\n      <Question ID=\"4\"")
+                .Replace("<Control Guid=\"c0000000-0000-0000-0000-000000000004\" />", "<Control Guid=\"c0000000-0000-0000-0000-000000000004\" /><Control Guid=\"c0000000-0000-0000-0000-000000000007\" />"));
+
+            FormEngine.Question(session, 1).Value = "Bob";
+
+            Assert.True(FormEngine.Question(session, 7).Validate());
+        }
+
+        [Fact]
+        public void BarcodeKeepsItsTypeWhenTheDesignIsSavedAndLoaded()
+        {
+            var design = FormEngine.LoadDesign(FormEngine.Xtf().Replace("<Question ID=\"5\"",
+                "<Question ID=\"7\" Guid=\"c0000000-0000-0000-0000-000000000007\" Text=\"Code\" TypeId=\"18\"><Answer ID=\"7\" Guid=\"d0000000-0000-0000-0000-000000000007\" Name=\"Code\" /></Question>\n      <Question ID=\"5\""));
+            design.Questions.OfType<Cybevex.QAWizard.Design.BarcodeQuestion>().Single().BarcodeType = Cybevex.QAWizard.Design.BarcodeType.ITF14;
+
+            var reloaded = FormEngine.LoadDesign(new Cybevex.QAWizard.Design.WizardController(System.Guid.Empty).SerializeToXTF(design));
+
+            Assert.Equal("ITF14", reloaded.Questions.OfType<Cybevex.QAWizard.Design.BarcodeQuestion>().Single().BarcodeType.ToString());
+        }
+
+        [Fact]
         public void RepeatsSection()
         {
             var session = FormEngine.Start();
