@@ -635,59 +635,13 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             if (!string.IsNullOrEmpty(auth.Username))
             {
-                var userFound = false;
-                var passFound = false;
-
-                if (connectionString.IndexOf("d=", StringComparison.OrdinalIgnoreCase) > -1)
-                {
-                    // Connection string has password, check that it is isn't empty.      
-                    var connectionStringParts = connectionString.Split(';');
-                    for (int i = 0; i < connectionStringParts.Length; i++)
-                    {
-                        var temp = connectionStringParts[i].TrimStart();
-                        if (temp.StartsWith("user id=", StringComparison.OrdinalIgnoreCase))
-                        {
-                            connectionStringParts[i] = "User Id=" + auth.Username;
-                            userFound = true;
-                        }
-                        else if (temp.StartsWith("uid=", StringComparison.OrdinalIgnoreCase))
-                        {
-                            connectionStringParts[i] = "UId=" + auth.Username;
-                            userFound = true;
-                        }
-                        else if (temp.StartsWith("password=", StringComparison.OrdinalIgnoreCase))
-                        {
-                            connectionStringParts[i] = "Password=" + auth.Password;
-                            passFound = true;
-                        }
-                        else if (temp.StartsWith("pwd=", StringComparison.OrdinalIgnoreCase))
-                        {
-                            connectionStringParts[i] = "Pwd=" + auth.Password;
-                            passFound = true;
-                        }
-                    }
-
-                    if (userFound || passFound)
-                    {
-                        connectionString = string.Join(";", connectionStringParts);
-                    }
-                }
-
-                if (!userFound && !passFound)
-                {
-                    connectionString += ";User Id=" + auth.Username + ";Password=" + auth.Password;
-                    return;
-                }
-                else if (!userFound)
-                {
-                    connectionString += ";User Id=" + auth.Username;
-                    return;
-                }
-                else if (!passFound)
-                {
-                    connectionString += ";Password=" + auth.Password;
-                    return;
-                }
+                // The builder reads and writes quoted values, so a user name or password holding
+                // ';', '=' or a quote stays one value.
+                var builder = new DbConnectionStringBuilder();
+                builder.ConnectionString = connectionString;
+                builder[builder.ContainsKey("uid") ? "UId" : "User Id"] = auth.Username;
+                builder[builder.ContainsKey("pwd") ? "Pwd" : "Password"] = auth.Password;
+                connectionString = builder.ConnectionString;
             }
         }
 

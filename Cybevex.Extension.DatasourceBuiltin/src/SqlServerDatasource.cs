@@ -621,55 +621,13 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             if (!string.IsNullOrEmpty(auth.Username))
             {
-                bool hasUserNameInConnectionString = false;
-                bool hasPasswordInConnectionString = false;
-
-                if (connectionString.IndexOf("d=", StringComparison.OrdinalIgnoreCase) > -1)
-                {
-                    var split = connectionString.Split(';');
-                    for (int i = 0; i < split.Length; i++)
-                    {
-                        var test = split[i].TrimStart();
-                        if (test.StartsWith("user id=", StringComparison.OrdinalIgnoreCase))
-                        {
-                            split[i] = "User Id=" + auth.Username;
-                            hasUserNameInConnectionString = true;
-                        }
-                        else if (test.StartsWith("uid=", StringComparison.OrdinalIgnoreCase))
-                        {
-                            split[i] = "UId=" + auth.Username;
-                            hasUserNameInConnectionString = true;
-                        }
-                        else if (test.StartsWith("password=", StringComparison.OrdinalIgnoreCase))
-                        {
-                            split[i] = "Password=" + auth.Password;
-                            hasPasswordInConnectionString = true;
-                        }
-                        else if (test.StartsWith("pwd=", StringComparison.OrdinalIgnoreCase))
-                        {
-                            split[i] = "Pwd=" + auth.Password;
-                            hasPasswordInConnectionString = true;
-                        }
-                    }
-
-                    if (hasUserNameInConnectionString | hasPasswordInConnectionString)
-                    {
-                        connectionString = string.Join(";", split);
-                    }
-                }
-
-                if (!hasUserNameInConnectionString && !hasPasswordInConnectionString)
-                {
-                    connectionString = connectionString + ";User Id=" + auth.Username + ";Password=" + auth.Password;
-                }
-                else if (!hasUserNameInConnectionString)
-                {
-                    connectionString = connectionString + ";User Id=" + auth.Username;
-                }
-                else if (!hasPasswordInConnectionString)
-                {
-                    connectionString = connectionString + ";Password=" + auth.Password;
-                }
+                // The builder reads and writes quoted values, so a user name or password holding
+                // ';', '=' or a quote stays one value.
+                var builder = new System.Data.Common.DbConnectionStringBuilder();
+                builder.ConnectionString = connectionString;
+                builder[builder.ContainsKey("uid") ? "UId" : "User Id"] = auth.Username;
+                builder[builder.ContainsKey("pwd") ? "Pwd" : "Password"] = auth.Password;
+                connectionString = builder.ConnectionString;
             }
         }
 

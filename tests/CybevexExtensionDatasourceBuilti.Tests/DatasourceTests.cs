@@ -9,6 +9,8 @@ using Cybevex.Extension.Datasource;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.Extension.BuiltinTests;
+using Microsoft.Extensions.Configuration;
+using Microsoft.Practices.ServiceLocation;
 using Xunit;
 
 namespace Cybevex.Extension.DatasourceBuiltin.Tests
@@ -117,6 +119,18 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
                 "people\\person[name='Bob']", null, new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
 
             Assert.Equal("Bob", Assert.Single(table.Rows.Cast<DataRow>())["name"]);
+        }
+
+        [Fact]
+        public async Task SqlServerSignsInWithAPasswordHoldingASemicolon()
+        {
+            var datasource = ExtensionService.ExtensionService.GetDatasource("SQL Server", Guid.Empty);
+            var connectionString = ServiceLocator.Current.GetInstance<IConfigurationRoot>().GetConnectionString("DefaultConnection");
+
+            var table = await datasource.GetDataAsync(connectionString, new Query { DataObjectQuery = "People", ObjectType = new Guid("f9ece567-045f-4ee9-abf7-718cb0d22d97") }, null,
+                new Authentication { Username = "sa", Password = "x;y" }, new DatasourceProperties(Guid.Empty, Guid.Empty, Guid.Empty, null));
+
+            Assert.Empty(table.Rows);
         }
 
         [Fact]

@@ -372,52 +372,13 @@ Namespace Cybevex.DatasourceBuiltin
         Protected Sub ReplaceCredentials(ByRef connectionString As String, ByVal shortFormat As Boolean, ByVal username As String, ByVal password As String)
             If String.IsNullOrEmpty(username) Then Return
 
-            Dim items = connectionString.Split(";"c)
-            Dim foundUsername As Boolean = False
-            Dim foundPassword As Boolean = False
-
-            For index As Integer = 0 To items.Length - 1
-                If items(index).Trim.ToLower.StartsWith("user id=") Then
-                    items(index) = "User Id=" & username
-                    foundUsername = True
-                End If
-
-                If items(index).Trim.ToLower.StartsWith("uid=") Then
-                    items(index) = "UId=" & username
-                    foundUsername = True
-                End If
-
-                If items(index).Trim.ToLower.StartsWith("password=") Then
-                    items(index) = "Password=" & password
-                    foundPassword = True
-                End If
-
-                If items(index).Trim.ToLower.StartsWith("pwd=") Then
-                    items(index) = "Pwd=" & password
-                    foundPassword = True
-                End If
-            Next
-
-            If foundUsername = False Then
-                ReDim Preserve items(items.Length)
-                If shortFormat Then
-                    items(items.Length - 1) = "UId=" & username & ";"
-                Else
-                    items(items.Length - 1) = "User Id=" & username & ";"
-                End If
-
-            End If
-
-            If foundPassword = False Then
-                ReDim Preserve items(items.Length)
-                If shortFormat Then
-                    items(items.Length - 1) = "Pwd=" & password & ";"
-                Else
-                    items(items.Length - 1) = "Password=" & password & ";"
-                End If
-            End If
-
-            connectionString = Join(items, ";")
+            ' The builder reads and writes quoted values, so a user name or password holding ';',
+            ' '=' or a quote stays one value.
+            Dim builder As New System.Data.Common.DbConnectionStringBuilder()
+            builder.ConnectionString = connectionString
+            builder(If(builder.ContainsKey("uid") OrElse (shortFormat AndAlso Not builder.ContainsKey("user id")), "UId", "User Id")) = username
+            builder(If(builder.ContainsKey("pwd") OrElse (shortFormat AndAlso Not builder.ContainsKey("password")), "Pwd", "Password")) = password
+            connectionString = builder.ConnectionString
         End Sub
 
         Protected Function FixFieldName(ByVal value As String) As String
