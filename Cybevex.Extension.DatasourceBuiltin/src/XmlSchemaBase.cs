@@ -280,7 +280,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             foreach (var field in fields)
             {
-                while (!field.Name.StartsWith(currentPath))
+                while (currentPath.Length > 0 && !field.Name.StartsWith(currentPath + "\\") && !field.Name.StartsWith(currentPath + "."))
                 {
                     // end of level
                     defaultTable = currentTableHierarchy.Pop();

@@ -134,6 +134,23 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         }
 
         [Fact]
+        public async Task XmlHierarchyKeepsAFieldNamedLikeARepeatedOneOnItsOwnRow()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xsd"),
+                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"tag\" type=\"xs:string\" maxOccurs=\"unbounded\"/>" +
+                "<xs:element name=\"tagline\" type=\"xs:string\"/></xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
+            File.WriteAllText(Path.Combine(folder, "people.xml"),
+                "<people><person><tag>a</tag><tag>b</tag><tagline>Hello</tagline></person></people>");
+
+            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+                "people\\person", null, new Guid("CFF4010B-32D3-4F3B-9518-70F72A403297"));
+
+            Assert.Equal("Hello", Assert.Single(table.Rows.Cast<DataRow>())["tagline"]);
+        }
+
+        [Fact]
         public async Task RssItemsAreReadFromTheFeed()
         {
             string url;
