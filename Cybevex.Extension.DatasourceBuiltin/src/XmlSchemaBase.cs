@@ -38,7 +38,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
         protected string PrepareData(string connectionString, string data)
         {
             var addDefaultXmlns = true;
-            if (connectionString.IndexOf("xsd=", StringComparison.OrdinalIgnoreCase) > -1 && !connectionString.Contains("xmlns:xsd="))
+            if (connectionString.IndexOf("defaultPrefix=", StringComparison.OrdinalIgnoreCase) > -1 && !connectionString.Contains("xmlns:xsd="))
             {
                 var builder = new System.Data.Common.DbConnectionStringBuilder();
                 builder.ConnectionString = connectionString;

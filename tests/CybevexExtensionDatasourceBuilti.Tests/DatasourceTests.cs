@@ -151,6 +151,22 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         }
 
         [Fact]
+        public async Task XmlWithAnUploadedSchemaKeepsTheNamespaceItsDefaultPrefixNames()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xml"), "<people xmlns=\"urn:p\"><person><name>Ann</name></person><person><name>Bob</name></person></people>");
+            var schema = "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\" targetNamespace=\"urn:p\" xmlns=\"urn:p\" elementFormDefault=\"qualified\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
+                "</xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>";
+
+            var table = await ExtensionService.ExtensionService.GetDatasource("XML", Guid.Empty).GetDataAsync("xml=" + Path.Combine(folder, "people.xml") + ";defaultPrefix=p",
+                new Query { DataObjectQuery = "p:people\\p:person", ObjectType = new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3") }, null,
+                new Authentication(), new DatasourceProperties(Guid.Empty, Guid.Empty, Guid.Empty, schema));
+
+            Assert.Equal(new[] { "Ann", "Bob" }, table.Rows.Cast<DataRow>().Select(r => (string)r["p:name"]));
+        }
+
+        [Fact]
         public async Task RssItemsAreReadFromTheFeed()
         {
             string url;
