@@ -635,14 +635,67 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             if (!string.IsNullOrEmpty(auth.Username))
             {
-                // The builder reads and writes quoted values, so a user name or password holding
-                // ';', '=' or a quote stays one value.
-                var builder = new DbConnectionStringBuilder();
-                builder.ConnectionString = connectionString;
-                builder[builder.ContainsKey("uid") ? "UId" : "User Id"] = auth.Username;
-                builder[builder.ContainsKey("pwd") ? "Pwd" : "Password"] = auth.Password;
-                connectionString = builder.ConnectionString;
+                var userFound = false;
+                var passFound = false;
+
+                if (connectionString.IndexOf("d=", StringComparison.OrdinalIgnoreCase) > -1)
+                {
+                    // Connection string has password, check that it is isn't empty.      
+                    // A ';' inside a quoted value does not end the value.
+                    var connectionStringParts = System.Text.RegularExpressions.Regex.Split(connectionString, ";(?=(?:[^\"]*\"[^\"]*\")*[^\"]*$)");
+                    for (int i = 0; i < connectionStringParts.Length; i++)
+                    {
+                        var temp = connectionStringParts[i].TrimStart();
+                        if (temp.StartsWith("user id=", StringComparison.OrdinalIgnoreCase))
+                        {
+                            connectionStringParts[i] = "User Id=" + QuoteValue(auth.Username);
+                            userFound = true;
+                        }
+                        else if (temp.StartsWith("uid=", StringComparison.OrdinalIgnoreCase))
+                        {
+                            connectionStringParts[i] = "UId=" + QuoteValue(auth.Username);
+                            userFound = true;
+                        }
+                        else if (temp.StartsWith("password=", StringComparison.OrdinalIgnoreCase))
+                        {
+                            connectionStringParts[i] = "Password=" + QuoteValue(auth.Password);
+                            passFound = true;
+                        }
+                        else if (temp.StartsWith("pwd=", StringComparison.OrdinalIgnoreCase))
+                        {
+                            connectionStringParts[i] = "Pwd=" + QuoteValue(auth.Password);
+                            passFound = true;
+                        }
+                    }
+
+                    if (userFound || passFound)
+                    {
+                        connectionString = string.Join(";", connectionStringParts);
+                    }
+                }
+
+                if (!userFound && !passFound)
+                {
+                    connectionString += ";User Id=" + QuoteValue(auth.Username) + ";Password=" + QuoteValue(auth.Password);
+                    return;
+                }
+                else if (!userFound)
+                {
+                    connectionString += ";User Id=" + QuoteValue(auth.Username);
+                    return;
+                }
+                else if (!passFound)
+                {
+                    connectionString += ";Password=" + QuoteValue(auth.Password);
+                    return;
+                }
             }
+        }
+
+        private static string QuoteValue(string value)
+        {
+            // A value holding ';' or a quote is put in double quotes, a quote in it doubled.
+            return value == null || value.IndexOfAny(new[] { ';', '"', '\'' }) < 0 ? value : "\"" + value.Replace("\"", "\"\"") + "\"";
         }
 
         protected virtual string FixFieldName(string value, string connectionString)

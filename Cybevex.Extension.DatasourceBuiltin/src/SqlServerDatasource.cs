@@ -621,14 +621,63 @@ namespace Cybevex.Extension.DatasourceBuiltin
         {
             if (!string.IsNullOrEmpty(auth.Username))
             {
-                // The builder reads and writes quoted values, so a user name or password holding
-                // ';', '=' or a quote stays one value.
-                var builder = new System.Data.Common.DbConnectionStringBuilder();
-                builder.ConnectionString = connectionString;
-                builder[builder.ContainsKey("uid") ? "UId" : "User Id"] = auth.Username;
-                builder[builder.ContainsKey("pwd") ? "Pwd" : "Password"] = auth.Password;
-                connectionString = builder.ConnectionString;
+                bool hasUserNameInConnectionString = false;
+                bool hasPasswordInConnectionString = false;
+
+                if (connectionString.IndexOf("d=", StringComparison.OrdinalIgnoreCase) > -1)
+                {
+                    // A ';' inside a quoted value does not end the value.
+                    var split = System.Text.RegularExpressions.Regex.Split(connectionString, ";(?=(?:[^\"]*\"[^\"]*\")*[^\"]*$)");
+                    for (int i = 0; i < split.Length; i++)
+                    {
+                        var test = split[i].TrimStart();
+                        if (test.StartsWith("user id=", StringComparison.OrdinalIgnoreCase))
+                        {
+                            split[i] = "User Id=" + QuoteValue(auth.Username);
+                            hasUserNameInConnectionString = true;
+                        }
+                        else if (test.StartsWith("uid=", StringComparison.OrdinalIgnoreCase))
+                        {
+                            split[i] = "UId=" + QuoteValue(auth.Username);
+                            hasUserNameInConnectionString = true;
+                        }
+                        else if (test.StartsWith("password=", StringComparison.OrdinalIgnoreCase))
+                        {
+                            split[i] = "Password=" + QuoteValue(auth.Password);
+                            hasPasswordInConnectionString = true;
+                        }
+                        else if (test.StartsWith("pwd=", StringComparison.OrdinalIgnoreCase))
+                        {
+                            split[i] = "Pwd=" + QuoteValue(auth.Password);
+                            hasPasswordInConnectionString = true;
+                        }
+                    }
+
+                    if (hasUserNameInConnectionString | hasPasswordInConnectionString)
+                    {
+                        connectionString = string.Join(";", split);
+                    }
+                }
+
+                if (!hasUserNameInConnectionString && !hasPasswordInConnectionString)
+                {
+                    connectionString = connectionString + ";User Id=" + QuoteValue(auth.Username) + ";Password=" + QuoteValue(auth.Password);
+                }
+                else if (!hasUserNameInConnectionString)
+                {
+                    connectionString = connectionString + ";User Id=" + QuoteValue(auth.Username);
+                }
+                else if (!hasPasswordInConnectionString)
+                {
+                    connectionString = connectionString + ";Password=" + QuoteValue(auth.Password);
+                }
             }
+        }
+
+        private static string QuoteValue(string value)
+        {
+            // A value holding ';' or a quote is put in double quotes, a quote in it doubled.
+            return value == null || value.IndexOfAny(new[] { ';', '"', '\'' }) < 0 ? value : "\"" + value.Replace("\"", "\"\"") + "\"";
         }
 
         protected virtual string FixFieldName(string value)

@@ -372,14 +372,59 @@ Namespace Cybevex.DatasourceBuiltin
         Protected Sub ReplaceCredentials(ByRef connectionString As String, ByVal shortFormat As Boolean, ByVal username As String, ByVal password As String)
             If String.IsNullOrEmpty(username) Then Return
 
-            ' The builder reads and writes quoted values, so a user name or password holding ';',
-            ' '=' or a quote stays one value.
-            Dim builder As New System.Data.Common.DbConnectionStringBuilder()
-            builder.ConnectionString = connectionString
-            builder(If(builder.ContainsKey("uid") OrElse (shortFormat AndAlso Not builder.ContainsKey("user id")), "UId", "User Id")) = username
-            builder(If(builder.ContainsKey("pwd") OrElse (shortFormat AndAlso Not builder.ContainsKey("password")), "Pwd", "Password")) = password
-            connectionString = builder.ConnectionString
+            ' A ";" inside a quoted value does not end the value.
+            Dim items = System.Text.RegularExpressions.Regex.Split(connectionString, ";(?=(?:[^""]*""[^""]*"")*[^""]*$)")
+            Dim foundUsername As Boolean = False
+            Dim foundPassword As Boolean = False
+
+            For index As Integer = 0 To items.Length - 1
+                If items(index).Trim.ToLower.StartsWith("user id=") Then
+                    items(index) = "User Id=" & QuoteValue(username)
+                    foundUsername = True
+                End If
+
+                If items(index).Trim.ToLower.StartsWith("uid=") Then
+                    items(index) = "UId=" & QuoteValue(username)
+                    foundUsername = True
+                End If
+
+                If items(index).Trim.ToLower.StartsWith("password=") Then
+                    items(index) = "Password=" & QuoteValue(password)
+                    foundPassword = True
+                End If
+
+                If items(index).Trim.ToLower.StartsWith("pwd=") Then
+                    items(index) = "Pwd=" & QuoteValue(password)
+                    foundPassword = True
+                End If
+            Next
+
+            If foundUsername = False Then
+                ReDim Preserve items(items.Length)
+                If shortFormat Then
+                    items(items.Length - 1) = "UId=" & QuoteValue(username) & ";"
+                Else
+                    items(items.Length - 1) = "User Id=" & QuoteValue(username) & ";"
+                End If
+
+            End If
+
+            If foundPassword = False Then
+                ReDim Preserve items(items.Length)
+                If shortFormat Then
+                    items(items.Length - 1) = "Pwd=" & QuoteValue(password) & ";"
+                Else
+                    items(items.Length - 1) = "Password=" & QuoteValue(password) & ";"
+                End If
+            End If
+
+            connectionString = Join(items, ";")
         End Sub
+
+        Private Shared Function QuoteValue(ByVal value As String) As String
+            ' A value holding ";" or a quote is put in double quotes, a quote in it doubled.
+            Return If(value Is Nothing OrElse value.IndexOfAny({";"c, """"c, "'"c}) < 0, value, """" & value.Replace("""", """""") & """")
+        End Function
 
         Protected Function FixFieldName(ByVal value As String) As String
             For Each c As Char In value
