@@ -133,13 +133,17 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         {
                             strClause = "not(contains(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue.TrimEnd('%')) + "))";
                         }
-                        else if (criteria.FieldValue.ToString().IndexOf('%') > -1 || criteria.CompareType == ComparisonType.Contains || criteria.CompareType == ComparisonType.EndsWith)
+                        else if (criteria.FieldValue.ToString().IndexOf('%') > -1 || criteria.CompareType == ComparisonType.Contains)
                         {
                             strClause = "contains(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue.TrimEnd('%')) + ")";
                         }
                         else if (criteria.CompareType == ComparisonType.BeginsWith)
                         {
                             strClause = "starts-with(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue) + ")";
+                        }
+                        else if (criteria.CompareType == ComparisonType.EndsWith)
+                        {
+                            strClause = "substring(" + FixFieldName(strTemp) + ", string-length(" + FixFieldName(strTemp) + ") - string-length(" + EscapeText(criteria.FieldValue) + ") + 1) = " + EscapeText(criteria.FieldValue);
                         }
                         else if (criteria.CompareType == ComparisonType.NotContainedIn)
                         {

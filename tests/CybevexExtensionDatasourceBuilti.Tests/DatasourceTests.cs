@@ -122,6 +122,22 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         }
 
         [Fact]
+        public async Task XmlEndsWithKeepsOnlyValuesEndingSo()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xsd"),
+                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
+                "</xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
+            File.WriteAllText(Path.Combine(folder, "people.xml"), "<people><person><name>Ann</name></person><person><name>Annika</name></person></people>");
+
+            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+                "people\\person", Where("name", ComparisonType.EndsWith, "nn"), new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
+
+            Assert.Equal("Ann", Assert.Single(table.Rows.Cast<DataRow>())["name"]);
+        }
+
+        [Fact]
         public async Task SqlServerSignsInWithAPasswordHoldingASemicolon()
         {
             var datasource = ExtensionService.ExtensionService.GetDatasource("SQL Server", Guid.Empty);
