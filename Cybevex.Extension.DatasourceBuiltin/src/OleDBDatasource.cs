@@ -641,28 +641,29 @@ namespace Cybevex.Extension.DatasourceBuiltin
                 if (connectionString.IndexOf("d=", StringComparison.OrdinalIgnoreCase) > -1)
                 {
                     // Connection string has password, check that it is isn't empty.      
-                    var connectionStringParts = connectionString.Split(';');
+                    // A ';' inside a quoted value does not end the value.
+                    var connectionStringParts = System.Text.RegularExpressions.Regex.Split(connectionString, ";(?=(?:[^\"]*\"[^\"]*\")*[^\"]*$)");
                     for (int i = 0; i < connectionStringParts.Length; i++)
                     {
                         var temp = connectionStringParts[i].TrimStart();
                         if (temp.StartsWith("user id=", StringComparison.OrdinalIgnoreCase))
                         {
-                            connectionStringParts[i] = "User Id=" + auth.Username;
+                            connectionStringParts[i] = "User Id=" + QuoteValue(auth.Username);
                             userFound = true;
                         }
                         else if (temp.StartsWith("uid=", StringComparison.OrdinalIgnoreCase))
                         {
-                            connectionStringParts[i] = "UId=" + auth.Username;
+                            connectionStringParts[i] = "UId=" + QuoteValue(auth.Username);
                             userFound = true;
                         }
                         else if (temp.StartsWith("password=", StringComparison.OrdinalIgnoreCase))
                         {
-                            connectionStringParts[i] = "Password=" + auth.Password;
+                            connectionStringParts[i] = "Password=" + QuoteValue(auth.Password);
                             passFound = true;
                         }
                         else if (temp.StartsWith("pwd=", StringComparison.OrdinalIgnoreCase))
                         {
-                            connectionStringParts[i] = "Pwd=" + auth.Password;
+                            connectionStringParts[i] = "Pwd=" + QuoteValue(auth.Password);
                             passFound = true;
                         }
                     }
@@ -675,20 +676,26 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                 if (!userFound && !passFound)
                 {
-                    connectionString += ";User Id=" + auth.Username + ";Password=" + auth.Password;
+                    connectionString += ";User Id=" + QuoteValue(auth.Username) + ";Password=" + QuoteValue(auth.Password);
                     return;
                 }
                 else if (!userFound)
                 {
-                    connectionString += ";User Id=" + auth.Username;
+                    connectionString += ";User Id=" + QuoteValue(auth.Username);
                     return;
                 }
                 else if (!passFound)
                 {
-                    connectionString += ";Password=" + auth.Password;
+                    connectionString += ";Password=" + QuoteValue(auth.Password);
                     return;
                 }
             }
+        }
+
+        private static string QuoteValue(string value)
+        {
+            // A value holding ';' or a quote is put in double quotes, a quote in it doubled.
+            return value == null || value.IndexOfAny(new[] { ';', '"', '\'' }) < 0 ? value : "\"" + value.Replace("\"", "\"\"") + "\"";
         }
 
         protected virtual string FixFieldName(string value, string connectionString)

@@ -626,28 +626,29 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                 if (connectionString.IndexOf("d=", StringComparison.OrdinalIgnoreCase) > -1)
                 {
-                    var split = connectionString.Split(';');
+                    // A ';' inside a quoted value does not end the value.
+                    var split = System.Text.RegularExpressions.Regex.Split(connectionString, ";(?=(?:[^\"]*\"[^\"]*\")*[^\"]*$)");
                     for (int i = 0; i < split.Length; i++)
                     {
                         var test = split[i].TrimStart();
                         if (test.StartsWith("user id=", StringComparison.OrdinalIgnoreCase))
                         {
-                            split[i] = "User Id=" + auth.Username;
+                            split[i] = "User Id=" + QuoteValue(auth.Username);
                             hasUserNameInConnectionString = true;
                         }
                         else if (test.StartsWith("uid=", StringComparison.OrdinalIgnoreCase))
                         {
-                            split[i] = "UId=" + auth.Username;
+                            split[i] = "UId=" + QuoteValue(auth.Username);
                             hasUserNameInConnectionString = true;
                         }
                         else if (test.StartsWith("password=", StringComparison.OrdinalIgnoreCase))
                         {
-                            split[i] = "Password=" + auth.Password;
+                            split[i] = "Password=" + QuoteValue(auth.Password);
                             hasPasswordInConnectionString = true;
                         }
                         else if (test.StartsWith("pwd=", StringComparison.OrdinalIgnoreCase))
                         {
-                            split[i] = "Pwd=" + auth.Password;
+                            split[i] = "Pwd=" + QuoteValue(auth.Password);
                             hasPasswordInConnectionString = true;
                         }
                     }
@@ -660,17 +661,23 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                 if (!hasUserNameInConnectionString && !hasPasswordInConnectionString)
                 {
-                    connectionString = connectionString + ";User Id=" + auth.Username + ";Password=" + auth.Password;
+                    connectionString = connectionString + ";User Id=" + QuoteValue(auth.Username) + ";Password=" + QuoteValue(auth.Password);
                 }
                 else if (!hasUserNameInConnectionString)
                 {
-                    connectionString = connectionString + ";User Id=" + auth.Username;
+                    connectionString = connectionString + ";User Id=" + QuoteValue(auth.Username);
                 }
                 else if (!hasPasswordInConnectionString)
                 {
-                    connectionString = connectionString + ";Password=" + auth.Password;
+                    connectionString = connectionString + ";Password=" + QuoteValue(auth.Password);
                 }
             }
+        }
+
+        private static string QuoteValue(string value)
+        {
+            // A value holding ';' or a quote is put in double quotes, a quote in it doubled.
+            return value == null || value.IndexOfAny(new[] { ';', '"', '\'' }) < 0 ? value : "\"" + value.Replace("\"", "\"\"") + "\"";
         }
 
         protected virtual string FixFieldName(string value)

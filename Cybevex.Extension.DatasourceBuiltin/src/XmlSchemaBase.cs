@@ -38,7 +38,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
         protected string PrepareData(string connectionString, string data)
         {
             var addDefaultXmlns = true;
-            if (connectionString.IndexOf("xsd=", StringComparison.OrdinalIgnoreCase) > -1 && !connectionString.Contains("xmlns:xsd="))
+            if (connectionString.IndexOf("defaultPrefix=", StringComparison.OrdinalIgnoreCase) > -1 && !connectionString.Contains("xmlns:xsd="))
             {
                 var builder = new System.Data.Common.DbConnectionStringBuilder();
                 builder.ConnectionString = connectionString;
@@ -133,13 +133,17 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         {
                             strClause = "not(contains(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue.TrimEnd('%')) + "))";
                         }
-                        else if (criteria.FieldValue.ToString().IndexOf('%') > -1 || criteria.CompareType == ComparisonType.Contains || criteria.CompareType == ComparisonType.EndsWith)
+                        else if (criteria.FieldValue.ToString().IndexOf('%') > -1 || criteria.CompareType == ComparisonType.Contains)
                         {
                             strClause = "contains(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue.TrimEnd('%')) + ")";
                         }
                         else if (criteria.CompareType == ComparisonType.BeginsWith)
                         {
                             strClause = "starts-with(" + FixFieldName(strTemp) + ", " + EscapeText(criteria.FieldValue) + ")";
+                        }
+                        else if (criteria.CompareType == ComparisonType.EndsWith)
+                        {
+                            strClause = "substring(" + FixFieldName(strTemp) + ", string-length(" + FixFieldName(strTemp) + ") - string-length(" + EscapeText(criteria.FieldValue) + ") + 1) = " + EscapeText(criteria.FieldValue);
                         }
                         else if (criteria.CompareType == ComparisonType.NotContainedIn)
                         {
@@ -280,7 +284,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
             foreach (var field in fields)
             {
-                while (!field.Name.StartsWith(currentPath))
+                while (currentPath.Length > 0 && !field.Name.StartsWith(currentPath + "\\") && !field.Name.StartsWith(currentPath + "."))
                 {
                     // end of level
                     defaultTable = currentTableHierarchy.Pop();

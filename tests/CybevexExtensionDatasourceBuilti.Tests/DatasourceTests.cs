@@ -9,6 +9,8 @@ using Cybevex.Extension.Datasource;
 using Cybevex.Model;
 using Cybevex.QAWizard;
 using Cybevex.Extension.BuiltinTests;
+using Microsoft.Extensions.Configuration;
+using Microsoft.Practices.ServiceLocation;
 using Xunit;
 
 namespace Cybevex.Extension.DatasourceBuiltin.Tests
@@ -117,6 +119,67 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
                 "people\\person[name='Bob']", null, new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
 
             Assert.Equal("Bob", Assert.Single(table.Rows.Cast<DataRow>())["name"]);
+        }
+
+        [Fact]
+        public async Task XmlEndsWithKeepsOnlyValuesEndingSo()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xsd"),
+                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
+                "</xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
+            File.WriteAllText(Path.Combine(folder, "people.xml"), "<people><person><name>Ann</name></person><person><name>Annika</name></person></people>");
+
+            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+                "people\\person", Where("name", ComparisonType.EndsWith, "nn"), new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
+
+            Assert.Equal("Ann", Assert.Single(table.Rows.Cast<DataRow>())["name"]);
+        }
+
+        [Fact]
+        public async Task SqlServerSignsInWithAPasswordHoldingASemicolon()
+        {
+            var datasource = ExtensionService.ExtensionService.GetDatasource("SQL Server", Guid.Empty);
+            var connectionString = ServiceLocator.Current.GetInstance<IConfigurationRoot>().GetConnectionString("DefaultConnection");
+
+            var table = await datasource.GetDataAsync(connectionString, new Query { DataObjectQuery = "People", ObjectType = new Guid("f9ece567-045f-4ee9-abf7-718cb0d22d97") }, null,
+                new Authentication { Username = "sa", Password = "x;y" }, new DatasourceProperties(Guid.Empty, Guid.Empty, Guid.Empty, null));
+
+            Assert.Empty(table.Rows);
+        }
+
+        [Fact]
+        public async Task XmlHierarchyKeepsAFieldNamedLikeARepeatedOneOnItsOwnRow()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xsd"),
+                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"tag\" type=\"xs:string\" maxOccurs=\"unbounded\"/>" +
+                "<xs:element name=\"tagline\" type=\"xs:string\"/></xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
+            File.WriteAllText(Path.Combine(folder, "people.xml"),
+                "<people><person><tag>a</tag><tag>b</tag><tagline>Hello</tagline></person></people>");
+
+            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+                "people\\person", null, new Guid("CFF4010B-32D3-4F3B-9518-70F72A403297"));
+
+            Assert.Equal("Hello", Assert.Single(table.Rows.Cast<DataRow>())["tagline"]);
+        }
+
+        [Fact]
+        public async Task XmlWithAnUploadedSchemaKeepsTheNamespaceItsDefaultPrefixNames()
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xml"), "<people xmlns=\"urn:p\"><person><name>Ann</name></person><person><name>Bob</name></person></people>");
+            var schema = "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\" targetNamespace=\"urn:p\" xmlns=\"urn:p\" elementFormDefault=\"qualified\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
+                "</xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>";
+
+            var table = await ExtensionService.ExtensionService.GetDatasource("XML", Guid.Empty).GetDataAsync("xml=" + Path.Combine(folder, "people.xml") + ";defaultPrefix=p",
+                new Query { DataObjectQuery = "p:people\\p:person", ObjectType = new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3") }, null,
+                new Authentication(), new DatasourceProperties(Guid.Empty, Guid.Empty, Guid.Empty, schema));
+
+            Assert.Equal(new[] { "Ann", "Bob" }, table.Rows.Cast<DataRow>().Select(r => (string)r["p:name"]));
         }
 
         [Fact]

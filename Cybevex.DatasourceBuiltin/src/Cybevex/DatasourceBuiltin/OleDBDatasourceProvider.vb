@@ -372,28 +372,29 @@ Namespace Cybevex.DatasourceBuiltin
         Protected Sub ReplaceCredentials(ByRef connectionString As String, ByVal shortFormat As Boolean, ByVal username As String, ByVal password As String)
             If String.IsNullOrEmpty(username) Then Return
 
-            Dim items = connectionString.Split(";"c)
+            ' A ";" inside a quoted value does not end the value.
+            Dim items = System.Text.RegularExpressions.Regex.Split(connectionString, ";(?=(?:[^""]*""[^""]*"")*[^""]*$)")
             Dim foundUsername As Boolean = False
             Dim foundPassword As Boolean = False
 
             For index As Integer = 0 To items.Length - 1
                 If items(index).Trim.ToLower.StartsWith("user id=") Then
-                    items(index) = "User Id=" & username
+                    items(index) = "User Id=" & QuoteValue(username)
                     foundUsername = True
                 End If
 
                 If items(index).Trim.ToLower.StartsWith("uid=") Then
-                    items(index) = "UId=" & username
+                    items(index) = "UId=" & QuoteValue(username)
                     foundUsername = True
                 End If
 
                 If items(index).Trim.ToLower.StartsWith("password=") Then
-                    items(index) = "Password=" & password
+                    items(index) = "Password=" & QuoteValue(password)
                     foundPassword = True
                 End If
 
                 If items(index).Trim.ToLower.StartsWith("pwd=") Then
-                    items(index) = "Pwd=" & password
+                    items(index) = "Pwd=" & QuoteValue(password)
                     foundPassword = True
                 End If
             Next
@@ -401,9 +402,9 @@ Namespace Cybevex.DatasourceBuiltin
             If foundUsername = False Then
                 ReDim Preserve items(items.Length)
                 If shortFormat Then
-                    items(items.Length - 1) = "UId=" & username & ";"
+                    items(items.Length - 1) = "UId=" & QuoteValue(username) & ";"
                 Else
-                    items(items.Length - 1) = "User Id=" & username & ";"
+                    items(items.Length - 1) = "User Id=" & QuoteValue(username) & ";"
                 End If
 
             End If
@@ -411,14 +412,19 @@ Namespace Cybevex.DatasourceBuiltin
             If foundPassword = False Then
                 ReDim Preserve items(items.Length)
                 If shortFormat Then
-                    items(items.Length - 1) = "Pwd=" & password & ";"
+                    items(items.Length - 1) = "Pwd=" & QuoteValue(password) & ";"
                 Else
-                    items(items.Length - 1) = "Password=" & password & ";"
+                    items(items.Length - 1) = "Password=" & QuoteValue(password) & ";"
                 End If
             End If
 
             connectionString = Join(items, ";")
         End Sub
+
+        Private Shared Function QuoteValue(ByVal value As String) As String
+            ' A value holding ";" or a quote is put in double quotes, a quote in it doubled.
+            Return If(value Is Nothing OrElse value.IndexOfAny({";"c, """"c, "'"c}) < 0, value, """" & value.Replace("""", """""") & """")
+        End Function
 
         Protected Function FixFieldName(ByVal value As String) As String
             For Each c As Char In value
