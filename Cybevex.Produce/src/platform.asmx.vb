@@ -100,15 +100,20 @@ Public Class platform
        ''' <param name="userName">The username to save on behalf of</param>
        ''' <param name="answerFile">The answerfile to save</param>
        ''' <returns>The log guid for the saved progress</returns>
+       ''' <remarks>The session's user must be able to manage users; the user is looked up in that user's business unit.</remarks>
        <WebMethod(), SoapHeader("SessionHeader")>
        Public Function SaveProgressForUser(userName As String, answerFile As String) As Guid
            Dim newProjectLog As ProjectLog
 
-           GetSessionInfo()
+           Dim dtoSessionUser As New DataObjects.User("", "")
+           dtoSessionUser.Load(UserController.GetUser(GetSessionInfo().UserGuid).UserId(), DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
+           If Not dtoSessionUser.Roles().Cast(Of DataObjects.Role)().Any(Function(r) r.CanManageUsers) Then
+               Throw New System.Security.SecurityException("Permission denied to save progress for another user.")
+           End If
 
            Dim answerDoc As New System.Xml.XmlDocument
 
-           Dim selectedUser = UserController.FindUserByUsername(userName)
+           Dim selectedUser = UserController.FindUserByUsername(dtoSessionUser.BusinessUnitGuid, userName)
            If selectedUser Is Nothing Then Throw New ArgumentException("Invalid user name")
 
            Try
