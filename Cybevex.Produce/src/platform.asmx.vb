@@ -189,6 +189,7 @@ Public Class platform
 		Dim sessionUser = GetSessionInfo()
 
 		Dim templateGroupGuid As Guid = ProjectGroupController.IdToGuid(templateGroupId)
+           If Not ProjectGroupController.HasAccess(templateGroupGuid, sessionUser.UserGuid) Then Throw New ArgumentException("User does not have permission to use this document")
 
            With sessionUser
                Dim wizard As New QAWizard.WizardSession(New QAWizard.WizardLoadProperties() With {

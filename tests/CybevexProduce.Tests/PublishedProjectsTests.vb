@@ -1,6 +1,7 @@
 Imports System.Data
 Imports System.Data.Common
 Imports System.Data.Entity.Infrastructure.Interception
+Imports System.Security.Claims
 Imports System.Security.Principal
 Imports System.Text.RegularExpressions
 Imports System.Web
@@ -44,6 +45,17 @@ Public Class PublishedProjectsTests
         Dim answer = Assert.Throws(Of Web.Http.HttpResponseException)(Function() controller.DetailedVersion(New Guid("e0000000-0000-0000-0000-0000000000e9"), Date.UtcNow))
 
         Assert.Equal(Net.HttpStatusCode.NotFound, answer.Response.StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub ThePlatformServiceRefusesTheAnswerFileOfAFormTheUserMayNotOpen()
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/platform.asmx", ""), New HttpResponse(New IO.StringWriter())) With {
+            .User = New ClaimsPrincipal(New ClaimsIdentity({New Claim(ClaimTypes.NameIdentifier, UserGuid.ToString(), Nothing, "Talrarix"),
+                                                            New Claim("BusinessUnit", Guid.Empty.ToString(), Nothing, "Talrarix")}, "Cookies"))}
+
+        Dim answer = Assert.Throws(Of ArgumentException)(Function() New platform().GetAnswerFile(13))
+
+        Assert.Equal("User does not have permission to use this document", answer.Message)
     End Sub
 
     Private Shared Function Form(groupGuid As String, projectGuid As String) As Dictionary(Of String, Object)
