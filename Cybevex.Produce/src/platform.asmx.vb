@@ -193,11 +193,11 @@ Public Class platform
 
            With sessionUser
                Dim wizard As New QAWizard.WizardSession(New QAWizard.WizardLoadProperties() With {
-                                        .UserGuid = .UserGuid,
-                                        .UserId = .UserId,
-                                        .BusinessUnitGuid = .BusinessUnitGuid,
+                                        .UserGuid = sessionUser.UserGuid,
+                                        .UserId = sessionUser.UserId,
+                                        .BusinessUnitGuid = sessionUser.BusinessUnitGuid,
                                         .ProjectGroupGuid = templateGroupGuid,
-                                        .TenantKey = (BusinessUnitController.GetTenantKey(.BusinessUnitGuid)),
+                                        .TenantKey = (BusinessUnitController.GetTenantKey(sessionUser.BusinessUnitGuid)),
                                         .PublishedBy = Date.MaxValue
                                      })
                Return wizard.WizardToString(True)
