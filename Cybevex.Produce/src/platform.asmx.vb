@@ -356,6 +356,8 @@ Public Class platform
 		Dim userSession = New UserSession()
            If (m_SessionHeader Is Nothing) AndAlso UserSettings.IsLoggedIn Then
                userSession.UserGuid = UserSettings.UserGuid
+               userSession.UserId = UserSettings.UserId
+               userSession.BusinessUnitGuid = UserSettings.BusinessUnit
            Else
                If m_SessionHeader Is Nothing Then
                    Throw New ArgumentException("Invalid session id")
