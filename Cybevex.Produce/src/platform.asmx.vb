@@ -241,6 +241,9 @@ Public Class platform
 		If userInfo.UserId <> 0 Then
 			'Update user information
 			dtoUpdateUser.Load(userInfo.UserId, DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
+			If dtoUpdateUser.BusinessUnitGuid <> userInfo.BusinessUnitGuid Then
+				Throw New System.Security.SecurityException("Permission denied to update this user.")
+			End If
 			address = AddressController.GetUserAddress(userInfo.UserId)
 		End If
 
