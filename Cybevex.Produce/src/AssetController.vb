@@ -12,7 +12,12 @@ Public Class AssetController
 
     <HttpGet>
     Public Function GetAssetBinary(id As Guid) As Byte()
-        BusinessUnitController.GetBusinessUnitForUser(HttpContext.Current.User.UserGuid())
+        ' Only an asset of the user's own business unit is given; any other id is not found.
+        Using dr As System.Data.Common.DbDataReader = Cybevex.Dal.DataService.Instance().GetAsset(DbUtils.Conn(), id.ToString())
+            If Not dr.Read() OrElse DbUtils.ToGuid(dr(3)) <> BusinessUnitController.GetBusinessUnitForUser(HttpContext.Current.User.UserGuid()) Then
+                Throw New HttpResponseException(HttpStatusCode.NotFound)
+            End If
+        End Using
         Using strm As Stream = AssetStorageController.GetAsset(id.ToString(), 0)
             Using mem As New MemoryStream()
                 strm.CopyTo(mem)
