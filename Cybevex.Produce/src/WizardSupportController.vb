@@ -196,7 +196,9 @@ Public Class WizardSupportController
             End If
         ElseIf dataGuid.HasValue Then
             Dim libraryProvider = New Cybevex.Library.CybevexLibraryProvider()
-            data = libraryProvider.GetBinary(ApplicationSettings.Conn, dataGuid.Value)
+            ' Read for the signed-in user, not by the data id alone. No bytes serve the 'No Image'
+            ' picture, as for a content item of another business unit.
+            data = libraryProvider.GetCustomFieldBinary(ApplicationSettings.Conn, UserSettings.UserGuid, dataGuid.Value)
         End If
 
         Try
