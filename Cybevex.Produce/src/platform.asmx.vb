@@ -100,15 +100,20 @@ Public Class platform
        ''' <param name="userName">The username to save on behalf of</param>
        ''' <param name="answerFile">The answerfile to save</param>
        ''' <returns>The log guid for the saved progress</returns>
+       ''' <remarks>The session's user must be able to manage users; the user is looked up in that user's business unit.</remarks>
        <WebMethod(), SoapHeader("SessionHeader")>
        Public Function SaveProgressForUser(userName As String, answerFile As String) As Guid
            Dim newProjectLog As ProjectLog
 
-           GetSessionInfo()
+           Dim dtoSessionUser As New DataObjects.User("", "")
+           dtoSessionUser.Load(UserController.GetUser(GetSessionInfo().UserGuid).UserId(), DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
+           If Not dtoSessionUser.Roles().Cast(Of DataObjects.Role)().Any(Function(r) r.CanManageUsers) Then
+               Throw New System.Security.SecurityException("Permission denied to save progress for another user.")
+           End If
 
            Dim answerDoc As New System.Xml.XmlDocument
 
-           Dim selectedUser = UserController.FindUserByUsername(userName)
+           Dim selectedUser = UserController.FindUserByUsername(dtoSessionUser.BusinessUnitGuid, userName)
            If selectedUser Is Nothing Then Throw New ArgumentException("Invalid user name")
 
            Try
@@ -184,14 +189,15 @@ Public Class platform
 		Dim sessionUser = GetSessionInfo()
 
 		Dim templateGroupGuid As Guid = ProjectGroupController.IdToGuid(templateGroupId)
+           If Not ProjectGroupController.HasAccess(templateGroupGuid, sessionUser.UserGuid) Then Throw New ArgumentException("User does not have permission to use this document")
 
            With sessionUser
                Dim wizard As New QAWizard.WizardSession(New QAWizard.WizardLoadProperties() With {
-                                        .UserGuid = .UserGuid,
-                                        .UserId = .UserId,
-                                        .BusinessUnitGuid = .BusinessUnitGuid,
+                                        .UserGuid = sessionUser.UserGuid,
+                                        .UserId = sessionUser.UserId,
+                                        .BusinessUnitGuid = sessionUser.BusinessUnitGuid,
                                         .ProjectGroupGuid = templateGroupGuid,
-                                        .TenantKey = (BusinessUnitController.GetTenantKey(.BusinessUnitGuid)),
+                                        .TenantKey = (BusinessUnitController.GetTenantKey(sessionUser.BusinessUnitGuid)),
                                         .PublishedBy = Date.MaxValue
                                      })
                Return wizard.WizardToString(True)
@@ -235,6 +241,9 @@ Public Class platform
 		If userInfo.UserId <> 0 Then
 			'Update user information
 			dtoUpdateUser.Load(userInfo.UserId, DataObjects.DataMemberBase.IDTypeEnum.typeUserID)
+			If dtoUpdateUser.BusinessUnitGuid <> userInfo.BusinessUnitGuid Then
+				Throw New System.Security.SecurityException("Permission denied to update this user.")
+			End If
 			address = AddressController.GetUserAddress(userInfo.UserId)
 		End If
 
@@ -350,6 +359,8 @@ Public Class platform
 		Dim userSession = New UserSession()
            If (m_SessionHeader Is Nothing) AndAlso UserSettings.IsLoggedIn Then
                userSession.UserGuid = UserSettings.UserGuid
+               userSession.UserId = UserSettings.UserId
+               userSession.BusinessUnitGuid = UserSettings.BusinessUnit
            Else
                If m_SessionHeader Is Nothing Then
                    Throw New ArgumentException("Invalid session id")
