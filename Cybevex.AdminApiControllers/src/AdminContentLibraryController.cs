@@ -238,8 +238,8 @@ namespace Cybevex.AdminApiControllers
             }
 
             ContentType type;
-            // On edit the type may only be repeated, never changed. When parsing fails, type keeps
-            // its default value, and the checks below that compare type see that value.
+            // On edit the type may only be repeated, never changed. The checks below read the
+            // item's own type, so they also apply to an edit that leaves "type" out.
             if (Enum.TryParse((string)postContent["type"], out type))
             {
                 if (permission == Access.Edit && content.ContentTypeId != type)
@@ -279,7 +279,7 @@ namespace Cybevex.AdminApiControllers
 
             // Text items and an empty location always mean the "Cybevex" provider. On edit, the
             // existing provider is left as it is.
-            if (type == ContentType.UnformattedText || string.IsNullOrEmpty((string)postContent["location"]))
+            if (content.ContentTypeId == ContentType.UnformattedText || string.IsNullOrEmpty((string)postContent["location"]))
             {
                 if (permission == Access.Write)
                 {
@@ -332,7 +332,7 @@ namespace Cybevex.AdminApiControllers
                 }
             }
 
-            if (type == ContentType.Image)
+            if (content.ContentTypeId == ContentType.Image)
             {
                 if (postContent["scale"]?.Type == JTokenType.Integer)
                 {
