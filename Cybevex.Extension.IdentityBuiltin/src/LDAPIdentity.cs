@@ -458,7 +458,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 }
                 else
                 {
-                    if (endUser.UserGroups[talrarixExternalGroup.GroupId.ToString()] != null)
+                    if (endUser.UserGroups[talrarixExternalGroup.GroupId.ToString()] == null)
                     {
                         endUser.UnsubscribeUserGroup(talrarixExternalGroup.GroupId);
                     }
