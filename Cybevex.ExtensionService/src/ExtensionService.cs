@@ -249,9 +249,9 @@ namespace Cybevex.ExtensionService
                 ro.OutputValue = val.Value.ToString();
                 ro.Language = val.Language;
 
-                // Every "[Comments]" placeholder in an output value is replaced with the current
-                // state's comment.
-                ro.OutputValue = ro.OutputValue.Replace("[Comments]", comment);
+                // Every occurrence of the literal text "Comments" in an output value is replaced
+                // with the current state's comment.
+                ro.OutputValue = ro.OutputValue.Replace("Comments", comment);
                 properties.EscalationInputs.Add(ro);
             }
         }
