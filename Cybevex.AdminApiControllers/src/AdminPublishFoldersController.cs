@@ -268,11 +268,6 @@ namespace Cybevex.AdminApiControllers
                 }
             }
 
-            if (minAccess == Access.Add)
-            {
-                return CreatedAtRoute("GetAdminPublishFolderById", new { id = folder.FolderGuid.ToString() }, "");
-            }
-
             return StatusCode(HttpStatusCode.NoContent);
         }
 

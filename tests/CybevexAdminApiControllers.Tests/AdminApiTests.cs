@@ -96,15 +96,5 @@ namespace Cybevex.AdminApiControllers.Tests
             Assert.Equal("groups[0]", await ErrorTarget(response));
             Assert.False(SqlStandIn.Received(saveProcedure));
         }
-
-        [Fact]
-        public async Task APatchThatCreatesAPublishFolderAnswersCreated()
-        {
-            ApiTestHost.SignIn(Permissions.Publish);
-            SqlStandIn.Clear();
-            var request = new HttpRequestMessage(new HttpMethod("PATCH"), "api/v1/admin/publishfolders/" + Guid.NewGuid()) { Content = Json("{\"name\":\"Letters\"}") };
-            var response = await ApiTestHost.Client().SendAsync(request);
-            Assert.Equal(HttpStatusCode.Created, response.StatusCode);
-        }
     }
 }
