@@ -1218,6 +1218,8 @@ namespace Cybevex.ExtensionService
                     return extension.Equals(".pdf", StringComparison.OrdinalIgnoreCase);
                 case OutputType.Ods:
                     return extension.Equals(".ods", StringComparison.OrdinalIgnoreCase);
+                case OutputType.Txt:
+                    return extension.Equals(".txt", StringComparison.OrdinalIgnoreCase);
             }
 
             // Output types not listed never match by extension. Such documents are chosen only

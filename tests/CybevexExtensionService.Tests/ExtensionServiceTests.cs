@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Specialized;
+using System.Reflection;
 using System.Threading.Tasks;
 using Cybevex.Escalation;
+using Cybevex.Model;
 using Cybevex.QAWizard;
 using Xunit;
 
@@ -101,6 +103,14 @@ namespace Cybevex.ExtensionService.Tests
 
             Assert.Equal(TestEscalationProvider.TypeId.ToString(), legacy.ExtensionIdentity.Name);
             Assert.True(legacy.IsLicensed(Guid.NewGuid()));
+        }
+
+        [Fact]
+        public void CustomDocumentInTextFormatMatchesItsTxtFile()
+        {
+            var matches = typeof(ExtensionService).GetMethod("ExtensionMatchesFormatType", BindingFlags.NonPublic | BindingFlags.Static);
+
+            Assert.True((bool)matches.Invoke(null, new object[] { ".txt", OutputType.Txt }));
         }
     }
 
