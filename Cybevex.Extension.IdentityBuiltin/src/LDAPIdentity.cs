@@ -176,7 +176,20 @@ namespace Cybevex.Extension.IdentityBuiltin
 
             public string GetLdapPath(string domain)
             {
-                return LdapPath.Replace(USERDOMIANTAG, domain);
+                return ReplaceDomain(LdapPath, domain);
+            }
+
+            // The login name's domain fills the placeholder only after the path's server part
+            // ("LDAP://server/"), so it cannot choose the directory server. In the server part
+            // the placeholder stays empty, as for a sign-in without a domain and for the sync.
+            private static string ReplaceDomain(string path, string domain)
+            {
+                var serverEnd = path.IndexOf('/', path.IndexOf("//", StringComparison.Ordinal) + 2);
+                if (serverEnd < 0)
+                {
+                    serverEnd = path.Length;
+                }
+                return path.Substring(0, serverEnd).Replace(USERDOMIANTAG, string.Empty) + path.Substring(serverEnd).Replace(USERDOMIANTAG, domain);
             }
 
             public string GetUserAuthUsername(string domain, string username)
@@ -194,7 +207,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 {
                     return GetLdapPath(domain);
                 }
-                return UserLdapPath.Replace(USERDOMIANTAG, domain);
+                return ReplaceDomain(UserLdapPath, domain);
             }
 
             public string GetUserFilter(string domain, string username)
@@ -216,7 +229,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 {
                     return GetLdapPath(domain);
                 }
-                return UserGroupLdapPath.Replace(USERDOMIANTAG, domain);
+                return ReplaceDomain(UserGroupLdapPath, domain);
             }
 
             public string GetGroupFilter(string domain, string username)
@@ -230,7 +243,7 @@ namespace Cybevex.Extension.IdentityBuiltin
                 {
                     return GetLdapPath(domain);
                 }
-                return ParentGroupLdapPath.Replace(USERDOMIANTAG, domain);
+                return ReplaceDomain(ParentGroupLdapPath, domain);
             }
 
             public string GetParentGroupEntityFilter(string domain, string groupName)

@@ -1,9 +1,14 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
+using System.Reflection;
 using System.Threading.Tasks;
 using System.Web;
 using Cybevex.Extension.BuiltinTests;
 using Cybevex.Extension.IdentityExtension;
+using Cybevex.QAWizard.Design;
+using Microsoft.Extensions.Configuration;
+using Microsoft.Practices.ServiceLocation;
 using Xunit;
 using ES = Cybevex.ExtensionService.ExtensionService;
 
@@ -45,6 +50,26 @@ namespace Cybevex.Extension.IdentityBuiltin.Tests
         public async Task LdapRefusesAnEmptyPassword()
         {
             Assert.Equal(Guid.Empty, await new LDAPIdentity().ValidateAndGetUserAsync("ann", ""));
+        }
+
+        [Fact]
+        public void LdapKeepsTheConfiguredServerForALoginWithADomain()
+        {
+            var locator = ServiceLocator.Current;
+            var module = new Cybevex.Common.Web.ServiceModule();
+            module.BindSingleton(typeof(IConfigurationRoot), new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string>
+            {
+                { "Authentication:LDAP:LdapPath", "LDAP://{{domain}}/DC={{domain}},DC=example" }
+            }).Build());
+            var configured = new BasicIocLocator(module);
+            ServiceLocator.SetLocatorProvider(() => configured);
+            var identity = new LDAPIdentity();
+            ServiceLocator.SetLocatorProvider(() => locator);
+
+            var settings = typeof(LDAPIdentity).GetField("m_Settings", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(identity);
+            var path = settings.GetType().GetMethod("GetLdapPath").Invoke(settings, new object[] { "CORP" });
+
+            Assert.Equal("LDAP:///DC=CORP,DC=example", path);
         }
 
         [Fact]
