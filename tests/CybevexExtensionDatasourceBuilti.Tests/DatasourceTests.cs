@@ -61,6 +61,19 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
             Assert.Equal("Error querying CSV", error.Message);
         }
 
+        // Writes people.xml and its schema, whose repeated person holds the given elements, and
+        // gives the XML source's connection string for the two files.
+        private static string PeopleFiles(string personElements, string xml)
+        {
+            var folder = TestSetup.TempFolder();
+            File.WriteAllText(Path.Combine(folder, "people.xsd"),
+                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
+                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence>" + personElements +
+                "</xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
+            File.WriteAllText(Path.Combine(folder, "people.xml"), xml);
+            return "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd");
+        }
+
         private static string JsonVisits()
         {
             var folder = TestSetup.TempFolder();
@@ -88,15 +101,7 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         [Fact]
         public async Task XmlElementsAreReadThroughTheirSchema()
         {
-            var folder = TestSetup.TempFolder();
-            File.WriteAllText(Path.Combine(folder, "people.xsd"),
-                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
-                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
-                "<xs:element name=\"age\" type=\"xs:int\"/></xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
-            File.WriteAllText(Path.Combine(folder, "people.xml"),
-                "<people><person><name>Ann</name><age>30</age></person><person><name>Bob</name><age>41</age></person></people>");
-
-            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+            var table = await QueryAsync("XML", PeopleFiles("<xs:element name=\"name\" type=\"xs:string\"/><xs:element name=\"age\" type=\"xs:int\"/>", "<people><person><name>Ann</name><age>30</age></person><person><name>Bob</name><age>41</age></person></people>"),
                 "people\\person", Where("age", ComparisonType.GreaterThan, "35"), new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
 
             var row = Assert.Single(table.Rows.Cast<DataRow>());
@@ -107,15 +112,7 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         [Fact]
         public async Task XmlQueryKeepsItsPredicate()
         {
-            var folder = TestSetup.TempFolder();
-            File.WriteAllText(Path.Combine(folder, "people.xsd"),
-                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
-                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
-                "</xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
-            File.WriteAllText(Path.Combine(folder, "people.xml"),
-                "<people><person><name>Ann</name></person><person><name>Bob</name></person></people>");
-
-            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+            var table = await QueryAsync("XML", PeopleFiles("<xs:element name=\"name\" type=\"xs:string\"/>", "<people><person><name>Ann</name></person><person><name>Bob</name></person></people>"),
                 "people\\person[name='Bob']", null, new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
 
             Assert.Equal("Bob", Assert.Single(table.Rows.Cast<DataRow>())["name"]);
@@ -124,14 +121,7 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         [Fact]
         public async Task XmlEndsWithKeepsOnlyValuesEndingSo()
         {
-            var folder = TestSetup.TempFolder();
-            File.WriteAllText(Path.Combine(folder, "people.xsd"),
-                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
-                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"name\" type=\"xs:string\"/>" +
-                "</xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
-            File.WriteAllText(Path.Combine(folder, "people.xml"), "<people><person><name>Ann</name></person><person><name>Annika</name></person></people>");
-
-            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+            var table = await QueryAsync("XML", PeopleFiles("<xs:element name=\"name\" type=\"xs:string\"/>", "<people><person><name>Ann</name></person><person><name>Annika</name></person></people>"),
                 "people\\person", Where("name", ComparisonType.EndsWith, "nn"), new Guid("6A5B9DB1-058B-4B1E-B7DD-FDF64EE10CA3"));
 
             Assert.Equal("Ann", Assert.Single(table.Rows.Cast<DataRow>())["name"]);
@@ -152,15 +142,7 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         [Fact]
         public async Task XmlHierarchyKeepsAFieldNamedLikeARepeatedOneOnItsOwnRow()
         {
-            var folder = TestSetup.TempFolder();
-            File.WriteAllText(Path.Combine(folder, "people.xsd"),
-                "<xs:schema xmlns:xs=\"http://www.w3.org/2001/XMLSchema\"><xs:element name=\"people\"><xs:complexType><xs:sequence>" +
-                "<xs:element name=\"person\" maxOccurs=\"unbounded\"><xs:complexType><xs:sequence><xs:element name=\"tag\" type=\"xs:string\" maxOccurs=\"unbounded\"/>" +
-                "<xs:element name=\"tagline\" type=\"xs:string\"/></xs:sequence></xs:complexType></xs:element></xs:sequence></xs:complexType></xs:element></xs:schema>");
-            File.WriteAllText(Path.Combine(folder, "people.xml"),
-                "<people><person><tag>a</tag><tag>b</tag><tagline>Hello</tagline></person></people>");
-
-            var table = await QueryAsync("XML", "xml=" + Path.Combine(folder, "people.xml") + ";xsd=" + Path.Combine(folder, "people.xsd"),
+            var table = await QueryAsync("XML", PeopleFiles("<xs:element name=\"tag\" type=\"xs:string\" maxOccurs=\"unbounded\"/><xs:element name=\"tagline\" type=\"xs:string\"/>", "<people><person><tag>a</tag><tag>b</tag><tagline>Hello</tagline></person></people>"),
                 "people\\person", null, new Guid("CFF4010B-32D3-4F3B-9518-70F72A403297"));
 
             Assert.Equal("Hello", Assert.Single(table.Rows.Cast<DataRow>())["tagline"]);
