@@ -648,22 +648,22 @@ namespace Cybevex.Extension.DatasourceBuiltin
                         var temp = connectionStringParts[i].TrimStart();
                         if (temp.StartsWith("user id=", StringComparison.OrdinalIgnoreCase))
                         {
-                            connectionStringParts[i] = "User Id=" + QuoteValue(auth.Username);
+                            connectionStringParts[i] = "User Id=" + SqlServerDatasource.QuoteValue(auth.Username);
                             userFound = true;
                         }
                         else if (temp.StartsWith("uid=", StringComparison.OrdinalIgnoreCase))
                         {
-                            connectionStringParts[i] = "UId=" + QuoteValue(auth.Username);
+                            connectionStringParts[i] = "UId=" + SqlServerDatasource.QuoteValue(auth.Username);
                             userFound = true;
                         }
                         else if (temp.StartsWith("password=", StringComparison.OrdinalIgnoreCase))
                         {
-                            connectionStringParts[i] = "Password=" + QuoteValue(auth.Password);
+                            connectionStringParts[i] = "Password=" + SqlServerDatasource.QuoteValue(auth.Password);
                             passFound = true;
                         }
                         else if (temp.StartsWith("pwd=", StringComparison.OrdinalIgnoreCase))
                         {
-                            connectionStringParts[i] = "Pwd=" + QuoteValue(auth.Password);
+                            connectionStringParts[i] = "Pwd=" + SqlServerDatasource.QuoteValue(auth.Password);
                             passFound = true;
                         }
                     }
@@ -676,26 +676,20 @@ namespace Cybevex.Extension.DatasourceBuiltin
 
                 if (!userFound && !passFound)
                 {
-                    connectionString += ";User Id=" + QuoteValue(auth.Username) + ";Password=" + QuoteValue(auth.Password);
+                    connectionString += ";User Id=" + SqlServerDatasource.QuoteValue(auth.Username) + ";Password=" + SqlServerDatasource.QuoteValue(auth.Password);
                     return;
                 }
                 else if (!userFound)
                 {
-                    connectionString += ";User Id=" + QuoteValue(auth.Username);
+                    connectionString += ";User Id=" + SqlServerDatasource.QuoteValue(auth.Username);
                     return;
                 }
                 else if (!passFound)
                 {
-                    connectionString += ";Password=" + QuoteValue(auth.Password);
+                    connectionString += ";Password=" + SqlServerDatasource.QuoteValue(auth.Password);
                     return;
                 }
             }
-        }
-
-        private static string QuoteValue(string value)
-        {
-            // A value holding ';' or a quote is put in double quotes, a quote in it doubled.
-            return value == null || value.IndexOfAny(new[] { ';', '"', '\'' }) < 0 ? value : "\"" + value.Replace("\"", "\"\"") + "\"";
         }
 
         protected virtual string FixFieldName(string value, string connectionString)

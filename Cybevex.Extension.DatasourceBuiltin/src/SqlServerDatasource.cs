@@ -674,7 +674,7 @@ namespace Cybevex.Extension.DatasourceBuiltin
             }
         }
 
-        private static string QuoteValue(string value)
+        internal static string QuoteValue(string value)
         {
             // A value holding ';' or a quote is put in double quotes, a quote in it doubled.
             return value == null || value.IndexOfAny(new[] { ';', '"', '\'' }) < 0 ? value : "\"" + value.Replace("\"", "\"\"") + "\"";
