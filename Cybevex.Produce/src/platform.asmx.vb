@@ -191,7 +191,6 @@ Public Class platform
 		Dim templateGroupGuid As Guid = ProjectGroupController.IdToGuid(templateGroupId)
            If Not ProjectGroupController.HasAccess(templateGroupGuid, sessionUser.UserGuid) Then Throw New ArgumentException("User does not have permission to use this document")
 
-           With sessionUser
                Dim wizard As New QAWizard.WizardSession(New QAWizard.WizardLoadProperties() With {
                                         .UserGuid = sessionUser.UserGuid,
                                         .UserId = sessionUser.UserId,
@@ -201,7 +200,6 @@ Public Class platform
                                         .PublishedBy = Date.MaxValue
                                      })
                Return wizard.WizardToString(True)
-           End With
        End Function
 
 	<WebMethod(), SoapHeader("SessionHeader")> _
