@@ -327,18 +327,21 @@ namespace Cybevex.Extension.DatasourceBuiltin
             data.EndLoadData();
 
             // Footer rows are removed from the end of the loaded table after reading, because
-            // TextFieldParser cannot tell in advance how many lines remain. This assumes the
-            // footer rows were loaded as rows; a malformed footer line was never added, yet a row
-            // is still removed for it.
+            // TextFieldParser cannot tell in advance how many lines remain. A malformed footer
+            // line was never added, so only its error is dropped; a footer line that was not
+            // loaded as a row removes nothing.
             for (int s = 0; s <= skipFooterRows - 1; s++)
             {
-                data.Rows.RemoveAt(data.Rows.Count - 1);
                 // rowCount has been incremented past the last line here, so rowCount - s is
                 // compared against the parser's LineNumber for the s-th line from the end.
                 var exceptionFooter = malformedLines.Where(x => x.LineNumber == rowCount - s).FirstOrDefault();
                 if (exceptionFooter != null)
                 {
                     malformedLines.Remove(exceptionFooter);
+                }
+                else if (data.Rows.Count > 0)
+                {
+                    data.Rows.RemoveAt(data.Rows.Count - 1);
                 }
             }
             // Only the first malformed line outside the skipped rows is rethrown, after the whole

@@ -55,6 +55,28 @@ namespace Cybevex.Extension.DatasourceBuiltin.Tests
         }
 
         [Fact]
+        public async Task CsvFooterLineThatFailsToParseLeavesTheLastDataRow()
+        {
+            var file = Path.Combine(TestSetup.TempFolder(), "people.csv");
+            File.WriteAllText(file, "Name,City\nAnn,Oslo\nBob,Bergen\n\"Total,2\n");
+
+            var table = await QueryAsync("CSV", "csv=" + file + ";hdr=1;skipfooterrows=1", "");
+
+            Assert.Equal(new[] { "Ann", "Bob" }, table.Rows.Cast<DataRow>().Select(r => (string)r["Name"]));
+        }
+
+        [Fact]
+        public async Task CsvWithFewerRowsThanFooterLinesGivesNoRows()
+        {
+            var file = Path.Combine(TestSetup.TempFolder(), "people.csv");
+            File.WriteAllText(file, "Name,City\n");
+
+            var table = await QueryAsync("CSV", "csv=" + file + ";hdr=1;skipfooterrows=1", "");
+
+            Assert.Empty(table.Rows);
+        }
+
+        [Fact]
         public async Task CsvWithoutItsFileSettingFailsAsAQueryError()
         {
             var error = await Assert.ThrowsAsync<DatasourceException>(() => QueryAsync("CSV", "hdr=1", ""));
