@@ -110,7 +110,7 @@ namespace Cybevex.Generation
                     else
                     {
                         var binaryStore = ServiceLocator.Current.GetInstance<IProjectBinaryStore>();
-                        m_DocPrimary = (Document)await binaryStore.GetDocumentObjectAsync(fragment.LayoutFragment.ProjectGuid, fragment.LayoutFragment.ProjectGuid,
+                        m_DocPrimary = (Document)await binaryStore.GetDocumentObjectAsync(fragment.LayoutFragment.ProjectGuid, fragment.LayoutFragment.WizardModel.Documents[0].DocumentGuid,
                             fragment.LayoutFragment.WizardModel.Version);
 
                         PrepareDocument(m_DocPrimary);

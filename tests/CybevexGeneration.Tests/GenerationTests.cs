@@ -135,5 +135,57 @@ namespace Cybevex.Generation.Tests
                 Assert.Equal(new[] { "Pen", "Ink" }, body.Descendants<W.TableRow>().Select(r => r.InnerText).ToArray());
             }
         }
+
+        [Fact]
+        public void PlacesContentInLayoutDocument()
+        {
+            var session = Run.Start(TemplateFormatType.WordDocx, "{{Name}}", PlaceholderType.Mustache);
+            Run.Question(session, 1).Value = "Ada";
+            var layout = Run.Start(TemplateFormatType.WordDocx, "{{Name}}", PlaceholderType.Mustache);
+            layout.ProjectGuid = System.Guid.NewGuid();
+            layout.WizardModel.ContentPlaceholder = new PlaceholderReference { Name = "{{Content}}", Type = PlaceholderType.Mustache };
+            session.WizardModel.LayoutWizard = layout.WizardModel;
+            session.LayoutFragment = layout;
+            var layoutDocx = new MemoryStream();
+            using (var doc = WordprocessingDocument.Create(layoutDocx, WordprocessingDocumentType.Document))
+            {
+                doc.AddMainDocumentPart().Document = new W.Document(new W.Body(new W.Paragraph(new W.Run(new W.Text("Head"))), new W.Paragraph(new W.Run(new W.Text("{{Content}}")))));
+            }
+            var store = new Moq.Mock<IProjectBinaryStore>();
+            store.Setup(s => s.GetDocumentObjectAsync(layout.ProjectGuid, Run.DocumentGuid, Moq.It.IsAny<string>())).Returns(() => System.Threading.Tasks.Task.FromResult<object>(new Aspose.Words.Document(new MemoryStream(layoutDocx.ToArray()))));
+            store.Setup(s => s.GetDocumentObjectAsync(session.ProjectGuid, Run.DocumentGuid, Moq.It.IsAny<string>())).Returns(() => System.Threading.Tasks.Task.FromResult<object>(new Aspose.Words.Document(Templates.Docx())));
+
+            new StoreKernel(store.Object).Load();
+            try
+            {
+                var file = Run.Generate(new DocGeneration(), session, null, OutputType.Docx).Single();
+
+                using (var docx = WordprocessingDocument.Open(file.FileName, false))
+                {
+                    var paragraphs = docx.MainDocumentPart.Document.Body.Elements<W.Paragraph>().Select(p => p.InnerText).ToArray();
+                    Assert.Equal("Head", paragraphs.First());
+                    Assert.Contains("Dear Ada", paragraphs);
+                }
+            }
+            finally
+            {
+                new StoreKernel(Run.Store).Load();
+            }
+        }
+
+        private class StoreKernel : Cybevex.QAWizard.Design.BasicIocKernel
+        {
+            private readonly IProjectBinaryStore m_Store;
+
+            public StoreKernel(IProjectBinaryStore store)
+            {
+                m_Store = store;
+            }
+
+            public override void Load()
+            {
+                BindSingleton(typeof(IProjectBinaryStore), m_Store);
+            }
+        }
     }
 }
