@@ -53,7 +53,8 @@ namespace Cybevex.Generation
                 if (span.Next == null)
                 {
                     span.Next = doc.FirstSpan;
-                    doc.FirstSpan.Previous = span;
+                    if (doc.FirstSpan != null)
+                        doc.FirstSpan.Previous = span;
                     return;
                 }
             }
@@ -405,10 +406,9 @@ namespace Cybevex.Generation
                     endSpan.Previous.Next = null;
                 }
                 endSpan.Previous = startSpan;
-
-                if (startSpan == null)
-                    FirstSpan = endSpan;
             }
+            if (startSpan == null)
+                FirstSpan = endSpan;
         }
     }
 }

@@ -173,6 +173,18 @@ namespace Cybevex.Generation.Tests
             }
         }
 
+        [Fact]
+        public void BlanksTemplateThatIsOnlyThePlaceholder()
+        {
+            var session = Run.Start(TemplateFormatType.Txt, "{{Name}}", PlaceholderType.Mustache);
+            var template = new TextDocument(new MemoryStream(Encoding.UTF8.GetBytes("{{Name}}")));
+            template.IsolatePlaceholders();
+
+            var file = Run.Generate(new TextGeneration(), session, template, OutputType.Txt).Single();
+
+            Assert.Equal("", File.ReadAllText(file.FileName));
+        }
+
         private class StoreKernel : Cybevex.QAWizard.Design.BasicIocKernel
         {
             private readonly IProjectBinaryStore m_Store;
