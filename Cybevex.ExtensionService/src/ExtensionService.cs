@@ -1220,6 +1220,8 @@ namespace Cybevex.ExtensionService
                     return extension.Equals(".ods", StringComparison.OrdinalIgnoreCase);
                 case OutputType.Txt:
                     return extension.Equals(".txt", StringComparison.OrdinalIgnoreCase);
+                case OutputType.Csv:
+                    return extension.Equals(".csv", StringComparison.OrdinalIgnoreCase);
             }
 
             // Output types not listed never match by extension. Such documents are chosen only

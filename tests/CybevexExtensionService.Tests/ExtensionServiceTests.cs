@@ -105,12 +105,14 @@ namespace Cybevex.ExtensionService.Tests
             Assert.True(legacy.IsLicensed(Guid.NewGuid()));
         }
 
-        [Fact]
-        public void CustomDocumentInTextFormatMatchesItsTxtFile()
+        [Theory]
+        [InlineData(".txt", OutputType.Txt)]
+        [InlineData(".csv", OutputType.Csv)]
+        public void CustomDocumentInTextFormatMatchesItsFile(string extension, OutputType format)
         {
             var matches = typeof(ExtensionService).GetMethod("ExtensionMatchesFormatType", BindingFlags.NonPublic | BindingFlags.Static);
 
-            Assert.True((bool)matches.Invoke(null, new object[] { ".txt", OutputType.Txt }));
+            Assert.True((bool)matches.Invoke(null, new object[] { extension, format }));
         }
     }
 
