@@ -20,8 +20,8 @@ Public Class SpellCheckHelper
   ''' </summary>
   Private m_Text As String
   ''' <summary>
-  ''' Keys are misspelled words; a word that occurs again keeps one entry. Results also build up
-  ''' across calls on one instance.
+  ''' Keys are misspelled words; a word that occurs again keeps one entry. Each call starts a new
+  ''' dictionary, so a call answers the words of its own text only.
   ''' </summary>
   Private m_Results As New Dictionary(Of String, String())
   Private m_LastException As Exception = Nothing
@@ -32,6 +32,7 @@ Public Class SpellCheckHelper
   ''' <param name="text">String containing the text to check</param>
   Public Function CheckWords(ByVal text As String) As Dictionary(Of String, String())
     m_Text = text
+    m_Results = New Dictionary(Of String, String())
     RunAction()
     Return m_Results
   End Function

@@ -23,4 +23,19 @@ Public Class WebApiJsonTests
         Assert.Contains("PrimaryColor", names)
         Assert.DoesNotContain(names, Function(n) n.Contains("k__BackingField"))
     End Sub
+
+    <Fact>
+    Public Sub SpellCheckAnswersTheWordsOfTheTextItChecksOnly()
+        ProduceWebRoot.UseServices()
+        Dim culture = Threading.Thread.CurrentThread.CurrentUICulture
+        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("en-US")
+        Try
+            Dim spellCheck As New SpellCheckHelper()
+            spellCheck.CheckWords("I recieve it.")
+
+            Assert.Equal({"teh"}, spellCheck.CheckWords("See teh form.").Keys.ToArray())
+        Finally
+            Threading.Thread.CurrentThread.CurrentUICulture = culture
+        End Try
+    End Sub
 End Class
