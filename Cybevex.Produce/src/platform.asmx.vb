@@ -91,7 +91,8 @@ Public Class platform
            Common.AsyncHelper.RunSync(Function() ProjectLogController.InsertAsync(newProjectLog, False))
 
            sessionUser.LogGuid = newProjectLog.LogGuid
-           UserSessionController.Update(sessionUser)
+           ' A caller signed in by cookie has no session record to link the log to.
+           If sessionUser.SessionGuid <> Guid.Empty Then UserSessionController.Update(sessionUser)
        End Sub
 
        ''' <summary>
