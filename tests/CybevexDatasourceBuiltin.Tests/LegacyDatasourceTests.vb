@@ -90,6 +90,18 @@ Namespace Cybevex.DatasourceBuiltin.Tests
         End Sub
 
         <Fact>
+        Public Sub AnXmlIntegerPastTheInt32RangeIsRead()
+            IO.File.WriteAllText(Path.Combine(Folder, "counts.xsd"),
+                "<xs:schema xmlns:xs=""http://www.w3.org/2001/XMLSchema""><xs:element name=""counts""><xs:complexType><xs:sequence>" &
+                "<xs:element name=""count"" type=""xs:integer"" maxOccurs=""unbounded""/></xs:sequence></xs:complexType></xs:element></xs:schema>")
+            IO.File.WriteAllText(Path.Combine(Folder, "counts.xml"), "<counts><count>7</count><count>3000000000</count></counts>")
+
+            Dim table = Query("Legacy XML", "xml=" & Path.Combine(Folder, "counts.xml") & ";xsd=" & Path.Combine(Folder, "counts.xsd"), "counts\count", Nothing)
+
+            Assert.Equal({7D, 3000000000D}, table.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("text()"))))
+        End Sub
+
+        <Fact>
         Public Sub AMissingXmlFileIsReportedAsAQueryError()
             Dim missing = "xml=" & Path.Combine(Folder, "missing.xml") & ";xsd=" & Path.Combine(Folder, "missing.xsd")
 

@@ -225,7 +225,7 @@ Public Class XmlDatasourceProvider
 
         For Each node In fields
             ' When a name repeats, the first field's type decides the column type.
-            If Not schema.Columns.Contains(node.Name) Then schema.Columns.Add(New DataColumn(node.Name, node.GetFieldType()))
+            If Not schema.Columns.Contains(node.Name) Then schema.Columns.Add(New DataColumn(node.Name, New XmlField(node.Name, node.Type, XmlSchemaForm.None).GetFieldType()))
         Next
 
         Return schema
@@ -479,12 +479,12 @@ Public Class XmlField
         Select Case Type.ToLower()
             Case STRINGTYPE
                 Return GetType(String)
-            ' unsignedLong exceeds Long, whose maximum is 9223372036854775807, so it is widened to
-            ' Decimal.
-            Case DECIMALTYPE, FLOATTYPE, UNSIGNEDLONGTYPE
+            ' unsignedLong exceeds Long, whose maximum is 9223372036854775807, and integer and its
+            ' sign-restricted forms have no bound, so they are widened to Decimal.
+            Case DECIMALTYPE, FLOATTYPE, UNSIGNEDLONGTYPE, INTEGERTYPE, NEGATIVEINTEGERTYPE,
+                    NONNEGATIVEINTEGERTYPE, NONPOSITIVEINTEGERTYPE, POSITIVEINTEGERTYPE
                 Return GetType(Decimal)
-            Case INTEGERTYPE, UNSIGNEDBYTETYPE, UNSIGNEDSHORTTYPE, BYTETYPE, INTTYPE, NEGATIVEINTEGERTYPE,
-                    NONNEGATIVEINTEGERTYPE, NONPOSITIVEINTEGERTYPE, POSITIVEINTEGERTYPE, SHORTTYPE
+            Case UNSIGNEDBYTETYPE, UNSIGNEDSHORTTYPE, BYTETYPE, INTTYPE, SHORTTYPE
                 Return GetType(Integer)
             ' unsignedInt exceeds Integer, so it uses Long.
             Case LONGTYPE, UNSIGNEDINTTYPE
