@@ -79,12 +79,15 @@ Public Class XmlDatasourceProvider
                 m_Cache.Set(path, doc, policy)
             End If
 
-            ' The schema is rebuilt on every call, and only the document is cached.
+            ' The schema is rebuilt on every call, and only the document is cached. The cached
+            ' document and its name table are not thread-safe, so calls sharing it take turns.
             schema = GetSchemaInternal(connectionString, query, namespaces)
-            Dim nsman As XmlNamespaceManager = CreateNamespaceManager(doc.NameTable, namespaces)
+            SyncLock doc
+                Dim nsman As XmlNamespaceManager = CreateNamespaceManager(doc.NameTable, namespaces)
 
-            Dim nodes As XmlNodeList = doc.SelectNodes(ApplyCriteria(query, criteria, False), nsman)
-            FillDataTable(nodes, schema, namespaces)
+                Dim nodes As XmlNodeList = doc.SelectNodes(ApplyCriteria(query, criteria, False), nsman)
+                FillDataTable(nodes, schema, namespaces)
+            End SyncLock
             Return schema
         Catch ex As System.Exception
             DatasourceProvider.LogEvent(ex.ToString(), CInt("1"))
