@@ -218,8 +218,8 @@ namespace Cybevex.DataObjects
                     // null.
                     if (Value != DBNull.Value && Value != null)
                     {
-                        // Size counts characters. With Size 0, any non-empty text is stored as "".
-                        if (Value.ToString().Length > Field.Size && Field.Type != SqlDbType.NText)
+                        // Size counts characters. Size 0 means no limit, as in GetFieldValueString.
+                        if (Field.Size > 0 && Value.ToString().Length > Field.Size && Field.Type != SqlDbType.NText)
                         {
                             Field.Value = Value.ToString().Substring(0, Field.Size);
                         }
