@@ -79,12 +79,15 @@ Public Class XmlDatasourceProvider
                 m_Cache.Set(path, doc, policy)
             End If
 
-            ' The schema is rebuilt on every call, and only the document is cached.
+            ' The schema is rebuilt on every call, and only the document is cached. The cached
+            ' document and its name table are not thread-safe, so calls sharing it take turns.
             schema = GetSchemaInternal(connectionString, query, namespaces)
-            Dim nsman As XmlNamespaceManager = CreateNamespaceManager(doc.NameTable, namespaces)
+            SyncLock doc
+                Dim nsman As XmlNamespaceManager = CreateNamespaceManager(doc.NameTable, namespaces)
 
-            Dim nodes As XmlNodeList = doc.SelectNodes(ApplyCriteria(query, criteria, False), nsman)
-            FillDataTable(nodes, schema, namespaces)
+                Dim nodes As XmlNodeList = doc.SelectNodes(ApplyCriteria(query, criteria, False), nsman)
+                FillDataTable(nodes, schema, namespaces)
+            End SyncLock
             Return schema
         Catch ex As System.Exception
             DatasourceProvider.LogEvent(ex.ToString(), CInt("1"))
@@ -225,7 +228,7 @@ Public Class XmlDatasourceProvider
 
         For Each node In fields
             ' When a name repeats, the first field's type decides the column type.
-            If Not schema.Columns.Contains(node.Name) Then schema.Columns.Add(New DataColumn(node.Name, node.GetFieldType()))
+            If Not schema.Columns.Contains(node.Name) Then schema.Columns.Add(New DataColumn(node.Name, New XmlField(node.Name, node.Type, XmlSchemaForm.None).GetFieldType()))
         Next
 
         Return schema
@@ -479,12 +482,12 @@ Public Class XmlField
         Select Case Type.ToLower()
             Case STRINGTYPE
                 Return GetType(String)
-            ' unsignedLong exceeds Long, whose maximum is 9223372036854775807, so it is widened to
-            ' Decimal.
-            Case DECIMALTYPE, FLOATTYPE, UNSIGNEDLONGTYPE
+            ' unsignedLong exceeds Long, whose maximum is 9223372036854775807, and integer and its
+            ' sign-restricted forms have no bound, so they are widened to Decimal.
+            Case DECIMALTYPE, FLOATTYPE, UNSIGNEDLONGTYPE, INTEGERTYPE, NEGATIVEINTEGERTYPE,
+                    NONNEGATIVEINTEGERTYPE, NONPOSITIVEINTEGERTYPE, POSITIVEINTEGERTYPE
                 Return GetType(Decimal)
-            Case INTEGERTYPE, UNSIGNEDBYTETYPE, UNSIGNEDSHORTTYPE, BYTETYPE, INTTYPE, NEGATIVEINTEGERTYPE,
-                    NONNEGATIVEINTEGERTYPE, NONPOSITIVEINTEGERTYPE, POSITIVEINTEGERTYPE, SHORTTYPE
+            Case UNSIGNEDBYTETYPE, UNSIGNEDSHORTTYPE, BYTETYPE, INTTYPE, SHORTTYPE
                 Return GetType(Integer)
             ' unsignedInt exceeds Integer, so it uses Long.
             Case LONGTYPE, UNSIGNEDINTTYPE
