@@ -146,8 +146,7 @@ namespace Cybevex.DataObjects
         /// </summary>
         public Role(string ConnString = "", string DbType = "")
         {
-            // Sizes are 0 except for the description. A size of 0 means no truncation when
-            // reading, but SetFieldValue still cuts NVarChar text to Size.
+            // Sizes are 0 except for the description. A size of 0 means no truncation.
             m_FieldArray[(int)FieldEnums.fldID] = DbUtilities.InstantiateField("AdminLevel_ID", DbPlatform.GetDataType(DbPlatform.GenericDataTypeEnum.dtInt), 0, 0);
             // Text longer than 50 characters is cut to 50 when it is set and again when it is
             // read. A null value is stored as "", so Description then returns "" and not null.

@@ -42,20 +42,21 @@ namespace Talrarix.XmlHandling
         {
             switch ((typeName ?? string.Empty).ToLowerInvariant())
             {
-                // unsignedLong exceeds Int64, so it is widened to Decimal.
+                // unsignedLong exceeds Int64, and integer and its sign-restricted forms have no
+                // bound, so they are widened to Decimal.
                 case "decimal":
                 case "float":
                 case "unsignedlong":
-                    return typeof(decimal);
                 case "integer":
-                case "unsignedbyte":
-                case "unsignedshort":
-                case "byte":
-                case "int":
                 case "negativeinteger":
                 case "nonnegativeinteger":
                 case "nonpositiveinteger":
                 case "positiveinteger":
+                    return typeof(decimal);
+                case "unsignedbyte":
+                case "unsignedshort":
+                case "byte":
+                case "int":
                 case "short":
                     return typeof(int);
                 // unsignedInt exceeds Int32, so it uses Int64.

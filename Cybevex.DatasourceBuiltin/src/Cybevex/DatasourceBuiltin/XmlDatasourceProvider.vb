@@ -228,7 +228,7 @@ Public Class XmlDatasourceProvider
 
         For Each node In fields
             ' When a name repeats, the first field's type decides the column type.
-            If Not schema.Columns.Contains(node.Name) Then schema.Columns.Add(New DataColumn(node.Name, New XmlField(node.Name, node.Type, XmlSchemaForm.None).GetFieldType()))
+            If Not schema.Columns.Contains(node.Name) Then schema.Columns.Add(New DataColumn(node.Name, node.GetFieldType()))
         Next
 
         Return schema
