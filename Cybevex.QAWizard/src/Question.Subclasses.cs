@@ -291,8 +291,8 @@ namespace Cybevex.QAWizard
             if (isValid)
             {
                 // DateTime.MaxValue acts as the "no date obtained" marker, so the weekday check
-                // below is skipped for empty answers. A DateTime answer is accepted as is. The
-                // only string accepted is "today", resolved in the session's local timezone. Any
+                // below is skipped for empty answers. A DateTime answer is accepted as is. A
+                // string is parsed in the session's local timezone; "today" is also accepted. Any
                 // other non-empty string is reported as an invalid date.
                 if (UserPromptQuestionModel.ValidationType == ValidationType.DateType)
                 {
@@ -304,11 +304,8 @@ namespace Cybevex.QAWizard
                     }
                     else if (value as string != null && value as string != "")
                     {
-                        if ((value as string).EqualsIgnoreCase("today"))
-                        {
-                            DateHelper.TryParseDate(value.ToString(), ref val, WizardFragment.WizardSession.LocalTimezone, CultureInfo.CurrentCulture);
-                        }
-                        else
+                        if (!DateHelper.TryParseDate(value.ToString(), ref val, WizardFragment.WizardSession.LocalTimezone, CultureInfo.CurrentCulture)
+                            && !(value as string).EqualsIgnoreCase("today"))
                         {
                             LastValidationMessage = Strings.InvalidDate;
                             isValid = false;

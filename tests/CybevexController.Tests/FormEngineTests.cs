@@ -156,5 +156,15 @@ namespace Cybevex.Controller.Tests
             Assert.Equal(new[] { "@name", "@qty" }, inputs.Select(i => i.Key).ToArray());
             Assert.Equal(new[] { "[1]", "3" }, inputs.Select(i => i.FixedValue).ToArray());
         }
+
+        [Fact]
+        public void DatePromptAcceptsTypedDate()
+        {
+            var session = FormEngine.Start(FormEngine.Xtf().Replace("TypeId=\"7\" ValidationType=\"2\"", "TypeId=\"7\" ValidationType=\"1\""));
+
+            FormEngine.Question(session, 2).Value = "2020-05-01";
+
+            Assert.True(FormEngine.Question(session, 2).Validate());
+        }
     }
 }
