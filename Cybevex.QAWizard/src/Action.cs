@@ -22,10 +22,10 @@ namespace Cybevex.QAWizard
         /// </summary>
         private Dictionary<string, Condition> m_Conditions;
         /// <summary>
-        /// Keyed by the plain row index. Unlike the conditions, this key does not include the
-        /// parent's row.
+        /// Keyed by IndexToKey(), like the conditions, so a nested action keeps one result per
+        /// combination of its own row and every ancestor's row.
         /// </summary>
-        private Dictionary<int, ActionResult> m_Result;
+        private Dictionary<string, ActionResult> m_Result;
         private RoutingOptionCollection m_ActionInputs;
         private RepeatRows m_RepeatRows;
         private Dictionary<int, Delegate> m_ActionProcessed;
@@ -57,8 +57,8 @@ namespace Cybevex.QAWizard
 
         public ActionResult Result
         {
-            get { return m_Result[m_CurrentRowIndex]; }
-            set { m_Result[m_CurrentRowIndex] = value; }
+            get { return m_Result.ContainsKey(IndexToKey()) ? m_Result[IndexToKey()] : null; }
+            set { m_Result[IndexToKey()] = value; }
         }
 
         /// <summary>
@@ -125,8 +125,8 @@ namespace Cybevex.QAWizard
             this.Children = new List<Action>();
 
             // Row 0 is seeded so that Result and ActionProcessed work before any row index is set.
-            m_Result = new Dictionary<int, ActionResult>();
-            m_Result.Add(m_CurrentRowIndex, null);
+            m_Result = new Dictionary<string, ActionResult>();
+            m_Result.Add(IndexToKey(), null);
 
             m_ActionProcessed = new Dictionary<int, Delegate>();
             m_ActionProcessed.Add(m_CurrentRowIndex, null);
@@ -397,8 +397,8 @@ namespace Cybevex.QAWizard
                     }
                 }
 
-                if (!m_Result.ContainsKey(value))
-                    m_Result.Add(m_CurrentRowIndex, null);
+                if (!m_Result.ContainsKey(indexKey))
+                    m_Result.Add(indexKey, null);
 
                 if (!m_ActionProcessed.ContainsKey(value))
                     m_ActionProcessed.Add(m_CurrentRowIndex, null);

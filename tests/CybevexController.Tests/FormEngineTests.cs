@@ -166,5 +166,33 @@ namespace Cybevex.Controller.Tests
 
             Assert.True(FormEngine.Question(session, 2).Validate());
         }
+
+        [Fact]
+        public void RepeatedChildActionKeepsItsResultsPerParentRow()
+        {
+            var session = FormEngine.Start();
+            var section = session.Pages[2].Children.OfType<Section>().Single();
+            section.AddRepeatedInstance(1);
+            var parent = new Action(new Cybevex.QAWizard.Design.Action { Name = "Parent" }, null);
+            var child = new Action(new Cybevex.QAWizard.Design.Action { Name = "Child" }, null, parent);
+            parent.Children.Add(child);
+            parent.SetRepeatSource(section);
+            child.SetRepeatSource(section);
+            for (int p = 0; p < 2; p++)
+            {
+                parent.CurrentRowIndex = p;
+                parent.Result = new ActionResult();
+                for (int c = 0; c < 2; c++)
+                {
+                    child.CurrentRowIndex = c;
+                    child.Result = new ActionResult { Outputs = { new Cybevex.Model.ActionOutput { Name = "Row", Value = p + "." + c } } };
+                }
+            }
+
+            var rows = parent.SerializeDataResults();
+
+            Assert.Equal(new[] { "0.0", "0.1" }, rows[0].Descendants("ActionOutput").Select(o => (string)o.Attribute("OutputValue")).ToArray());
+            Assert.Equal(new[] { "1.0", "1.1" }, rows[1].Descendants("ActionOutput").Select(o => (string)o.Attribute("OutputValue")).ToArray());
+        }
     }
 }
