@@ -952,12 +952,12 @@ namespace Cybevex.QAWizard
                                 }
                                 else
                                 {
-                                    // Only the last selected answer is kept, with a trailing "|".
+                                    // The tag values of all selected answers are joined, each followed by "|".
                                     foreach (Answer a in parentQuestion.Answers)
                                     {
                                         if (a.Selected)
                                         {
-                                            val = ((GroupLogicAnswer)a).TagValue + "|";
+                                            val = (string)val + ((GroupLogicAnswer)a).TagValue + "|";
                                         }
                                     }
                                 }
