@@ -61,10 +61,8 @@ namespace Cybevex.QAWizard
                     // so the new row has the same shape as the others.
                     InsertChildRepeats(newRepeat, currentChildList.Count - 1);
 
-                    // The handler receives the value that was assigned, not the position of the
-                    // appended row. After growing from 2 to 3 rows by setting 3, it gets 3 while
-                    // the new row's index is 2.
-                    if (AddedRow != null) AddedRow(value);
+                    // The handler receives the appended row's index, as InsertAt passes its own.
+                    if (AddedRow != null) AddedRow(currentChildList.Count - 1);
                 }
             }
         }
