@@ -156,5 +156,43 @@ namespace Cybevex.Controller.Tests
             Assert.Equal(new[] { "@name", "@qty" }, inputs.Select(i => i.Key).ToArray());
             Assert.Equal(new[] { "[1]", "3" }, inputs.Select(i => i.FixedValue).ToArray());
         }
+
+        [Fact]
+        public void DatePromptAcceptsTypedDate()
+        {
+            var session = FormEngine.Start(FormEngine.Xtf().Replace("TypeId=\"7\" ValidationType=\"2\"", "TypeId=\"7\" ValidationType=\"1\""));
+
+            FormEngine.Question(session, 2).Value = "2020-05-01";
+
+            Assert.True(FormEngine.Question(session, 2).Validate());
+        }
+
+        [Fact]
+        public void RepeatedChildActionKeepsItsResultsPerParentRow()
+        {
+            var session = FormEngine.Start();
+            var section = session.Pages[2].Children.OfType<Section>().Single();
+            section.AddRepeatedInstance(1);
+            var parent = new Action(new Cybevex.QAWizard.Design.Action { Name = "Parent" }, null);
+            var child = new Action(new Cybevex.QAWizard.Design.Action { Name = "Child" }, null, parent);
+            parent.Children.Add(child);
+            parent.SetRepeatSource(section);
+            child.SetRepeatSource(section);
+            for (int p = 0; p < 2; p++)
+            {
+                parent.CurrentRowIndex = p;
+                parent.Result = new ActionResult();
+                for (int c = 0; c < 2; c++)
+                {
+                    child.CurrentRowIndex = c;
+                    child.Result = new ActionResult { Outputs = { new Cybevex.Model.ActionOutput { Name = "Row", Value = p + "." + c } } };
+                }
+            }
+
+            var rows = parent.SerializeDataResults();
+
+            Assert.Equal(new[] { "0.0", "0.1" }, rows[0].Descendants("ActionOutput").Select(o => (string)o.Attribute("OutputValue")).ToArray());
+            Assert.Equal(new[] { "1.0", "1.1" }, rows[1].Descendants("ActionOutput").Select(o => (string)o.Attribute("OutputValue")).ToArray());
+        }
     }
 }
