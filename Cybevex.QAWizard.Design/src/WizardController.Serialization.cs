@@ -21,8 +21,7 @@ namespace Cybevex.QAWizard.Design
         /// <summary>
         /// Builds the template-file XML for a project. Most values are written only when they
         /// differ from a default, so a loader must apply the same defaults for any missing
-        /// attribute or element. Any exception is caught and the method returns an empty XDocument
-        /// rather than throwing.
+        /// attribute or element. Any exception reaches the caller.
         /// </summary>
         private XDocument SerializeProject(Wizard source)
         {
@@ -1751,7 +1750,7 @@ namespace Cybevex.QAWizard.Design
                         foreach (var key in trans.Translations.Keys)
                         {
                             // Each key of Translations becomes an attribute name. A key that is
-                            // not a valid XML name throws, and the whole save is then discarded.
+                            // not a valid XML name throws, and the save fails with it.
                             transRoot.Add(new XAttribute(key, trans.Translations[key]));
                         }
                         bookmarkData.Add(transRoot);
@@ -1759,12 +1758,13 @@ namespace Cybevex.QAWizard.Design
                 }
 
                 // The root element is attached to the document only here, after every section has
-                // been built. If any step above throws, the catch returns a document with no root
-                // element at all, not a partly filled one.
+                // been built. If any step above throws, the exception reaches the caller and no
+                // document is returned.
                 xtfDoc.Add(templateData);
             }
             catch (Exception)
             {
+                throw;
             }
 
             return xtfDoc;

@@ -19,6 +19,15 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void SavingADesignThatCannotBeWrittenThrowsInsteadOfGivingAnEmptyFile()
+        {
+            var design = FormEngine.LoadDesign();
+            design.Questions.First().Text = null;
+
+            Assert.Throws<System.ArgumentNullException>(() => new Cybevex.QAWizard.Design.WizardController(System.Guid.Empty).SerializeToXTF(design));
+        }
+
+        [Fact]
         public void LoadsDesignWithEmptyQuestionLeftOutOfTheLayout()
         {
             // A question with no answers is pruned on load, also when the page layout does not hold it.
