@@ -1720,10 +1720,9 @@ namespace Cybevex.QAWizard.Design
                             break;
                         case "Transition":
                             // A Transition is found inside the State whose ID equals ParentGuid,
-                            // and is then matched by its StateId attribute. First, unlike
-                            // FirstOrDefault, throws when no transition matches, and that
-                            // exception ends the whole save through the catch below.
-                            bookmarkData = templateData.Descendants().FirstOrDefault(x => x.Name == "State" && x.Attribute("ID").Value == trans.ParentGuid.ToString()).Descendants().First(x => x.Name == "Transition" && x.Attribute("StateId").Value == trans.ControlGuid.ToString());
+                            // and is then matched by its StateId attribute. When either is gone,
+                            // the translation is skipped like any other without a target.
+                            bookmarkData = templateData.Descendants().FirstOrDefault(x => x.Name == "State" && x.Attribute("ID").Value == trans.ParentGuid.ToString())?.Descendants().FirstOrDefault(x => x.Name == "Transition" && x.Attribute("StateId").Value == trans.ControlGuid.ToString());
                             break;
                         case "EscalationInput":
                             bookmarkData = templateData.Descendants().FirstOrDefault(x => x.Name == "EscalationInput" && x.Attribute("EscalationInputGuid").Value == trans.ControlGuid.ToString());

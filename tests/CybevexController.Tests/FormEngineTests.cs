@@ -28,6 +28,20 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void TranslationOfARemovedTransitionIsSkippedOnSave()
+        {
+            var design = FormEngine.LoadDesign();
+            design.LanguageTranslations.Add(new Cybevex.QAWizard.Design.LanguageTranslation { Lang = "fr", Description = "Transition", ParentGuid = System.Guid.NewGuid(), ControlGuid = System.Guid.NewGuid() });
+            var name = new Cybevex.QAWizard.Design.LanguageTranslation { Lang = "fr", Description = "Question", ControlGuid = design.Questions.First().QuestionGuid };
+            name.Translations.Add("Text", "Nom");
+            design.LanguageTranslations.Add(name);
+
+            var xtf = new Cybevex.QAWizard.Design.WizardController(System.Guid.Empty).SerializeToXTF(design);
+
+            Assert.Contains("<Trans Lang=\"fr\" Text=\"Nom\" />", xtf);
+        }
+
+        [Fact]
         public void LoadsDesignWithEmptyQuestionLeftOutOfTheLayout()
         {
             // A question with no answers is pruned on load, also when the page layout does not hold it.
