@@ -1321,9 +1321,7 @@ namespace Cybevex.QAWizard.Design
                             // and metadata. The Rules element goes last.
                             AddConditionsNode(answer, a.ActiveConditions);
 
-                            // An auto-logic rule set whose root type is And is never written, even
-                            // when it has clauses.
-                            if (a is AutoLogicAnswer && ((AutoLogicAnswer)a).Rules.Type != ClauseType.AllOf)
+                            if (a is AutoLogicAnswer && ((AutoLogicAnswer)a).Rules != null)
                             {
                                 var clauses = new List<Clause>();
 

@@ -28,6 +28,19 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void AutoLogicRulesUnderAndAreSavedAndLoaded()
+        {
+            var design = FormEngine.LoadDesign(FormEngine.Xtf().Replace("<Question ID=\"5\"",
+                "<Question ID=\"7\" Guid=\"c0000000-0000-0000-0000-000000000007\" Text=\"Rule\" TypeId=\"16\"><Answer ID=\"7\" Guid=\"d0000000-0000-0000-0000-000000000007\" Name=\"IsAda\"><Rules><And>"
+                + "<alRule QID=\"c0000000-0000-0000-0000-000000000001\" Compare=\"Equals\" Value=\"Ada\" /></And></Rules></Answer></Question>\n      <Question ID=\"5\""));
+
+            var reloaded = FormEngine.LoadDesign(new Cybevex.QAWizard.Design.WizardController(System.Guid.Empty).SerializeToXTF(design));
+
+            var rules = ((Cybevex.QAWizard.Design.AutoLogicAnswer)reloaded.Questions.Single(q => q.ID == 7).Answers[0]).Rules;
+            Assert.Equal("Ada", ((Cybevex.QAWizard.Design.Rule)rules.SubClauses.Single()).CompareTo);
+        }
+
+        [Fact]
         public void TranslationOfARemovedTransitionIsSkippedOnSave()
         {
             var design = FormEngine.LoadDesign();
