@@ -463,10 +463,9 @@ namespace Cybevex.Worker
         {
             if (serializeWizard)
             {
-                // Up to 10 attempts; any exception while serializing or storing is swallowed and
-                // retried after a 10 ms pause. Setting x to 10 after a successful store ends the
-                // loop. If all 10 attempts fail, nothing is stored and no error reaches the
-                // caller.
+                // Up to 10 attempts; an exception while serializing or storing is retried after a
+                // 10 ms pause. Setting x to 10 after a successful store ends the loop. If all 10
+                // attempts fail, the job is marked Failed and the last error reaches the caller.
                 for (int x = 0; x < 10; x++)
                 {
                     try
@@ -484,6 +483,11 @@ namespace Cybevex.Worker
                     {
                         // Possible deadlock from constraint violation when storing the workflow
                         // Retry
+                        if (x == 9)
+                        {
+                            JobController.UpdateStatus(jobGuid, JobStatus.Failed);
+                            throw;
+                        }
                         Thread.Sleep(10);
                     }
                 }

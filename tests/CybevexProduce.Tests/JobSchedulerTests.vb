@@ -40,6 +40,17 @@ Public Class JobSchedulerTests
     End Sub
 
     <Fact>
+    Public Sub FormThatCannotBeStoredForItsProgressPageFailsItsJob()
+        ' A value an action kept in the form session that cannot be serialized.
+        Dim wizard = ProduceWebRoot.FormSession("TestForm.xtf")
+        wizard.SessionPropertyBag("Result") = New Xml.XmlDocument()
+        Dim job = Guid.NewGuid()
+
+        Assert.Throws(Of Runtime.Serialization.SerializationException)(Sub() Call New Cybevex.Worker.Worker().StoreWizard(True, job, wizard))
+        Assert.True(Received("spJob_UpdateStatus", job))
+    End Sub
+
+    <Fact>
     Public Sub DueEscalationsAreEachReadAndSavedOnTheirOwn()
         ' Three due escalations that do not recur, through the scheduler's tick: the first's run re-points its task
         ' state's escalations to a new state (as a reassignment does), the second's row is removed while it runs, the
