@@ -21,8 +21,7 @@ namespace Cybevex.QAWizard.Design
         /// <summary>
         /// Builds the template-file XML for a project. Most values are written only when they
         /// differ from a default, so a loader must apply the same defaults for any missing
-        /// attribute or element. Any exception is caught and the method returns an empty XDocument
-        /// rather than throwing.
+        /// attribute or element. Any exception reaches the caller.
         /// </summary>
         private XDocument SerializeProject(Wizard source)
         {
@@ -1322,9 +1321,7 @@ namespace Cybevex.QAWizard.Design
                             // and metadata. The Rules element goes last.
                             AddConditionsNode(answer, a.ActiveConditions);
 
-                            // An auto-logic rule set whose root type is And is never written, even
-                            // when it has clauses.
-                            if (a is AutoLogicAnswer && ((AutoLogicAnswer)a).Rules.Type != ClauseType.AllOf)
+                            if (a is AutoLogicAnswer && ((AutoLogicAnswer)a).Rules != null)
                             {
                                 var clauses = new List<Clause>();
 
@@ -1721,10 +1718,9 @@ namespace Cybevex.QAWizard.Design
                             break;
                         case "Transition":
                             // A Transition is found inside the State whose ID equals ParentGuid,
-                            // and is then matched by its StateId attribute. First, unlike
-                            // FirstOrDefault, throws when no transition matches, and that
-                            // exception ends the whole save through the catch below.
-                            bookmarkData = templateData.Descendants().FirstOrDefault(x => x.Name == "State" && x.Attribute("ID").Value == trans.ParentGuid.ToString()).Descendants().First(x => x.Name == "Transition" && x.Attribute("StateId").Value == trans.ControlGuid.ToString());
+                            // and is then matched by its StateId attribute. When either is gone,
+                            // the translation is skipped like any other without a target.
+                            bookmarkData = templateData.Descendants().FirstOrDefault(x => x.Name == "State" && x.Attribute("ID").Value == trans.ParentGuid.ToString())?.Descendants().FirstOrDefault(x => x.Name == "Transition" && x.Attribute("StateId").Value == trans.ControlGuid.ToString());
                             break;
                         case "EscalationInput":
                             bookmarkData = templateData.Descendants().FirstOrDefault(x => x.Name == "EscalationInput" && x.Attribute("EscalationInputGuid").Value == trans.ControlGuid.ToString());
@@ -1751,7 +1747,7 @@ namespace Cybevex.QAWizard.Design
                         foreach (var key in trans.Translations.Keys)
                         {
                             // Each key of Translations becomes an attribute name. A key that is
-                            // not a valid XML name throws, and the whole save is then discarded.
+                            // not a valid XML name throws, and the save fails with it.
                             transRoot.Add(new XAttribute(key, trans.Translations[key]));
                         }
                         bookmarkData.Add(transRoot);
@@ -1759,12 +1755,13 @@ namespace Cybevex.QAWizard.Design
                 }
 
                 // The root element is attached to the document only here, after every section has
-                // been built. If any step above throws, the catch returns a document with no root
-                // element at all, not a partly filled one.
+                // been built. If any step above throws, the exception reaches the caller and no
+                // document is returned.
                 xtfDoc.Add(templateData);
             }
             catch (Exception)
             {
+                throw;
             }
 
             return xtfDoc;

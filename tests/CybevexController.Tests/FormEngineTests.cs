@@ -19,6 +19,42 @@ namespace Cybevex.Controller.Tests
         }
 
         [Fact]
+        public void SavingADesignThatCannotBeWrittenThrowsInsteadOfGivingAnEmptyFile()
+        {
+            var design = FormEngine.LoadDesign();
+            design.Questions.First().Text = null;
+
+            Assert.Throws<System.ArgumentNullException>(() => new Cybevex.QAWizard.Design.WizardController(System.Guid.Empty).SerializeToXTF(design));
+        }
+
+        [Fact]
+        public void AutoLogicRulesUnderAndAreSavedAndLoaded()
+        {
+            var design = FormEngine.LoadDesign(FormEngine.Xtf().Replace("<Question ID=\"5\"",
+                "<Question ID=\"7\" Guid=\"c0000000-0000-0000-0000-000000000007\" Text=\"Rule\" TypeId=\"16\"><Answer ID=\"7\" Guid=\"d0000000-0000-0000-0000-000000000007\" Name=\"IsAda\"><Rules><And>"
+                + "<alRule QID=\"c0000000-0000-0000-0000-000000000001\" Compare=\"Equals\" Value=\"Ada\" /></And></Rules></Answer></Question>\n      <Question ID=\"5\""));
+
+            var reloaded = FormEngine.LoadDesign(new Cybevex.QAWizard.Design.WizardController(System.Guid.Empty).SerializeToXTF(design));
+
+            var rules = ((Cybevex.QAWizard.Design.AutoLogicAnswer)reloaded.Questions.Single(q => q.ID == 7).Answers[0]).Rules;
+            Assert.Equal("Ada", ((Cybevex.QAWizard.Design.Rule)rules.SubClauses.Single()).CompareTo);
+        }
+
+        [Fact]
+        public void TranslationOfARemovedTransitionIsSkippedOnSave()
+        {
+            var design = FormEngine.LoadDesign();
+            design.LanguageTranslations.Add(new Cybevex.QAWizard.Design.LanguageTranslation { Lang = "fr", Description = "Transition", ParentGuid = System.Guid.NewGuid(), ControlGuid = System.Guid.NewGuid() });
+            var name = new Cybevex.QAWizard.Design.LanguageTranslation { Lang = "fr", Description = "Question", ControlGuid = design.Questions.First().QuestionGuid };
+            name.Translations.Add("Text", "Nom");
+            design.LanguageTranslations.Add(name);
+
+            var xtf = new Cybevex.QAWizard.Design.WizardController(System.Guid.Empty).SerializeToXTF(design);
+
+            Assert.Contains("<Trans Lang=\"fr\" Text=\"Nom\" />", xtf);
+        }
+
+        [Fact]
         public void LoadsDesignWithEmptyQuestionLeftOutOfTheLayout()
         {
             // A question with no answers is pruned on load, also when the page layout does not hold it.
