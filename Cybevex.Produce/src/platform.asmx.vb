@@ -192,15 +192,15 @@ Public Class platform
 		Dim templateGroupGuid As Guid = ProjectGroupController.IdToGuid(templateGroupId)
            If Not ProjectGroupController.HasAccess(templateGroupGuid, sessionUser.UserGuid) Then Throw New ArgumentException("User does not have permission to use this document")
 
-               Dim wizard As New QAWizard.WizardSession(New QAWizard.WizardLoadProperties() With {
-                                        .UserGuid = sessionUser.UserGuid,
-                                        .UserId = sessionUser.UserId,
-                                        .BusinessUnitGuid = sessionUser.BusinessUnitGuid,
-                                        .ProjectGroupGuid = templateGroupGuid,
-                                        .TenantKey = (BusinessUnitController.GetTenantKey(sessionUser.BusinessUnitGuid)),
-                                        .PublishedBy = Date.MaxValue
-                                     })
-               Return wizard.WizardToString(True)
+           Dim wizard As New QAWizard.WizardSession(New QAWizard.WizardLoadProperties() With {
+                                    .UserGuid = sessionUser.UserGuid,
+                                    .UserId = sessionUser.UserId,
+                                    .BusinessUnitGuid = sessionUser.BusinessUnitGuid,
+                                    .ProjectGroupGuid = templateGroupGuid,
+                                    .TenantKey = (BusinessUnitController.GetTenantKey(sessionUser.BusinessUnitGuid)),
+                                    .PublishedBy = Date.MaxValue
+                                 })
+           Return wizard.WizardToString(True)
        End Function
 
 	<WebMethod(), SoapHeader("SessionHeader")> _
